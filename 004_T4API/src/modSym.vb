@@ -1,0 +1,4 @@
+Public Class modSym
+   Inherits T4Definitions.NativeMethods
+
+End Class

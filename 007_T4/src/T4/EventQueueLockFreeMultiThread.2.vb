@@ -1,0 +1,135 @@
+Namespace T4
+''' <summary>
+''' Several workers share one lock-free queue. Each message is delivered alone, so order across
+''' workers is not kept.
+''' </summary>
+Public Class EventQueueLockFreeMultiThread(Of T As Class)
+    Inherits EventQueue(Of T)
+
+    Private moQueue As New LockFreeQueue(Of T)
+    Private moThreads As New List(Of Threading.Thread)
+    Private mbQuit As Boolean = False
+    Private moWaitHandle As New Threading.AutoResetEvent(False)
+
+    Public Sub New(ByVal psName As String, _
+                   ByVal poCallbacks As OnMessages, _
+                   ByVal iThreadCount As Integer)
+        MyBase.New(psName, poCallbacks)
+        Dim i As Integer
+        Dim oThread As Threading.Thread
+        ' A thread count of 0 or less starts no workers.
+        For i = 0 To iThreadCount - 1
+            oThread = New Threading.Thread(AddressOf OnThread)
+            oThread.IsBackground = True
+            oThread.Name = String.Format("EventQueue-{0}-{1}", psName, i + 1)
+            Me.moThreads.Add(oThread)
+            oThread.Start()
+        Next
+
+
+    End Sub
+
+    Public Overrides Sub JoinAndDispose()
+        Dim oThread As Threading.Thread
+        MyBase.JoinAndDispose()
+
+        ' mbQuit makes a second call do nothing.
+        If (Not mbQuit) Then
+            mbQuit = True
+
+            ' Exit loop lock
+            For Each oThread In moThreads
+                ' AutoResetEvent releases one waiting thread per Set, so one Set is sent per
+                ' worker.
+                moWaitHandle.Set()
+            Next
+
+            ' Signal stop
+            For Each oThread In moThreads
+                moWaitHandle.Set()
+                ThreadUtil.StopThread(oThread)
+            Next
+
+            moThreads.Clear()
+        End If
+    End Sub
+
+    Public Overrides Sub Dispose()
+        Dim oThread As Threading.Thread
+        MyBase.Dispose()
+
+        If (Not mbQuit) Then
+            mbQuit = True
+
+            ' Exit loop lock
+            For Each oThread In moThreads
+                moWaitHandle.Set()
+            Next
+
+            ' Signal stop
+            For Each oThread In moThreads
+                moWaitHandle.Set()
+                ThreadUtil.StopThread(oThread)
+            Next
+
+            moThreads.Clear()
+        End If
+    End Sub
+
+
+    ''' <summary>
+    ''' piPriority is ignored; order is FIFO per dequeue.
+    ''' </summary>
+    Public Overrides Sub Enqueue(ByVal poMsg As T, ByVal piPriority As Integer)
+        ' After shutdown, new messages are dropped silently.
+        If (mbQuit) Then Return
+
+        moQueue.Enqueue(poMsg)
+
+        ' Signal thread
+        moWaitHandle.Set()
+    End Sub
+
+    Public Overrides Sub EnqueueRange(ByVal poMsgs As System.Collections.Generic.IEnumerable(Of T), ByVal piPriority As Integer)
+        If (mbQuit) Then Return
+
+        moQueue.EnqueueRange(poMsgs)
+
+        ' Signal thread
+        moWaitHandle.Set()
+    End Sub
+
+
+    Public Overrides ReadOnly Property Count() As Integer
+        Get
+            ' -1 means the count is not tracked; LockFreeQueue has no count.
+            Return -1
+        End Get
+    End Property
+
+    Private Sub OnThread()
+        Dim oData As T = Nothing
+
+        While (Not mbQuit)
+            oData = moQueue.Dequeue
+            If (oData Is Nothing) Then
+                ' Empty queue: block until an Enqueue signals.
+                moWaitHandle.WaitOne()
+            Else
+                ' Each callback gets a one-element array.
+                moCallbacks.Invoke(New T() {oData})
+            End If
+
+        End While
+
+        ' On quit, each worker drains what is left, so messages queued before shutdown are still
+        ' delivered.
+        oData = moQueue.Dequeue
+        While (oData IsNot Nothing)
+            moCallbacks.Invoke(New T() {oData})
+            oData = moQueue.Dequeue
+        End While
+
+    End Sub
+End Class
+End Namespace
