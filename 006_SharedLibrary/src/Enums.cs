@@ -409,6 +409,7 @@ namespace SharedLibrary
         EMiniFuturesBroker,
         LidoIsleAdvisors,
         TradeFutures4Less, ManOverMarket,
+        Zenrevel,
     }
 
     public enum LeadGroups

@@ -52,10 +52,8 @@ namespace SharedLibrary
                 //Read the stream from the string
                 MemoryStream ms = new MemoryStream(buf);
                 GZipInputStream s = new GZipInputStream(ms);
-                // StreamReader guesses the encoding from a byte order mark and otherwise reads
-                // UTF-8, while compression used Encoding.Default, so non-ASCII text may not
-                // round-trip.
-                StreamReader reader = new StreamReader(s);
+                // Read back in Encoding.Default, the encoding compression used.
+                StreamReader reader = new StreamReader(s, Encoding.Default);
 
                 decompressedstring = reader.ReadToEnd();
 

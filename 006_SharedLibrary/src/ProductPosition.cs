@@ -282,13 +282,12 @@ namespace SharedLibrary
                         openFills.RemoveFirst();
                 }
                 // Quantity left after every lot is used up opens a new lot at the fill price with
-                // no OrderID or time. The lot holds the fill's whole quantity, not just the
-                // remainder.
+                // no OrderID or time, holding the remainder.
                 if (qtyToLose > 0 && openFills.Count == 0)
                 {
                     ProductOpenFill internalFill = new ProductOpenFill();
                     internalFill.Price = order.FillPriceTicks;
-                    internalFill.Quantity = order.LastFilledQuantity;
+                    internalFill.Quantity = qtyToLose;
                     openFills.AddLast(internalFill);
                 }
             }

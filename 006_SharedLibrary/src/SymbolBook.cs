@@ -124,8 +124,7 @@ namespace SharedLibrary
                 }
                 /// <summary>
                 /// Same as the Tick overload, but the book top is not touched. The float price is
-                /// truncated to int before it is converted to ticks, so any fractional part is
-                /// lost.
+                /// converted to ticks.
                 /// </summary>
                 public bool UpdateBook(DateTime tradeTime, float price, int size)
                 {
@@ -138,7 +137,7 @@ namespace SharedLibrary
                                 {
                                         first = true;
                                 }
-                                t = new Tick(tradeTime, symbol.ConvertPriceToTicks((int) price), size);
+                                t = new Tick(tradeTime, symbol.ConvertPriceToTicks(price), size);
                                 t.TradeType = GetTradeType(t.Price);
                                 lastTick = t;
                                 lastTrades.AddLast(t);
@@ -270,16 +269,15 @@ namespace SharedLibrary
                         {
                                 if (price != 0)
                                 {
-                                        be = new BookEntry(isBid, pos, symbol.ConvertPriceToTicks((int) price), size);
+                                        be = new BookEntry(isBid, pos, symbol.ConvertPriceToTicks(price), size);
                                         UpdateBookEntry(be);
                                 }
                         }
                 }
 
                 /// <summary>
-                /// Applies one depth level. A size of 0 at an existing price deletes that level. A
-                /// size of 0 at a new price is still inserted, because the zero check only applies
-                /// on a match. Callers must hold the lock.
+                /// Applies one depth level. A size of 0 at an existing price deletes that level; a
+                /// size of 0 at a new price adds nothing. Callers must hold the lock.
                 /// </summary>
                 protected void UpdateBookEntry(BookEntry be)
                 {
@@ -304,7 +302,8 @@ namespace SharedLibrary
                                         }
                                         if (be.Price > e.Value.Price)        // insert point
                                         {
-                                                bids.AddBefore(e, be);
+                                                if (be.Size != 0)
+                                                        bids.AddBefore(e, be);
                                                 break;
                                         }
                                         e = e.Next;
@@ -315,7 +314,7 @@ namespace SharedLibrary
                                 if (e == null)
                                 {
                                         // add entry to last if not too big and bigger than last
-                                        if (bids.Count < maxDepth)
+                                        if ((bids.Count < maxDepth) && (be.Size != 0))
                                         {
                                                 bids.AddLast(be);
                                         }
@@ -349,7 +348,8 @@ namespace SharedLibrary
                                         }
                                         if (be.Price < e.Value.Price)        // insert point
                                         {
-                                                asks.AddBefore(e, be);
+                                                if (be.Size != 0)
+                                                        asks.AddBefore(e, be);
                                                 break;
                                         }
                                         e = e.Next;
@@ -357,7 +357,7 @@ namespace SharedLibrary
                                 if (e == null)
                                 {
                                         // add entry to last if not too big and bigger than last
-                                        if (asks.Count < maxDepth)
+                                        if ((asks.Count < maxDepth) && (be.Size != 0))
                                         {
                                                 asks.AddLast(be);
                                         }
