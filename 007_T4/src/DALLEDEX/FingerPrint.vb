@@ -122,22 +122,27 @@ Public Class FingerPrint
 
    ''' <summary>
    ''' Returns the property of the first instance where it is not Nothing, or an empty string.
-   ''' Errors reading one property are swallowed, but errors from the query itself reach the caller.
+   ''' Errors reading one property are swallowed; a failing query (no WMI) is traced and gives an
+   ''' empty string, so the fingerprint is made from what can be read.
    ''' </summary>
    Private Shared Function identifier(ByVal wmiClass As String, ByVal wmiProperty As String) As String
       Dim result As String = ""
-      Dim mc As New ManagementClass(wmiClass)
-      Dim moc As ManagementObjectCollection = mc.GetInstances()
-      For Each [mo] As ManagementObject In moc
-         If result = "" Then
-            Try
-               If mo(wmiProperty) IsNot Nothing Then
-                  result = mo(wmiProperty).ToString()
-               End If
-            Catch
-            End Try
-         End If
-      Next
+      Try
+         Dim mc As New ManagementClass(wmiClass)
+         Dim moc As ManagementObjectCollection = mc.GetInstances()
+         For Each [mo] As ManagementObject In moc
+            If result = "" Then
+               Try
+                  If mo(wmiProperty) IsNot Nothing Then
+                     result = mo(wmiProperty).ToString()
+                  End If
+               Catch
+               End Try
+            End If
+         Next
+      Catch ex As Exception
+         Trace.WriteLine(String.Format("FingerPrint::identifier [{0}.{1}] Error: {2}", wmiClass, wmiProperty, ex.Message), "Warning")
+      End Try
       Return result
    End Function
 
@@ -220,6 +225,10 @@ Public Class FingerPrint
 
                Trace.WriteLine("FingerPrint::IsVirtualMachine duration: " & poTimer.StopMilliseconds().ToString("#,##0.0") & "ms")
             End If
+
+         Catch ex As Exception
+            ' No WMI: the cached False stands.
+            Trace.WriteLine("FingerPrint::IsVirtualMachine Error: " & ex.Message, "Warning")
 
          Finally
             moSyncLockVirtualMachine.ExitLock("IsVirtualMachine")

@@ -15,7 +15,7 @@ Namespace DALLEDEX
     Public Class ResourceManager
         Const WebURL As String = "http://server.example/lang/"
         Public Const DefaultLanguage As String = "en-US"
-        Const TestLanguage As String = "test"
+        Const TestLanguage As String = "Test"
 
         ''' <summary>
         ''' Embedded resource set. Its keys are XML-escaped, so lookups go through XMLUtil.Escape
@@ -155,8 +155,8 @@ Namespace DALLEDEX
         End Function
 
         ''' <summary>
-        ''' Flags are tested in order Ellipsis, Colon, Parentheses, and only the first match
-        ''' applies. For example, Colon|Parentheses on "Name" gives "Name:".
+        ''' Flags are tested in order Parentheses, Ellipsis, Colon, and only the first match
+        ''' applies. Parentheses holds both the Ellipsis and the Colon bits, so it must come first.
         ''' </summary>
         Public Shared Function GetResourceString(ByVal source As Type, ByVal resname As String, ByVal format As ResourceStringFormatType, ByVal wildcards As Boolean, ByVal alternatetext As String) As String
             Dim res As String = ""
@@ -165,13 +165,13 @@ Namespace DALLEDEX
 
             Try
                 Select Case True
+                    Case (format And ResourceStringFormatType.Parentheses) = ResourceStringFormatType.Parentheses
+                        prefix = "("
+                        postfix = ")"
                     Case (format And ResourceStringFormatType.Ellipsis) = ResourceStringFormatType.Ellipsis
                         postfix = "..."
                     Case (format And ResourceStringFormatType.Colon) = ResourceStringFormatType.Colon
                         postfix = ":"
-                    Case (format And ResourceStringFormatType.Parentheses) = ResourceStringFormatType.Parentheses
-                        prefix = "("
-                        postfix = ")"
                 End Select
 
                 res = GetResourceString(source, resname, wildcards, alternatetext)
@@ -223,7 +223,7 @@ Namespace DALLEDEX
             End Function
 
             Public Shared Function Key(ByVal poSource As Type, ByVal psResName As String) As String
-                Return String.Format("{0}.{1}.{2}", ResourceManager.CurrentCulture, poSource.ToString, psResName)
+                Return String.Format("{0}.{1}.{2}", ResourceManager.CurrentCulture, poSource.ToString.Replace("+", "."), psResName)
             End Function
         End Class
 
@@ -372,6 +372,8 @@ Namespace DALLEDEX
                 End If
 
                 Dim cultureInfos() As CultureInfo = CultureInfo.GetCultures(CultureTypes.InstalledWin32Cultures)
+                ' Some runtimes list no installed Win32 cultures; every known culture is used then.
+                If cultureInfos.Length = 0 Then cultureInfos = CultureInfo.GetCultures(CultureTypes.AllCultures)
 
                 For Each item As CultureInfo In cultureInfos
                     If setCultures.ContainsKey(item.Name) Then
@@ -491,8 +493,8 @@ Namespace DALLEDEX
 
                     Dim dictRet As New Dictionary(Of String, String)
 
-                    ' Reads the Language attribute of each child of the document's first node.
-                    For Each oDefinitionNode As XmlNode In poXMLDoc.FirstChild.ChildNodes
+                    ' Reads the Language attribute of each child of the document element.
+                    For Each oDefinitionNode As XmlNode In poXMLDoc.DocumentElement.ChildNodes
                         strLanguage = XMLUtil.GetAttribute(oDefinitionNode, "Language", "")
                         If Not String.IsNullOrWhiteSpace(strLanguage) Then
                             dictRet.Add(strLanguage, strLanguage)
@@ -526,7 +528,7 @@ Namespace DALLEDEX
 
                     Dim dictRet As New Dictionary(Of String, String)
 
-                    For Each oDefinitionNode As XmlNode In poXMLDoc.FirstChild.ChildNodes
+                    For Each oDefinitionNode As XmlNode In poXMLDoc.DocumentElement.ChildNodes
                         strLanguage = XMLUtil.GetAttribute(oDefinitionNode, "Language", "")
                         If Not String.IsNullOrEmpty(strLanguage) Then
                             dictRet.Add(strLanguage, strLanguage)

@@ -75,6 +75,7 @@ Namespace T4
     BinaryOption
     ''' <summary>User defined strategy contract.</summary>
     UDS
+    CallSpread = 10
   End Enum
   ''' <summary>
   ''' Every member is numbered explicitly, so reordering keeps the values. Only SlowSmart, Smart and
@@ -99,6 +100,10 @@ Namespace T4
     FastTrade = 7
     <Description("")>
     TradeOnly = 8
+    ''' <summary>Not subscribed: the same value as NoSubscription.</summary>
+    Undefined = 0
+    <Description("")>
+    ModeAndLevels = 9
   End Enum
   ''' <summary>
   ''' Values are explicit and not consecutive; casting any other integer to DepthLevels still
@@ -352,6 +357,12 @@ Namespace T4
     Simulator
     Test
     Mirror
+    ' Names the login dialog uses for the same server types.
+    SERVER_TYPE_UNSET = 0
+    SERVER_TYPE_LIVE = 1
+    SERVER_TYPE_SIMULATION = 2
+    SERVER_TYPE_TEST = 3
+    SERVER_TYPE_MIRROR = 4
   End Enum
   Public Enum ApplicationType
     Manual
@@ -369,12 +380,15 @@ Namespace T4
     ''' <summary>Assigned thru administrative rule.</summary>
     AdminRiskAll
     CrossFirm
+    None = 3
   End Enum
   Public Enum BandwidthType
     <Description("Normal")>
     Normal
     <Description("Reduced")>
     Reduced
+    <Description("High")>
+    High = 2
   End Enum
   Public Enum BillingFee
     Undefined = 0
@@ -488,6 +502,7 @@ Namespace T4
     ByMarket
     ByContract
     ByAccount
+    Simulation = 3
   End Enum
   Public Enum AccountStatus
     Unknown
@@ -498,6 +513,7 @@ Namespace T4
     Disabled
     OutsideActiveTime
     NotAccessible
+    NotSubscribed = 8
   End Enum
   ''' <summary>
   ''' None is -1, so API is 0 and is what an unassigned Application holds.

@@ -69,8 +69,11 @@ Namespace T4
                 Case ChartDataFormat.CSV
                     Writer = New StreamWriter(poStream, Encoding.ASCII)
                     Writer.WriteLine("h=e,TradeDate")
-                    ' This overload never adds the ",c" consolidated marker to the date row.
-                    Writer.WriteLine(StrUtils.Format("e,{0}", pdTradeDate.Ticks))
+                    If (pbConsolidated) Then
+                        Writer.WriteLine(StrUtils.Format("e,{0},c", pdTradeDate.Ticks))
+                    Else
+                        Writer.WriteLine(StrUtils.Format("e,{0}", pdTradeDate.Ticks))
+                    End If
                 Case ChartDataFormat.T4C
                     If (pbConsolidated) Then
                         Throw New Exception(StrUtils.Format("ChartDataWriter::New {0} format does not support consolidated files.", FormatType))

@@ -171,6 +171,9 @@ Namespace T4
 		<System.ComponentModel.Description("Posting Manual And Act Authorisation")> PostingManualAndActAuthorisation
 		<System.ComponentModel.Description("Principal")> Principal
 		<System.ComponentModel.Description("Market Maker")> MarketMaker
+		<System.ComponentModel.Description("Firm")> Firm = 13
+		<System.ComponentModel.Description("Broker")> Broker = 14
+		<System.ComponentModel.Description("EoiE")> EoiE = 15
 
 	End Enum
 
@@ -302,6 +305,7 @@ Namespace T4
 		<System.ComponentModel.Description("Balanced Strip")> BalancedStrip
 		<System.ComponentModel.Description("Unbalanced Strip")> UnbalancedStrip
 		<System.ComponentModel.Description("Inter Contract Strip")> InterContractStrip
+		<System.ComponentModel.Description("Conversion")> Conversion = 71
 	End Enum
 
 	''' <summary>
@@ -506,6 +510,12 @@ Namespace T4
         Settlement = 32
         HeldSettlement = 64
         OpenInterest = 128
+        BestOrders = 256
+        BestVolumes = 512
+        Last = 1024
+        LastVolume = 2048
+        PostOnly = 4096
+        Settlement2 = 8192
 	End Enum
 
 	''' <summary>
@@ -519,6 +529,7 @@ Namespace T4
 		Failed
 		NoPermission
 		NoQuoteServer
+		Subscribed = 4
 	End Enum
 
 	Public Enum StatementType

@@ -69,9 +69,10 @@ Public Class EventQueueLockFreeThread
 
         ' Several Sets before a wait merge into one wakeup. That is enough because DequeueAll
         ' takes everything linked so far.
-        While (Not mbQuit OrElse iCount > 0)
-            ' Wait for a signal
-            moWaitHandle.WaitOne()
+        ' Runs at least once, so messages queued before a quick JoinAndDispose are delivered.
+        Do
+            ' Wait for a signal; no wait once quitting, so the final passes cannot block.
+            If (Not mbQuit) Then moWaitHandle.WaitOne()
 
             ' Get the next collection
             oCollection = moQueue.DequeueAll
@@ -96,7 +97,7 @@ Public Class EventQueueLockFreeThread
                 ' returns.
                 moCallbacks(oArrayList)
             End If
-        End While
+        Loop While (Not mbQuit OrElse iCount > 0)
     End Sub
 End Class
 End Namespace

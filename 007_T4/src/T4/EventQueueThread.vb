@@ -87,7 +87,8 @@ Public Class EventQueueThread
 
         ' After quit, passes continue until one finds nothing. For example, a last batch of 3
         ' forces one more pass; a batch of 0 ends the loop.
-        While (Not mbQuit OrElse iCount > 0)
+        ' Runs at least once, so messages queued before a quick JoinAndDispose are delivered.
+        Do
             SyncCtl.EnterLock("EventQueueThread::OnThread")
             Try
                 If (moList.Count > 0) Then
@@ -114,7 +115,7 @@ Public Class EventQueueThread
                 ' Runs outside the lock, so producers are not blocked during delivery.
                 moCallbacks(oNewList)
             End If
-        End While
+        Loop While (Not mbQuit OrElse iCount > 0)
     End Sub
 End Class
 End Namespace

@@ -191,5 +191,42 @@ Public NotInheritable Class LockFreeQueue(Of T As {Class})
         Public Item As Q
     End Class
 End Class
+
+''' <summary>
+''' LockFreeQueue of untyped items, for the non-generic event queues.
+''' </summary>
+Public NotInheritable Class LockFreeQueue
+    Private moQueue As New LockFreeQueue(Of Object)
+
+    Public Sub Enqueue(ByVal poItem As Object)
+        moQueue.Enqueue(poItem)
+    End Sub
+
+    Public Sub EnqueueRange(ByVal poItems As ICollection)
+        For Each loItem As Object In poItems
+            moQueue.Enqueue(loItem)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Dequeues an item from the head, or Nothing if no data is available
+    ''' </summary>
+    Public Function Dequeue() As Object
+        Return moQueue.Dequeue()
+    End Function
+
+    ''' <summary>
+    ''' Dequeues all items from the queue, or Nothing if it is empty
+    ''' </summary>
+    Public Function DequeueAll() As ICollection
+        Dim loList As List(Of Object) = CType(moQueue.DequeueAll(), List(Of Object))
+        If loList.Count = 0 Then Return Nothing
+        Return loList
+    End Function
+
+    Public Sub Clear()
+        moQueue.Clear()
+    End Sub
+End Class
 End Namespace
 #End If

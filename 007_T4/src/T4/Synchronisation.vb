@@ -447,7 +447,7 @@ Public Class TradeDate
     If Left(pEx, 1) = "N" Then
       mNonTradingDays.Add(pDay)
     ElseIf IsDate(pEx) Then
-      mChangeTimeDays(pDay) = CDate(pEx).Date
+      mChangeTimeDays(pDay) = CDate(pEx)
     End If
   End Sub
 

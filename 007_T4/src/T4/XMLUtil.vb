@@ -178,8 +178,8 @@ Namespace T4
     ''' </summary>
     Public Shared Function GetAttribute(ByVal poNode As XmlNode, ByVal psName As String, ByVal psDefault As String) As String
       Try
-        If poNode IsNot Nothing AndAlso poNode.Attributes.Item(psName) IsNot Nothing Then
-          Return poNode.Attributes.Item(psName).Value
+        If poNode IsNot Nothing AndAlso poNode.Attributes(psName) IsNot Nothing Then
+          Return poNode.Attributes(psName).Value
         Else
           Return psDefault
         End If
@@ -214,8 +214,8 @@ Namespace T4
         Catch ex As Exception
           Return psXML
         Finally
-          loStream.Close()
           loTW.Close()
+          loStream.Close()
         End Try
       Else
         Return psXML
@@ -271,7 +271,7 @@ Namespace T4
         If c = 9 OrElse c = 10 OrElse c = 13 OrElse
           (c >= &H20 AndAlso c <= &HD7FF) OrElse       ' 0x20 - 0xD7FF
           (c >= &HE000 AndAlso c <= &HFFFD) OrElse      ' 0xE000 - 0xFFFD
-          (c >= &H10000 AndAlso c <= &H10FFFF) Then     ' 0x10000 - 0x10FFFF
+          Char.IsSurrogatePair(input, i) OrElse (i > 0 AndAlso Char.IsSurrogatePair(input, i - 1)) Then     ' 0x10000 - 0x10FFFF as a surrogate pair
           s.Append(input(i))
         End If
       Next
