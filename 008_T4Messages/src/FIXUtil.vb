@@ -491,7 +491,7 @@ Public Class FIXUtil
                End Select
             ' Only TradeCompleted and PullSuccess assign values here. Every other change on a
             ' completed order leaves all three properties Nothing.
-            Case T4.OrderStatus.Complete
+            Case T4.OrderStatus.Finished
                '
                Select Case poOrderChange
                   Case OrderChange.TradeCompleted
@@ -508,7 +508,7 @@ Public Class FIXUtil
                   Case OrderChange.Trade
                End Select
                '
-            Case T4.OrderStatus.Failed
+            Case T4.OrderStatus.Rejected
                '
                msOrderStatus = FixOrderStatus.REJECTED
                msExecType = FixExecType.REJECTED
@@ -516,7 +516,7 @@ Public Class FIXUtil
                Select Case poOrderChange
                   ' Status and ExecType are REJECTED for every change in this branch. A change not
                   ' listed below leaves Description as Nothing.
-                  Case OrderChange.SubmissionRiskFailed
+                  Case OrderChange.SubmissionRiskRejected
                      msDescription = "SubmissionRiskRejected.Order rejected by risk management (cash or clip)"
                   Case OrderChange.SubmissionFailed
                      msDescription = "SubmissionFailed. Submission to the exchange failed (not logged in, invalid params etc)"
@@ -703,7 +703,7 @@ Public Class FIXUtil
          Select Case pContractType
             ' Only call and put set PutOrCall. BinaryOption and CallSpread leave it Nothing but
             ' still read strikes.
-            Case ContractType.BinaryOption, ContractType.CallOption, ContractType.PutOption, ContractType.CallSpread
+            Case ContractType.BinaryOption, ContractType.OptionCall, ContractType.OptionPut, ContractType.CallSpread
                If pContractType = ContractType.BinaryOption Then
                   msSecurityType = FixSecurityType.BINARY_OPTION
                Else
@@ -711,9 +711,9 @@ Public Class FIXUtil
                End If
                '
                Select Case pContractType
-                  Case ContractType.CallOption
+                  Case ContractType.OptionCall
                      msPutOrCall = FixOptionType.[CALL]
-                  Case ContractType.PutOption
+                  Case ContractType.OptionPut
                      msPutOrCall = FixOptionType.PUT
                End Select
                '
@@ -724,7 +724,7 @@ Public Class FIXUtil
                End If
             Case ContractType.Future
                msSecurityType = FIXUtil.FixSecurityType.FUTURE
-            Case ContractType.Equity
+            Case ContractType.Stock
                msSecurityType = FixSecurityType.STOCK
             Case ContractType.Synthetic
                msSecurityType = FixSecurityType.SYNTHETIC
@@ -1317,6 +1317,112 @@ Public Class FIXUtil
       End Property
       '
    End Class
+   ''' <summary>
+   ''' Standard FIX tag numbers of the session, security and quote fields.
+   ''' </summary>
+   Public Enum Tags
+      BeginSeqNo = 7
+      CFICode = 461
+      EncodedText = 355
+      EncodedTextLen = 354
+      EndSeqNo = 16
+      GapFillFlag = 123
+      HaltReason = 327
+      HighPx = 332
+      InstAttribType = 871
+      InstAttribValue = 872
+      InstrumentScopeProductComplex = 1544
+      LastPx = 31
+      LowPx = 333
+      ManualOrderIndicator = 1028
+      MarketSegmentID = 1300
+      MaturityDay = 205
+      MaturityMonthYear = 200
+      NewSeqNo = 36
+      NoInstAttrib = 870
+      NoRelatedSym = 146
+      NoUnderlyingSecurityAltID = 457
+      NoUnderlyings = 711
+      OptPayoutType = 1482
+      OrderQty = 38
+      Product = 460
+      PutOrCall = 201
+      QuoteReqID = 131
+      QuoteType = 537
+      RefMsgType = 372
+      RefSeqNum = 45
+      RefTagID = 371
+      SecurityDesc = 107
+      SecurityExchange = 207
+      SecurityID = 48
+      SecurityIDSource = 22
+      SecurityMassTradingStatus = 1679
+      SecurityReqID = 320
+      SecurityRequestType = 321
+      SecurityStatus = 965
+      SecurityStatusReqID = 324
+      SecurityTradingEvent = 1174
+      SecurityTradingStatus = 326
+      SecurityType = 167
+      SessionRejectReason = 373
+      Side = 54
+      StrikePrice = 202
+      SubscriptionRequestType = 263
+      Symbol = 55
+      Text = 58
+      TradeDate = 75
+      TradingSessionID = 336
+      TransactTime = 60
+      UnderlyingEndValue = 886
+      UnderlyingSecurityAltID = 458
+      UnderlyingSecurityAltIDSource = 459
+      UnderlyingSymbol = 311
+      UnsolicitedIndicator = 325
+   End Enum
+   ''' <summary>
+   ''' Standard FIX tag numbers of the collateral, fee and party fields.
+   ''' </summary>
+   Public Enum FixTags
+      Account = 1
+      AccountType = 581
+      CashOutstanding = 901
+      CollInquiryID = 909
+      CollInquiryQualifier = 896
+      CollInquiryResult = 946
+      CollInquiryStatus = 945
+      CollReportID = 908
+      CollStatus = 910
+      CommType = 13
+      Commission = 12
+      Currency = 15
+      EndCash = 922
+      LastReportRequested = 912
+      MarginExcess = 899
+      MaturityMonthYear = 200
+      MiscFeeAmt = 137
+      MiscFeeBasis = 891
+      MiscFeeCurr = 138
+      MiscFeeType = 139
+      NoMiscFees = 136
+      NoPartyIDs = 453
+      PartyID = 448
+      PartyRole = 452
+      PutOrCall = 201
+      Quantity = 53
+      QuantityType = 465
+      ResponseTransportType = 725
+      SecurityExchange = 207
+      SecurityID = 48
+      SecurityType = 167
+      StartCash = 921
+      StrikePrice = 202
+      SubscriptionRequestType = 263
+      Symbol = 55
+      Text_58 = 58
+      TotNumReports = 911
+      TotalNetValue = 900
+      TradeDate = 75
+   End Enum
    Public Enum FixMessageVersion
       Unknown = 0
       CME = 1
@@ -1330,6 +1436,20 @@ Public Class FIXUtil
       EurexEDS = 9
       EurexEMDI = 10
       EurexRDI = 12
+      T1 = 13
+      T7 = 14
+      T9 = 15
+      ASX = 16
+      HKOMD = 17
+      CTIForts = 18
+      SAXESophisFullService = 19
+      CME_GBOX = 20
+      BSE = 21
+      HKEX = 22
+      TMXVAN = 23
+      TT = 24
+      CME_European = 25
+      BAX = 26
    End Enum
    '
 #End Region
@@ -1369,9 +1489,9 @@ Public Class FIXUtil
             Return "4"
          Case PriceType.MarketIfTouched
             Return "J"
-         Case PriceType.Overnight
+         Case PriceType.OvernightPosition
             Return "O"
-         Case PriceType.BackOffice
+         Case PriceType.BackOfficePosition
             Return "B"
          Case PriceType.Pit
             Return "T"
@@ -1393,8 +1513,8 @@ Public Class FIXUtil
          Case "3" : Return PriceType.StopMarket
          Case "4" : Return PriceType.StopLimit
          Case "J" : Return PriceType.MarketIfTouched
-         Case "O" : Return PriceType.Overnight
-         Case "B" : Return PriceType.BackOffice
+         Case "O" : Return PriceType.OvernightPosition
+         Case "B" : Return PriceType.BackOfficePosition
          Case "T" : Return PriceType.Pit
          Case "F" : Return PriceType.Flatten
          Case "N" : Return PriceType.Join
@@ -1407,17 +1527,17 @@ Public Class FIXUtil
    '
    Public Shared Function MsgTimeTypeToTimeInForce(ByVal peTimeType As TimeType) As String
       Select Case peTimeType
-         Case TimeType.Day
+         Case TimeType.Normal
             Return "0"
-         Case TimeType.GoodTillCancel
+         Case TimeType.GoodTillCancelled
             Return "1"
-         Case TimeType.AtTheOpening
+         Case TimeType.MarketOnOpen
             Return "2"
-         Case TimeType.ImmediateOrCancel
+         Case TimeType.ImmediateAndCancel
             Return "3"
-         Case TimeType.FillOrKill
+         Case TimeType.CompleteVolume
             Return "4"
-         Case TimeType.AtTheClose
+         Case TimeType.MarketOnClose
             Return "7"
          ' Any other TimeType is sent as Day ("0").
          Case Else

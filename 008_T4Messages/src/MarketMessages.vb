@@ -106,6 +106,21 @@ Public Class MsgMarketHighLow
         Return loMemoryStream.ToArray
     End Function
 
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+
+        Dim loMemoryStream As New IO.MemoryStream(pbData)
+        Dim loReader As New IO.BinaryReader(loMemoryStream, System.Text.Encoding.UTF8)
+
+        MarketID = loReader.ReadString
+        HighTicks = loReader.ReadInt32
+        LowTicks = loReader.ReadInt32
+        OpenTicks = loReader.ReadInt32
+        ' Steps over the fixed Int64 -2.
+        loReader.ReadInt64()
+        TradeDate = New Date(loReader.ReadInt64)
+        Time = New Date(loReader.ReadInt64)
+    End Sub
+
     Protected Overrides Function BuildMessageXML() As String
 
         Dim loXMLDoc As New Xml.XmlDocument
@@ -182,6 +197,21 @@ Public Class MsgMarketHighLow2
         Return loMemoryStream.ToArray
     End Function
 
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+
+        Dim loMemoryStream As New IO.MemoryStream(pbData)
+        Dim loReader As New IO.BinaryReader(loMemoryStream, System.Text.Encoding.UTF8)
+
+        MarketIdent = loReader.ReadInt32
+        HighLow = New MsgMarketHighLow
+        HighLow.HighTicks = loReader.ReadInt32
+        HighLow.LowTicks = loReader.ReadInt32
+        HighLow.OpenTicks = loReader.ReadInt32
+        loReader.ReadInt64()
+        HighLow.TradeDate = New Date(loReader.ReadInt64)
+        HighLow.Time = New Date(loReader.ReadInt64)
+    End Sub
+
     Protected Overrides Function BuildMessageXML() As String
         ' The XML comes from the wrapped HighLow; this wrapper adds no attributes of its own.
         Return HighLow.ToXML
@@ -256,6 +286,34 @@ Public Class MsgMarketSettlement
 
         Return loMemoryStream.ToArray
     End Function
+
+    ''' <summary>
+    ''' Fills the backing fields, so the change flags stay as they are.
+    ''' </summary>
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+
+        Dim loMemoryStream As New IO.MemoryStream(pbData)
+        Dim loReader As New IO.BinaryReader(loMemoryStream, System.Text.Encoding.UTF8)
+
+        MarketID = loReader.ReadString
+        miTicks = loReader.ReadInt32
+        mdTime = New Date(loReader.ReadInt64)
+        loReader.ReadInt64()
+        ExchangeID = loReader.ReadString
+        TradeDate = New Date(loReader.ReadInt64)
+        miHeldTicks = loReader.ReadInt32
+
+        miOpenInterest = loReader.ReadInt32
+        miClearedVolume = loReader.ReadInt32
+        miVWAP = loReader.ReadInt32
+
+        mdOpenInterestTime = New Date(loReader.ReadInt64)
+        miPrevOpenInterest = loReader.ReadInt32
+        mdPrevOpenInterestTime = New Date(loReader.ReadInt64)
+
+        mdClearedVolumeTime = New Date(loReader.ReadInt64)
+        mdVWAPTime = New Date(loReader.ReadInt64)
+    End Sub
 
     Protected Overrides Function BuildMessageXML() As String
 
@@ -504,6 +562,29 @@ Public Class MsgMarketSettlement2
         Return loMemoryStream.ToArray
     End Function
 
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+
+        Dim loMemoryStream As New IO.MemoryStream(pbData)
+        Dim loReader As New IO.BinaryReader(loMemoryStream, System.Text.Encoding.UTF8)
+
+        MarketIdent = loReader.ReadInt32
+        Settlement = New MsgMarketSettlement
+        Settlement.Ticks = loReader.ReadInt32
+        Settlement.Time = New Date(loReader.ReadInt64)
+        loReader.ReadInt64()
+        Settlement.ExchangeID = Message.ReadShortString(loReader)
+        Settlement.TradeDate = New Date(loReader.ReadInt64)
+        Settlement.HeldTicks = loReader.ReadInt32
+        Settlement.OpenInterest = loReader.ReadInt32
+        Settlement.ClearedVolume = loReader.ReadInt32
+        Settlement.VWAP = loReader.ReadInt32
+        Settlement.OpenInterestTime = New Date(loReader.ReadInt64)
+        Settlement.PrevOpenInterest = loReader.ReadInt32
+        Settlement.PrevOpenInterestTime = New Date(loReader.ReadInt64)
+        Settlement.ClearedVolumeTime = New Date(loReader.ReadInt64)
+        Settlement.VWAPTime = New Date(loReader.ReadInt64)
+    End Sub
+
     Protected Overrides Function BuildMessageXML() As String
         ' The XML is taken from the wrapped Settlement; this wrapper adds no attributes of its
         ' own.
@@ -630,6 +711,20 @@ Public Class MsgMarketPriceLimits
         Return loMemoryStream.ToArray
     End Function
 
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+
+        Dim loMemoryStream As New IO.MemoryStream(pbData)
+        Dim loReader As New IO.BinaryReader(loMemoryStream, System.Text.Encoding.UTF8)
+
+        MarketID = loReader.ReadString
+        HighTicks = loReader.ReadInt32
+        LowTicks = loReader.ReadInt32
+        HasHighLimit = loReader.ReadBoolean
+        loReader.ReadInt64()
+        HasLowLimit = loReader.ReadBoolean
+        Time = New Date(loReader.ReadInt64)
+    End Sub
+
     Protected Overrides Function BuildMessageXML() As String
 
         Dim loXMLDoc As New Xml.XmlDocument
@@ -703,6 +798,21 @@ Public Class MsgMarketRFQ
 
         Return loMemoryStream.ToArray
     End Function
+
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+
+        Dim loMemoryStream As New IO.MemoryStream(pbData)
+        Dim loReader As New IO.BinaryReader(loMemoryStream, System.Text.Encoding.UTF8)
+
+        MarketID = ReadShortString(loReader)
+        BuySell = CType(ReadInt(loReader, IntSize.Byte), BuySell)
+        Volume = loReader.ReadInt32
+        RFQID = ReadShortString(loReader)
+        ExchangeID = ReadShortString(loReader)
+        loReader.ReadInt64()
+        Time = New Date(loReader.ReadInt64)
+        ContractID = ReadShortString(loReader)
+    End Sub
 
     Protected Overrides Function BuildMessageXML() As String
 

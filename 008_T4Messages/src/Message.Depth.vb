@@ -41,8 +41,8 @@ Public Class MsgDUMMYMarketDepth
 
 	Protected Overrides Sub InitMessageData()
 		MarketID = ""
-		moBids = New DepthList(Me, BuySell.Bid)
-		moOffers = New DepthList(Me, BuySell.Offer)
+		moBids = New DepthList(Me, BuySell.Buy)
+		moOffers = New DepthList(Me, BuySell.Sell)
 		' Time is the local clock in 100-nanosecond ticks, written as an Int64 of 8 bytes.
 		Time = Now.Ticks
 	End Sub
@@ -71,8 +71,8 @@ Public Class MsgDUMMYMarketDepth
 
 		' The lists are created again before reading, so a parse never adds to levels left
 		' over from InitMessageData.
-		moBids = New DepthList(Me, BuySell.Bid)
-		moOffers = New DepthList(Me, BuySell.Offer)
+		moBids = New DepthList(Me, BuySell.Buy)
+		moOffers = New DepthList(Me, BuySell.Sell)
 		'	Market
 		MarketID = loReader.ReadString
 		moBids.ParseMessageBytes(loReader)
@@ -114,7 +114,7 @@ Public Class MsgDUMMYMarketDepth
 
 		Friend Sub New(ByVal poMessage As Message, ByVal penBuySell As BuySell)
 			moMessage = poMessage
-			If penBuySell = BuySell.Bid Then
+			If penBuySell = BuySell.Buy Then
 				' Bids are sorted highest price first by swapping the arguments; offers use
 				' the default ascending order, so index 0 is always the best price on each
 				' side. For example, bids at 99, 101 and 100 are held as 101, 100, 99, and
@@ -427,6 +427,18 @@ Public Class MsgDUMMYMarketUpdate
 		loWriter.Write(Me.Time)
 		Return loMemoryStream.ToArray
 	End Function
+
+	Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+		Dim loMemoryStream As New System.IO.MemoryStream(pbData)
+		Dim loReader As New System.IO.BinaryReader(loMemoryStream, System.Text.Encoding.UTF8)
+
+		Me.MarketID = loReader.ReadString
+		Me.LastTradeTicks = loReader.ReadInt32
+		Me.LastTradeVolume = loReader.ReadInt32
+		Me.LastTradeTime = New Date(loReader.ReadInt64)
+		Me.TotalTradedVolume = loReader.ReadInt32
+		Me.Time = loReader.ReadInt64
+	End Sub
 
 	Protected Overrides Function BuildMessageXML() As String
 		Dim loDoc As New System.Xml.XmlDocument

@@ -18,8 +18,8 @@ Public Class MsgExOrderUpdateSubmission2
 	Public Volume As Integer
 	Public LimitTicks As Integer
 	Public StopTicks As Integer
-	Public TimeType As T4.Interfaces.TimeType
-	Public PriceType As T4.Interfaces.PriceType
+	Public TimeType As TimeType
+	Public PriceType As PriceType
 	Public ExchangeOrderID As String
 	Public WorkingVolume As Integer
 	Public TotalFillVolume As Integer
@@ -100,8 +100,8 @@ Public Class MsgExOrderUpdateSubmission2
 		Me.Volume = oReader.ReadInt32
 		Me.LimitTicks = oReader.ReadInt32
 		Me.StopTicks = oReader.ReadInt32
-		Me.TimeType = CType(oReader.ReadInt32, T4.Interfaces.TimeType)
-		Me.PriceType = CType(oReader.ReadInt32, T4.Interfaces.PriceType)
+		Me.TimeType = CType(oReader.ReadInt32, TimeType)
+		Me.PriceType = CType(oReader.ReadInt32, PriceType)
 		Me.ExchangeOrderID = oReader.ReadString
 		Me.Duration = oReader.ReadInt32
 		Me.WorkingVolume = oReader.ReadInt32
@@ -192,6 +192,22 @@ Public Class MsgExOrderUpdateTrade
 		Return oStream.ToArray
 	End Function
 
+	Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+		Dim oStream As New MemoryStream(pbData)
+		Dim oReader As New BinaryReader(oStream, System.Text.Encoding.UTF8)
+
+		Me.BaseParseMessageBytes(oReader)
+
+		Me.Volume = oReader.ReadInt32
+		Me.Ticks = oReader.ReadInt32
+		Me.ResidualVolume = oReader.ReadInt32
+		Me.ExchangeTradeID = oReader.ReadString
+		Me.ContraTrader = oReader.ReadString
+		Me.ContraBroker = oReader.ReadString
+		Me.TradeDate = New Date(oReader.ReadInt64)
+		Me.PossibleDuplicate = oReader.ReadBoolean
+	End Sub
+
 	Protected Overrides Function BuildMessageXML() As String
 
 		Dim oXMLDocument As New XmlDocument
@@ -273,6 +289,24 @@ Public Class MsgExOrderUpdateTradeLeg
 
 		Return oStream.ToArray
 	End Function
+
+	Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+		Dim oStream As New MemoryStream(pbData)
+		Dim oReader As New BinaryReader(oStream, System.Text.Encoding.UTF8)
+
+		Me.BaseParseMessageBytes(oReader)
+
+		Me.LegIndex = oReader.ReadInt32
+		Me.Volume = oReader.ReadInt32
+		Me.Ticks = oReader.ReadInt32
+		Me.ExchangeTradeID = oReader.ReadString
+		Me.ContraTrader = oReader.ReadString
+		Me.ContraBroker = oReader.ReadString
+		Me.PossibleDuplicate = oReader.ReadBoolean
+		Me.ImplyTradeDetails = oReader.ReadBoolean
+		Me.ResidualVolume = oReader.ReadInt32
+		Me.TradeDate = New Date(oReader.ReadInt64)
+	End Sub
 
 	Protected Overrides Function BuildMessageXML() As String
 
@@ -382,6 +416,28 @@ Public Class MsgOrderAddPitTrade
 
 		Return oStream.ToArray
 	End Function
+
+	Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+		Dim oStream As New MemoryStream(pbData)
+		Dim oReader As New BinaryReader(oStream, System.Text.Encoding.UTF8)
+
+		Me.AccountID = ReadShortString(oReader)
+		Me.ExchangeID = ReadShortString(oReader)
+		Me.MarketID = ReadShortString(oReader)
+		Me.UserID = ReadShortString(oReader)
+		Me.UserName = ReadShortString(oReader)
+		Me.UserAddress = ReadShortString(oReader)
+		Me.SessionID = ReadShortString(oReader)
+		Me.AppID = ReadShortString(oReader)
+		Me.AppName = ReadShortString(oReader)
+		Me.UserRoles = oReader.ReadString
+		Me.UserSvr = ReadShortString(oReader)
+		Me.UniqueID = ReadShortString(oReader)
+		Me.Ticks = oReader.ReadInt32
+		Me.Volume = oReader.ReadInt32
+		Me.ExchangeTradeID = ReadShortString(oReader)
+		Me.Time = New Date(oReader.ReadInt64)
+	End Sub
 
 	''' <summary>
 	''' Attribute order here does not follow the byte order (MarketID comes before ExchangeID).
@@ -502,6 +558,63 @@ Public Class MsgOrderHistory
 
 		Return oStream.ToArray
 	End Function
+
+	''' <summary>
+	''' Reads this layout into a new wrapped MsgOrderHistory2, one MsgOrderHistoryItem2 per entry.
+	''' </summary>
+	Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+		Dim oStream As New MemoryStream(pbData)
+		Dim oReader As New BinaryReader(oStream, System.Text.Encoding.UTF8)
+		Dim iCount As Integer
+
+		Me.History = New MsgOrderHistory2
+		Me.History.UniqueID = oReader.ReadString
+		Me.History.MarketID = oReader.ReadString
+		Me.History.AccountID = oReader.ReadString
+
+		iCount = oReader.ReadInt32
+		For liIndex As Integer = 0 To iCount - 1
+			Dim oItem As New MsgOrderHistoryItem2
+			oItem.Time = New Date(oReader.ReadInt64)
+			oItem.ExchangeTime = New Date(oReader.ReadInt64)
+			oItem.Change = CType(oReader.ReadInt32, OrderChange)
+			oItem.Status = CType(oReader.ReadInt32, OrderStatus)
+			oItem.StatusDetail = oReader.ReadString
+			oItem.ResponsePending = CType(oReader.ReadInt32, ResponsePending)
+			oItem.ExchangeOrderID = oReader.ReadString
+			oItem.TradeDate = New Date(oReader.ReadInt64)
+			oItem.ExchangeID = oReader.ReadString
+			oItem.ExchangeLoginID = oReader.ReadString
+			oItem.UserID = oReader.ReadString
+			oItem.Username = oReader.ReadString
+			oItem.UserAddress = oReader.ReadString
+			oItem.PriceType = CType(oReader.ReadInt32, PriceType)
+			oItem.TimeType = CType(oReader.ReadInt32, TimeType)
+			oItem.CurrentVolume = oReader.ReadInt32
+			oItem.CurrentLimitTicks = oReader.ReadInt32
+			oItem.CurrentStopTicks = oReader.ReadInt32
+			oItem.NewVolume = oReader.ReadInt32
+			oItem.NewLimitTicks = oReader.ReadInt32
+			oItem.NewStopTicks = oReader.ReadInt32
+			oItem.Tag = oReader.ReadString
+			oItem.TotalFillVolume = oReader.ReadInt32
+			oItem.WorkingVolume = oReader.ReadInt32
+			oItem.SequenceOrder = oReader.ReadInt32
+			oItem.SessionID = oReader.ReadString
+			oItem.AppID = oReader.ReadString
+			oItem.AppName = oReader.ReadString
+			oItem.ExecutingLoginID = oReader.ReadString
+			oItem.ExchangeSvr = oReader.ReadString
+			oItem.AccountSvr = oReader.ReadString
+			oItem.UserSvr = oReader.ReadString
+			oItem.ActivationType = CType(oReader.ReadInt32, ActivationType)
+			oItem.ActivationValue = oReader.ReadString
+			oItem.TrailTicks = oReader.ReadInt32
+			oItem.CurrentMaxShow = oReader.ReadInt32
+			oItem.NewMaxShow = oReader.ReadInt32
+			Me.History.Add(oItem)
+		Next
+	End Sub
 
 	''' <summary>
 	''' The XML comes entirely from the wrapped MsgOrderHistory2.

@@ -41,6 +41,19 @@ Public Class MsgAccountDayChange : Inherits Message
 		Return loMemoryStream.ToArray()
 	End Function
 
+	Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+
+		Dim loMemoryStream As New IO.MemoryStream(pbData)
+		Dim loReader As New IO.BinaryReader(loMemoryStream, Text.Encoding.UTF8)
+
+		AccountID = loReader.ReadString
+		MarketID = loReader.ReadString
+		' Version 1 payloads end before TradeDate.
+		If MessageVersion > 1 Then
+			TradeDate = New Date(loReader.ReadInt64)
+		End If
+	End Sub
+
 	Protected Overrides Function BuildMessageXML() As String
 
 		Dim loXmlDocument As New Xml.XmlDocument

@@ -98,7 +98,7 @@ Public Class MsgAccountDetails
         oWriter.Write(IfNull(Account, ""))
         ' The first Enabled slot is only a Boolean, so any value other than Yes goes out as False.
         ' The full enum value is written again further down.
-        If Enabled = AccountEnabled.Yes Then
+        If Enabled = AccountEnabled.Enabled Then
             oWriter.Write(True)
         Else
             oWriter.Write(False)
@@ -173,9 +173,9 @@ Public Class MsgAccountDetails
         AccountName = oReader.ReadString
         Account = oReader.ReadString
         If oReader.ReadBoolean Then
-            Enabled = AccountEnabled.Yes
+            Enabled = AccountEnabled.Enabled
         Else
-            Enabled = AccountEnabled.No
+            Enabled = AccountEnabled.Disabled
         End If
         Deleted = oReader.ReadBoolean
         MaxClipSize = oReader.ReadInt32

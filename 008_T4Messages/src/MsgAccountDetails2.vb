@@ -48,7 +48,7 @@ Public Class MsgAccountDetails2
         Message.WriteShortString(oWriter, Details.AccountID)
         Message.WriteShortString(oWriter, Details.AccountName)
         Message.WriteShortString(oWriter, Details.Account)
-        If Details.Enabled = AccountEnabled.Yes Then
+        If Details.Enabled = AccountEnabled.Enabled Then
             Message.WriteBoolean(oWriter, True)
         Else
             Message.WriteBoolean(oWriter, False)
@@ -117,9 +117,9 @@ Public Class MsgAccountDetails2
         Details.AccountName = Message.ReadShortString(oReader)
         Details.Account = Message.ReadShortString(oReader)
         If Message.ReadBoolean(oReader) Then
-            Details.Enabled = AccountEnabled.Yes
+            Details.Enabled = AccountEnabled.Enabled
         Else
-            Details.Enabled = AccountEnabled.No
+            Details.Enabled = AccountEnabled.Disabled
         End If
         Details.Deleted = Message.ReadBoolean(oReader)
         Details.MaxClipSize = oReader.ReadInt32

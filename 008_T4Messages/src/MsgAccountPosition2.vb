@@ -376,6 +376,39 @@ Public Class MsgAccountPosition2
 
 
 	''' <summary>
+	''' Reads the layout of BuildMessageBytes into the backing fields; the constructor then clears
+	''' Changed.
+	''' </summary>
+	Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+		Dim moMemoryStream As New System.IO.MemoryStream(pbData)
+		Dim moReader As New System.IO.BinaryReader(moMemoryStream, System.Text.Encoding.UTF8)
+
+		AccountID = ReadShortString(moReader)
+		MarketID = ReadShortString(moReader)
+		miBuys = moReader.ReadInt32
+		miSells = moReader.ReadInt32
+		miWorkingBuys = moReader.ReadInt32
+		miWorkingSells = moReader.ReadInt32
+		mdblRPL = moReader.ReadDouble
+		mdblOvernightUPL = moReader.ReadDouble
+		mdblMargin = moReader.ReadDouble
+		mdblAverageOpenTicks = moReader.ReadDouble
+		miOvernightPosition = moReader.ReadInt32
+		mdblCurrencyRate = moReader.ReadDouble
+		mdblTotalBuyFillTicks = moReader.ReadDouble
+		mdblTotalSellFillTicks = moReader.ReadDouble
+		mdTradeDate = New Date(moReader.ReadInt64)
+		mdblMP = moReader.ReadDouble
+		mdblPremium = moReader.ReadDouble
+		mdblTotalOpenTicks = moReader.ReadDouble
+		miTotalOpenVolume = moReader.ReadInt32
+		mdblFeesAndCommissions = moReader.ReadDouble
+
+		mdblLongMP = moReader.ReadDouble
+		mdblShortMP = moReader.ReadDouble
+	End Sub
+
+	''' <summary>
 	''' Doubles and dates use the current culture's ToString, so the attribute text depends on
 	''' the machine's locale. Nothing in this class parses it back.
 	''' </summary>

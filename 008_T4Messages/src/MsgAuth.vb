@@ -53,7 +53,7 @@ Public Class MsgLogin
     FirstLogin = True
     AdditionalUser = False
     NewPassword = ""
-    APISystem = APISystem.None
+    APISystem = APISystem.Unknown
     MACAddress = ""
     ClientIP = ""
     Culture = ""
@@ -127,7 +127,7 @@ Public Class MsgLogin
     If MessageVersion > 3 Then
       APISystem = CType(loRead.ReadInt32, APISystem)
     Else
-      APISystem = APISystem.None
+      APISystem = APISystem.Unknown
     End If
 
     If MessageVersion > 4 Then
@@ -257,6 +257,25 @@ Public Class MsgLoginResponse
 
     Return loMem.ToArray
   End Function
+
+  Protected Overrides Sub ParseMessageBytes(ByVal pbData As Byte())
+    Dim loMem As New MemoryStream(pbData)
+    Dim loRead As New BinaryReader(loMem,
+                                   System.Text.Encoding.UTF8)
+
+    UserID = loRead.ReadString
+    Result = CType(loRead.ReadInt32, LoginResult)
+    Roles = loRead.ReadString
+    BrandName = loRead.ReadString
+    UserName = loRead.ReadString
+    ServerName = loRead.ReadString
+    PwdComplexity = loRead.ReadBoolean
+    PwdExpireDays = loRead.ReadInt32
+    PwdHistoryDays = loRead.ReadInt32
+    PwdExpiresAt = New Date(loRead.ReadInt64)
+    AutoPull = CType(ReadInt(loRead, IntSize.Byte), AutoPullType)
+    ServerVersion = ReadShortString(loRead)
+  End Sub
 
   Protected Overrides Function BuildMessageXML() As String
     Dim loDoc As New XmlDocument
@@ -397,6 +416,72 @@ Public Class MsgLoginResponse2
     Return loMem.ToArray
 
   End Function
+
+  ''' <summary>
+  ''' Reads the layout of BuildMessageBytes in the same order: the UDS flags and MarketDataType
+  ''' values follow later sections, one per exchange already read.
+  ''' </summary>
+  Protected Overrides Sub ParseMessageBytes(ByVal pbData As Byte())
+    Dim loMem As New MemoryStream(pbData)
+    Dim loRead As New BinaryReader(loMem,
+                                   System.Text.Encoding.UTF8)
+    Dim loEx As Exchange
+    Dim loAcct As Account
+    Dim liCount As Integer
+
+    Exchanges = New List(Of Exchange)
+    Accounts = New List(Of Account)
+    Messages = New List(Of Message)
+
+    UserID = ReadShortString(loRead)
+    Result = CType(ReadInt(loRead, IntSize.Byte), LoginResult)
+    Roles = ReadMediumString(loRead)
+    BrandName = ReadShortString(loRead)
+    UserName = ReadShortString(loRead)
+    ServerName = ReadShortString(loRead)
+    PwdComplexity = ReadBoolean(loRead)
+    PwdExpireDays = loRead.ReadInt32
+    PwdHistoryDays = loRead.ReadInt32
+    PwdExpiresAt = New Date(loRead.ReadInt64)
+    AutoPull = CType(ReadInt(loRead, IntSize.Byte), AutoPullType)
+    ServerVersion = ReadShortString(loRead)
+
+    liCount = loRead.ReadInt32
+    For i As Integer = 0 To liCount - 1
+      loEx = New Exchange
+      loEx.ExchangeID = ReadShortString(loRead)
+      loEx.Description = ReadShortString(loRead)
+      loEx.Disabled = ReadBoolean(loRead)
+      loEx.ContractType = CType(ReadInt(loRead, IntSize.Byte), ContractType)
+      loEx.HasPermission = ReadBoolean(loRead)
+      ReadBoolean(loRead)
+      Exchanges.Add(loEx)
+    Next
+
+    liCount = loRead.ReadInt32
+    For i As Integer = 0 To liCount - 1
+      loAcct = New Account
+      loAcct.AccountID = ReadShortString(loRead)
+      loAcct.AccountNumber = ReadShortString(loRead)
+      Accounts.Add(loAcct)
+    Next
+
+    For Each loEx In Exchanges
+      loEx.UDS = ReadBoolean(loRead)
+    Next
+
+    liCount = loRead.ReadInt32
+    For i As Integer = 0 To liCount - 1
+      Dim liType As Short = loRead.ReadInt16
+      Dim liVersion As Short = loRead.ReadInt16
+      Dim lbData As Byte() = loRead.ReadBytes(loRead.ReadInt32)
+      Messages.Add(GetMessageFromMessageType(liType, liVersion, lbData))
+    Next
+
+    For Each loEx In Exchanges
+      loEx.MarketDataType = CType(ReadInt(loRead, IntSize.Byte), MarketDataType)
+    Next
+  End Sub
 
   Protected Overrides Function BuildMessageXML() As String
     Dim loDoc As New XmlDocument

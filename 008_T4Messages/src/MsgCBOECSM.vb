@@ -8,6 +8,11 @@ Imports System.IO
 Public MustInherit Class MsgCBOECSM
     Inherits Message
 
+    ''' <summary>
+    ''' Width in bytes of a one-byte unsigned field.
+    ''' </summary>
+    Protected Const LEN_UINT8 As Integer = 1
+
     Public Sub New(ByVal penType As MessageType, _
       ByVal penCategory As MessageCategory, _
       ByVal piMessageVersion As Short)

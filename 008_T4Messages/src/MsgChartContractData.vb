@@ -52,6 +52,16 @@ Public Class MsgChartContractDataRequest
 
         Return MemStream.ToArray()
     End Function
+    Protected Overrides Sub ParseMessageBytes(pbData() As Byte)
+        Dim MemStream As New MemoryStream(pbData)
+        Dim BinReader As New BinaryReader(MemStream, System.Text.Encoding.UTF8)
+
+        ExchangeID = BinReader.ReadString()
+        ContractID = BinReader.ReadString()
+        TradeDate = New System.DateTime(BinReader.ReadInt64())
+        RequestID = BinReader.ReadString()
+    End Sub
+
     Protected Overrides Function BuildMessageXML() As String
         Dim XmlDoc as System.Xml.XmlDocument = new System.Xml.XmlDocument()
         Dim XmlNode as System.Xml.XmlNode = XmlDoc.CreateNode(Xml.XmlNodeType.Element,Me.MessageType.ToString(),"")
@@ -138,6 +148,29 @@ Public Class MsgChartContractData
 
         Return MemStream.ToArray()
     End Function
+    ''' <summary>
+    ''' Parses the message data array (message header not included).
+    ''' </summary>
+    Protected Overrides Sub ParseMessageBytes(pbData() As Byte)
+        Dim MemStream As New MemoryStream(pbData)
+        Dim BinReader As New BinaryReader(MemStream, System.Text.Encoding.UTF8)
+
+        ExchangeID = BinReader.ReadString()
+        ContractID = BinReader.ReadString()
+        TradeDate = New System.DateTime(BinReader.ReadInt64())
+        RequestID = BinReader.ReadString()
+        Markets = New ArrayList
+        Dim iCount As Int32 = BinReader.ReadInt32()
+        For i As Int32 = 0 To iCount - 1
+            Dim m As New MarketData
+            m.MarketID = BinReader.ReadString()
+            m.TTV = BinReader.ReadInt32()
+            Markets.Add(m)
+        Next
+        Status = CType(BinReader.ReadInt32(), ChartRequestStatus)
+        Flags = CType(BinReader.ReadInt32(), ChartDataResponseFlags)
+    End Sub
+
     Protected Overrides Function BuildMessageXML() As String
         Dim XmlDoc as System.Xml.XmlDocument = new System.Xml.XmlDocument()
         Dim XmlNode as System.Xml.XmlNode = XmlDoc.CreateNode(Xml.XmlNodeType.Element,Me.MessageType.ToString(),"")

@@ -106,6 +106,42 @@ Public Class MsgChartDataBatch
         Return MemStream.ToArray()
     End Function
 
+    Protected Overrides Sub ParseMessageBytes(pbData() As Byte)
+        Dim MemStream As New System.IO.MemoryStream(pbData)
+        Dim BinReader As New BinaryReader(MemStream, System.Text.Encoding.UTF8)
+
+        ' Reads the three passes over the entries in the order BuildMessageBytes writes them.
+        RequestID = Message.ReadShortString(BinReader)
+        Status = CType(Message.ReadInt(BinReader, Message.IntSize.Int), ChartRequestStatus)
+        ExchangeID = Message.ReadShortString(BinReader)
+        ContractID = Message.ReadShortString(BinReader)
+        MarketID = Message.ReadShortString(BinReader)
+        TradeDateStart = New System.DateTime(BinReader.ReadInt64())
+        TradeDateEnd = New System.DateTime(BinReader.ReadInt64())
+        SessionStartTime = New System.DateTime(BinReader.ReadInt64())
+        SessionEndTime = New System.DateTime(BinReader.ReadInt64())
+        DataType = CType(Message.ReadInt(BinReader, Message.IntSize.Int), ChartDataType)
+        LastTradeTime = New System.DateTime(BinReader.ReadInt64())
+        BatchData = New List(Of MarketData)
+        Dim iCount As Int32 = BinReader.ReadInt32()
+        For i As Int32 = 0 To iCount - 1
+            Dim m As New MarketData
+            m.MarketID = Message.ReadShortString(BinReader)
+            m.TradeDate = New System.DateTime(BinReader.ReadInt64())
+            m.DataFormat = CType(Message.ReadInt(BinReader, Message.IntSize.Int), ChartDataFormat)
+            m.Data = BinReader.ReadString()
+            BatchData.Add(m)
+        Next
+        Flags = CType(Message.ReadInt(BinReader, Message.IntSize.Int), ChartDataResponseFlags)
+        For i As Int32 = 0 To iCount - 1
+            BatchData.Item(i).TTV = Message.ReadInt(BinReader, Message.IntSize.Int)
+        Next
+        For i As Int32 = 0 To iCount - 1
+            BatchData.Item(i).BinData = BinReader.ReadBytes(Message.ReadInt(BinReader, Message.IntSize.Int))
+        Next
+        RequestingApplication = CType(Message.ReadInt(BinReader, Message.IntSize.Byte), ChartDataRequestApplication)
+    End Sub
+
     Protected Overrides Function BuildMessageXML() As String
         Dim XmlDoc As System.Xml.XmlDocument = New System.Xml.XmlDocument()
         Dim XmlNode As System.Xml.XmlNode = XmlDoc.CreateNode(Xml.XmlNodeType.Element, Me.MessageType.ToString(), "")

@@ -61,6 +61,23 @@ Public Class MsgChartDataDay
         Return lmsData.ToArray
     End Function
 
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        ' Create the reader over the received bytes
+        Dim lmsData As New MemoryStream(pbData)
+        Dim lbrData As New BinaryReader(lmsData, Encoding.UTF8)
+
+        ' Read in the order BuildMessageBytes writes
+        RequestID = ReadShortString(lbrData)
+        Status = CType(ReadInt(lbrData, IntSize.Int), ChartRequestStatus)
+        MarketID = ReadShortString(lbrData)
+        TradeDateStart = New Date(lbrData.ReadInt64)
+        TradeDateEnd = New Date(lbrData.ReadInt64)
+        DataType = CType(ReadInt(lbrData, IntSize.Int), ChartDataType)
+        DataFormat = CType(ReadInt(lbrData, IntSize.Int), ChartDataFormat)
+        Data = lbrData.ReadString
+        Flags = CType(ReadInt(lbrData, IntSize.Int), ChartDataResponseFlags)
+    End Sub
+
     Protected Overrides Function BuildMessageXML() As String
         ' Create the XML Document
         Dim ldocMessage As New XmlDocument

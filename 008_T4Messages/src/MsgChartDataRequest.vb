@@ -54,6 +54,20 @@ Public Class MsgChartDataRequest
         Return lmsData.ToArray
     End Function
 
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        Dim lmsData As New MemoryStream(pbData)
+        Dim lbrData As New BinaryReader(lmsData, Encoding.UTF8)
+
+        ExchangeID = lbrData.ReadString
+        ContractID = lbrData.ReadString
+        MarketID = lbrData.ReadString
+        TradeDate = New Date(lbrData.ReadInt64)
+        RequestID = lbrData.ReadString
+        DataType = CType(lbrData.ReadInt32, ChartDataType)
+        StartTime = New Date(lbrData.ReadInt64)
+        EndTime = New Date(lbrData.ReadInt64)
+    End Sub
+
     Protected Overrides Function BuildMessageXML() As String
         ' Create the XML Document
         Dim ldocMessage As New XmlDocument

@@ -56,6 +56,21 @@ Public Class MsgChartDataRequestDay
         Return lmsData.ToArray
     End Function
 
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        ' Create the reader over the received bytes
+        Dim lmsData As New MemoryStream(pbData)
+        Dim lbrData As New BinaryReader(lmsData, Encoding.UTF8)
+
+        ' Read in the order BuildMessageBytes writes
+        RequestID = ReadShortString(lbrData)
+        ExchangeID = ReadShortString(lbrData)
+        ContractID = ReadShortString(lbrData)
+        MarketID = ReadShortString(lbrData)
+        TradeDateStart = New Date(lbrData.ReadInt64)
+        TradeDateEnd = New Date(lbrData.ReadInt64)
+        DataType = CType(ReadInt(lbrData, IntSize.Int), ChartDataType)
+    End Sub
+
     Protected Overrides Function BuildMessageXML() As String
         ' Create the XML Document
         Dim ldocMessage As New XmlDocument

@@ -45,6 +45,17 @@ Public Class MsgChartTradeDataRequest
         Return lmsData.ToArray
     End Function
 
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        Dim lmsData As New MemoryStream(pbData)
+        Dim lbrData As New BinaryReader(lmsData, Encoding.UTF8)
+
+        ExchangeID = lbrData.ReadString
+        ContractID = lbrData.ReadString
+        MarketID = lbrData.ReadString
+        TradeDate = New Date(lbrData.ReadInt64)
+        RequestID = lbrData.ReadString
+    End Sub
+
     Protected Overrides Function BuildMessageXML() As String
         ' Create the XML Document
         Dim ldocMessage As New XmlDocument

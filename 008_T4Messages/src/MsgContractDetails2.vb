@@ -424,6 +424,62 @@ Public Class MsgContractDetails2 : Inherits Message
   End Function
 
   ''' <summary>
+  ''' Reads the layout of BuildMessageBytes into the backing fields; the yield block is there only
+  ''' when YieldYears > 0, and the relations' Details follow ContractRef. A freshly parsed message
+  ''' reports no change.
+  ''' </summary>
+  Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+    Dim oStream As New IO.MemoryStream(pbData)
+    Dim oReader As New IO.BinaryReader(oStream, Encoding.UTF8)
+    Dim iCount As Integer
+
+    InitMessageData()
+
+    msExchangeID = Message.ReadShortString(oReader)
+    msContractID = Message.ReadShortString(oReader)
+    menContractType = CType(Message.ReadInt(oReader, IntSize.Byte), ContractType)
+    msDescription = Message.ReadShortString(oReader)
+    mdDayChangeTime = New Date(oReader.ReadInt64)
+    msDayChangeTimeExceptions = Message.ReadShortString(oReader)
+    mbDisabled = Message.ReadBoolean(oReader)
+    miYieldYears = Message.ReadInt(oReader, IntSize.Byte)
+    If miYieldYears > 0 Then
+      mdblYieldParValue = oReader.ReadDouble
+      mdblYieldRate = oReader.ReadDouble
+      miYieldValueDenominator = oReader.ReadInt32
+      mdblYieldRedemption = oReader.ReadDouble
+      mdblYieldPaymentsPerYear = oReader.ReadDouble
+      miYieldBasis = oReader.ReadInt32
+    End If
+    iCount = Message.ReadInt(oReader, IntSize.Byte)
+
+    Dim sExchangeID(iCount - 1), sContractID(iCount - 1) As String
+    Dim dStartDate(iCount - 1), dEndDate(iCount - 1) As Date
+    Dim eContractType(iCount - 1) As ContractType
+    Dim iPriority(iCount - 1) As Integer
+    For i As Integer = 0 To iCount - 1
+      sExchangeID(i) = Message.ReadShortString(oReader)
+      sContractID(i) = Message.ReadShortString(oReader)
+      dStartDate(i) = New Date(oReader.ReadInt64)
+      dEndDate(i) = New Date(oReader.ReadInt64)
+      eContractType(i) = CType(Message.ReadInt(oReader, IntSize.Byte), ContractType)
+      iPriority(i) = Message.ReadInt(oReader, IntSize.Byte)
+    Next
+
+    msCurrency = Message.ReadShortString(oReader)
+    menCategory = CType(Message.ReadInt(oReader, IntSize.Byte), CategoryType)
+
+    msStrikeDetails = Message.ReadShortString(oReader)
+    msContractRef = Message.ReadShortString(oReader)
+
+    For i As Integer = 0 To iCount - 1
+      moRelations.Add(New Relation(sExchangeID(i), sContractID(i), dStartDate(i), dEndDate(i), eContractType(i), iPriority(i), Message.ReadShortString(oReader)))
+    Next
+
+    Changed = False
+  End Sub
+
+  ''' <summary>
   ''' Dates and numbers here use ToString, which formats with the current culture. The XML text
   ''' therefore differs between machines, unlike the binary form.
   ''' </summary>

@@ -49,7 +49,7 @@ Public Class MsgContractSnapshotResponse
         ExchangeID = ""
         ContractID = ""
         ExpiryDate = 0
-        StrategyType = StrategyType.NotSet
+        StrategyType = StrategyType.None
         Include = SnapshotInclude.None
         Result = SnapshotResult.Subscribed
         Markets = New Dictionary(Of String, Market)
@@ -140,6 +140,80 @@ Public Class MsgContractSnapshotResponse
 
         Return loDataStream.ToArray
     End Function
+
+    ''' <summary>
+    ''' Reads the market list, then each section that Include says BuildMessageBytes wrote, in the
+    ''' same market order.
+    ''' </summary>
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        Dim loDataStream As New IO.MemoryStream(pbData)
+        Dim loDataReader As New IO.BinaryReader(loDataStream, System.Text.Encoding.UTF8)
+        Dim liCount As Integer
+
+        RequestID = ReadShortString(loDataReader)
+        ExchangeID = ReadShortString(loDataReader)
+        ContractID = ReadShortString(loDataReader)
+        ExpiryDate = loDataReader.ReadInt32
+        StrategyType = CType(ReadInt(loDataReader, Message.IntSize.Byte), StrategyType)
+        Include = CType(loDataReader.ReadInt32, SnapshotInclude)
+        Result = CType(loDataReader.ReadInt32, SnapshotResult)
+
+        Markets = New Dictionary(Of String, Market)
+        Dim lMarkets As New List(Of Market)
+        liCount = loDataReader.ReadInt32
+        For i As Integer = 0 To liCount - 1
+            Dim loMarket As New Market
+            loMarket.MarketID = ReadShortString(loDataReader)
+            Markets(loMarket.MarketID) = loMarket
+            lMarkets.Add(loMarket)
+        Next
+
+        If Include.HasFlag(SnapshotInclude.BestOrders) OrElse Include.HasFlag(SnapshotInclude.BestVolumes) Then
+            For Each loMarket In lMarkets
+                loMarket.BestBidVolume = loDataReader.ReadInt32
+                If loMarket.BestBidVolume > 0 Then
+                    loMarket.BestBidTicks = loDataReader.ReadInt32
+                End If
+                loMarket.BestOfferVolume = loDataReader.ReadInt32
+                If loMarket.BestOfferVolume > 0 Then
+                    loMarket.BestOfferTicks = loDataReader.ReadInt32
+                End If
+            Next
+        End If
+        If Include.HasFlag(SnapshotInclude.Last) OrElse Include.HasFlag(SnapshotInclude.LastVolume) Then
+            For Each loMarket In lMarkets
+                loMarket.LastTradeVolume = loDataReader.ReadInt32
+                If loMarket.LastTradeVolume > 0 Then
+                    loMarket.LastTradeTicks = loDataReader.ReadInt32
+                End If
+            Next
+        End If
+        If Include.HasFlag(SnapshotInclude.PostOnly) Then
+            For Each loMarket In lMarkets
+                loMarket.TotalTradedVolume = loDataReader.ReadInt32
+            Next
+        End If
+        If Include.HasFlag(SnapshotInclude.Settlement) OrElse Include.HasFlag(SnapshotInclude.Settlement2) Then
+            For Each loMarket In lMarkets
+                loMarket.SettlementTime = New Date(loDataReader.ReadInt64)
+                If loMarket.SettlementTime.Ticks > 0 Then
+                    loMarket.Settlement = loDataReader.ReadInt32
+                End If
+            Next
+        End If
+        If Include.HasFlag(SnapshotInclude.OpenInterest) Then
+            For Each loMarket In lMarkets
+                loMarket.OpenInterest = loDataReader.ReadInt32
+                If loMarket.OpenInterest >= 0 Then
+                    loMarket.OpenInterestTime = New Date(loDataReader.ReadInt64)
+                End If
+                loMarket.PrevOpenInterest = loDataReader.ReadInt32
+                If loMarket.PrevOpenInterest >= 0 Then
+                    loMarket.PrevOpenInterestTime = New Date(loDataReader.ReadInt64)
+                End If
+            Next
+        End If
+    End Sub
 
     Protected Overrides Function BuildMessageXML() As String
         Dim oDocument As New Xml.XmlDocument

@@ -26,12 +26,12 @@ Public Class MsgContractTrade
         MyBase.New(MessageType.ContractTrade, MessageCategory.Depth, MsgContractTrade.mciMessageVersion)
         ExchangeID = poMessage.ExchangeID
         ContractID = poMessage.ContractID
-        Mode = MarketMode.None
+        Mode = MarketMode.Undefined
     End Sub
     Protected Overrides Sub InitMessageData()
         ExchangeID = ""
         ContractID = ""
-        Mode = MarketMode.None
+        Mode = MarketMode.Undefined
         Trades = New List(Of Trade)
     End Sub
 

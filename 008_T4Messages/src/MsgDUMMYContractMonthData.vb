@@ -52,6 +52,20 @@ Public Class MsgDUMMYContractMonthData
 		Return oStream.ToArray
 	End Function
 
+	Protected Overrides Sub ParseMessageBytes(pbData() As Byte)
+		Dim oStream As New System.IO.MemoryStream(pbData)
+		Dim oReader As New System.IO.BinaryReader(oStream, System.Text.Encoding.UTF8)
+
+		ExchangeID = oReader.ReadString
+		ContractID = oReader.ReadString
+		ExpiryDate = oReader.ReadInt32
+		Description = oReader.ReadString
+		LastTradingDate = New Date(oReader.ReadInt64)
+		Numerator = oReader.ReadInt32
+		Denominator = oReader.ReadInt32
+		Time = oReader.ReadInt64
+	End Sub
+
 	Protected Overrides Function BuildMessageXML() As String
 		Dim oDocument As New System.Xml.XmlDocument
 		Dim oNode As System.Xml.XmlNode

@@ -57,6 +57,18 @@ Partial Public MustInherit Class MsgExOrderUpdateBase
         poWriter.Write(IfNull(ExchangeSvr, ""))
     End Sub
 
+    Protected Sub BaseParseMessageBytes(ByVal poReader As System.IO.BinaryReader)
+        MessageID = poReader.ReadString
+        UniqueID = poReader.ReadString
+        AccountID = poReader.ReadString
+        MarketID = poReader.ReadString
+        Time = New DateTime(poReader.ReadInt64)
+        ExchangeTime = New DateTime(poReader.ReadInt64)
+        FirstExchangeTag = poReader.ReadInt64
+        LastExchangeTag = poReader.ReadInt64
+        ExchangeSvr = poReader.ReadString
+    End Sub
+
     Protected Sub BaseToXML(ByVal poNode As XmlNode)
         XMLUtil.SaveAttribute(poNode, "UniqueID", UniqueID)
         XMLUtil.SaveAttribute(poNode, "AccountID", AccountID)

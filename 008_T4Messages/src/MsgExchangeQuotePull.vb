@@ -58,6 +58,19 @@ Public Class MsgExchangeQuotePull
         Return oMemoryStream.ToArray
     End Function
 
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        Dim oMemoryStream As New IO.MemoryStream(pbData)
+        Dim oRead As New IO.BinaryReader(oMemoryStream, System.Text.Encoding.UTF8)
+
+        Me.ExchangeID = oRead.ReadString
+        Me.ContractID = oRead.ReadString
+        Me.ExpiryDate = oRead.ReadInt32
+        Me.MarketRef = oRead.ReadString
+        Me.Reason = oRead.ReadString
+        Me.PullGTCOrders = oRead.ReadBoolean
+        Me.ExchangeTime = New DateTime(oRead.ReadInt64)
+    End Sub
+
     Protected Overrides Function BuildMessageXML() As String
         Dim oXmlDoc As New Xml.XmlDocument
         Dim oXmlMessage As Xml.XmlNode = Nothing

@@ -75,6 +75,29 @@ Public Class MsgFirmContractDataHistory
         Return lmsData.ToArray
     End Function
 
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        Dim lmsData As New MemoryStream(pbData)
+        Dim lbrData As New BinaryReader(lmsData, Encoding.UTF8)
+        Dim liCount As Integer
+
+        FirmID = ReadShortString(lbrData)
+        UniqueID = ReadShortString(lbrData)
+        ExchangeID = ReadShortString(lbrData)
+        ContractID = ReadShortString(lbrData)
+        ExpiryDate = lbrData.ReadInt32
+        Items = New List(Of HistoryItem)
+        liCount = lbrData.ReadInt32
+        For i As Integer = 0 To liCount - 1
+            Dim lHistoryItem As New HistoryItem
+            lHistoryItem.UpdateTime = New Date(lbrData.ReadInt64)
+            lHistoryItem.UpdateUser = ReadShortString(lbrData)
+            lHistoryItem.UpdateType = ReadShortString(lbrData)
+            lHistoryItem.Data = lbrData.ReadString
+            lHistoryItem.Deleted = ReadBoolean(lbrData)
+            Items.Add(lHistoryItem)
+        Next
+    End Sub
+
     Protected Overrides Function BuildMessageXML() As String
         ' Create the XML Document
         Dim ldocMessage As New XmlDocument

@@ -58,6 +58,19 @@ Public Class MsgFirmContractDataHistoryRequest
         Return lmsData.ToArray
     End Function
 
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        Dim lmsData As New MemoryStream(pbData)
+        Dim lbrData As New BinaryReader(lmsData, Encoding.UTF8)
+
+        FirmID = ReadShortString(lbrData)
+        UniqueID = ReadShortString(lbrData)
+        ExchangeID = ReadShortString(lbrData)
+        ContractID = ReadShortString(lbrData)
+        ExpiryDate = lbrData.ReadInt32
+        StartDate = New Date(lbrData.ReadInt64)
+        EndDate = New Date(lbrData.ReadInt64)
+    End Sub
+
     Protected Overrides Function BuildMessageXML() As String
         ' Create the XML Document
         Dim ldocMessage As New XmlDocument

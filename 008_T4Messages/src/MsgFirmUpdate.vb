@@ -76,6 +76,23 @@ Public Class MsgFirmUpdate
     End Function
 
 
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        Dim loMemoryStream As New MemoryStream(pbData)
+        Dim loBinaryReader As New BinaryReader(loMemoryStream, System.Text.UTF8Encoding.UTF8)
+
+        Me.FirmID = Message.ReadShortString(loBinaryReader)
+        Me.Server = Message.ReadShortString(loBinaryReader)
+        Me.Time = New DateTime(loBinaryReader.ReadInt64)
+        Me.Accounts = loBinaryReader.ReadInt32
+        Me.TotalBalance = loBinaryReader.ReadDouble
+        Me.RPL = loBinaryReader.ReadDouble
+        Me.UPL = loBinaryReader.ReadDouble
+        Me.Margin = loBinaryReader.ReadDouble
+        Me.Premium = loBinaryReader.ReadDouble
+        Me.OvernightUPL = loBinaryReader.ReadDouble
+        Me.FeesAndCommissions = loBinaryReader.ReadDouble
+    End Sub
+
     Protected Overrides Function BuildMessageXML() As String
 
         Dim loXMLDoc As System.Xml.XmlDocument

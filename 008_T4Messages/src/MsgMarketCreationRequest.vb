@@ -97,7 +97,7 @@ Public Class MsgMarketCreationRequest
         Public ContractID As String
         Public ExchangeID As String
         Public RatioQuantity As Integer
-        Public Side As Messages.BuySell
+        Public Side As BuySell
         Public Price As Integer
         Public OptionDelta As Double
 
@@ -154,8 +154,8 @@ Public Class MsgMarketCreationRequest
     Public MarketID As String
     Public ExpiryDate As Integer
     Public LastTradingDate As Date
-    Public ContractType As Messages.ContractType
-    Public StrategyType As Messages.StrategyType
+    Public ContractType As ContractType
+    Public StrategyType As StrategyType
     Public CreationTime As DateTime
 
     Private moLegs As LegList
@@ -185,6 +185,7 @@ Public Class MsgMarketCreationRequest
     Protected Overrides Sub InitMessageData()
         RequestID = ""
         MarketID = ""
+        moLegs = New LegList
     End Sub
 
     ''' <summary>
@@ -223,6 +224,32 @@ Public Class MsgMarketCreationRequest
 
         Return loMS.ToArray
     End Function
+
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        Dim loMS As New System.IO.MemoryStream(pbData)
+        Dim loReader As New System.IO.BinaryReader(loMS, System.Text.Encoding.UTF8)
+        Dim liCount As Integer
+
+        RequestID = loReader.ReadString
+        MarketID = loReader.ReadString
+        ExpiryDate = loReader.ReadInt32
+        LastTradingDate = New Date(loReader.ReadInt64)
+        ContractType = CType(loReader.ReadInt32, ContractType)
+        StrategyType = CType(loReader.ReadInt32, StrategyType)
+        CreationTime = New DateTime(loReader.ReadInt64)
+        moLegs = New LegList
+        liCount = loReader.ReadInt32
+        For i As Integer = 0 To liCount - 1
+            moLegs.Add(i, ReadShortString(loReader), ReadShortString(loReader), ReadShortString(loReader))
+            Dim loItem As LegItem = moLegs.Item(i)
+            loItem.MarketIDSource = loReader.ReadString
+            loItem.MarketIDDescription = loReader.ReadString
+            loItem.RatioQuantity = loReader.ReadInt32
+            loItem.Side = CType(loReader.ReadInt32, BuySell)
+            loItem.Price = loReader.ReadInt32
+            loItem.OptionDelta = loReader.ReadDouble
+        Next
+    End Sub
 
     Protected Overrides Function BuildMessageXML() As String
         Dim loXMLDoc As New Xml.XmlDocument

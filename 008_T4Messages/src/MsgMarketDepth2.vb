@@ -376,6 +376,97 @@ Public Class MsgMarketDepth2
     End Function
 
     ''' <summary>
+    ''' Reads the layout of BuildMessageBytesImp and turns relative prices back into absolute
+    ''' ones (value * Numerator + last spread trade price). The line cap is not on the wire, so
+    ''' DepthLevels is set to take every line when the message is built again.
+    ''' </summary>
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        Dim oMS As New System.IO.MemoryStream(pbData)
+        Dim oBR As New System.IO.BinaryReader(oMS, System.Text.Encoding.UTF8)
+        Dim eIntSizeTimes As Message.IntSize
+        Dim eIntSizeTradedVolumes As Message.IntSize
+        Dim iRelativeTicksBase As Integer
+        Dim iImplied As Integer
+        Dim iCount As Integer
+        Dim iLoop As Integer
+
+        moDepth = New DepthData
+        moTrade = New TradeData
+        moMode = New ModeData
+        Me.DepthLevels = CType(255, DepthLevels)
+
+        Me.MarketIdent = oBR.ReadInt32
+        Me.Numerator = oBR.ReadInt32
+
+        eIntSizeTimes = CType(Message.ReadInt(oBR, Message.IntSize.Byte), Message.IntSize)
+        eIntSizeTradedVolumes = CType(Message.ReadInt(oBR, Message.IntSize.Byte), Message.IntSize)
+
+        moMode.Mode = CType(Message.ReadInt(oBR, Message.IntSize.Byte), MarketMode)
+        Me.Time = New Date(oBR.ReadInt64)
+
+        moTrade.TotalTradedVolume = oBR.ReadInt32
+
+        ' Implied and sequence marker
+        oBR.ReadInt64()
+
+        menChangeBuffer = CType(Message.ReadInt(oBR, Message.IntSize.Byte), DepthBuffer)
+        menChangeLevel = CType(Message.ReadInt(oBR, Message.IntSize.Byte), DepthLevels)
+
+        iRelativeTicksBase = oBR.ReadInt32
+        moTrade.LastTradeSpdTicks = iRelativeTicksBase
+        moTrade.LastTradeSpdTotalVolume = Message.ReadInt(oBR, eIntSizeTradedVolumes)
+        moTrade.LastTradeSpdVolume = Message.ReadInt(oBR, eIntSizeTradedVolumes)
+
+        ' False means the last trade is the spread trade.
+        If Message.ReadBoolean(oBR) Then
+            moTrade.LastTradeTicks = Message.ReadInt(oBR, eIntSizeTimes) * Numerator + iRelativeTicksBase
+            moTrade.LastTradeTotalVolume = Message.ReadInt(oBR, eIntSizeTradedVolumes)
+            moTrade.LastTradeVolume = Message.ReadInt(oBR, eIntSizeTradedVolumes)
+        Else
+            moTrade.LastTradeTicks = moTrade.LastTradeSpdTicks
+            moTrade.LastTradeTotalVolume = moTrade.LastTradeSpdTotalVolume
+            moTrade.LastTradeVolume = moTrade.LastTradeSpdVolume
+        End If
+
+        ' The best implied lines come first; their lists below start at line 1.
+        iImplied = Message.ReadInt(oBR, Message.IntSize.Byte)
+        If iImplied = 1 OrElse iImplied = 3 Then
+            moDepth.ImpliedBids.Add(ReadDepthLine(oBR, eIntSizeTimes, eIntSizeTradedVolumes, iRelativeTicksBase))
+        End If
+        If iImplied = 2 OrElse iImplied = 3 Then
+            moDepth.ImpliedOffers.Add(ReadDepthLine(oBR, eIntSizeTimes, eIntSizeTradedVolumes, iRelativeTicksBase))
+        End If
+
+        iCount = Message.ReadInt(oBR, Message.IntSize.Byte)
+        For iLoop = 0 To iCount - 1
+            moDepth.Bids.Add(ReadDepthLine(oBR, eIntSizeTimes, eIntSizeTradedVolumes, iRelativeTicksBase))
+        Next
+        iCount = Message.ReadInt(oBR, Message.IntSize.Byte)
+        For iLoop = 0 To iCount - 1
+            moDepth.Offers.Add(ReadDepthLine(oBR, eIntSizeTimes, eIntSizeTradedVolumes, iRelativeTicksBase))
+        Next
+
+        iCount = Message.ReadInt(oBR, Message.IntSize.Byte)
+        For iLoop = 1 To iCount - 1
+            moDepth.ImpliedBids.Add(ReadDepthLine(oBR, eIntSizeTimes, eIntSizeTradedVolumes, iRelativeTicksBase))
+        Next
+        iCount = Message.ReadInt(oBR, Message.IntSize.Byte)
+        For iLoop = 1 To iCount - 1
+            moDepth.ImpliedOffers.Add(ReadDepthLine(oBR, eIntSizeTimes, eIntSizeTradedVolumes, iRelativeTicksBase))
+        Next
+
+        moTrade.DueToSpread = Message.ReadBoolean(oBR)
+        moTrade.AtBidOrOffer = CType(Message.ReadInt(oBR, Message.IntSize.Byte), BuySell)
+
+        Me.MarketID = Message.ReadShortString(oBR)
+    End Sub
+    Private Function ReadDepthLine(ByVal poReader As System.IO.BinaryReader, ByVal penIntSizeTimes As Message.IntSize, ByVal penIntSizeTradedVolumes As Message.IntSize, ByVal piRelativeTicksBase As Integer) As DepthLine
+        Dim iTicks As Integer = Message.ReadInt(poReader, penIntSizeTimes) * Numerator + piRelativeTicksBase
+
+        Return New DepthLine(iTicks, Message.ReadInt(poReader, penIntSizeTradedVolumes))
+    End Function
+
+    ''' <summary>
     ''' XML carries absolute prices and every line, ignoring DepthLevels and Numerator, so it
     ''' shows the book as held, not as sent.
     ''' </summary>

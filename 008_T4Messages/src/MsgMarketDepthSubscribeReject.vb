@@ -62,6 +62,19 @@ Public Class MsgMarketDepthSubscribeReject
     Return loMemStream.ToArray
   End Function
 
+  Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+    Dim loMemStream As New MemoryStream(pbData)
+    Dim loReader As New BinaryReader(loMemStream, System.Text.Encoding.UTF8)
+
+    ' Depth level
+    loReader.ReadInt32()
+    MarketID = loReader.ReadString
+    Time = New DateTime(loReader.ReadInt64)
+    Mode = CType(loReader.ReadInt32, MarketMode)
+
+    ' The priced levels and the total traded volume are always zero.
+  End Sub
+
 
 #End Region
 

@@ -58,6 +58,22 @@ Public Class MsgMarketDepthTrade2
     Return loMemStream.ToArray
   End Function
 
+  Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+    Dim loMemStream As New MemoryStream(pbData)
+    Dim loReader As New BinaryReader(loMemStream, System.Text.Encoding.UTF8)
+
+    MarketID = ReadShortString(loReader)
+    Time = New DateTime(loReader.ReadInt64)
+    TotalTradedVolume = loReader.ReadInt32
+    LastTradeTicks = loReader.ReadInt32
+    LastTradeVolume = loReader.ReadInt32
+
+    ' Levels - deprecated
+    loReader.ReadInt64()
+    DueToSpread = ReadBoolean(loReader)
+    AtBidOrOffer = CType(ReadInt(loReader, IntSize.Byte), BuySell)
+  End Sub
+
   Protected Overrides Function BuildMessageXML() As String
     Dim loXMLDoc As New XmlDocument
     Dim loNode As XmlNode

@@ -546,6 +546,70 @@ Public Class MsgMarketDetails
 
   End Function
 
+  ''' <summary>
+  ''' Reads the layout of BuildMessageBytes into the backing fields. The legs' Delta and Price
+  ''' come in the second pass, so the legs are added once both passes are read. A freshly parsed
+  ''' message reports no change.
+  ''' </summary>
+  Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+    Dim loMemStream As New MemoryStream(pbData)
+    Dim loReader As New BinaryReader(loMemStream, System.Text.Encoding.UTF8)
+    Dim liLegCount As Integer
+
+    InitMessageData()
+
+    MarketID = ReadShortString(loReader)
+    msDescription = ReadShortString(loReader)
+    msExchangeID = ReadShortString(loReader)
+    msContractID = ReadShortString(loReader)
+    miExpiryDate = loReader.ReadInt32
+    mdLastTradingDate = New DateTime(loReader.ReadInt64)
+    miNumerator = loReader.ReadInt32
+    miDenominator = loReader.ReadInt32
+    msPriceCode = ReadShortString(loReader)
+    mdblTickValue = loReader.ReadDouble
+    miOrderTypes = loReader.ReadInt32
+    menContractType = CType(ReadInt(loReader, IntSize.Byte), ContractType)
+    menStrategyType = CType(ReadInt(loReader, IntSize.Byte), StrategyType)
+    miRTSDenominator = loReader.ReadInt32
+    If miRTSDenominator > 0 Then
+      msRTSPriceCode = ReadShortString(loReader)
+      miRTSNumerator = loReader.ReadInt32
+      mdblRTSTickValue = loReader.ReadDouble
+    End If
+    msMarketRef = ReadShortString(loReader)
+    miRealDecimals = loReader.ReadInt32
+
+    liLegCount = loReader.ReadInt32
+    Dim lsLegMarketID(liLegCount - 1) As String
+    Dim liLegVolume(liLegCount - 1) As Integer
+    Dim lsLegMarketRef(liLegCount - 1) As String
+    For liIndex As Integer = 0 To liLegCount - 1
+      lsLegMarketID(liIndex) = ReadShortString(loReader)
+      liLegVolume(liIndex) = loReader.ReadInt32
+      lsLegMarketRef(liIndex) = ReadShortString(loReader)
+    Next
+
+    miVolumeIncrement = loReader.ReadInt32
+    mdblStrategyRatio = loReader.ReadDouble
+
+    mbDisabled = ReadBoolean(loReader)
+    msGroup = ReadShortString(loReader)
+    msMarketRef2 = ReadShortString(loReader)
+    msDetails = ReadShortString(loReader)
+    msVTT = ReadShortString(loReader)
+    miDisplayDecimals = loReader.ReadInt32
+    LastUpdateTime = New DateTime(loReader.ReadInt64)
+
+    For liIndex As Integer = 0 To liLegCount - 1
+      Dim lsDelta As String = ReadShortString(loReader)
+      Dim lsPrice As String = ReadShortString(loReader)
+      moLegs.Add(liIndex, lsLegMarketID(liIndex), liLegVolume(liIndex), lsLegMarketRef(liIndex), lsDelta, lsPrice)
+    Next
+
+    Changed = False
+  End Sub
+
 #End Region
 
 #Region " XML "

@@ -237,6 +237,84 @@ Public Class MsgOrderHistoryItem2
 		Return ms.ToArray
 	End Function
 
+	Protected Overrides Sub ParseMessageBytes(ByVal pbData As Byte())
+		Dim ms As System.IO.MemoryStream = New System.IO.MemoryStream(pbData)
+		Dim br As System.IO.BinaryReader = New System.IO.BinaryReader(ms, System.Text.Encoding.UTF8)
+
+		Me.UniqueID = ReadShortString(br)
+		Me.AccountID = ReadShortString(br)
+		Me.MarketID = ReadShortString(br)
+		Time = New DateTime(br.ReadInt64)
+		ExchangeTime = New DateTime(br.ReadInt64)
+		Me.Change = CType(ReadInt(br, IntSize.Byte), OrderChange)
+		Me.Status = CType(ReadInt(br, IntSize.Byte), OrderStatus)
+		Me.StatusDetail = ReadShortString(br)
+		Me.ResponsePending = CType(ReadInt(br, IntSize.Byte), ResponsePending)
+		Me.ExchangeOrderID = ReadShortString(br)
+		Me.TradeDate = New DateTime(br.ReadInt64)
+		Me.ExchangeID = ReadShortString(br)
+		Me.ExchangeLoginID = ReadShortString(br)
+		Me.UserID = ReadShortString(br)
+		Me.Username = ReadShortString(br)
+		Me.UserAddress = ReadShortString(br)
+		Me.BuySell = CType(ReadInt(br, IntSize.Byte), BuySell)
+		Me.PriceType = CType(ReadInt(br, IntSize.Byte), PriceType)
+		Me.TimeType = CType(ReadInt(br, IntSize.Byte), TimeType)
+		CurrentVolume = br.ReadInt32
+		CurrentLimitTicks = br.ReadInt32
+		CurrentStopTicks = br.ReadInt32
+		NewVolume = br.ReadInt32
+		NewLimitTicks = br.ReadInt32
+		NewStopTicks = br.ReadInt32
+		Me.OpenClose = CType(ReadInt(br, IntSize.Byte), OpenClose)
+		Me.AccountNumber = ReadShortString(br)
+		Me.CTI = CType(ReadInt(br, IntSize.Byte), CTI)
+		Me.[Origin] = CType(ReadInt(br, IntSize.Byte), Origin)
+		Me.AccountCode = CType(ReadInt(br, IntSize.Byte), AccountCode)
+		Me.MemberAllocation = ReadShortString(br)
+		Me.TraderAllocation = ReadShortString(br)
+		Me.CustomerReference = ReadShortString(br)
+		Me.Tag = ReadShortString(br)
+		Me.TotalFillVolume = br.ReadInt32
+		Me.WorkingVolume = br.ReadInt32
+		Me.ExecutingLoginID = ReadShortString(br)
+		Me.TrailTicks = br.ReadInt32
+		Me.TrailRevisionInterval = br.ReadInt32
+		Me.TrailRevisionChange = br.ReadInt32
+		[OrderLink] = CType(ReadInt(br, IntSize.Byte), OrderLink)
+		Me.OrdersLinked = ReadShortString(br)
+		Me.SubmitTime = New DateTime(br.ReadInt64)
+		Me.[BillingFee] = CType(ReadInt(br, IntSize.Byte), BillingFee)
+		Me.OmnibusAccount = ReadShortString(br)
+		Me.FirstExchangeTag = br.ReadInt64
+		Me.LastExchangeTag = br.ReadInt64
+		Me.ExecutingGroupID = ReadShortString(br)
+		Me.SequenceOrder = br.ReadInt32
+		Me.SessionID = ReadShortString(br)
+		Me.AppID = ReadShortString(br)
+		Me.AppName = ReadShortString(br)
+		Me.AccountSvr = ReadShortString(br)
+		Me.UserSvr = ReadShortString(br)
+		ActivationType = CType(ReadInt(br, IntSize.Byte), ActivationType)
+		Me.ActivationValue = ReadShortString(br)
+		PrimaryUser = CType(ReadInt(br, IntSize.Byte), PrimaryUserType)
+		Me.ExchangeSvr = ReadShortString(br)
+		CurrentMaxShow = br.ReadInt32
+		NewMaxShow = br.ReadInt32
+		RoutingUserID = ReadShortString(br)
+		RoutingUsername = ReadShortString(br)
+		Me.ExchangeLocation = ReadShortString(br)
+		Me.OrderSource = CType(ReadInt(br, IntSize.Byte), OrderSource)
+		Me.OrderSourceMethod = CType(ReadInt(br, IntSize.Byte), OrderSourceMethod)
+		AppType = CType(ReadInt(br, IntSize.Byte), ApplicationType)
+		Me.MasterType = CType(ReadInt(br, IntSize.Byte), MasterType)
+		Me.TagClOrdID = ReadShortString(br)
+		Me.TagOrigClOrdID = ReadShortString(br)
+		Me.TagRelationID = ReadShortString(br)
+		Me.SMPID = ReadShortString(br)
+		Me.ATSRegulatoryID = ReadShortString(br)
+	End Sub
+
 	''' <summary>
 	''' Renders one element named after MessageType with every field as an attribute. Enums
 	''' render by name, or as a number if the value is undefined. Numbers and dates use the

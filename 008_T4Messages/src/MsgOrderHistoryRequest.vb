@@ -35,6 +35,14 @@ Public Class MsgOrderHistoryRequest
 
 	End Function
 
+	Protected Overrides Sub ParseMessageBytes(ByVal pbData As Byte())
+		Dim ms As IO.MemoryStream = New IO.MemoryStream(pbData)
+		Dim br As System.IO.BinaryReader = New System.IO.BinaryReader(ms, System.Text.Encoding.UTF8)
+
+		UniqueID = br.ReadString
+		TradeDate = New DateTime(br.ReadInt64)
+	End Sub
+
 	Protected Overrides Function BuildMessageXML() As String
 		Dim oDoc As XmlDocument = New XmlDocument()
 		Dim oNode As XmlNode = oDoc.CreateNode(XmlNodeType.Element, MessageType.ToString, "")

@@ -87,6 +87,47 @@ Public Class MsgOrderPull
 
   End Function
 
+  ''' <summary>
+  ''' Reads this layout into a new wrapped MsgOrderPull2.
+  ''' </summary>
+  Protected Overrides Sub ParseMessageBytes(ByVal pbData As Byte())
+    Dim ms As IO.MemoryStream = New IO.MemoryStream(pbData)
+    Dim br As System.IO.BinaryReader = New System.IO.BinaryReader(ms, System.Text.Encoding.UTF8)
+    Dim liCount As Int32
+    Dim loOrder As MsgOrderPull2.Order
+
+    Me.Pull = New MsgOrderPull2
+    Me.Pull.AccountID = br.ReadString
+    Me.Pull.ExchangeID = br.ReadString
+    Me.Pull.MarketID = br.ReadString
+    Me.Pull.ExchangeLoginID = br.ReadString
+    Me.Pull.UserID = br.ReadString
+    Me.Pull.UserName = br.ReadString
+    Me.Pull.UserAddress = br.ReadString
+    Me.Pull.Time = New DateTime(br.ReadInt64)
+    Me.Pull.ExecutingLoginID = br.ReadString
+    Me.Pull.SessionID = br.ReadString
+    Me.Pull.AppID = br.ReadString
+    br.ReadBoolean()
+    Me.Pull.AppName = br.ReadString
+    Me.Pull.UserSvr = br.ReadString
+    liCount = br.ReadInt32
+    For liIndex As Int32 = 0 To liCount - 1
+      loOrder = Me.Pull.Add()
+      loOrder.UniqueID = br.ReadString
+      loOrder.ExchangeOrderID = br.ReadString
+      loOrder.Tag = br.ReadString
+      loOrder.FirstExchangeTag = br.ReadInt64
+      loOrder.LastExchangeTag = br.ReadInt64
+    Next
+    Me.Pull.PrimaryUser = CType(br.ReadInt32, PrimaryUserType)
+    Me.Pull.RoutingUserID = br.ReadString
+    Me.Pull.RoutingUserName = br.ReadString
+    Me.Pull.ExchangeLocation = br.ReadString
+    Me.Pull.UserRoles = br.ReadString
+    Me.Pull.AppType = CType(ReadInt(br, IntSize.Byte), ApplicationType)
+  End Sub
+
   Protected Overrides Function BuildMessageXML() As String
     Return Me.Pull.ToXML
   End Function

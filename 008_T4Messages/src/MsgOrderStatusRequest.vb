@@ -180,6 +180,42 @@ Public Class MsgOrderStatusRequest
   End Function
 
   ''' <summary>
+  ''' Reads the binary field order of BuildMessageBytes; every order read has Send True.
+  ''' </summary>
+  Protected Overrides Sub ParseMessageBytes(ByVal pbData As Byte())
+    Dim bytes As MemoryStream = New MemoryStream(pbData)
+    Dim reader As BinaryReader = New BinaryReader(bytes, Encoding.UTF8)
+    Dim iCount As Integer
+    Me.AccountID = reader.ReadString()
+    Me.ExchangeID = reader.ReadString()
+    Me.MarketID = reader.ReadString()
+    Me.ExchangeLoginID = reader.ReadString()
+    Me.UserID = reader.ReadString()
+    Me.UserName = reader.ReadString()
+    Me.UserAddress = reader.ReadString()
+    Me.Time = New DateTime(reader.ReadInt64())
+    Me.ExecutingLoginID = reader.ReadString()
+    Me.SessionID = reader.ReadString()
+    Me.AppID = reader.ReadString()
+    Me.RiskManager = reader.ReadBoolean()
+    Me.AppName = reader.ReadString()
+    Me.UserSvr = reader.ReadString()
+    Me.moCol = New ArrayList
+    iCount = reader.ReadInt32()
+    For i As Integer = 0 To iCount - 1
+      Dim oOrder As New Order()
+      oOrder.ParseMessageBytes(reader)
+      Me.moCol.Add(oOrder)
+    Next
+    Me.PrimaryUser = CType(reader.ReadInt32(), PrimaryUserType)
+    Me.RoutingUserID = reader.ReadString()
+    Me.RoutingUserName = reader.ReadString()
+    Me.ExchangeLocation = reader.ReadString()
+    Me.UserRoles = reader.ReadString()
+    Me.AppType = CType(Message.ReadInt(reader, Message.IntSize.Byte), ApplicationType)
+  End Sub
+
+  ''' <summary>
   ''' The XML Count includes every order, even those with Send False that the binary form leaves
   ''' out. Each Order element carries its own Send flag instead.
   ''' </summary>

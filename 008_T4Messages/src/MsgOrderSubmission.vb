@@ -159,6 +159,74 @@ Public Class MsgOrderSubmission
   End Function
 
   ''' <summary>
+  ''' Reads this layout into a new wrapped MsgOrderSubmission2.
+  ''' </summary>
+  Protected Overrides Sub ParseMessageBytes(ByVal pbData As Byte())
+    Dim bytes As MemoryStream = New MemoryStream(pbData)
+    Dim reader As BinaryReader = New BinaryReader(bytes, System.Text.Encoding.UTF8)
+    Dim iCount As Integer
+
+    Me.Submission = New MsgOrderSubmission2
+    Me.Submission.AccountID = reader.ReadString()
+    Me.Submission.ExchangeID = reader.ReadString()
+    Me.Submission.MarketID = reader.ReadString()
+    Me.Submission.ExchangeLoginID = reader.ReadString()
+    Me.Submission.UserID = reader.ReadString()
+    Me.Submission.UserName = reader.ReadString()
+    Me.Submission.UserAddress = reader.ReadString()
+    Me.Submission.Time = New DateTime(reader.ReadInt64())
+    Me.Submission.TradeDate = New DateTime(reader.ReadInt64())
+    Me.Submission.AccountNumber = reader.ReadString()
+    Me.Submission.CTI = reader.ReadInt32()
+    Me.Submission.Origin = reader.ReadInt32()
+    Me.Submission.AccountCode = reader.ReadInt32()
+    Me.Submission.MemberAllocation = reader.ReadString()
+    Me.Submission.TraderAllocation = reader.ReadString()
+    Me.Submission.CustomerReference = reader.ReadString()
+    Me.Submission.BillingFee = reader.ReadInt32()
+    Me.Submission.OmnibusAccount = reader.ReadString()
+    Me.Submission.ExecutingGroupID = reader.ReadString()
+    Me.Submission.OrderLink = reader.ReadInt32()
+    Me.Submission.ExecutingLoginID = reader.ReadString()
+    Me.Submission.SessionID = reader.ReadString()
+    Me.Submission.AppID = reader.ReadString()
+    reader.ReadBoolean()
+    Me.Submission.AppName = reader.ReadString()
+    Me.Submission.UserSvr = reader.ReadString()
+    iCount = reader.ReadInt32()
+    For i As Integer = 0 To iCount - 1
+      Dim oOrder As MsgOrderSubmission2.Order = Me.Submission.Add()
+      oOrder.UniqueID = reader.ReadString()
+      oOrder.ExchangeOrderID = reader.ReadString()
+      oOrder.BuySell = reader.ReadInt32()
+      oOrder.PriceType = reader.ReadInt32()
+      oOrder.TimeType = reader.ReadInt32()
+      oOrder.Volume = reader.ReadInt32()
+      oOrder.LimitTicks = reader.ReadInt32()
+      oOrder.StopTicks = reader.ReadInt32()
+      oOrder.OpenClose = reader.ReadInt32()
+      oOrder.Tag = reader.ReadString()
+      oOrder.TrailTicks = reader.ReadInt32()
+      oOrder.TrailRevisionInterval = reader.ReadInt32()
+      oOrder.TrailRevisionChange = reader.ReadInt32()
+      oOrder.ActivationType = reader.ReadInt32()
+      oOrder.ActivationValue = reader.ReadString()
+      oOrder.MaxShow = reader.ReadInt32()
+    Next
+    Me.Submission.PrimaryUser = reader.ReadInt32()
+    Me.Submission.RoutingUserID = reader.ReadString()
+    Me.Submission.RoutingUserName = reader.ReadString()
+    Me.Submission.ExchangeLocation = reader.ReadString()
+    Me.Submission.OrdersLinked = reader.ReadString()
+    Me.Submission.UserRoles = reader.ReadString()
+    Me.Submission.OrderSource = Message.ReadInt(reader, Message.IntSize.Byte)
+    Me.Submission.AppType = Message.ReadInt(reader, Message.IntSize.Byte)
+    Me.Submission.MasterType = Message.ReadInt(reader, Message.IntSize.Byte)
+    Me.Submission.OrderSourceMethod = Message.ReadInt(reader, Message.IntSize.Byte)
+    Me.Submission.AutoPull = Message.ReadInt(reader, Message.IntSize.Byte)
+  End Sub
+
+  ''' <summary>
   ''' The XML is the wrapped submission's own, not a legacy form.
   ''' </summary>
   Protected Overrides Function BuildMessageXML() As String

@@ -242,6 +242,61 @@ Public Class MsgOrderSubmission2
   End Function
 
   ''' <summary>
+  ''' Reads the layout of BuildMessageBytes; every order read goes into the list with Send True.
+  ''' </summary>
+  Protected Overrides Sub ParseMessageBytes(ByVal pbData As Byte())
+    Dim bytes As MemoryStream = New MemoryStream(pbData)
+    Dim reader As BinaryReader = New BinaryReader(bytes, Encoding.UTF8)
+    Dim iCount As Integer
+
+    Me.AccountID = Message.ReadShortString(reader)
+    Me.ExchangeID = Message.ReadShortString(reader)
+    Me.MarketID = Message.ReadShortString(reader)
+    Me.ExchangeLoginID = Message.ReadShortString(reader)
+    Me.UserID = Message.ReadShortString(reader)
+    Me.UserName = Message.ReadShortString(reader)
+    Me.UserAddress = Message.ReadShortString(reader)
+    Me.Time = New DateTime(reader.ReadInt64())
+    Me.TradeDate = New DateTime(reader.ReadInt64())
+    Me.AccountNumber = Message.ReadShortString(reader)
+    Me.CTI = Message.ReadInt(reader, Message.IntSize.Byte)
+    Me.Origin = Message.ReadInt(reader, Message.IntSize.Byte)
+    Me.AccountCode = Message.ReadInt(reader, Message.IntSize.Byte)
+    Me.MemberAllocation = Message.ReadShortString(reader)
+    Me.TraderAllocation = Message.ReadShortString(reader)
+    Me.CustomerReference = Message.ReadShortString(reader)
+    Me.BillingFee = Message.ReadInt(reader, Message.IntSize.Byte)
+    Me.OmnibusAccount = Message.ReadShortString(reader)
+    Me.ExecutingGroupID = Message.ReadShortString(reader)
+    Me.OrderLink = Message.ReadInt(reader, Message.IntSize.Byte)
+    Me.ExecutingLoginID = Message.ReadShortString(reader)
+    Me.SessionID = Message.ReadShortString(reader)
+    Me.AppID = Message.ReadShortString(reader)
+    Me.AppName = Message.ReadShortString(reader)
+    Me.UserSvr = Message.ReadShortString(reader)
+    Me.PrimaryUser = Message.ReadInt(reader, Message.IntSize.Byte)
+    Me.RoutingUserID = Message.ReadShortString(reader)
+    Me.RoutingUserName = Message.ReadShortString(reader)
+    Me.ExchangeLocation = Message.ReadShortString(reader)
+    Me.OrdersLinked = Message.ReadShortString(reader)
+    Me.UserRoles = Message.ReadShortString(reader)
+    Me.OrderSource = Message.ReadInt(reader, Message.IntSize.Byte)
+    Me.AppType = Message.ReadInt(reader, Message.IntSize.Byte)
+    Me.MasterType = Message.ReadInt(reader, Message.IntSize.Byte)
+    Me.OrderSourceMethod = Message.ReadInt(reader, Message.IntSize.Byte)
+    Me.AutoPull = Message.ReadInt(reader, Message.IntSize.Byte)
+    Me.moOrders = New List(Of MsgOrderSubmission2.Order)
+    iCount = reader.ReadInt32()
+    For i As Integer = 0 To iCount - 1
+      Dim oOrder As New Order()
+      oOrder.ParseMessageBytes(reader)
+      Me.moOrders.Add(oOrder)
+    Next
+    Me.SMPID = Message.ReadShortString(reader)
+    Me.ATSRegulatoryID = Message.ReadShortString(reader)
+  End Sub
+
+  ''' <summary>
   ''' The XML Count includes all orders, Send False ones too, unlike the binary count. Each Order
   ''' element carries its Send flag.
   ''' </summary>

@@ -87,6 +87,26 @@ Public Class MsgOrderTag
         Return msData.ToArray
     End Function
 
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData As Byte())
+        Dim msData As New MemoryStream(pbData)
+        Dim mbr As New BinaryReader(msData, System.Text.Encoding.UTF8)
+
+        AccountID = ReadShortString(mbr)
+        ExchangeID = ReadShortString(mbr)
+        MarketID = ReadShortString(mbr)
+        UserID = ReadShortString(mbr)
+        UserName = ReadShortString(mbr)
+        UserAddress = ReadShortString(mbr)
+        SessionID = ReadShortString(mbr)
+        AppID = ReadShortString(mbr)
+        AppName = ReadShortString(mbr)
+        UserRoles = mbr.ReadString
+        UserSvr = ReadShortString(mbr)
+        UniqueID = ReadShortString(mbr)
+        Tag = ReadShortString(mbr)
+        Time = New DateTime(mbr.ReadInt64)
+    End Sub
+
     Protected Overrides Function BuildMessageXML() As String
         Dim mXML As New XmlDocument
         Dim mXMLNode As XmlNode

@@ -49,6 +49,14 @@ Public Class MsgOrderTradeHistoryRequest
         Return msData.ToArray
     End Function
 
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData As Byte())
+        Dim msData As New MemoryStream(pbData)
+        Dim mbr As New BinaryReader(msData, System.Text.Encoding.UTF8)
+
+        AccountID = ReadShortString(mbr)
+        TradeDate = New DateTime(mbr.ReadInt64)
+    End Sub
+
     Protected Overrides Function BuildMessageXML() As String
         Dim mXML As New XmlDocument
         Dim mXMLNode As XmlNode

@@ -152,6 +152,89 @@ Public Class MsgOrderTradeHistoryResponse
         Return msData.ToArray
     End Function
 
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData As Byte())
+        Dim msData As New MemoryStream(pbData)
+        Dim mbr As New BinaryReader(msData, System.Text.Encoding.UTF8)
+        Dim miCount As Integer
+
+        AccountID = ReadShortString(mbr)
+        TradeDate = New DateTime(mbr.ReadInt64)
+
+        Exchanges = New List(Of Exchange)
+        miCount = mbr.ReadInt32
+        For i As Integer = 0 To miCount - 1
+            Dim mExchange As New Exchange
+            mExchange.ExchangeID = ReadShortString(mbr)
+            mExchange.Description = ReadShortString(mbr)
+            Exchanges.Add(mExchange)
+        Next
+
+        Contracts = New List(Of Contract)
+        miCount = mbr.ReadInt32
+        For i As Integer = 0 To miCount - 1
+            Dim mContract As New Contract
+            mContract.ExchangeID = ReadShortString(mbr)
+            mContract.ContractID = ReadShortString(mbr)
+            mContract.Description = ReadShortString(mbr)
+            mContract.Currency = ReadShortString(mbr)
+            mContract.CurrencyRate = mbr.ReadDouble
+            Contracts.Add(mContract)
+        Next
+
+        Markets = New List(Of Market)
+        miCount = mbr.ReadInt32
+        For i As Integer = 0 To miCount - 1
+            Dim mMarket As New Market
+            mMarket.MarketID = ReadShortString(mbr)
+            mMarket.ExchangeID = ReadShortString(mbr)
+            mMarket.ContractID = ReadShortString(mbr)
+            mMarket.Description = ReadShortString(mbr)
+            mMarket.ExpiryDate = mbr.ReadInt32
+            mMarket.Details = ReadShortString(mbr)
+            mMarket.LastTradingDate = New Date(mbr.ReadInt64)
+            mMarket.ContractType = CType(ReadInt(mbr, IntSize.Byte), ContractType)
+            mMarket.StrategyType = CType(ReadInt(mbr, IntSize.Byte), StrategyType)
+            mMarket.OrderTypes = mbr.ReadInt32
+            mMarket.Denominator = mbr.ReadInt32
+            mMarket.Numerator = mbr.ReadInt32
+            mMarket.PriceCode = ReadShortString(mbr)
+            mMarket.TickValue = mbr.ReadDouble
+            mMarket.RTSDenominator = mbr.ReadInt32
+            mMarket.RTSNumerator = mbr.ReadInt32
+            mMarket.RTSPriceCode = ReadShortString(mbr)
+            mMarket.RTSTickValue = mbr.ReadDouble
+            Markets.Add(mMarket)
+        Next
+
+        Users = New List(Of User)
+        miCount = mbr.ReadInt32
+        For i As Integer = 0 To miCount - 1
+            Dim mUser As New User
+            mUser.UserID = ReadShortString(mbr)
+            mUser.Username = ReadShortString(mbr)
+            Users.Add(mUser)
+        Next
+
+        Trades = New List(Of Trade)
+        miCount = mbr.ReadInt32
+        For i As Integer = 0 To miCount - 1
+            Dim mTrade As New Trade
+            mTrade.UniqueID = ReadShortString(mbr)
+            mTrade.AccountID = ReadShortString(mbr)
+            mTrade.MarketID = ReadShortString(mbr)
+            mTrade.UserID = ReadShortString(mbr)
+            mTrade.BuySell = CType(ReadInt(mbr, IntSize.Byte), BuySell)
+            mTrade.Ticks = mbr.ReadInt32
+            mTrade.Volume = mbr.ReadInt32
+            mTrade.SequenceOrder = mbr.ReadInt32
+            mTrade.Time = New Date(mbr.ReadInt64)
+            mTrade.SubmitTime = New Date(mbr.ReadInt64)
+            mTrade.PriceType = CType(ReadInt(mbr, IntSize.Byte), PriceType)
+            mTrade.RTS = ReadBoolean(mbr)
+            Trades.Add(mTrade)
+        Next
+    End Sub
+
     ''' <summary>
     ''' The XML holds the same fields but no counts. Each record becomes a child element of the
     ''' root, which is named by MessageType, and the number of elements gives the list size.

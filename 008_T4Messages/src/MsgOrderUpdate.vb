@@ -245,6 +245,79 @@ Public Class MsgOrderUpdate
 	End Function
 	
 	''' <summary>
+	''' Reads the layout of BuildMessageBytes. This runs from the base constructor, before the
+	''' SyncCtl initialiser, so it takes no lock and fills the new lists directly.
+	''' </summary>
+	Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+		Dim loMemStream As New System.IO.MemoryStream(pbData)
+		Dim loBinReader As New System.IO.BinaryReader(loMemStream, Text.Encoding.UTF8)
+
+		Call Me.BaseParseMessageBytes(loBinReader)
+		ExchangeOrderID = loBinReader.ReadString
+		TradeDate = New Date(loBinReader.ReadInt64)
+		ExchangeID = loBinReader.ReadString
+		ExchangeLoginID = loBinReader.ReadString
+		UserID = loBinReader.ReadString
+		UserName = loBinReader.ReadString
+		UserAddress = loBinReader.ReadString
+		BuySell = CType(loBinReader.ReadInt32, BuySell)
+		PriceType = CType(loBinReader.ReadInt32, PriceType)
+		TimeType = CType(loBinReader.ReadInt32, TimeType)
+		CurrentVolume = loBinReader.ReadInt32
+		CurrentLimitTicks = loBinReader.ReadInt32
+		CurrentStopTicks = loBinReader.ReadInt32
+		NewVolume = loBinReader.ReadInt32
+		NewLimitTicks = loBinReader.ReadInt32
+		NewStopTicks = loBinReader.ReadInt32
+		OpenClose = CType(loBinReader.ReadInt32, OpenClose)
+		AccountNumber = loBinReader.ReadString
+		CTI = CType(loBinReader.ReadInt32, CTI)
+		Origin = CType(loBinReader.ReadInt32, Origin)
+		AccountCode = CType(loBinReader.ReadInt32, AccountCode)
+		MemberAllocation = loBinReader.ReadString
+		TraderAllocation = loBinReader.ReadString
+		CustomerReference = loBinReader.ReadString
+		Tag = loBinReader.ReadString
+		TotalFillVolume = loBinReader.ReadInt32
+		WorkingVolume = loBinReader.ReadInt32
+		ExecutingLoginID = loBinReader.ReadString
+		TrailTicks = loBinReader.ReadInt32
+		TrailRevisionInterval = loBinReader.ReadInt32
+		TrailRevisionChange = loBinReader.ReadInt32
+		OrderLink = CType(loBinReader.ReadInt32, OrderLink)
+		OrdersLinked = loBinReader.ReadString
+		SubmitTime = New Date(loBinReader.ReadInt64)
+		BillingFee = CType(loBinReader.ReadInt32, BillingFee)
+		OmnibusAccount = loBinReader.ReadString
+		ExecutingGroupID = loBinReader.ReadString
+		SessionID = loBinReader.ReadString
+		AppID = loBinReader.ReadString
+		AppName = loBinReader.ReadString
+		ActivationType = CType(loBinReader.ReadInt32, ActivationType)
+		ActivationValue = loBinReader.ReadString
+		moTrades = New TradeList(Me)
+		moTradeLegs = New TradeLegList(Me)
+		moTrades.ParseMessageBytes(loBinReader)
+		moTradeLegs.ParseMessageBytes(loBinReader)
+		PrimaryUser = CType(loBinReader.ReadInt32, PrimaryUserType)
+		CurrentMaxShow = loBinReader.ReadInt32
+		NewMaxShow = loBinReader.ReadInt32
+		RoutingUserID = loBinReader.ReadString
+		RoutingUserName = loBinReader.ReadString
+		ExchangeLocation = loBinReader.ReadString
+		OrderSource = CType(Message.ReadInt(loBinReader, Message.IntSize.Byte), OrderSource)
+		AppType = CType(Message.ReadInt(loBinReader, Message.IntSize.Byte), ApplicationType)
+		MasterType = CType(Message.ReadInt(loBinReader, Message.IntSize.Byte), MasterType)
+		OrderSourceMethod = CType(Message.ReadInt(loBinReader, Message.IntSize.Byte), OrderSourceMethod)
+		TagClOrdID = Message.ReadShortString(loBinReader)
+		TagOrigClOrdID = Message.ReadShortString(loBinReader)
+		TagRelationID = Message.ReadShortString(loBinReader)
+		SMPID = Message.ReadShortString(loBinReader)
+		SequenceOrder = loBinReader.ReadInt32
+		ATSRegulatoryID = Message.ReadShortString(loBinReader)
+	End Sub
+
+	''' <summary>
 	''' The root element is named after MessageType. Only the attribute and child writes happen
 	''' under the lock.
 	''' </summary>

@@ -111,6 +111,88 @@ Public Class MsgOrderUpdate2
   End Function
 
   ''' <summary>
+  ''' Reads the layout of BuildMessageBytes into a new inner MsgOrderUpdate. Each group of fields is
+  ''' read only when this wrapper's MessageVersion has it, as marked in BuildMessageBytes.
+  ''' </summary>
+  Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+    Dim moMemory As System.IO.MemoryStream = New System.IO.MemoryStream(pbData)
+    Dim moReader As System.IO.BinaryReader = New System.IO.BinaryReader(moMemory, System.Text.Encoding.UTF8)
+    Me.Update = New MsgOrderUpdate
+    MsgOrderUpdateBase.BaseParseMessageBytes2(moReader, Me.Update)
+    Me.Update.ExchangeOrderID = ReadShortString(moReader)
+    If MessageVersion > 1 Then
+      Me.Update.TradeDate = New Date(moReader.ReadInt64)
+    End If
+    If MessageVersion > 2 Then
+      Me.Update.ExchangeID = ReadShortString(moReader)
+    End If
+    If MessageVersion > 3 Then
+      Me.Update.ExchangeLoginID = ReadShortString(moReader)
+    End If
+    If MessageVersion > 4 Then
+      Me.Update.UserID = ReadShortString(moReader)
+      Me.Update.UserName = ReadShortString(moReader)
+      Me.Update.UserAddress = ReadShortString(moReader)
+      Me.Update.BuySell = CType(ReadInt(moReader, IntSize.Byte), BuySell)
+      Me.Update.PriceType = CType(ReadInt(moReader, IntSize.Byte), PriceType)
+      Me.Update.TimeType = CType(ReadInt(moReader, IntSize.Byte), TimeType)
+      Me.Update.CurrentVolume = moReader.ReadInt32
+      Me.Update.CurrentLimitTicks = moReader.ReadInt32
+      Me.Update.CurrentStopTicks = moReader.ReadInt32
+      Me.Update.NewVolume = moReader.ReadInt32
+      Me.Update.NewLimitTicks = moReader.ReadInt32
+      Me.Update.NewStopTicks = moReader.ReadInt32
+      Me.Update.OpenClose = CType(ReadInt(moReader, IntSize.Byte), OpenClose)
+      Me.Update.AccountNumber = ReadShortString(moReader)
+      Me.Update.CTI = CType(ReadInt(moReader, IntSize.Byte), CTI)
+      Me.Update.Origin = CType(ReadInt(moReader, IntSize.Byte), Origin)
+      Me.Update.AccountCode = CType(ReadInt(moReader, IntSize.Byte), AccountCode)
+      Me.Update.MemberAllocation = ReadShortString(moReader)
+      Me.Update.TraderAllocation = ReadShortString(moReader)
+      Me.Update.CustomerReference = ReadShortString(moReader)
+      Me.Update.Tag = ReadShortString(moReader)
+      Me.Update.TotalFillVolume = moReader.ReadInt32
+      Me.Update.WorkingVolume = moReader.ReadInt32
+      Me.Update.ExecutingLoginID = ReadShortString(moReader)
+      Me.Update.TrailTicks = moReader.ReadInt32
+      Me.Update.TrailRevisionInterval = moReader.ReadInt32
+      Me.Update.TrailRevisionChange = moReader.ReadInt32
+      Me.Update.OrderLink = CType(ReadInt(moReader, IntSize.Byte), OrderLink)
+      Me.Update.OrdersLinked = ReadShortString(moReader)
+      Me.Update.SubmitTime = New Date(moReader.ReadInt64)
+    End If
+    If MessageVersion > 5 Then
+      Me.Update.BillingFee = CType(ReadInt(moReader, IntSize.Byte), BillingFee)
+      Me.Update.OmnibusAccount = ReadShortString(moReader)
+      Me.Update.ExecutingGroupID = ReadShortString(moReader)
+      Me.Update.SessionID = ReadShortString(moReader)
+      Me.Update.AppID = ReadShortString(moReader)
+      Me.Update.AppName = ReadShortString(moReader)
+      Me.Update.ActivationType = CType(ReadInt(moReader, IntSize.Byte), ActivationType)
+      Me.Update.ActivationValue = ReadShortString(moReader)
+    End If
+    If MessageVersion > 6 Then
+      Me.Update.Trades.ParseMessageBytes2(moReader)
+      Me.Update.TradeLegs.ParseMessageBytes2(moReader)
+      Me.Update.PrimaryUser = CType(ReadInt(moReader, IntSize.Byte), PrimaryUserType)
+      Me.Update.CurrentMaxShow = moReader.ReadInt32
+      Me.Update.NewMaxShow = moReader.ReadInt32
+      Me.Update.RoutingUserID = ReadShortString(moReader)
+      Me.Update.RoutingUserName = ReadShortString(moReader)
+      Me.Update.ExchangeLocation = ReadShortString(moReader)
+      Me.Update.OrderSource = CType(ReadInt(moReader, IntSize.Byte), OrderSource)
+      Me.Update.MasterType = CType(ReadInt(moReader, IntSize.Byte), MasterType)
+      Me.Update.OrderSourceMethod = CType(ReadInt(moReader, IntSize.Byte), OrderSourceMethod)
+      Me.Update.TagClOrdID = ReadShortString(moReader)
+      Me.Update.TagOrigClOrdID = ReadShortString(moReader)
+      Me.Update.TagRelationID = ReadShortString(moReader)
+      Me.Update.SequenceOrder = moReader.ReadInt32
+      Me.Update.SMPID = ReadShortString(moReader)
+      Me.Update.ATSRegulatoryID = ReadShortString(moReader)
+    End If
+  End Sub
+
+  ''' <summary>
   ''' Returns the inner update's own XML, with no element for this wrapper.
   ''' </summary>
   Protected Overrides Function BuildMessageXML() As String

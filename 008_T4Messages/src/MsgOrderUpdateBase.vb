@@ -96,6 +96,49 @@ Public MustInherit Class MsgOrderUpdateBase
     WriteShortString(poWriter, poMsg.UserSvr)
   End Sub
 
+  ''' <summary>
+  ''' Reads the original layout written by BaseBuildMessageBytes.
+  ''' </summary>
+  Protected Sub BaseParseMessageBytes(ByVal poReader As System.IO.BinaryReader)
+
+    Me.Bandwidth = CType(poReader.ReadInt32, BandwidthType)
+    Me.UniqueID = poReader.ReadString
+    Me.AccountID = poReader.ReadString
+    Me.MarketID = poReader.ReadString
+    Me.Time = New DateTime(poReader.ReadInt64)
+    Me.ExchangeTime = New DateTime(poReader.ReadInt64)
+    Me.Change = CType(poReader.ReadInt32, OrderChange)
+    Me.Status = CType(poReader.ReadInt32, OrderStatus)
+    Me.StatusDetail = poReader.ReadString
+    Me.ResponsePending = CType(poReader.ReadInt32, ResponsePending)
+    Me.FirstExchangeTag = poReader.ReadInt64
+    Me.LastExchangeTag = poReader.ReadInt64
+    Me.ExchangeSvr = poReader.ReadString
+    Me.AccountSvr = poReader.ReadString
+    Me.UserSvr = poReader.ReadString
+  End Sub
+  ''' <summary>
+  ''' Reads the compact layout written by BaseBuildMessageBytes2 into poMsg.
+  ''' </summary>
+  Friend Shared Sub BaseParseMessageBytes2(ByVal poReader As System.IO.BinaryReader, ByVal poMsg As MsgOrderUpdateBase)
+
+    poMsg.Bandwidth = CType(ReadInt(poReader, IntSize.Byte), BandwidthType)
+    poMsg.UniqueID = ReadShortString(poReader)
+    poMsg.AccountID = ReadShortString(poReader)
+    poMsg.MarketID = ReadShortString(poReader)
+    poMsg.Time = New DateTime(poReader.ReadInt64)
+    poMsg.ExchangeTime = New DateTime(poReader.ReadInt64)
+    poMsg.Change = CType(ReadInt(poReader, IntSize.Byte), OrderChange)
+    poMsg.Status = CType(ReadInt(poReader, IntSize.Byte), OrderStatus)
+    poMsg.StatusDetail = ReadShortString(poReader)
+    poMsg.ResponsePending = CType(ReadInt(poReader, IntSize.Byte), ResponsePending)
+    poMsg.FirstExchangeTag = poReader.ReadInt64
+    poMsg.LastExchangeTag = poReader.ReadInt64
+    poMsg.ExchangeSvr = ReadShortString(poReader)
+    poMsg.AccountSvr = ReadShortString(poReader)
+    poMsg.UserSvr = ReadShortString(poReader)
+  End Sub
+
   Protected Sub BaseToXML(ByVal poNode As XmlNode)
 
     XMLUtil.SaveAttribute(poNode, "UniqueID", Me.UniqueID)

@@ -86,6 +86,33 @@ Public Class MsgOrderUpdateTrade
     End Function
 
     '''<summary>
+    ''' Decodes message data from the byte array
+    '''</summary>
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        ' Create memory stream and binary reader
+        Dim oMemStream As New System.IO.MemoryStream(pbData)
+        Dim oReader As New System.IO.BinaryReader(oMemStream, System.Text.Encoding.UTF8)
+
+        ' Base fields come first on the wire, matching BaseBuildMessageBytes in the writer.
+        MyBase.BaseParseMessageBytes(oReader)
+        Me.TotalFillVolume = oReader.ReadInt32
+        Me.WorkingVolume = oReader.ReadInt32
+        Me.Volume = oReader.ReadInt32
+        Me.Ticks = oReader.ReadInt32
+        Me.ResidualVolume = oReader.ReadInt32
+        Me.ExchangeTradeID = oReader.ReadString
+        Me.ContraTrader = oReader.ReadString
+        Me.ContraBroker = oReader.ReadString
+        Me.TradeDate = New Date(oReader.ReadInt64)
+        ' -1 means the sender's version had no SequenceOrder.
+        If MessageVersion > 1 Then
+            Me.SequenceOrder = oReader.ReadInt32
+        Else
+            Me.SequenceOrder = -1
+        End If
+    End Sub
+
+    '''<summary>
     ''' Encodes message data into XML structure
     '''</summary>
     '''<returns> XML Node containing encoded message data</returns>
@@ -192,6 +219,35 @@ Public Class MsgOrderUpdateTrade2
 
     End Function
 
+
+    '''<summary>
+    ''' Decodes message data from the byte array
+    '''</summary>
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        ' Create memory stream and binary reader
+        Dim oMemStream As New System.IO.MemoryStream(pbData)
+        Dim oReader As New System.IO.BinaryReader(oMemStream, System.Text.Encoding.UTF8)
+
+        ' A new MsgOrderUpdateTrade receives the parsed values, so no earlier Update object is
+        ' changed.
+        Update = New MsgOrderUpdateTrade()
+        MsgOrderUpdateBase.BaseParseMessageBytes2(oReader, Update)
+        Update.TotalFillVolume = oReader.ReadInt32
+        Update.WorkingVolume = oReader.ReadInt32
+        Update.Volume = oReader.ReadInt32
+        Update.Ticks = oReader.ReadInt32
+        Update.ResidualVolume = oReader.ReadInt32
+        Update.ExchangeTradeID = Message.ReadShortString(oReader)
+        Update.ContraTrader = Message.ReadShortString(oReader)
+        Update.ContraBroker = Message.ReadShortString(oReader)
+        Update.TradeDate = New Date(oReader.ReadInt64)
+        ' -1 means the sender's version had no SequenceOrder.
+        If MessageVersion > 1 Then
+            Update.SequenceOrder = oReader.ReadInt32
+        Else
+            Update.SequenceOrder = -1
+        End If
+    End Sub
 
     '''<summary>
     ''' Encodes message data into XML structure

@@ -80,6 +80,30 @@ Public Class MsgOrderUpdateTradeLeg
     End Function
 
     '''<summary>
+    ''' Decodes message data from the byte array
+    '''</summary>
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        Dim oMemStream As New System.IO.MemoryStream(pbData)
+        Dim oReader As New System.IO.BinaryReader(oMemStream, System.Text.Encoding.UTF8)
+
+        MyBase.BaseParseMessageBytes(oReader)
+        Me.LegIndex = oReader.ReadInt32
+        Me.Volume = oReader.ReadInt32
+        Me.Ticks = oReader.ReadInt32
+        Me.ExchangeTradeID = oReader.ReadString
+        Me.ContraTrader = oReader.ReadString
+        Me.ContraBroker = oReader.ReadString
+        Me.ResidualVolume = oReader.ReadInt32
+        Me.TradeDate = New Date(oReader.ReadInt64)
+        ' -1 means the sender's version had no SequenceOrder.
+        If MessageVersion > 1 Then
+            Me.SequenceOrder = oReader.ReadInt32
+        Else
+            Me.SequenceOrder = -1
+        End If
+    End Sub
+
+    '''<summary>
     ''' Encodes message data into XML structure
     '''</summary>
     '''<returns> XML Node containing encoded message data</returns>
@@ -180,6 +204,31 @@ Public Class MsgOrderUpdateTradeLeg2
         Return oMemStream.ToArray
 
     End Function
+
+    '''<summary>
+    ''' Decodes message data into a new MsgOrderUpdateTradeLeg
+    '''</summary>
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        Dim oMemStream As New System.IO.MemoryStream(pbData)
+        Dim oReader As New System.IO.BinaryReader(oMemStream, System.Text.Encoding.UTF8)
+
+        Update = New MsgOrderUpdateTradeLeg()
+        MsgOrderUpdateBase.BaseParseMessageBytes2(oReader, Update)
+        Update.LegIndex = Message.ReadInt(oReader, Message.IntSize.[Byte])
+        Update.Volume = oReader.ReadInt32
+        Update.Ticks = oReader.ReadInt32
+        Update.ExchangeTradeID = Message.ReadShortString(oReader)
+        Update.ContraTrader = Message.ReadShortString(oReader)
+        Update.ContraBroker = Message.ReadShortString(oReader)
+        Update.ResidualVolume = oReader.ReadInt32
+        Update.TradeDate = New Date(oReader.ReadInt64)
+        ' -1 means the sender's version had no SequenceOrder.
+        If MessageVersion > 1 Then
+            Update.SequenceOrder = oReader.ReadInt32
+        Else
+            Update.SequenceOrder = -1
+        End If
+    End Sub
 
     '''<summary>
     ''' Encodes message data into XML structure

@@ -52,6 +52,19 @@ Public Class MsgTraceMessage
     Return oMemStream.ToArray
   End Function
 
+  Protected Overrides Sub ParseMessageBytes(pbData As Byte())
+    Dim oMemStream As New MemoryStream(pbData)
+    Dim oBinaryReader As New BinaryReader(oMemStream, Encoding.UTF8)
+
+    MessageID = oBinaryReader.ReadString
+    MachineName = oBinaryReader.ReadString
+    TraceFile = oBinaryReader.ReadString
+    Time = New Date(oBinaryReader.ReadInt64)
+    Thread = oBinaryReader.ReadString
+    Message = oBinaryReader.ReadString
+    Category = oBinaryReader.ReadString
+  End Sub
+
   ''' <summary>
   ''' Attribute order here is independent of the byte layout. Time.ToString follows the current
   ''' culture, so the text differs between machines.

@@ -89,6 +89,38 @@ Public Class MsgTracePerformance
     Return oMemStream.ToArray
   End Function
 
+  Protected Overrides Sub ParseMessageBytes(pbData As Byte())
+    Dim oMemStream As New MemoryStream(pbData)
+    Dim oBinaryReader As New BinaryReader(oMemStream, Encoding.UTF8)
+
+    Me.MachineName = oBinaryReader.ReadString
+    Me.Time = New Date(oBinaryReader.ReadInt64)
+    Me.NumberOfCPUs = oBinaryReader.ReadInt32
+    Me.CPUUsage = oBinaryReader.ReadSingle
+    Me.MemoryUsage = oBinaryReader.ReadSingle
+    Me.AvailableMemory = oBinaryReader.ReadSingle
+    Me.SystemThreads = oBinaryReader.ReadSingle
+    Me.NICBandwidth = oBinaryReader.ReadSingle
+    Me.NICUsage = oBinaryReader.ReadSingle
+    ' The Int32 zero slot.
+    oBinaryReader.ReadInt32()
+    Me.Group = oBinaryReader.ReadString
+    Me.Ping = oBinaryReader.ReadInt64
+    Me.CPUFreqUsage = oBinaryReader.ReadSingle
+    Me.Connected = ReadBoolean(oBinaryReader)
+    Me.PingStatus = ReadShortString(oBinaryReader)
+    Me.Connections = oBinaryReader.ReadInt64
+    Me.MaxConnections = oBinaryReader.ReadInt64
+    Me.UDPDatagramsReceived = oBinaryReader.ReadInt64
+    Me.UDPDatagramsSent = oBinaryReader.ReadInt64
+    Me.UDPDatagramsErrors = oBinaryReader.ReadInt64
+    Me.UDPListeners = oBinaryReader.ReadInt32
+    Me.IPReceivedPackets = oBinaryReader.ReadInt64
+    Me.IPReceivedDiscards = oBinaryReader.ReadInt64
+    Me.IPSentPackets = oBinaryReader.ReadInt64
+    Me.IPSentDiscards = oBinaryReader.ReadInt64
+  End Sub
+
   ''' <summary>
   ''' The zero slot is left out of the XML, and attribute order does not follow the byte layout.
   ''' </summary>

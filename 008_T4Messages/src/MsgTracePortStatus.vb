@@ -70,6 +70,27 @@ Public Class MsgTracePortStatus
     Return oMemStream.ToArray
   End Function
 
+  Protected Overrides Sub ParseMessageBytes(pbData As Byte())
+    Dim oMemStream As New MemoryStream(pbData)
+    Dim oBinaryReader As New BinaryReader(oMemStream, Encoding.UTF8)
+
+    Me.PortName = oBinaryReader.ReadString
+    Me.Time = New Date(oBinaryReader.ReadInt64)
+    Me.PortStatus = CType(oBinaryReader.ReadInt32, PortStatus)
+    Me.OutOctetsPerSecond = oBinaryReader.ReadInt64
+    Me.InOctetsPerSecond = oBinaryReader.ReadInt64
+    Me.OctetPerSecondLimit = oBinaryReader.ReadInt64
+    Me.Group = oBinaryReader.ReadString
+    Me.OutErrorsPerSecond = oBinaryReader.ReadInt64
+    Me.InErrorsPerSecond = oBinaryReader.ReadInt64
+    Me.OutUPacketsPerSecond = oBinaryReader.ReadInt64
+    Me.InUPacketsPerSecond = oBinaryReader.ReadInt64
+    Me.OutQueueDropsPerSecond = oBinaryReader.ReadInt64
+    Me.OutMPacketsPerSecond = oBinaryReader.ReadInt64
+    Me.InMPacketsPerSecond = oBinaryReader.ReadInt64
+    Me.PortDescription = oBinaryReader.ReadString
+  End Sub
+
   ''' <summary>
   ''' The XML shows PortStatus by its enum name, not its number.
   ''' </summary>

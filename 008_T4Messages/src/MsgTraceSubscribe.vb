@@ -38,6 +38,14 @@ Public Class MsgTraceSubscribe
     Return oMemStream.ToArray
   End Function
 
+  Protected Overrides Sub ParseMessageBytes(pbData As Byte())
+    Dim oMemStream As New MemoryStream(pbData)
+    Dim oBinaryReader As New BinaryReader(oMemStream, Encoding.UTF8)
+
+    Me.StartTime = New Date(oBinaryReader.ReadInt64)
+    Me.EndTime = New Date(oBinaryReader.ReadInt64)
+  End Sub
+
   Protected Overrides Function BuildMessageXML() As String
     Dim oNewDoc As New System.Xml.XmlDocument
     Dim oNewNode As System.Xml.XmlNode = oNewDoc.CreateNode(Xml.XmlNodeType.Element, MessageType.ToString, "")

@@ -56,6 +56,29 @@ Public Class MsgUserContractDataHistory
     Return oStream.ToArray()
   End Function
 
+  Protected Overrides Sub ParseMessageBytes(pbData() As Byte)
+    Dim oStream As New System.IO.MemoryStream(pbData)
+    Dim oReader As New System.IO.BinaryReader(oStream, System.Text.Encoding.UTF8)
+    Dim iCount As Integer
+
+    UserID = ReadShortString(oReader)
+    UniqueID = ReadShortString(oReader)
+    ExchangeID = ReadShortString(oReader)
+    ContractID = ReadShortString(oReader)
+    ExpiryDate = oReader.ReadInt32()
+    Items = New Generic.List(Of HistoryItem)
+    iCount = oReader.ReadInt32()
+    For i As Integer = 0 To iCount - 1
+      Dim loHistory As New HistoryItem
+      loHistory.UpdateTime = New Date(oReader.ReadInt64())
+      loHistory.UpdateUser = Message.ReadShortString(oReader)
+      loHistory.UpdateType = Message.ReadShortString(oReader)
+      loHistory.Data = oReader.ReadString()
+      loHistory.Deleted = ReadBoolean(oReader)
+      Items.Add(loHistory)
+    Next
+  End Sub
+
   Protected Overrides Function BuildMessageXML() As String
     Dim oDocument As New System.Xml.XmlDocument
     Dim oNode As System.Xml.XmlNode

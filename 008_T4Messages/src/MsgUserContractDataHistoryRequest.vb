@@ -50,6 +50,19 @@ Public Class MsgUserContractDataHistoryRequest
     Return oStream.ToArray()
   End Function
 
+  Protected Overrides Sub ParseMessageBytes(pbData() As Byte)
+    Dim oStream As New System.IO.MemoryStream(pbData)
+    Dim oReader As New System.IO.BinaryReader(oStream, System.Text.Encoding.UTF8)
+
+    UserID = ReadShortString(oReader)
+    UniqueID = ReadShortString(oReader)
+    ExchangeID = ReadShortString(oReader)
+    ContractID = ReadShortString(oReader)
+    ExpiryDate = oReader.ReadInt32()
+    StartDate = New Date(oReader.ReadInt64())
+    EndDate = New Date(oReader.ReadInt64())
+  End Sub
+
   Protected Overrides Function BuildMessageXML() As String
     Dim oDocument As New System.Xml.XmlDocument
     Dim oNode As System.Xml.XmlNode

@@ -53,6 +53,18 @@ Public Class MsgUserHandlerStatus
         Return oMemStream.ToArray
     End Function
 
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        Dim oMemStream As New System.IO.MemoryStream(pbData)
+        Dim oReader As New System.IO.BinaryReader(oMemStream, System.Text.Encoding.UTF8)
+
+        Me.ID = oReader.ReadString
+        Me.MachineName = oReader.ReadString
+        Me.DriverMode = CType(oReader.ReadInt32, DriverMode)
+        Me.ConnectionState = CType(oReader.ReadInt32, ConnectionSvrState)
+        Me.Stress = oReader.ReadDouble
+        Me.Time = New DateTime(oReader.ReadInt64)
+    End Sub
+
     Protected Overrides Function BuildMessageXML() As String
         Dim oXMLDoc As New System.Xml.XmlDocument
         Dim oXMLNode As Xml.XmlNode = oXMLDoc.CreateNode(Xml.XmlNodeType.Element, MessageType.ToString, "")

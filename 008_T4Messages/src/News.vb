@@ -83,6 +83,49 @@ Public Class MsgNewsIndicator : Inherits Message
 
 #Region " Overridable Methods "
 
+	Protected Overrides Sub InitMessageData()
+		moList = New ArrayList
+	End Sub
+
+	''' <summary>
+	''' Reads the layout of BuildMessageBytes; each value is there only when its flag is True.
+	''' </summary>
+	Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+		Dim loMemoryStream As New MemoryStream(pbData)
+		Dim loBinaryReader As New BinaryReader(loMemoryStream, System.Text.Encoding.UTF8)
+		Dim liCount As Integer
+
+		loBinaryReader.ReadInt32()
+
+		Name = ReadShortString(loBinaryReader)
+		Country = ReadShortString(loBinaryReader)
+		ScheduledRelease = New Date(loBinaryReader.ReadInt64)
+		ActualRelease = New Date(loBinaryReader.ReadInt64)
+		Deleted = ReadBoolean(loBinaryReader)
+		liCount = ReadInt(loBinaryReader, IntSize.Byte)
+
+		moList = New ArrayList
+		For i As Integer = 0 To liCount - 1
+			Dim loIndicator As New Indicator(ReadShortString(loBinaryReader), ReadShortString(loBinaryReader))
+			loIndicator.HasPrevious = ReadBoolean(loBinaryReader)
+			If (loIndicator.HasPrevious = True) Then
+				loIndicator.Previous = loBinaryReader.ReadDouble
+			End If
+			loIndicator.HasConsensus = ReadBoolean(loBinaryReader)
+			If (loIndicator.HasConsensus = True) Then
+				loIndicator.Consensus = loBinaryReader.ReadDouble
+			End If
+			loIndicator.HasActual = ReadBoolean(loBinaryReader)
+			If (loIndicator.HasActual = True) Then
+				loIndicator.Actual = loBinaryReader.ReadDouble
+			End If
+			moList.Add(loIndicator)
+		Next
+
+		ID2 = ReadShortString(loBinaryReader)
+		SourceID = ReadShortString(loBinaryReader)
+	End Sub
+
 	''' <summary>
 	''' Binary layout: an Int32 zero, Name, Country, both release times as Int64 ticks, Deleted, the
 	''' indicator count, each indicator, then ID2 and SourceID. This order is the wire format.
@@ -439,6 +482,29 @@ Public Class MsgNewsStory : Inherits Message
 		Return loMemoryStream.ToArray
 
 	End Function
+
+	Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+		Dim loMemoryStream As New MemoryStream(pbData)
+		Dim loBinaryReader As New BinaryReader(loMemoryStream, System.Text.Encoding.UTF8)
+		Dim liCount As Integer
+
+		loBinaryReader.ReadInt32()
+
+		Author = ReadShortString(loBinaryReader)
+		DateCreated = New Date(loBinaryReader.ReadInt64)
+		Title = loBinaryReader.ReadString
+		Description = loBinaryReader.ReadString
+		Deleted = ReadBoolean(loBinaryReader)
+
+		Categories = New StringCollection
+		liCount = loBinaryReader.ReadInt32
+		For i As Integer = 0 To liCount - 1
+			Categories.Add(ReadShortString(loBinaryReader))
+		Next
+
+		ID2 = ReadShortString(loBinaryReader)
+		SourceID = ReadShortString(loBinaryReader)
+	End Sub
 
 	Protected Overrides Function BuildMessageXML() As String
 		Dim loXmlDocument As New XmlDocument

@@ -159,6 +159,43 @@ Public Class MsgOrderPull2
         Return oMemStream.ToArray()
     End Function
 
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        Dim oMemStream As New System.IO.MemoryStream(pbData)
+        Dim oReader As New System.IO.BinaryReader(oMemStream, System.Text.Encoding.UTF8)
+        Dim iCount As Integer
+
+        ' Reads the binary field order of BuildMessageBytes; every order read has Send True.
+        AccountID = ReadShortString(oReader)
+        ExchangeID = ReadShortString(oReader)
+        MarketID = ReadShortString(oReader)
+        ExchangeLoginID = ReadShortString(oReader)
+        UserID = ReadShortString(oReader)
+        UserName = ReadShortString(oReader)
+        UserAddress = ReadShortString(oReader)
+        Time = New DateTime(oReader.ReadInt64)
+        ExecutingLoginID = ReadShortString(oReader)
+        SessionID = ReadShortString(oReader)
+        AppID = ReadShortString(oReader)
+        AppName = ReadShortString(oReader)
+        UserSvr = ReadShortString(oReader)
+        PrimaryUser = CType(ReadInt(oReader, IntSize.Byte), PrimaryUserType)
+        RoutingUserID = ReadShortString(oReader)
+        RoutingUserName = ReadShortString(oReader)
+        ExchangeLocation = ReadShortString(oReader)
+        UserRoles = ReadShortString(oReader)
+        AppType = CType(ReadInt(oReader, IntSize.Byte), ApplicationType)
+
+        moOrders = New List(Of Order)
+        iCount = oReader.ReadInt32
+        For i As Integer = 0 To iCount - 1
+            Dim oOrder As New Order
+            oOrder.ParseMessageBytes(oReader)
+            moOrders.Add(oOrder)
+        Next
+
+        ATSRegulatoryID = ReadShortString(oReader)
+    End Sub
+
     Protected Overrides Function BuildMessageXML() As String
         Dim oDoc As New XmlDocument
         Dim oMainNode As XmlNode, oOrder As Order
@@ -385,6 +422,59 @@ Public Class MsgOrderRevision
     End Function
 
     ''' <summary>
+    ''' Reads this layout into a new wrapped MsgOrderRevision2.
+    ''' </summary>
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        Dim oMemStream As New System.IO.MemoryStream(pbData)
+        Dim oReader As New System.IO.BinaryReader(oMemStream, System.Text.Encoding.UTF8)
+        Dim iCount As Integer
+        Dim oOrder As MsgOrderRevision2.Order
+
+        Revision = New MsgOrderRevision2
+        Revision.AccountID = oReader.ReadString
+        Revision.ExchangeID = oReader.ReadString
+        Revision.MarketID = oReader.ReadString
+        Revision.ExchangeLoginID = oReader.ReadString
+        Revision.UserID = oReader.ReadString
+        Revision.UserName = oReader.ReadString
+        Revision.UserAddress = oReader.ReadString
+        Revision.Time = New DateTime(oReader.ReadInt64)
+        Revision.ExecutingLoginID = oReader.ReadString
+        Revision.SessionID = oReader.ReadString
+        Revision.AppID = oReader.ReadString
+        oReader.ReadBoolean()
+        Revision.AppName = oReader.ReadString
+        Revision.UserSvr = oReader.ReadString
+
+        iCount = oReader.ReadInt32
+        For i As Integer = 0 To iCount - 1
+            oOrder = Revision.Add()
+            oOrder.UniqueID = oReader.ReadString
+            oOrder.ExchangeOrderID = oReader.ReadString
+            oOrder.Volume = oReader.ReadInt32
+            oOrder.LimitTicks = oReader.ReadInt32
+            oOrder.StopTicks = oReader.ReadInt32
+            oOrder.RevisionType = oReader.ReadInt32
+            oOrder.Tag = oReader.ReadString
+            oOrder.TrailTicks = oReader.ReadInt32
+            oOrder.TrailRevisionInterval = oReader.ReadInt32
+            oOrder.TrailRevisionChange = oReader.ReadInt32
+            oOrder.ActivationValue = oReader.ReadString
+            oOrder.FirstExchangeTag = oReader.ReadInt64
+            oOrder.LastExchangeTag = oReader.ReadInt64
+            oOrder.WorkingVolume = oReader.ReadInt32
+            oOrder.MaxShow = oReader.ReadInt32
+        Next
+        Revision.PrimaryUser = CType(oReader.ReadInt32, PrimaryUserType)
+        Revision.RoutingUserID = oReader.ReadString
+        Revision.RoutingUserName = oReader.ReadString
+        Revision.ExchangeLocation = oReader.ReadString
+        Revision.UserRoles = oReader.ReadString
+        Revision.AppType = CType(ReadInt(oReader, IntSize.Byte), ApplicationType)
+        Revision.AutoPull = CType(ReadInt(oReader, IntSize.Byte), AutoPullType)
+    End Sub
+
+    ''' <summary>
     ''' The XML comes from the wrapped MsgOrderRevision2.
     ''' </summary>
     Protected Overrides Function BuildMessageXML() As String
@@ -542,6 +632,45 @@ Public Class MsgOrderRevision2
 
         Return oMemStream.ToArray
     End Function
+
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        Dim oMemStream As New System.IO.MemoryStream(pbData)
+        Dim oReader As New System.IO.BinaryReader(oMemStream, System.Text.Encoding.UTF8)
+        Dim iCount As Integer
+
+        ' Reads the binary field order of BuildMessageBytes; every order read has Send True.
+        AccountID = ReadShortString(oReader)
+        ExchangeID = ReadShortString(oReader)
+        MarketID = ReadShortString(oReader)
+        ExchangeLoginID = ReadShortString(oReader)
+        UserID = ReadShortString(oReader)
+        UserName = ReadShortString(oReader)
+        UserAddress = ReadShortString(oReader)
+        Time = New DateTime(oReader.ReadInt64)
+        ExecutingLoginID = ReadShortString(oReader)
+        SessionID = ReadShortString(oReader)
+        AppID = ReadShortString(oReader)
+        AppName = ReadShortString(oReader)
+        UserSvr = ReadShortString(oReader)
+        PrimaryUser = CType(ReadInt(oReader, IntSize.Byte), PrimaryUserType)
+        RoutingUserID = ReadShortString(oReader)
+        RoutingUserName = ReadShortString(oReader)
+        ExchangeLocation = ReadShortString(oReader)
+        UserRoles = ReadShortString(oReader)
+        AppType = CType(ReadInt(oReader, IntSize.Byte), ApplicationType)
+        AutoPull = CType(ReadInt(oReader, IntSize.Byte), AutoPullType)
+
+        moOrders = New List(Of Order)
+        iCount = oReader.ReadInt32
+        For i As Integer = 0 To iCount - 1
+            Dim oOrder As New Order
+            oOrder.ParseMessageBytes(oReader)
+            moOrders.Add(oOrder)
+        Next
+
+        SMPID = ReadShortString(oReader)
+        ATSRegulatoryID = ReadShortString(oReader)
+    End Sub
 
     Protected Overrides Function BuildMessageXML() As String
         Dim oDoc As New XmlDocument

@@ -5,7 +5,6 @@ Imports System.Xml
 Imports System.Collections
 
 
-Namespace Global.DALLEDEX.Messages
 ''' <summary>
 ''' A message holding other messages. Each inner message is packed with its type, version and length
 ''' so the receiver can rebuild it through GetMessageFromMessageType.
@@ -132,6 +131,7 @@ Public Class MessageArray
             Next
         Catch ex As Exception
             Trace.WriteLine(String.Format("MessageArray::BaseBuildMessageBytes Count: {0}, i: {1}, omsg=nothing: {2}, Error: {3}", moCol.Count, i, oMsg Is Nothing, ex.ToString, "Error"))
+            Throw
         End Try
 
     End Sub
@@ -197,4 +197,3 @@ Public Class MessageArray
         Return (oElem.OuterXml)
     End Function
 End Class
-End Namespace

@@ -6,7 +6,6 @@ Imports System.Xml
 Imports System.IO.Compression
 Imports System.Configuration
 
-Namespace Global.DALLEDEX.Messages
 ''' <summary>
 ''' Wraps another message and sends its bytes in chunks of at most 30000 bytes, each compressed
 ''' separately.
@@ -239,4 +238,3 @@ Public Class MsgCompressed
 
 
 End Class
-End Namespace

@@ -3,7 +3,6 @@ Imports System.IO
 Imports System.Xml
 Imports System.Linq
 
-Namespace Global.DALLEDEX.Messages
 
     'Begin class definitions for MsgICEImpactFuturesStrategyDefinition
 
@@ -183,4 +182,3 @@ Namespace Global.DALLEDEX.Messages
 
     ' End of class MsgICEImpactFuturesStrategyDefinition
 
-End Namespace

@@ -3,7 +3,6 @@ Imports System.IO
 Imports System.Xml
 Imports System.Linq
 
-Namespace Global.DALLEDEX.Messages
 
     'Begin class definitions for MsgICEImpactHeartbeat
 
@@ -65,4 +64,3 @@ Namespace Global.DALLEDEX.Messages
 
     ' End of class MsgICEImpactHeartbeat
 
-End Namespace

@@ -3,7 +3,6 @@ Imports System.IO
 Imports System.Xml
 Imports System.Linq
 
-Namespace Global.DALLEDEX.Messages
 
     'Begin class definitions for MsgICEImpactHistoricalReplay
 
@@ -90,4 +89,3 @@ Namespace Global.DALLEDEX.Messages
 
     ' End of class MsgICEImpactHistoricalReplay
 
-End Namespace

@@ -3,7 +3,6 @@ Imports System.IO
 Imports System.Xml
 Imports System.Linq
 
-Namespace Global.DALLEDEX.Messages
 
     'Begin class definitions for MsgICEImpactHistoricalReplayResponse
 
@@ -97,4 +96,3 @@ Namespace Global.DALLEDEX.Messages
 
     ' End of class MsgICEImpactHistoricalReplayResponse
 
-End Namespace

@@ -3,7 +3,6 @@ Imports System.IO
 Imports System.Xml
 Imports System.Linq
 
-Namespace Global.DALLEDEX.Messages
 
     'Begin class definitions for MsgICEImpactIntervalPriceLimits
 
@@ -100,4 +99,3 @@ Namespace Global.DALLEDEX.Messages
 
     ' End of class MsgICEImpactIntervalPriceLimits
 
-End Namespace

@@ -3,7 +3,6 @@ Imports System.IO
 Imports System.Xml
 Imports System.Linq
 
-Namespace Global.DALLEDEX.Messages
 
     'Begin class definitions for MsgICEImpactInvestigatedOptionTrade
 
@@ -113,4 +112,3 @@ Namespace Global.DALLEDEX.Messages
 
     ' End of class MsgICEImpactInvestigatedOptionTrade
 
-End Namespace

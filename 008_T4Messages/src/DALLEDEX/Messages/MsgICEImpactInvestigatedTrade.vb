@@ -3,7 +3,6 @@ Imports System.IO
 Imports System.Xml
 Imports System.Linq
 
-Namespace Global.DALLEDEX.Messages
 
     'Begin class definitions for MsgICEImpactInvestigatedTrade
 
@@ -96,4 +95,3 @@ Namespace Global.DALLEDEX.Messages
 
     ' End of class MsgICEImpactInvestigatedTrade
 
-End Namespace

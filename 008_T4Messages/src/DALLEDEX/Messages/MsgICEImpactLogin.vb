@@ -3,7 +3,6 @@ Imports System.IO
 Imports System.Xml
 Imports System.Linq
 
-Namespace Global.DALLEDEX.Messages
 
     'Begin class definitions for MsgICEImpactLogin
 
@@ -150,4 +149,3 @@ Namespace Global.DALLEDEX.Messages
 
     ' End of class MsgICEImpactLogin
 
-End Namespace

@@ -3,7 +3,6 @@ Imports System.IO
 Imports System.Xml
 Imports System.Linq
 
-Namespace Global.DALLEDEX.Messages
 
     'Begin class definitions for MsgICEImpactLoginResponse
 
@@ -95,4 +94,3 @@ Namespace Global.DALLEDEX.Messages
 
     ' End of class MsgICEImpactLoginResponse
 
-End Namespace

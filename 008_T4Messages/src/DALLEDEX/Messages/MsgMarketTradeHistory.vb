@@ -1,5 +1,4 @@
 Imports T4.Messages
-Namespace Global.DALLEDEX.Messages
 ''' <summary>
 ''' Keeps at most 100 recent trades, newest first. Updates are queued and applied only when
 ''' FlushQueue runs.
@@ -65,6 +64,32 @@ Public Class MsgMarketTradeHistory
 
         Return oMem.ToArray
     End Function
+
+    Protected Overrides Sub InitMessageData()
+        moList = New List(Of TradeHistory)
+    End Sub
+
+    ''' <summary>
+    ''' Fills moList directly: this runs from the base constructor, before the moQueue initialiser.
+    ''' </summary>
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        Dim oMem As New IO.MemoryStream(pbData)
+        Dim oReader As New IO.BinaryReader(oMem, System.Text.Encoding.UTF8)
+        Dim oList As New List(Of TradeHistory)
+        Dim iCount As Integer
+
+        MarketID = oReader.ReadString
+        iCount = oReader.ReadInt32
+
+        For i As Integer = 0 To iCount - 1
+            oList.Add(New TradeHistory(oReader.ReadInt32, oReader.ReadInt32, New Date(oReader.ReadInt64)))
+        Next
+
+        oReader.ReadInt64()
+        TradeDate = New Date(oReader.ReadInt64)
+
+        moList = oList
+    End Sub
 
     Protected Overrides Function BuildMessageXML() As String
         Dim oDoc As New System.Xml.XmlDocument
@@ -155,4 +180,3 @@ Public Class MsgMarketTradeHistory
 
 
 End Class
-End Namespace

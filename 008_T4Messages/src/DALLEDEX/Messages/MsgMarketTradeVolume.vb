@@ -1,5 +1,4 @@
 Imports T4.Messages
-Namespace Global.DALLEDEX.Messages
 ''' <summary>
 ''' Holds one entry per price, keyed by ticks and serialized in ascending price order. Updates are
 ''' queued and applied by FlushQueue.
@@ -80,6 +79,34 @@ Public Class MsgMarketTradeVolume
 
         Return oMem.ToArray
     End Function
+
+    Protected Overrides Sub InitMessageData()
+        moList = New SortedList(Of Integer, TradeVolume)
+    End Sub
+
+    ''' <summary>
+    ''' Fills moList directly: this runs from the base constructor, before the moQueue initialiser.
+    ''' </summary>
+    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
+        Dim oMem As New IO.MemoryStream(pbData)
+        Dim oReader As New IO.BinaryReader(oMem, System.Text.Encoding.UTF8)
+        Dim oList As New SortedList(Of Integer, TradeVolume)
+        Dim iCount As Integer
+
+        MarketID = oReader.ReadString
+        Complete = oReader.ReadBoolean
+        iCount = oReader.ReadInt32
+
+        For i As Integer = 0 To iCount - 1
+            Dim oItem As New TradeVolume(oReader.ReadInt32, oReader.ReadInt32, New Date(oReader.ReadInt64))
+            oList(oItem.Ticks) = oItem
+        Next
+
+        oReader.ReadInt64()
+        TradeDate = New Date(oReader.ReadInt64)
+
+        moList = oList
+    End Sub
 
     Protected Overrides Function BuildMessageXML() As String
         Dim oDoc As New System.Xml.XmlDocument
@@ -182,4 +209,3 @@ Public Class MsgMarketTradeVolume
 
 
 End Class
-End Namespace

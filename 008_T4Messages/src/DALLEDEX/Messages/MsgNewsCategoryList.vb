@@ -1,5 +1,4 @@
 Imports T4.Messages
-Namespace Global.DALLEDEX.Messages
 Public Class MsgNewsCategoryList
     Inherits Message
 
@@ -99,4 +98,3 @@ Public Class MsgNewsCategoryList
 #End Region
 
 End Class
-End Namespace

@@ -1,5 +1,4 @@
 Imports T4.Messages
-Namespace Global.DALLEDEX.Messages
 ''' <summary>
 ''' Carries no payload: the type alone signals the event. The byte form is empty and the XML form is
 ''' a bare element named after the message type.
@@ -53,4 +52,3 @@ Public Class MsgNewsComplete
 #End Region
 
 End Class
-End Namespace

@@ -1,6 +1,5 @@
 Imports T4.Messages
 Imports System.Text
-Namespace Global.DALLEDEX.Messages
 ''' <summary>
 ''' Carries bytes exactly as given, with no framing. The array is stored and returned as the same
 ''' reference, so later changes to it change the message.
@@ -70,4 +69,3 @@ Public Class MsgRawData
 #End Region
 
 End Class
-End Namespace
