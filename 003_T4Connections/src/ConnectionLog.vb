@@ -99,10 +99,10 @@ Partial Public Class ConnectionLog
         'firstly, get the path to trace to
         'if the path doesn't include a ":\" then should assume it is a directory under the normal location of \Trace\
         Try
-            ' A path without ":\" is taken as a subfolder of Trace under the application folder,
+            ' A path without ":\" or a leading "/" is taken as a subfolder of Trace under the application folder,
             ' with a trailing "bin" removed. For example, a startup path of C:\App\bin with
             ' LogPath "X" gives C:\App\Trace\X\.
-            If InStr(psLogPath, ":\") = 0 Then
+            If InStr(psLogPath, ":\") = 0 AndAlso Left(psLogPath, 1) <> "/" Then
                 Dim application_start_path As String = Windows.Forms.Application.StartupPath
 
                 If Right(application_start_path, 1) = "\" Then application_start_path = Left(application_start_path, Len(application_start_path) - 1)
@@ -124,7 +124,7 @@ Partial Public Class ConnectionLog
         Dim drive_letter As String = Left(msPath, 3).ToUpper
         Dim drive_exists As Boolean = False
         For Each drive As String In Directory.GetLogicalDrives()
-            If drive_letter = drive.ToUpper Then
+            If msPath.ToUpper.StartsWith(drive.ToUpper) Then
                 drive_exists = True
                 Exit For
             End If
@@ -206,7 +206,7 @@ Partial Public Class ConnectionLog
         For Each oItem In poMsgs
             ' Check for a rename before LogType, because a rename item has no Message. LogType
             ' would hit a null, catch the error and drop the item as not loggable.
-            If oItem.Type = LogMessageType.PropertiesRenamed Then
+            If oItem.Type = LogMessageType.Rename Then
                 RenameImp(oItem)
             ElseIf LogType(oItem.Message) Then
                 WriteItem(oItem)
@@ -218,24 +218,24 @@ Partial Public Class ConnectionLog
     Private Function LogType(ByVal poMessage As T4.Messages.Message) As Boolean
         Try
             Select Case poMessage.MessageType
-                Case T4.Messages.MessageType.Heartbeat, T4.Messages.MessageType.LoginFailed
+                Case T4.Messages.MessageType.Heartbeat, T4.Messages.MessageType.LoginResponse2
                     Return False
             End Select
 
             ' Categories are bit flags, so a message in several categories is logged if any
             ' enabled flag matches. Anything left over falls to mbLogMisc, so with LogMisc on,
-            ' every message except Heartbeat and LoginFailed is written.
-            If (poMessage.MessageCategory And Messages.MessageCategory.Account_info) = Messages.MessageCategory.Account_info _
+            ' every message except Heartbeat and LoginResponse2 (which carries a failed login) is written.
+            If (poMessage.MessageCategory And Messages.MessageCategory.Account) = Messages.MessageCategory.Account _
             AndAlso Me.mbLogAccounts Then
                 Return True
             End If
 
-            If (poMessage.MessageCategory And Messages.MessageCategory.Order_info) = Messages.MessageCategory.Order_info _
+            If (poMessage.MessageCategory And Messages.MessageCategory.Order) = Messages.MessageCategory.Order _
             AndAlso Me.mbLogOrders Then
                 Return True
             End If
 
-            If (poMessage.MessageCategory And Messages.MessageCategory.Depth_info) = Messages.MessageCategory.Depth_info _
+            If (poMessage.MessageCategory And Messages.MessageCategory.Depth) = Messages.MessageCategory.Depth _
             AndAlso Me.mbLogDepth Then
                 Return True
             End If
@@ -253,7 +253,7 @@ Partial Public Class ConnectionLog
         If moQueue Is Nothing Then Return
         ' The new name travels in Data as ASCII, so it stays in order with pending writes.
         ' Non-ASCII characters become '?'.
-        moQueue.Enqueue(New LogItem(Nothing, LogMessageType.PropertiesRenamed, System.Text.Encoding.ASCII.GetBytes(psName)))
+        moQueue.Enqueue(New LogItem(Nothing, LogMessageType.Rename, System.Text.Encoding.ASCII.GetBytes(psName)))
     End Sub
 
     Private Sub RenameImp(ByVal poItem As LogItem)

@@ -8,7 +8,7 @@ using System.Runtime.InteropServices;
 
 [assembly: AssemblyTitle("T4TraceListener.40")]
 [assembly: AssemblyDescription("Trace Listener for T4 projects")]
-[assembly: AssemblyManufacturer("BelveVio Systems Pty Ltd")]
+[assembly: AssemblyCompany("BelveVio Systems Pty Ltd")]
 [assembly: AssemblyProduct("T4TraceListener.40")]
 [assembly: AssemblyCopyright("Copyright ©  2013")]
 [assembly: AssemblyTrademark("")]

@@ -90,6 +90,7 @@ Public Class FileUtil
    ''' <summary>
    ''' Matches the first two characters, uppercased, against logical disk names such as "C:".
    ''' Returns free bytes, or -1 when no disk matches or the query fails. A UNC path never matches.
+   ''' Without WMI the free space of the path's root drive is returned.
    ''' </summary>
    Public Shared Function GetDiskSpace(ByVal psDisk As String) As Decimal
 
@@ -106,6 +107,11 @@ Public Class FileUtil
 
       Catch ex As Exception
          Trace.WriteLine(String.Format("FileUtil::GetDiskSpace Error: {0}", ex.ToString()), "Error")
+         ' Where WMI is not available the drive's own figure is used.
+         Try
+            Return CDec(New DriveInfo(Path.GetPathRoot(psDisk)).AvailableFreeSpace)
+         Catch
+         End Try
       End Try
 
       Return -1D

@@ -59,7 +59,7 @@ namespace T4.TraceListener
         }
     }
 
-    public partial class T4TraceListener : TraceListener
+    public partial class T4TraceListener : System.Diagnostics.TraceListener
     {
         private string msPath;
         private string msFile;
@@ -500,7 +500,7 @@ namespace T4.TraceListener
             int liPointer;
 
             // Check if the trace listener is configured with a drive and file for trace logs
-            if (Strings.InStr(moConfig.Path, ":\\") == 0)
+            if (Strings.InStr(moConfig.Path, ":\\") == 0 && !moConfig.Path.StartsWith("/"))
             {
                 // No drive specified so, system will save to the application folder (without the bin) under \Trace\
 
@@ -564,14 +564,14 @@ namespace T4.TraceListener
             if (msFile == "")
                 msFile = Path.GetFileNameWithoutExtension(System.Windows.Forms.Application.ExecutablePath);
 
-            // Compares "X:\" with the logical drive roots; an unknown drive is replaced by C so
-            // logging can still go ahead.
+            // Compares the start of the path with the logical drive roots; an unknown drive is
+            // replaced by C so logging can still go ahead.
             sDrive = Strings.Left(msPath, 3).ToUpper();
             bDriveOK = false;
             foreach (String driveName in Directory.GetLogicalDrives())
             {
                 lsDriveArray = driveName;
-                if (Strings.UCase(sDrive) == Strings.UCase(lsDriveArray))
+                if (msPath.StartsWith(lsDriveArray, StringComparison.OrdinalIgnoreCase))
                 {
                     bDriveOK = true;
                     break;
