@@ -274,7 +274,7 @@ Public Class Account
          ' long position adds only gains, and a short one adds only losses. For example, a long
          ' option showing -150 adds 0, and a short one showing +80 adds 0.
          Select Case loPosition.Market.ContractType
-            Case ContractType.Option, ContractType.Spread, ContractType.Strategy
+            Case ContractType.Option, ContractType.Synthetic, ContractType.UDS
                If loPosition.Net > 0 Then
                   ' Only add positive UPL for a long Option - the value is not quantifiable
                   ldblUPL += Math.Max(0, loPosition.UPLUSD)

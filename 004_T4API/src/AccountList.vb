@@ -2,7 +2,6 @@ Imports T4
 Imports T4.Messages
 Imports System.Collections
 Imports System.Runtime
-Imports System.Windows.Forms
 
 ''' <summary>
 ''' Represents a list of <see cref="Account">Accounts</see>.
@@ -341,15 +340,15 @@ Public Class AccountList
       Case MessageType.AccountComplete : ProcessAccountComplete(poMessage)
       Case MessageType.AccountSnapshot : ProcessAccountSnapshot(poMessage)
 
-      Case MessageType.AccountDetails, MessageType.MsgAccountDetails2 : ProcessAccountDetails(poMessage)
-      Case MessageType.AccountUpdate : ProcessAccountUpdate(poMessage)
-      Case MessageType.AccountPosition : ProcessAccountPosition(poMessage)
+      Case MessageType.AccountDetails, MessageType.AccountDetails2 : ProcessAccountDetails(poMessage)
+      Case MessageType.AccountUpdate2 : ProcessAccountUpdate(poMessage)
+      Case MessageType.AccountPosition2 : ProcessAccountPosition(poMessage)
       Case MessageType.AccountDayChange : ProcessAccountDayChange(poMessage)
       Case MessageType.AccountNotify : ProcessAccountNotify(poMessage)
 
-      Case MessageType.OrderUpdate, MessageType.OrderUpdate2 : ProcessOrderUpdate(poMessage)
-      Case MessageType.OrderHistory : ProcessOrderHistory(poMessage)
-      Case MessageType.OrderPerformance : ProcessOrderPerformance(poMessage)
+      Case MessageType.OrderUpdateMulti, MessageType.OrderUpdateMulti2 : ProcessOrderUpdate(poMessage)
+      Case MessageType.OrderHistory2 : ProcessOrderHistory(poMessage)
+      Case MessageType.OrderPerformance3 : ProcessOrderPerformance(poMessage)
     End Select
   End Sub
 
@@ -425,7 +424,7 @@ Public Class AccountList
     Dim loUpdateList As New AccountList.UpdateList
     Dim loMessage As MsgAccountDetails
     ' The version 2 message wraps the same details payload.
-    If poMessage.MessageType = MessageType.MsgAccountDetails2 Then
+    If poMessage.MessageType = MessageType.AccountDetails2 Then
       loMessage = CType(poMessage, MsgAccountDetails2).Details
     Else
       loMessage = CType(poMessage, MsgAccountDetails)
@@ -486,7 +485,7 @@ Public Class AccountList
 
   Private Sub ProcessOrderUpdate(ByVal poMessage As Message)
     Dim loMessage As MsgOrderUpdateMulti
-    If poMessage.MessageType = MessageType.OrderUpdate2 Then
+    If poMessage.MessageType = MessageType.OrderUpdateMulti2 Then
       ' OrderUpdate2 wraps the same multi-update payload.
       loMessage = CType(poMessage, MsgOrderUpdateMulti2).Update
     Else
@@ -678,7 +677,7 @@ Public Class AccountList
 
   Private moHA As New HashArrayList
   Private moHost As Host
-  Private menAccountBuffer As AccountBuffer = AccountBuffer.[Default]
+  Private menAccountBuffer As AccountBuffer = AccountBuffer.Buffered
 
   Private moUser As User
   Private disposedValue As Boolean
@@ -774,12 +773,12 @@ Public Class AccountList
   Public Function SubmitNewOrder(ByVal poAccount As Account, ByVal poMarket As Market, ByVal penBuySell As BuySell, ByVal penPriceType As PriceType, ByVal penTimeType As TimeType, ByVal piVolume As Integer, ByVal pdblLimitPrice As Double, ByVal pdblStopPrice As Double) As Order
     ' Defaults are OpenClose -1, an empty tag, zero trail ticks, activation type 0, an empty
     ' activation value and no routing.
-    Return SubmitNewOrder(poAccount, poMarket, penBuySell, penPriceType, penTimeType, piVolume, pdblLimitPrice, pdblStopPrice, -1, "", 0, 0, "", Nothing, Nothing)
+    Return SubmitNewOrder(poAccount, poMarket, penBuySell, penPriceType, penTimeType, piVolume, pdblLimitPrice, pdblStopPrice, CType(-1, OpenClose), "", 0, 0, "", Nothing, Nothing)
   End Function
 
   Public Function SubmitNewOrder(ByVal poAccount As Account, ByVal poMarket As Market, ByVal penBuySell As BuySell, ByVal penPriceType As PriceType, ByVal penTimeType As TimeType, ByVal piVolume As Integer, ByVal pdblLimitPrice As Double) As Order
     ' Same defaults as above, with the stop price set to 0.
-    Return SubmitNewOrder(poAccount, poMarket, penBuySell, penPriceType, penTimeType, piVolume, pdblLimitPrice, 0, -1, "", 0, 0, "", Nothing, Nothing)
+    Return SubmitNewOrder(poAccount, poMarket, penBuySell, penPriceType, penTimeType, piVolume, pdblLimitPrice, 0, CType(-1, OpenClose), "", 0, 0, "", Nothing, Nothing)
   End Function
 
   ''' <summary>
@@ -801,12 +800,12 @@ Public Class AccountList
 
   Public Function SubmitNewOrder(ByVal poAccount As Account, ByVal poMarket As Market, ByVal penBuySell As BuySell, ByVal penPriceType As PriceType, ByVal penTimeType As TimeType, ByVal piVolume As Integer, ByVal piLimitTicks As Integer, ByVal piStopTicks As Integer) As Order
     ' Same defaults as the price overloads, with tick counts in place of prices.
-    Return SubmitNewOrder(poAccount, poMarket, penBuySell, penPriceType, penTimeType, piVolume, piLimitTicks, piStopTicks, -1, "", 0, 0, "", Nothing, Nothing)
+    Return SubmitNewOrder(poAccount, poMarket, penBuySell, penPriceType, penTimeType, piVolume, piLimitTicks, piStopTicks, CType(-1, OpenClose), "", 0, 0, "", Nothing, Nothing)
   End Function
 
   Public Function SubmitNewOrder(ByVal poAccount As Account, ByVal poMarket As Market, ByVal penBuySell As BuySell, ByVal penPriceType As PriceType, ByVal penTimeType As TimeType, ByVal piVolume As Integer, ByVal piLimitTicks As Integer) As Order
     ' Same defaults, with the stop ticks set to 0.
-    Return SubmitNewOrder(poAccount, poMarket, penBuySell, penPriceType, penTimeType, piVolume, piLimitTicks, 0, -1, "", 0, 0, "", Nothing, Nothing)
+    Return SubmitNewOrder(poAccount, poMarket, penBuySell, penPriceType, penTimeType, piVolume, piLimitTicks, 0, CType(-1, OpenClose), "", 0, 0, "", Nothing, Nothing)
   End Function
 
   ''' <summary>

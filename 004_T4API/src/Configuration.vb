@@ -34,6 +34,39 @@ Public Class APIConfiguration
     Private msURL As String
     Private mdServerDate As Date
 
+    ''' <summary>
+    ''' Reads the server list:
+    ''' &lt;T4API URL="firm web URL" ServerDate="2026-12-14T00:00:00"&gt;
+    '''   &lt;Connections&gt;&lt;Server Description="..." Type="SocketConnection" HostAddress="host:port" Timer="1000" /&gt;&lt;/Connections&gt;
+    '''   &lt;ChartDataConnections&gt;&lt;Server ... /&gt;&lt;/ChartDataConnections&gt;
+    '''   &lt;NewVersion Version="1.0.0" MinVersion="" URL="" UpgradeURL="" /&gt;
+    ''' &lt;/T4API&gt;
+    ''' Every attribute of a Server becomes a setting of its connection.
+    ''' </summary>
+    Public Sub New(ByVal section As XmlNode)
+        moConnections = ReadServers(section, "Connections")
+        moChartDataConnections = ReadServers(section, "ChartDataConnections")
+
+        moNewVersion = New Hashtable
+        Dim loVersion As XmlNode = section.SelectSingleNode("NewVersion")
+        For Each lsName As String In New String() {"Version", "MinVersion", "URL", "UpgradeURL"}
+            moNewVersion(lsName) = XMLUtil.GetAttribute(loVersion, lsName, "")
+        Next
+
+        msURL = XMLUtil.GetAttribute(section, "URL", "")
+        Dim lsDate As String = XMLUtil.GetAttribute(section, "ServerDate", "")
+        If lsDate <> "" Then mdServerDate = XmlConvert.ToDateTime(lsDate, XmlDateTimeSerializationMode.Unspecified)
+    End Sub
+
+    ''' <summary>
+    ''' The servers of the named child section; an empty list when the section is absent.
+    ''' </summary>
+    Private Shared Function ReadServers(ByVal poSection As XmlNode, ByVal psName As String) As ConnectionSvrConfiguration
+        Dim loNode As XmlNode = poSection.SelectSingleNode(psName)
+        If loNode Is Nothing Then loNode = poSection.OwnerDocument.CreateElement(psName)
+        Return New ConnectionSvrConfiguration(loNode)
+    End Function
+
 
     Public ReadOnly Property NewVerion() As IDictionary
         Get

@@ -57,7 +57,7 @@ Public Class Host
    Private WithEvents moNewVersionRequired As Timers.Timer
 
    Private msConnectionDesc As String = ""
-   Private menBandwidth As BandwidthType = BandwidthType.Standard
+   Private menBandwidth As BandwidthType = BandwidthType.Normal
    Private mbCompressed As Boolean = False
 
    Private moUserList As UserList
@@ -140,7 +140,7 @@ Public Class Host
 
          menServer = penServer
          Select Case menServer
-            Case APIServerType.Sim
+            Case APIServerType.Simulator
                msServerURL = "http://server.sim.tradehost.example"
             Case APIServerType.Test
                msServerURL = "http://server-test.tradehost.example"
@@ -149,6 +149,9 @@ Public Class Host
             Case Else
                msServerURL = "http://server.tradehost.example|http://www.tradehost.example"
          End Select
+         ' The appSetting "T4ServerURL" points the server list at another host, e.g. this machine.
+         Dim lsServerURL As String = Configuration.ConfigurationManager.AppSettings("T4ServerURL")
+         If Not String.IsNullOrEmpty(lsServerURL) Then msServerURL = lsServerURL
          Trace.WriteLine("Host::New Using ServerURL: " & msServerURL, "API")
 
          ' Limit length
@@ -304,7 +307,7 @@ Public Class Host
       moNewVersionRequired.Stop()
       moNewVersionRequired.Dispose()
       moNewVersionRequired = Nothing
-      RaiseLoginFailure(LoginResult.NewVersionRequired)
+      RaiseLoginFailure(LoginResult.IncorrectVersion)
    End Sub
 
    Private Sub GetClientIPAndMacAddress(ByVal poMessage As MsgLogin)
@@ -359,10 +362,10 @@ Public Class Host
       Disconnect()
       'Main in Model
       If msSpecificServer <> "" Then
-         moConMain = New HostConnection(Me, DriverMode.Main, moConfig.Connections, msSpecificServer)
+         moConMain = New HostConnection(Me, DriverMode.ExecuteAndQuote, moConfig.Connections, msSpecificServer)
          moConMain.Start()
       Else
-         moConMain = New HostConnection(Me, DriverMode.Main, moConfig.Connections, "")
+         moConMain = New HostConnection(Me, DriverMode.ExecuteAndQuote, moConfig.Connections, "")
          moConMain.Start()
       End If
    End Sub
@@ -387,18 +390,18 @@ Public Class Host
    Private Sub ProcessDisconnected(ByVal poMessage As Message)
       Try
          EnterLock("Host::ProcessDisconnected")
-         RaiseLoginFailure(LoginResult.ConnectionFailed)
+         RaiseLoginFailure(LoginResult.UnexpectedDisconnect)
          With DirectCast(poMessage.TagData1, HostConnection)
             Select Case .Mode
-               Case DriverMode.Main
+               Case DriverMode.ExecuteAndQuote
                   moAccountList.DeInitialiseConnectionData()
                   moMarketData.DeInitialiseConnectionData()
                   If moPerformanceMonitor IsNot Nothing Then
                      moPerformanceMonitor.DeInitialiseConnectionData()
                   End If
-               Case DriverMode.Trade
+               Case DriverMode.ExecuteOnly
                   moAccountList.DeInitialiseConnectionData()
-               Case DriverMode.Quote
+               Case DriverMode.QuoteOnly
                   moMarketData.DeInitialiseConnectionData()
             End Select
          End With
@@ -435,7 +438,7 @@ Public Class Host
          OnReceiveQueue(loResponse.Messages)
 
          Select Case .Mode
-            Case DriverMode.Main
+            Case DriverMode.ExecuteAndQuote
                ' Initialise data
                moUserList.ProcessLoginResponse(poMessage)
                moAccountList.InitialiseConnectionData()
@@ -445,14 +448,14 @@ Public Class Host
                   moPerformanceMonitor.InitialiseConnectionData()
                End If
 
-            Case DriverMode.Trade
+            Case DriverMode.ExecuteOnly
                ' Initialise data
                moUserList.ProcessLoginResponse(poMessage)
                moAccountList.InitialiseConnectionData()
 
                moUserList.InitialiseConnectionData()
 
-            Case DriverMode.Quote
+            Case DriverMode.QuoteOnly
          End Select
       End With
    End Sub
@@ -465,14 +468,12 @@ Public Class Host
          Dim meType As MessageType = poMessage.MessageType
          ' Send back to main thread
          Select Case meType
-            Case MessageType.MarketDepthResponse, MessageType.MarketVolumeLevelResponse, MessageType.MarketHighLow, MessageType.MarketDepthUpdate, MessageType.MarketVolumeUpdate, MessageType.MarketTickResponse, MessageType.MarketTickUpdate, MessageType.MarketSnapshot, _
-               MessageType.MarketOptionReferenceUpdate, MessageType.MarketOptionReferenceResponse, MessageType.MarketVolumeAtPriceResponse, MessageType.MarketSubscriptionStatus, MessageType.MarketVolumeAtPriceUpdate
+            Case MessageType.MarketDepth2, MessageType.MarketDepthTrade2, MessageType.MarketHighLow, MessageType.MarketHighLow2, MessageType.MarketSettlement, MessageType.MarketSettlement2, MessageType.MarketTradeVolume, MessageType.MarketSnapshot, _
+               MessageType.MarketTradeHistory, MessageType.MarketPriceLimits, MessageType.MarketRFQ, MessageType.MarketDepthSubscribeReject, MessageType.MarketIdent
                moReceiveQueue.Enqueue(poMessage)
             Case MessageType.Notification
                moReceiveQueue.Enqueue(poMessage)
-            Case MessageType.PerformanceStart, MessageType.PerformanceInfo, MessageType.PerformanceStop
-               moReceiveQueue.Enqueue(poMessage)
-            Case MessageType.OrderValidationResponse, MessageType.AccountValidationResponse, MessageType.DealCapture, MessageType.DealCaptureUpdate
+            Case MessageType.TraceMessage, MessageType.TracePerformanceMulti, MessageType.TracePortStatus
                moReceiveQueue.Enqueue(poMessage)
             Case Else
                moReceiveQueue.Enqueue(poMessage)
@@ -503,7 +504,7 @@ Public Class Host
                If mlAPIMessageBacklogFailedCount > 5 Then
                   ' reconnect
                   Dim loMsg As New MsgLoginResponse2
-                  loMsg.Result = LoginResult.ServerRejected
+                  loMsg.Result = LoginResult.APIMessageBacklog
                   loMsg.UserID = Me.UserID
                   loMsg.UserName = Username
                   loMsg.TagData1 = loMessage.TagData1
@@ -522,44 +523,37 @@ Public Class Host
                If goSwitchTrace.TraceVerbose Then Trace.WriteLine(String.Format("Host::OnReceiveQueue Message [{0}] Delayed: {1:0.0}ms, BatchIndex: {2} of {3}", loMessage.MessageType, lnTimeMsec, lnIndex, poMsgs.Count), "API")
             End If
             Select Case loMessage.MessageType
-               Case MessageType.Disconnect
+               Case MessageType.Disconnecting
                   ProcessDisconnected(loMessage)
-               Case MessageType.UserFirmLogin
+               Case MessageType.LoginResponse2
                   If CType(loMessage, MsgLoginResponse2).UserID = UserID OrElse UserID = "" Then
                      ProcessMasterLoginResponse(loMessage)
                   Else
                      moUserList.ProcessLoginResponse(loMessage)
                   End If
-               Case MessageType.UserPasswordUpdate
+               Case MessageType.ChangePasswordResponse
                   moUserList.ProcessChangePasswordResponse(loMessage)
                Case MessageType.Notification
                   ProcessNotification(loMessage)
-               Case MessageType.AccountResponse, MessageType.AccountSubscriptionResponse, MessageType.AccountSubscriptionUpdate, MessageType.AccountPerformanceUpdate, MessageType.AccountListUpdate, MessageType.AccountSubscriptionStatus, MessageType.AccountStatus, MessageType.AccountPositionMaintenance
+               Case MessageType.AccountDetails, MessageType.AccountDetails2, MessageType.AccountUpdate2, MessageType.AccountPosition2, MessageType.AccountDayChange, MessageType.AccountNotify, MessageType.AccountComplete, MessageType.AccountSnapshot
                   moAccountList.Message(loMessage)
                   moPerformance.IncrementAccountUpdates()
-               Case MessageType.OrderSubscriptionUpdate, MessageType.OrderSubscriptionResponse, MessageType.OrderResponse, MessageType.OrderSubscriptionStatus
+               Case MessageType.OrderUpdateMulti, MessageType.OrderUpdateMulti2, MessageType.OrderHistory2, MessageType.OrderPerformance3
                   moAccountList.Message(loMessage)
                   moPerformance.IncrementOrderUpdates()
-               Case MessageType.MarketInstrumentSearchResponse, MessageType.MarketDepthResponse, MessageType.MarketVolumeLevelResponse, MessageType.MarketDepthUpdate, MessageType.MarketVolumeUpdate, MessageType.MarketTickResponse, MessageType.MarketTickUpdate, MessageType.MarketSnapshot, _
-                  MessageType.MarketSubscriptionStatus, MessageType.MarketVolumeAtPriceResponse, MessageType.MarketVolumeAtPriceUpdate
+               Case MessageType.MarketDepth2, MessageType.MarketDepthTrade2, MessageType.MarketHighLow, MessageType.MarketHighLow2, MessageType.MarketSettlement, MessageType.MarketSettlement2, MessageType.MarketTradeVolume, MessageType.MarketSnapshot, _
+                  MessageType.MarketTradeHistory, MessageType.MarketPriceLimits, MessageType.MarketRFQ, MessageType.MarketDepthSubscribeReject
                   moMarketData.Message(loMessage)
                   moPerformance.IncrementMarketUpdates()
-               Case MessageType.MarketOptionReferenceResponse, MessageType.MarketOptionReferenceUpdate
-                  If loMessage.TagData1 Is moConMain OrElse loMessage.TagData1 Is moConQuote Then
-                     moMarketData.Message(loMessage)
-                     moPerformance.IncrementMarketUpdates()
-                  End If
                Case MessageType.UserAccounts
                   moUserList.ProcessUserAccounts(loMessage)
                Case MessageType.UserSettings
                   moUserList.ProcessUserSettings(loMessage)
-               Case MessageType.PerformanceStart, MessageType.PerformanceInfo, MessageType.PerformanceStop
+               Case MessageType.TraceMessage, MessageType.TracePerformanceMulti, MessageType.TracePortStatus
                   If moPerformanceMonitor IsNot Nothing Then
                      moPerformanceMonitor.ProcessTrace(loMessage)
                   End If
 
-               Case MessageType.OrderValidationResponse, MessageType.AccountValidationResponse, MessageType.DealCapture, MessageType.DealCaptureUpdate
-                  ' Ignore these
                Case MessageType.AccountCurrency
                   CurrencyData.ProcessAccountCurrency(DirectCast(loMessage, MsgAccountCurrency))
                Case Else
@@ -585,7 +579,7 @@ Public Class Host
       Dim loCon As HostConnection
       Select Case poMessage.MessageType
          Case MessageType.MarketDepthSubscribe
-            If moConMain IsNot Nothing AndAlso (moConMain.Mode = DriverMode.Main OrElse moConMain.Mode = DriverMode.All) Then
+            If moConMain IsNot Nothing AndAlso (moConMain.Mode = DriverMode.ExecuteAndQuote OrElse moConMain.Mode = DriverMode.All) Then
                loCon = moConMain
             Else
                loCon = moConQuote

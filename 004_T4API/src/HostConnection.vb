@@ -123,7 +123,7 @@ Friend Class HostConnection
       End If
    End Sub
 
-   Private Sub SetupConnection(Optional ByVal pbAdmin As Boolean = False, Optional ByVal penLoginResult As LoginResult = LoginResult.ServerDisconnect)
+   Private Sub SetupConnection(Optional ByVal pbAdmin As Boolean = False, Optional ByVal penLoginResult As LoginResult = LoginResult.Logout)
 
       If mbIsDisposed Then
          Tracing.ErrorTrace("HostConnection.SetUpConnection(), Object has been disposed.")
@@ -141,7 +141,7 @@ Friend Class HostConnection
             If mbShouldBeConnected Then
                ' A named server is honoured only for execution and quote channels. Every other
                ' mode always picks at random.
-               If ((menMode = DriverMode.ExecutionChannel OrElse menMode = DriverMode.QuoteChannel) AndAlso msSpecificServer <> "") Then
+               If ((menMode = DriverMode.ExecuteOnly OrElse menMode = DriverMode.QuoteOnly) AndAlso msSpecificServer <> "") Then
                   SetupSpecificConnection()
                Else
                   SetupNormalConnection()
@@ -265,9 +265,9 @@ Friend Class HostConnection
 
    Private Sub moConnection_Message(ByVal poConnection As Connections.Connection, ByVal poMessage As Messages.Message) Handles moConnection.Message
       Select Case poMessage.MessageType
-         Case MessageType.LoginResponse
+         Case MessageType.LoginResponse2
             ProcessLoginResponse(poMessage)
-         Case MessageType.Heartbeat
+         Case MessageType.HeartbeatResponse
             ProcessHeartbeatResponse(poMessage)
          Case Else
             RaiseEvent Message(Me, poMessage)
@@ -289,7 +289,7 @@ Friend Class HostConnection
       If moConnection Is Nothing Then
          Trace.WriteLine(String.Format("HostConnection::SendMessage {0} No Connection to send message: {1}", menMode, poMessage.MessageType.ToString), "Error")
          Return False
-      ElseIf mbLoggedIn OrElse poMessage.MessageType = MessageType.Login OrElse poMessage.MessageType = MessageType.MasterLogin OrElse poMessage.MessageType = MessageType.Heartbeat Then
+      ElseIf mbLoggedIn OrElse poMessage.MessageType = MessageType.Login OrElse poMessage.MessageType = MessageType.Heartbeat Then
          Return moConnection.SendMessage(poMessage)
       Else
          Trace.WriteLine(String.Format("HostConnection::SendMessage [{0}] {1} Not logged in so cannot send message: {2}", moConnection.HostAddress, menMode, poMessage.MessageType.ToString), "Error")
@@ -297,7 +297,7 @@ Friend Class HostConnection
       End If
    End Function
 
-   Friend Sub Disconnect(Optional ByVal penLoginResult As LoginResult = LoginResult.ServerDisconnect)
+   Friend Sub Disconnect(Optional ByVal penLoginResult As LoginResult = LoginResult.Logout)
 
       mbDisconnecting = True
 
@@ -352,7 +352,7 @@ Friend Class HostConnection
    Friend Sub FailAndRetry()
       ' Sends LoginRejected instead of ServerDisconnect, then reconnects only if Start has been
       ' called.
-      SetupConnection(False, LoginResult.LoginRejected)
+      SetupConnection(False, LoginResult.Failed)
    End Sub
 
    Private Sub LoginMaster()

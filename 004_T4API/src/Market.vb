@@ -218,7 +218,7 @@ Public Class Market
     ''' all return early in that state.
     ''' </summary>
     Private menDepthBuffer As DepthBuffer = DepthBuffer.Undefined
-    Private menDepthLevels As DepthLevels = DepthLevels.One
+    Private menDepthLevels As DepthLevels = DepthLevels.BestOnly
     Private msPriceFormat As String = "0"
     Private msRealPriceFormat As String = "0"
     Private msRTSPriceFormat As String = "0"
@@ -730,7 +730,7 @@ Public Class Market
         Dim blnChangeOnly As Boolean = menDepthBuffer <> DepthBuffer.Undefined
 
         Select Case penBuffer
-            Case DepthBuffer.Undefined, DepthBuffer.Top, DepthBuffer.Actual, DepthBuffer.Smart, DepthBuffer.API, DepthBuffer.Trade, DepthBuffer.SmartRTS, DepthBuffer.FreedomTrade
+            Case DepthBuffer.Undefined, DepthBuffer.SlowTrade, DepthBuffer.SmartTrade, DepthBuffer.SlowSmart, DepthBuffer.Smart, DepthBuffer.FastSmart, DepthBuffer.All, DepthBuffer.FastTrade, DepthBuffer.TradeOnly
             ' Supported
             Case Else
                 Trace.WriteLine(String.Format("Market::DepthSubscribe [{0}] DepthBuffer.{1} requested but not supported. Changing to DepthBuffer.Smart.", MarketID, penBuffer.ToString), "API")
@@ -740,8 +740,8 @@ Public Class Market
         ' Requesting the current buffer and levels is a no-op; handlers are not consulted and
         ' nothing is sent.
         If menDepthBuffer <> penBuffer OrElse menDepthLevels <> penLevels Then
-            Dim enBuffer As T4.Protocol.DepthBuffer = penBuffer
-            Dim enLevels As T4.Protocol.DepthLevels = penLevels
+            Dim enBuffer As T4.DepthBuffer = penBuffer
+            Dim enLevels As T4.DepthLevels = penLevels
 
             ' Handlers get the values ByRef and may raise or lower the request. Their result
             ' is compared against the current state again below.
@@ -750,7 +750,7 @@ Public Class Market
             ' Handler output is validated with the same supported list, so a handler cannot
             ' push through an unsupported buffer.
             Select Case enBuffer
-                Case DepthBuffer.Undefined, DepthBuffer.Top, DepthBuffer.Actual, DepthBuffer.Smart, DepthBuffer.API, DepthBuffer.Trade, DepthBuffer.SmartRTS, DepthBuffer.FreedomTrade
+                Case DepthBuffer.Undefined, DepthBuffer.SlowTrade, DepthBuffer.SmartTrade, DepthBuffer.SlowSmart, DepthBuffer.Smart, DepthBuffer.FastSmart, DepthBuffer.All, DepthBuffer.FastTrade, DepthBuffer.TradeOnly
                     ' Supported
                 Case Else
                     enBuffer = DepthBuffer.Smart
@@ -780,11 +780,11 @@ Public Class Market
     End Sub
 
     Public Sub DepthSubscribe()
-        DepthSubscribe(DepthBuffer.Smart, DepthLevels.One)
+        DepthSubscribe(DepthBuffer.Smart, DepthLevels.BestOnly)
     End Sub
 
     Public Sub DepthUnsubscribe()
-        DepthSubscribe(DepthBuffer.Undefined, DepthLevels.One)
+        DepthSubscribe(DepthBuffer.Undefined, DepthLevels.BestOnly)
     End Sub
 
     ''' <summary>
@@ -863,7 +863,7 @@ Public Class Market
         ' Derived trades are forwarded only in the API, Trade and SmartRTS modes. In other
         ' modes the depth is still applied but no trade event or volume update is raised.
         Select Case moDepth.Mode
-            Case MarketMode.API, MarketMode.Trade, MarketMode.SmartRTS
+            Case MarketMode.Open, MarketMode.RestrictedOpen, MarketMode.Cross
                 If oMsg Is Nothing = False Then
                     moTradeHistory.ProcessDepthTrade(oMsg)
                     Dim oChanges As Market.TradeVolume = moTradeVolume.ProcessDepthTrade(oMsg)
@@ -929,7 +929,7 @@ Public Class Market
         If blnNew Then
             ' FreedomTrade only forwards the trade. Depth, trade history and the volume
             ' profile are left untouched, and the total passed is miTradeTTV as stored.
-            If menDepthBuffer = DepthBuffer.FreedomTrade Then
+            If menDepthBuffer = DepthBuffer.TradeOnly Then
                 RaiseMarketDepthTrade(poMessage.LastTradeTicks, poMessage.LastTradeVolume, miLastTradeTotalVolume, miTradeTTV, poMessage.DueToSpread, poMessage.AtBidOrOffer, poMessage.Time)
             Else
 
@@ -1730,7 +1730,7 @@ Public Class Market
         Private moLegList As T4.Messages.MsgMarketDetails.LegList
         Private moData As MarketData
 
-        Public ReadOnly Property Item(ByVal index As Integer) As LegItem
+        Default Public ReadOnly Property Item(ByVal index As Integer) As LegItem
             Get
                 ' A new LegItem is built on each access, so the leg market lookup reflects the
                 ' markets loaded at that moment.
@@ -2316,13 +2316,13 @@ Public Class Market
             Return (moMode.Flags And penFlag) = penFlag
         End Function
 
-        Public ReadOnly Property ChangeBuffer() As T4.Protocol.DepthBuffer
+        Public ReadOnly Property ChangeBuffer() As T4.DepthBuffer
             Get
                 Return moMsg.ChangeBuffer
             End Get
         End Property
 
-        Public ReadOnly Property ChangeLevel() As T4.Protocol.DepthLevels
+        Public ReadOnly Property ChangeLevel() As T4.DepthLevels
             Get
                 Return moMsg.ChangeLevel
             End Get
@@ -2376,7 +2376,7 @@ Public Class Market
                 moList = poList
             End Sub
 
-            Public ReadOnly Property Item(ByVal index As Integer) As Market.Depth.DepthItem
+            Default Public ReadOnly Property Item(ByVal index As Integer) As Market.Depth.DepthItem
                 Get
                     Dim oLine As T4.Messages.MsgMarketDepth2.DepthLine = moList.Item(index)
                     If oLine Is Nothing Then Return Nothing
@@ -2384,7 +2384,7 @@ Public Class Market
                 End Get
             End Property
 
-            Public ReadOnly Property Item(ByVal Ticks As String) As Market.Depth.DepthItem
+            Default Public ReadOnly Property Item(ByVal Ticks As String) As Market.Depth.DepthItem
                 Get
                     ' Linear search by ticks. The key is parsed with CInt on every comparison,
                     ' and Nothing is returned when no line matches.

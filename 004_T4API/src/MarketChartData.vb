@@ -16,8 +16,8 @@ Public Class MarketChartData
       moChartDataMessages = poMessages
       menRequestedDataType = penRequestedDataType
       Dim oChartDataMessage As Messages.MsgChartDataBatch.MarketData = moChartDataMessages(miCurrentMessageIndex)
-      ' G4BIN messages carry their payload in BinData; every other format is read from Data.
-      If oChartDataMessage.DataFormat = ChartDataFormat.G4BIN Then
+      ' T4Bin messages carry their payload in BinData; every other format is read from Data.
+      If oChartDataMessage.DataFormat = ChartDataFormat.T4Bin Then
         moReader = ChartDataReader.GetChartDataReader(oChartDataMessage.BinData, oChartDataMessage.TradeDate, oChartDataMessage.MarketID, oChartDataMessage.DataFormat, menRequestedDataType)
       Else
         moReader = ChartDataReader.GetChartDataReader(oChartDataMessage.Data, oChartDataMessage.TradeDate, oChartDataMessage.MarketID, oChartDataMessage.DataFormat, menRequestedDataType)
@@ -52,7 +52,7 @@ Public Class MarketChartData
         Return False
       End If
       Dim oChartDataMessage As Messages.MsgChartDataBatch.MarketData = moChartDataMessages(miCurrentMessageIndex)
-      If oChartDataMessage.DataFormat = ChartDataFormat.G4BIN Then
+      If oChartDataMessage.DataFormat = ChartDataFormat.T4Bin Then
         moReader = ChartDataReader.GetChartDataReader(oChartDataMessage.BinData, oChartDataMessage.TradeDate, oChartDataMessage.MarketID, oChartDataMessage.DataFormat, menRequestedDataType)
       Else
         moReader = ChartDataReader.GetChartDataReader(oChartDataMessage.Data, oChartDataMessage.TradeDate, oChartDataMessage.MarketID, oChartDataMessage.DataFormat, menRequestedDataType)

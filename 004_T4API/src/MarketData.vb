@@ -130,13 +130,13 @@ Public Class MarketData
     Friend Sub InitialiseConnectionData(ByVal penMode As DriverMode)
 
         Select Case penMode
-            Case DriverMode.Standing
+            Case DriverMode.ExecuteAndQuote
                 moMarkets.InitialiseConnectionData()
 
-            Case DriverMode.Execution
+            Case DriverMode.ExecuteOnly
                 '' Don't need markets in this mode
 
-            Case DriverMode.GUI
+            Case DriverMode.QuoteOnly
                 moMarkets.InitialiseConnectionData()
 
         End Select
@@ -202,7 +202,7 @@ Public Class MarketData
                 moMarkets.ProcessDepth2(New MsgMarketDepth2(CType(poMessage, MsgMarketDepthSubscribeReject)))
             Case MessageType.MarketDepth2
                 moMarkets.ProcessDepth2(poMessage)
-            Case MessageType.MarketDepthTrade
+            Case MessageType.MarketDepthTrade2
                 moMarkets.ProcessDepthTrade(poMessage)
             Case MessageType.MarketSettlement
                 moMarkets.ProcessSettlement(poMessage)
@@ -222,9 +222,9 @@ Public Class MarketData
                 moMarkets.ProcessTradeVolume(poMessage)
             Case MessageType.MarketTradeHistory
                 moMarkets.ProcessTradeHistory(poMessage)
-            Case MessageType.ExchangeDetails
+            Case MessageType.ExchangeDetails2
                 moExchanges.Message(poMessage)
-            Case MessageType.ExchangeStructure, MessageType.ExchangeStructureEntry
+            Case MessageType.ContractDetails2, MessageType.ContractDetailsMulti
                 moExchanges.Message(poMessage)
 
             ' Unknown message types are traced and dropped, not raised as errors.
@@ -426,7 +426,7 @@ Public Class MarketData
             .SessionStartTime = pdtSessStartTime
             .SessionEndTime = pdtSessEndTime
 
-            .RequestingApplication = ChartDataRequestApplication.SdkGeneric
+            .RequestingApplication = ChartDataRequestApplication.API
         End With
 
         ' Only the date parts of the trade dates and the hour and minute of the session times

@@ -375,7 +375,7 @@ Public Class MarketList
             For Each poMarket As Market In moArrayList2
                 If poMarket.Enabled Then
                     If poMarket.StrategyType = penStrategyType Then
-                        If poMarket.ContractType = ContractType.OptionOnFuture OrElse poMarket.ContractType = ContractType.StockOption Then
+                        If poMarket.ContractType = ContractType.Option OrElse poMarket.ContractType = ContractType.OptionCall OrElse poMarket.ContractType = ContractType.OptionPut Then
                             ' For an Integer, Nothing is 0, so this tests for no expiry given.
                             If miExpiry = Nothing Then
                                 miExpiry = poMarket.ExpiryDate

@@ -334,8 +334,8 @@ Public Class Order
       ' New values back to the last accepted Current values, so the order keeps its previous
       ' terms.
       Select Case loUpdate.Change
-         Case OrderChange.Rejection
-            moUpdateMessage.Status = OrderStatus.Failed
+         Case OrderChange.SubmissionRejected, OrderChange.SubmissionFailed, OrderChange.SubmissionRiskRejected
+            moUpdateMessage.Status = OrderStatus.Rejected
             moUpdateMessage.WorkingVolume = 0
             moUpdateMessage.CurrentVolume = moUpdateMessage.NewVolume
             moUpdateMessage.CurrentLimitTicks = moUpdateMessage.NewLimitTicks
@@ -343,7 +343,7 @@ Public Class Order
             moUpdateMessage.CurrentMaxShow = moUpdateMessage.NewMaxShow
             moUpdateMessage.SubmitTime = loUpdate.Time
 
-         Case OrderChange.RevisionRejection
+         Case OrderChange.RevisionRejected, OrderChange.RevisionFailed, OrderChange.RevisionRiskFailed
             moUpdateMessage.NewVolume = moUpdateMessage.CurrentVolume
             moUpdateMessage.NewLimitTicks = moUpdateMessage.CurrentLimitTicks
             moUpdateMessage.NewStopTicks = moUpdateMessage.CurrentStopTicks
@@ -461,9 +461,9 @@ Public Class Order
       ' the stop cleared. StopMarket becomes Market. The copy into CurrentLimitTicks must happen
       ' before CurrentStopTicks is zeroed.
       Select Case moUpdateMessage.PriceType
-         Case PriceType.TrailLimit
+         Case PriceType.StopLimit
             moUpdateMessage.PriceType = PriceType.Limit
-         Case PriceType.TrailMarket
+         Case PriceType.StopSameLimit
             moUpdateMessage.PriceType = PriceType.Limit
             moUpdateMessage.CurrentLimitTicks = moUpdateMessage.CurrentStopTicks
             moUpdateMessage.CurrentStopTicks = 0
@@ -599,9 +599,9 @@ Public Class Order
       If poAccountRouting Is Nothing Then
          moUpdateMessage.AccountNumber = ""
          moUpdateMessage.CTI = CTI.None
-         moUpdateMessage.Origin = Origin.None
+         moUpdateMessage.Origin = Origin.Undefined
          moUpdateMessage.AccountCode = AccountCode.None
-         moUpdateMessage.BillingFee = BillingFee.None
+         moUpdateMessage.BillingFee = BillingFee.Undefined
          moUpdateMessage.MemberAllocation = ""
          moUpdateMessage.TraderAllocation = ""
          moUpdateMessage.CustomerReference = ""
@@ -620,14 +620,14 @@ Public Class Order
 
       ' An order with an activation condition starts in Trigger. This lets it be revised or pulled
       ' before it is working.
-      If penActivationType <> ActivationType.None Then
-         moUpdateMessage.Status = OrderStatus.Trigger
+      If penActivationType <> ActivationType.Immediate Then
+         moUpdateMessage.Status = OrderStatus.Held
       End If
 
       If pbPrimaryUser Then
-         moUpdateMessage.PrimaryUser = PrimaryUserType.Order
+         moUpdateMessage.PrimaryUser = PrimaryUserType.Primary
       Else
-         moUpdateMessage.PrimaryUser = PrimaryUserType.Trader
+         moUpdateMessage.PrimaryUser = PrimaryUserType.Secondary
       End If
 
       If Not poUser Is Nothing Then
@@ -791,7 +791,7 @@ Public Class Order
       Dim lbReturn As Boolean = False
 
       ' --- Only send message when working
-      If IsWorking OrElse moUpdateMessage.Status = OrderStatus.Trigger Then
+      If IsWorking OrElse moUpdateMessage.Status = OrderStatus.Held Then
          ' --- Check that the order is not already awaiting a response
          If ResponsePending = ResponsePending.None Then
             ' --- Build the parameters for the message
@@ -902,7 +902,7 @@ Public Class Order
       Dim lbReturn As Boolean = False
 
       ' --- Only send message when working
-      If IsWorking OrElse moUpdateMessage.Status = OrderStatus.Trigger Then
+      If IsWorking OrElse moUpdateMessage.Status = OrderStatus.Held Then
          ' --- Check that the order is not already awaiting a response
          If ResponsePending = ResponsePending.None OrElse moHost.RemoteTime.AddSeconds(-1) > Time Then
             ' A New volume of 0 marks the order as being pulled.
@@ -968,7 +968,7 @@ Public Class Order
    Friend Function CreateStatusRequest(ByVal poUser As User) As Boolean
       ' There is no status or pending check here. Any outstanding pending state is overwritten
       ' with StatusRequest, and the method always returns True.
-      moUpdateMessage.ResponsePending = ResponsePending.StatusRequest
+      moUpdateMessage.ResponsePending = ResponsePending.Status
 
       ' --- Set the user
       If Not poUser Is Nothing Then
@@ -1132,7 +1132,7 @@ Public Class Order
    Friend Function Logoff() As Boolean
       Select Case moUpdateMessage.Status
          Case OrderStatus.Working, _
-              OrderStatus.Trigger
+              OrderStatus.Held
             moUpdateMessage.StatusDetail = "Status Unknown"
             RaiseOrderUpdate()
             Return True
@@ -2178,7 +2178,7 @@ Public Class Order
             ' Outside Incomplete and Working, a history entry reports no working volume, whatever
             ' the message holds.
             Select Case moHistory.Status
-               Case OrderStatus.Incomplete, OrderStatus.Working
+               Case OrderStatus.Held, OrderStatus.Working
                   Return moHistory.WorkingVolume
                Case Else
                   Return 0

@@ -100,7 +100,7 @@ Public Class OrderList
                 ' // we kick off account complete processing on a thread and we leave the account
                 ' // request result processing function prior to this actually happening.
                 '// Another alternative is to queue status orders to the end of the account complete processing.
-                If loUpdate.MessageType = MessageType.Msg_Order_Update Then
+                If loUpdate.MessageType = MessageType.OrderUpdate Then
                     loOrder = New Order(moHost, Me, CType(loUpdate, MsgOrderUpdate))
                     ' No event here, because every new order from this message is reported once,
                     ' in loAddList, after the loop.
@@ -112,20 +112,20 @@ Public Class OrderList
                 End If
             Else
                 Select Case loUpdate.MessageType
-                    Case MessageType.Msg_Order_Update
+                    Case MessageType.OrderUpdate
                         loOrder.ProcessOrderUpdate(loUpdate, loPerformance)
 
-                    Case MessageType.Msg_Order_Failed
+                    Case MessageType.OrderUpdateFailed
                         loOrder.ProcessOrderFailed(loUpdate, loPerformance)
                         lbFailed = True
 
-                    Case MessageType.Msg_Order_Status
+                    Case MessageType.OrderUpdateStatus
                         loOrder.ProcessOrderStatus(loUpdate, loPerformance)
 
-                    Case MessageType.Msg_Order_Trade
+                    Case MessageType.OrderUpdateTrade
                         loOrder.ProcessOrderTrade(loUpdate, loPerformance)
 
-                    Case MessageType.Msg_Order_Trade_Leg
+                    Case MessageType.OrderUpdateTradeLeg
                         loOrder.ProcessOrderTradeLeg(loUpdate, loPerformance)
 
                 End Select
@@ -252,7 +252,7 @@ Public Class OrderList
                                    ByVal piVolume As Integer, _
                                    ByVal pdblLimitPrice As Double, _
                                    Optional ByVal pdblStopPrice As Double = 0.0, _
-                                   Optional ByVal penOpenClose As OpenClose = OpenClose.Unknown, _
+                                   Optional ByVal penOpenClose As OpenClose = OpenClose.Undefined, _
                                    Optional ByVal psTag As String = "", _
                                    Optional ByVal piTrailTicks As Integer = 0, _
                                    Optional ByVal penActivationType As ActivationType = ActivationType.Immediate, _
@@ -283,7 +283,7 @@ Public Class OrderList
                                    ByVal piVolume As Integer, _
                                    ByVal piLimitTicks As Integer, _
                                    Optional ByVal piStopTicks As Integer = 0, _
-                                   Optional ByVal penOpenClose As OpenClose = OpenClose.Unknown, _
+                                   Optional ByVal penOpenClose As OpenClose = OpenClose.Undefined, _
                                    Optional ByVal psTag As String = "", _
                                    Optional ByVal piTrailTicks As Integer = 0, _
                                    Optional ByVal penActivationType As ActivationType = ActivationType.Immediate, _
@@ -667,7 +667,7 @@ Public Class OrderList
         Private moList As OrderList
         Public ReadOnly MaxBatchOrders As Integer = mciMaxBatchOrders
         Private moCol As New ArrayList
-        Private menOrderLink As OrderLink = OrderLink.Unknown
+        Private menOrderLink As OrderLink = OrderLink.None
         Private msATSRegulatoryID As String = ""
 
         Friend Sub New(ByVal poList As OrderList)
@@ -757,7 +757,7 @@ Public Class OrderList
                           piVolume, _
                           moList.Market.ConvertPrice(pdblLimitPrice), _
                           0, _
-                          OpenClose.Unknown, _
+                          OpenClose.Undefined, _
                           "", _
                           0, _
                           ActivationType.Immediate, _
@@ -794,7 +794,7 @@ Public Class OrderList
             If moCol.Count >= MaxBatchOrders Then
                 ' Auto-send is refused for a linked batch. The link is set on one submission
                 ' message, so splitting the batch would break the link between the halves.
-                If pbAutoSendOnMaxSize AndAlso menOrderLink = OrderLink.Unknown Then
+                If pbAutoSendOnMaxSize AndAlso menOrderLink = OrderLink.None Then
                     Submit()
                     ' Submit leaves moCol in place, so it is emptied here before the new order
                     ' goes in.
@@ -870,7 +870,7 @@ Public Class OrderList
                           piVolume, _
                           piLimitTicks, _
                           0, _
-                          OpenClose.Unknown, _
+                          OpenClose.Undefined, _
                           "", _
                           0, _
                           ActivationType.Immediate, _
@@ -907,19 +907,19 @@ Public Class OrderList
                     ' Immediate if it was set to Hold or Price, and every later order is forced to
                     ' Hold.
                     Select Case menOrderLink
-                        Case OrderLink.Then, OrderLink.Either
+                        Case OrderLink.Chain2
                             If liOrder > 0 Then
                                 loOrder.AddSubmissionOrder(loSubmission, ActivationType.Hold)
                             Else
-                                If (loOrder.ActivationType = ActivationType.Hold) OrElse (loOrder.ActivationType = ActivationType.Price) Then
+                                If (loOrder.ActivationType = ActivationType.Hold) OrElse (loOrder.ActivationType = ActivationType.AtOrAboveTradeTicks) OrElse (loOrder.ActivationType = ActivationType.AtOrBelowTradeTicks) Then
                                     loOrder.AddSubmissionOrder(loSubmission, ActivationType.Immediate)
                                 Else
-                                    loOrder.AddSubmissionOrder(loSubmission, ActivationType.Unknown)
+                                    loOrder.AddSubmissionOrder(loSubmission, ActivationType.Undefined)
                                 End If
                             End If
 
                         Case Else
-                            loOrder.AddSubmissionOrder(loSubmission, ActivationType.Unknown)
+                            loOrder.AddSubmissionOrder(loSubmission, ActivationType.Undefined)
 
                     End Select
                 Next

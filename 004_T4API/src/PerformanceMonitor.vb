@@ -97,7 +97,7 @@ Public Class PerformanceMonitor
             Case T4.Messages.MessageType.TraceMessage
                 RaiseTraceMessage(New TraceMessageData(poMessage))
 
-            Case T4.Messages.MessageType.TracePerformance
+            Case T4.Messages.MessageType.TracePerformanceMulti
                 RaiseTracePerformance(New TracePerformanceData(poMessage))
 
             Case T4.Messages.MessageType.TracePortStatus

@@ -233,7 +233,7 @@ Public Class User
         End If
         loMsg.FirstLogin = mbFirstLogin
         loMsg.AdditionalUser = False
-        loMsg.APISystem = APISystem.Master
+        loMsg.APISystem = APISystem.API
         Return loMsg
     End Function
 
@@ -310,7 +310,7 @@ Public Class User
             ' later succeeds.
             mbFirstLogin = False
         Else
-            If poMessage.Result = LoginResult.MarketDataSetupRequired Then
+            If poMessage.Result = LoginResult.MarketDataNotSetup Then
                 Trace.WriteLine("User::ProcessLoginResponse Login Failed [" & poMessage.Result.ToString & "] for " & msUsername & ". The user has not completed the market data setup and should login to www.setup-portal.example and complete the setup page.", Tracing.Category.Error)
             Else
                 Trace.WriteLine("User::ProcessLoginResponse Login Failed [" & poMessage.Result.ToString & "] for " & msUsername, Tracing.Category.Component)
@@ -368,7 +368,7 @@ Public Class User
     Public Function ChangePassword(ByVal psOldPassword As String, ByVal psNewPassword As String) As String
         ' Returns "" if asynch response or an error message otherwise
 
-        If Me.LoginResult <> API.LoginResult.Success Then
+        If Me.LoginResult <> LoginResult.Success Then
             Return "User not logged in"
         End If
 
@@ -407,13 +407,13 @@ Public Class User
     Public Sub Logoff()
         ' Only a logged-in non-master user can log off. The state changes and LoginFailure
         ' (LoggedOff) is raised only if the message was sent.
-        If Not mbMaster AndAlso Me.LoginResult = API.LoginResult.Success Then
+        If Not mbMaster AndAlso Me.LoginResult = LoginResult.Success Then
 
             Dim loMsg As New MsgLoginResponse2
             loMsg.UserID = msUserID
-            loMsg.Result = LoginResult.LoggedOff
+            loMsg.Result = LoginResult.Logout
             If moHost.SendMessage(loMsg, False) Then
-                menLoginResult = LoginResult.LoggedOff
+                menLoginResult = LoginResult.Logout
                 RaiseLoginFailure(menLoginResult)
             End If
         End If
@@ -534,18 +534,18 @@ Public Class UserExchange
     Public ReadOnly Property HasPermission() As Boolean
         Get
             ' Deliberately ignoring chart permission 
-            Return menMarketDataType <> API.MarketDataType.None
+            Return menMarketDataType <> MarketDataType.None
         End Get
     End Property
 
     <Obsolete("This property is not useful and will be removed in a future version")> _
     Public ReadOnly Property HasChartPermission() As Boolean
         Get
-            Return menMarketDataType <> API.MarketDataType.None
+            Return menMarketDataType <> MarketDataType.None
         End Get
     End Property
 
-    Private menMarketDataType As API.MarketDataType
+    Private menMarketDataType As MarketDataType
 
     Friend Sub New(ByVal poExchange As Exchange, ByVal poEx As MsgLoginResponse2.Exchange)
         Exchange = poExchange

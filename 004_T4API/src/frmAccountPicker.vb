@@ -20,7 +20,7 @@ Friend Class frmAccountPicker
   ''' </summary>
   Friend Function DisplaySingle(ByRef poHost As Host, ByRef poDefault As Account) As Account
     Text = ResourceManager.GetResourceString(Me.GetType, "Account Picker")
-    lblPrompt.Text = ResourceManager.GetResourceString(Me.GetType, "Please select an Account", ResourceStringFormatType.Text)
+    lblPrompt.Text = ResourceManager.GetResourceString(Me.GetType, "Please select an Account", ResourceStringFormatType.None)
     lstAccount.SelectionMode = SelectionMode.One
     moHost = poHost
     moAccounts = poHost.Accounts
@@ -41,7 +41,7 @@ Friend Class frmAccountPicker
 
   Public Function DisplayMultiple(ByRef poHost As Host, ByRef poDefault As ArrayList) As ArrayList
     Text = ResourceManager.GetResourceString(Me.GetType, "Account Picker")
-    lblPrompt.Text = ResourceManager.GetResourceString(Me.GetType, "Please select Accounts", ResourceStringFormatType.Text)
+    lblPrompt.Text = ResourceManager.GetResourceString(Me.GetType, "Please select Accounts", ResourceStringFormatType.None)
     lstAccount.SelectionMode = SelectionMode.MultiExtended
     moHost = poHost
     moAccounts = poHost.Accounts

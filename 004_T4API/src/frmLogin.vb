@@ -3,7 +3,6 @@ Imports T4.Message
 Imports Microsoft.Win32
 
 Imports System.Globalization
-Imports System.Resources
 
 Partial Friend Class frmLogin
 
@@ -341,7 +340,7 @@ Partial Friend Class frmLogin
 
         Select Case penReason
 
-            Case LoginResult.LOGIN_INCORRECT_VERSION
+            Case LoginResult.IncorrectVersion
 
                 Me.tmrTimer.Stop()
 
@@ -539,7 +538,7 @@ Partial Friend Class frmLogin
 
             Select Case penReason
 
-                Case LoginResult.PASSWORD_EXPIRED
+                Case LoginResult.PasswordExpired
                     strTitle = ResourceManager.GetResourceString(Me.GetType, "Password Expired")
                     strPrompt = ResourceManager.GetResourceString(Me.GetType, "Your current password has expired") & "."
                     Me.txtOldPass.Text = ""
@@ -554,7 +553,7 @@ Partial Friend Class frmLogin
                     ctl = Me.txtOldPass
 
                 ' The current password is kept; only the reused new password is cleared.
-                Case LoginResult.INVALID_PASSWORD_MATCHES_HISTORY
+                Case LoginResult.PasswordAlreadyUsed
                     strTitle = ResourceManager.GetResourceString(Me.GetType, "Password Change Failed")
                     strPrompt = ResourceManager.GetResourceString(Me.GetType, "The new password you have entered has already been used") & "."
                     Me.txtNewPass.Text = ""
@@ -566,7 +565,7 @@ Partial Friend Class frmLogin
                     Me.cmdSkip.Visible = False
                     ctl = Me.txtNewPass
 
-                Case LoginResult.INVALID_PASSWORD_COMPLEXITY
+                Case LoginResult.PasswordChangeFailed
                     strTitle = ResourceManager.GetResourceString(Me.GetType, "Password Change Failed")
                     ' If the local complexity check finds nothing, the likely cause is a wrong
                     ' current password, so that hint is shown instead.
@@ -586,7 +585,7 @@ Partial Friend Class frmLogin
 
                 ' Every login-type failure returns to the login panel with only the password
                 ' cleared.
-                Case LoginResult.LOGIN_USER_LOCKED_FAILED_ATTEMPTS
+                Case LoginResult.LockedOut
                     lblnUserMessage = True
                     strPrompt = ResourceManager.GetResourceString(Me.GetType, "You have been locked out because of too many failed login attempts. Please contact your administrator to have them reset your user.")
                     strTitle = ResourceManager.GetResourceString(Me.GetType, "Login Failed")
@@ -598,7 +597,7 @@ Partial Friend Class frmLogin
                     Me.txtPassword.Text = ""
                     ctl = Me.txtPassword
 
-                Case LoginResult.LOGIN_FAILED_DUE_TO_MISSING_MARKET_DATA_SETUP_INFORMATION
+                Case LoginResult.MarketDataNotSetup
                     lblnUserMessage = True
                     strPrompt = ResourceManager.GetResourceString(Me.GetType, "Login Failed") & " (" & penReason.ToString & "). " & ResourceManager.GetResourceString(Me.GetType, "Please login to") & String.Format(" {0} ", Me.moHost.FirmURL) & ResourceManager.GetResourceString(Me.GetType, "and complete the market data setup page.")
                     strTitle = ResourceManager.GetResourceString(Me.GetType, "Login Failed")
@@ -1360,17 +1359,17 @@ Partial Friend Class frmLogin
             Me.cmdOK.Text = ResourceManager.GetResourceString(Me.GetType, "OK")
             Me.cmdCancel.Text = ResourceManager.GetResourceString(Me.GetType, "Cancel")
 
-            Me.lblNewPassword.Text = ResourceManager.GetResourceString(Me.GetType, "New Password", ResourceStringFormatType.ColonAfter)
-            Me.lblConfirmPassword.Text = ResourceManager.GetResourceString(Me.GetType, "Confirm Password", ResourceStringFormatType.ColonAfter)
-            Me.lblCurrentPassword.Text = ResourceManager.GetResourceString(Me.GetType, "Current Password", ResourceStringFormatType.ColonAfter)
+            Me.lblNewPassword.Text = ResourceManager.GetResourceString(Me.GetType, "New Password", ResourceStringFormatType.Colon)
+            Me.lblConfirmPassword.Text = ResourceManager.GetResourceString(Me.GetType, "Confirm Password", ResourceStringFormatType.Colon)
+            Me.lblCurrentPassword.Text = ResourceManager.GetResourceString(Me.GetType, "Current Password", ResourceStringFormatType.Colon)
 
-            Me.lblUserName.Text = ResourceManager.GetResourceString(Me.GetType, "User Name", ResourceStringFormatType.ColonAfter)
-            Me.lblPassword.Text = ResourceManager.GetResourceString(Me.GetType, "Password", ResourceStringFormatType.ColonAfter)
-            Me.lblFirm.Text = ResourceManager.GetResourceString(Me.GetType, "Firm", ResourceStringFormatType.ColonAfter)
-            Me.lblSystem.Text = ResourceManager.GetResourceString(Me.GetType, "System", ResourceStringFormatType.ColonAfter)
+            Me.lblUserName.Text = ResourceManager.GetResourceString(Me.GetType, "User Name", ResourceStringFormatType.Colon)
+            Me.lblPassword.Text = ResourceManager.GetResourceString(Me.GetType, "Password", ResourceStringFormatType.Colon)
+            Me.lblFirm.Text = ResourceManager.GetResourceString(Me.GetType, "Firm", ResourceStringFormatType.Colon)
+            Me.lblSystem.Text = ResourceManager.GetResourceString(Me.GetType, "System", ResourceStringFormatType.Colon)
 
-            Me.fraProgress.Text = ResourceManager.GetResourceString(Me.GetType, "Progress", ResourceStringFormatType.ColonAfter)
-            Me.lblProgress.Text = ResourceManager.GetResourceString(Me.GetType, "Connecting", ResourceStringFormatType.FollowingEllipsis)
+            Me.fraProgress.Text = ResourceManager.GetResourceString(Me.GetType, "Progress", ResourceStringFormatType.Colon)
+            Me.lblProgress.Text = ResourceManager.GetResourceString(Me.GetType, "Connecting", ResourceStringFormatType.Ellipsis)
 
             Me.Text = ResourceManager.GetResourceString(Me.GetType, "Login")
             Me.fraPrompt.Text = ResourceManager.GetResourceString(Me.GetType, "Please enter your username and password")

@@ -1,0 +1,245 @@
+Imports System.Configuration
+Imports System.Threading
+Imports T4
+Imports T4.API
+
+''' <summary>
+''' Each job of the T4 API run through New Host against the stand-in T4 server (stubs/T4Server),
+''' started in-process with a fresh world on the port of the appSetting T4ServerURL.
+''' </summary>
+Public Class ServerJobTests
+    Implements IDisposable
+
+    Private Const mcsApp As String = "T4ServerTests"
+    Private Const mcsLicense As String = "0E1B7C9A-2F4D-4A6B-8C3E-5D7F9A1B3C5E"
+    Private Const mcsES As String = "XCME_Eq ES (H27)"
+    Private ReadOnly moServer As T4Server.Server
+    Private ReadOnly moHosts As New List(Of Host)
+
+    Public Sub New()
+        Dim loURL As New Uri(ConfigurationManager.AppSettings("T4ServerURL"))
+        moServer = New T4Server.Server(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "T4World.xml"), loURL.Port, 0)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each loHost As Host In moHosts
+            loHost.Dispose()
+        Next
+        moServer.Dispose()
+    End Sub
+
+    Private Shared Sub WaitFor(ByVal poCondition As Func(Of Boolean), ByVal psWhat As String)
+        Dim ldEnd As Date = Now.AddSeconds(15)
+        Do Until poCondition()
+            If Now > ldEnd Then Throw New TimeoutException("Timed out waiting for " & psWhat)
+            Thread.Sleep(20)
+        Loop
+    End Sub
+
+    ''' <summary>
+    ''' Logs in and waits for LoginSuccess or LoginFailure; the result is Unknown for success.
+    ''' </summary>
+    Private Function Login(ByVal psUser As String, ByVal psPassword As String, ByRef penFailure As LoginResult, Optional ByVal psNewPassword As String = "") As Host
+        Dim lbDone As Boolean = False
+        Dim lenFailure As LoginResult = LoginResult.Unknown
+        Dim loHost As New Host(APIServerType.Live, mcsApp, mcsLicense, "DemoFirm", psUser, psPassword, psNewPassword)
+        moHosts.Add(loHost)
+        AddHandler loHost.LoginSuccess, Sub() lbDone = True
+        AddHandler loHost.LoginFailure, Sub(penReason As LoginResult)
+                                            lenFailure = penReason
+                                            lbDone = True
+                                        End Sub
+        WaitFor(Function() lbDone, "login of " & psUser)
+        penFailure = lenFailure
+        Return loHost
+    End Function
+
+    Private Function Login(ByVal psUser As String, ByVal psPassword As String) As Host
+        Dim lenFailure As LoginResult
+        Dim loHost As Host = Login(psUser, psPassword, lenFailure)
+        Assert.Equal(LoginResult.Unknown, lenFailure)
+        Return loHost
+    End Function
+
+    Private Shared Function Subscribe(ByVal poHost As Host, ByVal psAccountID As String) As Account
+        Dim loAccount As Account = poHost.Accounts(psAccountID)
+        loAccount.Subscribe()
+        WaitFor(Function() loAccount.Complete, "account " & psAccountID)
+        Return loAccount
+    End Function
+
+    Private Shared Function GetMarket(ByVal poHost As Host, ByVal psMarketID As String) As Market
+        Dim loFilter As MarketList = poHost.MarketData.CreateMarketFilter("CME_Eq", "ES")
+        WaitFor(Function() loFilter(psMarketID) IsNot Nothing, "market " & psMarketID)
+        Return loFilter(psMarketID)
+    End Function
+
+    <Fact>
+    Public Sub LoginGivesUserAccountsAndExchanges_WrongPasswordAndUnknownFirmAreRefused()
+        Dim loHost As Host = Login("Demo", "Demo1234")
+        Assert.Equal("U1001", loHost.UserID)
+        Assert.True(loHost.IsInRole("Monitor"))
+        Assert.Equal(2, loHost.Accounts.Count)
+        Assert.NotNull(loHost.MarketData.Exchanges("NYMEX"))
+        Assert.Equal("Demo Brokerage", loHost.Brand.BrandName)
+
+        Dim lenFailure As LoginResult
+        Login("demo", "wrong", lenFailure)
+        Assert.Equal(LoginResult.Failed, lenFailure)
+        Login("locked", "Locked123", lenFailure)
+        Assert.Equal(LoginResult.LockedOut, lenFailure)
+
+        Dim loError As Exception = Assert.ThrowsAny(Of Exception)(Function() New Host(APIServerType.Live, mcsApp, mcsLicense, "NoSuchFirm", "demo", "Demo1234"))
+        Assert.Contains("not known", loError.Message)
+    End Sub
+
+    <Fact>
+    Public Sub AccountSubscribeGivesBalancePositionAndOrders()
+        Dim loHost As Host = Login("demo", "Demo1234")
+        Dim loAccount As Account = Subscribe(loHost, "D1001")
+
+        Assert.Equal(100000.0, loAccount.Balance)
+        Assert.Equal(24000.0, loAccount.Margin)
+        Dim loPosition As Position = loAccount.Positions(mcsES)
+        Assert.Equal(2, loPosition.Net)
+        Assert.Equal(599500.0, loPosition.AverageOpenTicks)
+        Assert.Equal(1, loPosition.Orders.Count)
+        Assert.Equal(598000, loPosition.Orders(0).CurrentLimitTicks)
+    End Sub
+
+    <Fact>
+    Public Sub ExchangeContractsThenMarkets()
+        Dim loHost As Host = Login("demo", "Demo1234")
+        Dim loContracts As ContractList = loHost.MarketData.Exchanges("CME_Eq").Contracts
+        WaitFor(Function() loContracts("ES") IsNot Nothing, "contract ES")
+        Dim loMarkets As MarketList = loContracts("ES").Markets
+        WaitFor(Function() loMarkets.Count = 2, "the two live ES markets")
+
+        Assert.NotNull(loMarkets(mcsES))
+        Assert.Null(loMarkets("XCME_Eq ES (U26)"))
+        Assert.Equal(25, loMarkets(mcsES).Numerator)
+        Assert.Equal(6000.25, loMarkets(mcsES).ConvertTicks(600025))
+    End Sub
+
+    <Fact>
+    Public Sub DepthSubscribeGivesTheBookThenTradesFromOrders()
+        Dim loHost As Host = Login("demo", "Demo1234")
+        Dim loMarket As Market = GetMarket(loHost, mcsES)
+        Dim loTrades As New List(Of Integer)
+        AddHandler loMarket.MarketDepthTrade, Sub(poMarket As Market, piTicks As Integer, piVolume As Integer, piLastTotal As Integer, piTTV As Integer, pbSpread As Boolean, penAt As BuySell, pdTime As Date) loTrades.Add(piTicks)
+
+        loMarket.DepthSubscribe(DepthBuffer.Smart, DepthLevels.All)
+        WaitFor(Function() loMarket.LastDepth IsNot Nothing AndAlso loMarket.LastDepth.Offers.Count = 3, "the book")
+        Assert.Equal(600000, loMarket.LastDepth.Bids(0).Ticks)
+        Assert.Equal(9, loMarket.LastDepth.Offers(0).Volume)
+
+        ' A buy of 10 at 6000.50 takes the 9 at 6000.25 and 1 of the 18 at 6000.50.
+        Dim loAccount As Account = Subscribe(loHost, "D1001")
+        loAccount.SubmitNewOrder(loMarket, BuySell.Buy, PriceType.Limit, TimeType.Normal, 10, 6000.5, 0.0)
+        WaitFor(Function() loTrades.Count = 2 AndAlso loMarket.LastDepth.Offers(0).Volume = 17, "two trades and the new book")
+        Assert.Equal(New Integer() {600025, 600050}, loTrades.ToArray)
+        Assert.Equal(600050, loMarket.LastDepth.Offers(0).Ticks)
+    End Sub
+
+    <Fact>
+    Public Sub ChartDataGivesTheTradesOfTheTradeDate()
+        Dim loHost As Host = Login("demo", "Demo1234")
+        Dim loMarket As Market = GetMarket(loHost, mcsES)
+        Dim loOrder As Order = Subscribe(loHost, "D1001").SubmitNewOrder(loMarket, BuySell.Buy, PriceType.Limit, TimeType.Normal, 10, 6000.5, 0.0)
+        WaitFor(Function() loOrder.TotalFillVolume = 10, "the fills")
+
+        Dim loRequest As IChartDataRequest = loMarket.BeginRequestChartData(Today, Today.AddDays(1), ChartDataType.Tick, Nothing)
+        WaitFor(Function() loRequest.Status = ChartDataRequestStatus.Complete, "the chart data")
+        Dim loTrades As New List(Of Integer)
+        Do While loRequest.Data.Read()
+            If loRequest.Data.TradeVolume > 0 Then loTrades.Add(loRequest.Data.TradeVolume)
+        Loop
+        Assert.Equal(New Integer() {9, 1}, loTrades.ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub OrdersSubmitFillReviseAndPull()
+        Dim loHost As Host = Login("demo", "Demo1234")
+        Dim loMarket As Market = GetMarket(loHost, mcsES)
+        Dim loAccount As Account = Subscribe(loHost, "D1001")
+        Dim loFills As New List(Of Integer)
+        AddHandler loAccount.OrderFill, Sub(poAccount As Account, poPosition As Position, poOrder As Order, poTrade As Order.Trade) loFills.Add(poTrade.Volume)
+
+        ' Selling 3 against the bid of 12 at 6000.00 closes 2 bought at 5995.00 and opens a short of 1.
+        Dim loSell As Order = loAccount.SubmitNewOrder(loMarket, BuySell.Sell, PriceType.Limit, TimeType.Normal, 3, 6000.0, 0.0)
+        WaitFor(Function() loSell.Status = OrderStatus.Finished AndAlso loAccount.Positions(mcsES).Net = -1, "the fill")
+        Assert.Equal(New Integer() {3}, loFills.ToArray)
+        Assert.Equal(3, loSell.TotalFillVolume)
+        Assert.Equal(2 * 500 / 25 * 12.5, loAccount.RPL)
+        Assert.Equal(7.5, loAccount.Positions(mcsES).FeesAndCommissions)
+
+        ' A resting buy, moved up a tick, then pulled.
+        Dim loBuy As Order = loAccount.SubmitNewOrder(loMarket, BuySell.Buy, PriceType.Limit, TimeType.Normal, 2, 5990.0, 0.0)
+        WaitFor(Function() loBuy.Status = OrderStatus.Working AndAlso loBuy.WorkingVolume = 2, "the working order")
+        Assert.True(loBuy.ReviseTicks(2, 599025))
+        WaitFor(Function() loBuy.CurrentLimitTicks = 599025, "the revision")
+        Assert.True(loBuy.Pull())
+        WaitFor(Function() loBuy.Status = OrderStatus.Finished, "the pull")
+        Assert.Equal(0, loBuy.WorkingVolume)
+
+        ' Off the tick: rejected with the reason.
+        Dim loBad As Order = loAccount.SubmitNewOrder(loMarket, BuySell.Buy, PriceType.Limit, TimeType.Normal, 1, 5990.1, 0.0)
+        WaitFor(Function() loBad.Status = OrderStatus.Rejected, "the reject")
+        Assert.Contains("not on a tick", loBad.StatusDetail)
+    End Sub
+
+    <Fact>
+    Public Sub ChangePasswordThenLoginWithTheNewOne()
+        Dim loHost As Host = Login("demo", "Demo1234")
+        Dim lenResult As LoginResult = LoginResult.Unknown
+        Dim loUser As User = loHost.Users("demo")
+        AddHandler loUser.PasswordChangeResponse, Sub(poUser As User, penResult As LoginResult) lenResult = penResult
+        Assert.Equal("", loUser.ChangePassword("Demo1234", "Newpass99"))
+        WaitFor(Function() lenResult <> LoginResult.Unknown, "the password change")
+        Assert.Equal(LoginResult.Success, lenResult)
+
+        Dim lenFailure As LoginResult
+        Login("demo", "Demo1234", lenFailure)
+        Assert.Equal(LoginResult.Failed, lenFailure)
+        Login("demo", "Newpass99")
+    End Sub
+
+    <Fact>
+    Public Sub AdditionalUserLogsInOnTheSameConnection()
+        Dim loHost As Host = Login("demo", "Demo1234")
+        Dim lbDone As Boolean = False
+        AddHandler loHost.Users.LoginSuccess, Sub(poUser As User) lbDone = True
+        Dim loUser As User = loHost.Users.LoginUser("trader2", "Trader2pw")
+        WaitFor(Function() lbDone, "the additional user")
+        Assert.Equal("U1002", loUser.UserID)
+        Assert.NotNull(loHost.Accounts("D2001"))
+    End Sub
+
+    <Fact>
+    Public Sub PerformanceMonitorGetsTheServersTrace()
+        Dim loHost As Host = Login("demo", "Demo1234")
+        Dim loMessages As New List(Of String)
+        Dim liConnections As Long = 0
+        Dim loMonitor As PerformanceMonitor = loHost.PerformanceMonitor
+        AddHandler loMonitor.TraceMessage, Sub(poMessage As PerformanceMonitor.TraceMessageData) loMessages.Add(poMessage.Message)
+        AddHandler loMonitor.TracePerformance, Sub(poPerf As PerformanceMonitor.TracePerformanceData) liConnections = poPerf(0).Connections2
+        loMonitor.SubscribeTrace()
+        WaitFor(Function() liConnections > 0, "the performance figures")
+
+        Subscribe(loHost, "D1002")
+        WaitFor(Function() loMessages.Exists(Function(s) s.StartsWith("Received AccountSubscribe")), "the trace of the subscription")
+    End Sub
+
+    <Fact>
+    Public Sub UserSettingsSavedAreSentBackAtTheNextLogin()
+        Dim loHost As Host = Login("demo", "Demo1234")
+        Assert.Equal("Default", loHost.UserSettings.DocumentElement.GetAttribute("Layout"))
+        loHost.UserSettings.LoadXml("<Settings Layout=""Wide"" />")
+        Assert.True(loHost.SaveUserSettings())
+        WaitFor(Function() moServer.World.Firms(0).GetUser("demo").Settings.Contains("Wide"), "the save")
+        loHost.Dispose()
+
+        Assert.Equal("Wide", Login("demo", "Demo1234").UserSettings.DocumentElement.GetAttribute("Layout"))
+    End Sub
+
+End Class
