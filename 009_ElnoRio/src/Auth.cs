@@ -16,7 +16,7 @@ namespace ElnoRio
         {
             /// <value>The session associated with the login.</value>
             ///
-            public Session Session
+            public ElnoRio.Session Session
             {
                 get;
                 private set;
@@ -28,7 +28,7 @@ namespace ElnoRio
             ///
             /// <param name="messageId">The Message ID.</param>
             ///
-            public Auth(Session session, MessageId messageId) :
+            public Auth(ElnoRio.Session session, MessageId messageId) :
                 base(TypeId.auth, messageId)
             {
                 Session = session;

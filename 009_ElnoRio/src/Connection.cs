@@ -65,7 +65,7 @@ namespace ElnoRio
       // A failed transfer is turned into an Exception message, so errors take the same path as
       // messages from the server.
       Message message = transfer.Exception == null ?
-        Message.Deserialize(buffer) : new Transport.Control.Exception();
+        Message.Deserialize(buffer, transfer.Offset) : new Transport.Control.Exception();
 
       _receive(message);
     }

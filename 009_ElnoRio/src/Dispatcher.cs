@@ -56,7 +56,9 @@ namespace ElnoRio {
                 // at i = 1 in a batch of 5 gives 7.
                 Int32 count = this._pending.Count + this._dispatching.Count - i;
                 this.Statistics.Enqueued.Update(count);
-                this.dispatch(this._dispatching[i]);
+                // A throwing subscriber is logged, so the events after it are still dispatched.
+                try { this.dispatch(this._dispatching[i]); }
+                catch (Exception exc) { Logger.Error(exc); }
             }
             this._dispatching.Clear();
         }

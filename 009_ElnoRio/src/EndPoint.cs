@@ -11,7 +11,7 @@ namespace ElnoRio
 
       public EndPoint(string host, int port, bool isSecure)
       {
-         Host = host.EndsWith(ICEBERG) ? host : host+ICEBERG;
+         Host = _host(host);
          Port = port;
          IsSecure = isSecure;
       }
@@ -24,7 +24,7 @@ namespace ElnoRio
           }
          var segments = delimited.Split(';');
          var pieces = segments[0].Split(':');
-         Host = pieces[0].EndsWith(ICEBERG) ? pieces[0] : pieces[0]+ICEBERG;
+         Host = _host(pieces[0]);
          Port = Convert.ToInt32(pieces[1], Format.CultureInfo);
          _initialize(segments.Length == 2 ? segments[1]: String.Empty);
       }
@@ -33,6 +33,16 @@ namespace ElnoRio
       {
          var suffix = IsSecure ? ";SSL" : String.Empty;
          return Host + ":" + Port + suffix;
+      }
+
+      /// <summary>
+      /// Short host names get the domain suffix; localhost and IP addresses are used as they are.
+      /// </summary>
+      static string _host(string host)
+      {
+         System.Net.IPAddress address;
+         if (host.EndsWith(ICEBERG) || host == "localhost" || System.Net.IPAddress.TryParse(host, out address)) return host;
+         return host + ICEBERG;
       }
 
       void _initialize(string suffix)

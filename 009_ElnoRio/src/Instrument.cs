@@ -1,6 +1,5 @@
 using System;
 using ElnoRio.Transport.Control;
-using ElnoRio.Order;
 
 namespace ElnoRio
 {

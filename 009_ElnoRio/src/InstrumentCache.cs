@@ -32,8 +32,12 @@ namespace ElnoRio {
 				if (!defInstrument.Id.IsValid) { this.Remove(dispatcher); }
 			}
 
-			// The instrument is built outside the lock; dispatcher is assumed to be non-null here,
-			// or this throws.
+			// A reply to no pending request is logged and dropped. The instrument is built outside
+			// the lock.
+			if (dispatcher == null) {
+				Logger.Error("no request for " + defInstrument.MessageId);
+				return;
+			}
 			if (instrument == null && defInstrument.Id.IsValid) {
 				instrument = new Instrument(defInstrument);
 				dispatcher.Symbol = instrument.Symbol;

@@ -431,7 +431,7 @@ namespace ElnoRio
             }
 
             /// <summary>
-            /// Indexed by (int) LogLevel. Status and Info get no prefix.
+            /// Indexed by (int) LogLevel. Status and Info get no prefix; ALL logs as Trace.
             /// </summary>
             static string[] _prefixes = new [] {
                     "ERROR ",
@@ -439,6 +439,8 @@ namespace ElnoRio
                     "",
                     "",
                     "DEBUG ",
+                    "TRACE ",
+                    "TRACE ",
                 };
 
             LogLevel _logLevel;

@@ -19,7 +19,7 @@ namespace ElnoRio
       int _retryIndex = 0;
       int _retryIterations = 0;
 
-      Connection _connection;
+      Network.Connection _connection;
       ConnectionTypes _connectionType;
       byte[] _receiveBuffer;
       #endregion
@@ -39,7 +39,7 @@ namespace ElnoRio
          int receiveBufferLength)
       {
          this.Session = session;
-         _connection = new Connection(endPoint, headerLength);
+         _connection = new Network.Connection(endPoint, headerLength);
          _connectionType = connectionType;
          _receiveBuffer = new byte[receiveBufferLength];
       }
@@ -168,6 +168,7 @@ namespace ElnoRio
          }
          catch (Exception exc) {
             Logger.Error(exc);
+            this.OnConnectError(exc);
          }
       }
    }

@@ -90,7 +90,7 @@ namespace ElnoRio
     internal static void Serialize(ISerializer serializer, IOrder order,
       TypeId typeId, MessageId messageId)
     {
-      var message = new OrderRequest(typeId, messageId);
+      var message = new ElnoRio.Transport.Trading.OrderRequest(typeId, messageId);
       order.OrderInput.initializeRequest(message);
       message.OrderId = order.Id;
       // Only legs carry leg type and a parent reference. The server parent id is used once it is

@@ -33,6 +33,11 @@ namespace ElnoRio
         PositionEvent LastEvent { get; set; }
 
         /// <summary>
+        /// most recent position report
+        /// </summary>
+        PositionMarkToMarket MarkToMarket { get; set; }
+
+        /// <summary>
         /// user-specifiable state
         /// This is not used internally and may be used to track application-specific details for the position
         /// </summary>

@@ -320,8 +320,8 @@ namespace ElnoRio
                     Serialize((byte) InstrumentType.SecurityOption);
                     break;
                 default:
-                    // Any unlisted value is written as InstrumentType.Null.
-                    Serialize((byte) InstrumentType.Null);
+                    // Any unlisted value is written as InstrumentType.None.
+                    Serialize((byte) InstrumentType.None);
                     break;
                 }
             }
@@ -413,8 +413,9 @@ namespace ElnoRio
                 case ElnoRio.Trading.TimeInForce.GTC:
                     Serialize((byte) Duration.GTC);
                     break;
-                // Unlisted values write nothing, so the fields that follow shift by one byte.
+                // Unlisted values write Duration.None, so the fields that follow keep their place.
                 default:
+                    Serialize((byte) Duration.None);
                     break;
                 }
             }

@@ -238,7 +238,7 @@ public sealed class Session : IDisposable
 			_connection.Send(serializer);
 			Logger.Info(message);
 		}
-		catch (Exception e)
+		catch (System.Exception e)
 		{
 			Logger.Debug(e);
 		}
@@ -344,8 +344,8 @@ public sealed class Session : IDisposable
 		Key = session.Key;
 
 		// Only the last dash-separated part of the UUID, dash included, is kept in the name; for
-		// example, "a-b-c7" gives "uuid-c7".
-		Name = UserName + ", uuid" + UUID.Substring(UUID.LastIndexOf('-'));
+		// example, "a-b-c7" gives "uuid-c7". A UUID without a dash is kept whole.
+		Name = UserName + ", uuid" + UUID.Substring(Math.Max(0, UUID.LastIndexOf('-')));
 		Logger.Status(this + " UUID: " + UUID);
 		
 		if (_connectionMonitor == null)

@@ -29,11 +29,12 @@ namespace ElnoRio {
       public void Stop()
       {
          // Clearing Owner before Set makes the woken loop skip onResetEvent and exit; Join then
-         // blocks until it has. A second call does nothing.
+         // blocks until it has, unless Stop is called on the thread itself. A second call does
+         // nothing.
          if(Owner != null) {
             Owner = null;
             ResetEvent.Set();
-            _thread.Join();
+            if(System.Threading.Thread.CurrentThread != _thread) _thread.Join();
          }
       }
 

@@ -249,7 +249,7 @@ namespace LorraRel
 
                     // Accounts are set up before the market-data subscription, so trading contexts
                     // exist before any price events.
-                    marketSubscriptions = session.MakeMarketDataSubscription(new MarketData.OnConnectionStatus(OnPriceConnectionStatusCallback), MarketData.EventFilters.TRADES | MarketData.EventFilters.BBO | MarketData.EventFilters.BOOK);
+                    marketSubscriptions = session.MakeMarketDataSubscription(new MarketData.OnConnectionStatus(OnPriceConnectionStatusCallback), MarketData.EventFilters.Trade | MarketData.EventFilters.Best | MarketData.EventFilters.Book);
 
                     //Setup events
                     marketSubscriptions.OnMarketBid      = new MarketData.OnMarketBid(OnMarketBid);
@@ -484,7 +484,7 @@ namespace LorraRel
                     DateTime ts = trade.Timestamp;
                     // The trade time is converted to US Central time before it is encoded for the
                     // platform.
-                    dt = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(ts.ToLocalTime(), "Central Standard Time");
+                    dt = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(ts.ToLocalTime(), Book.CentralTimeZoneId);
 
                     bookData.lastTime = Book.ConvertToPlatformET(dt);
                     bookData.lastPrice = Book.ConvertToTicks(trade.Price.ToDouble(), trade.Instrument.TickSize.ToDouble());
@@ -732,7 +732,7 @@ namespace LorraRel
 
             // to make life easier - we will issue callbacks on the lastest fill
             //
-            if (orderEvent.EventType == Trading.OrderEventType.OrderFilled)
+            if (orderEvent.EventType == Trading.OrderEventType.Trade)
             {
                 foreach (Trading.OrderExecution execution in elnoRioOrder.Executions)
                 {
@@ -897,9 +897,9 @@ namespace LorraRel
             {
                 fillSize = (int)Math.Abs(pe.FillQuantity);
 
-                if (pe.Side == Side.BUY)
+                if (pe.Side == Side.Buy)
                     day_buys += fillSize;
-                else if (pe.Side == Side.SELL)
+                else if (pe.Side == Side.Sell)
                     day_sells += fillSize;
 
                 dAvgPosPrice += (fillSize * pe.FillPrice.ToDouble());
@@ -932,15 +932,15 @@ namespace LorraRel
                         //
                         // pull day fills from the order executions
                         // 
-                        if ((curItem.Value.Status == OrderStatus.FILLED) || (curItem.Value.Status == OrderStatus.IS_FILLED))
+                        if (curItem.Value.Status == OrderStatus.Filled)
                         {
                             foreach (Trading.OrderExecution execution in curItem.Value.Executions)
                             {
                                 fillSize = (int)Math.Abs(execution.FillQuantity);
 
-                                if (execution.Side == Side.BUY)
+                                if (execution.Side == Side.Buy)
                                     buys = buys + fillSize;
-                                else if (execution.Side == Side.SELL)
+                                else if (execution.Side == Side.Sell)
                                     sells = sells + fillSize;
 
                                 dAvgTradePrice += (fillSize * execution.FillPrice.ToDouble());
@@ -1144,7 +1144,7 @@ namespace LorraRel
                             //
                             foreach (KeyValuePair<string, IOrder> curItem in orderList)
                             {
-                                if ((curItem.Value.Status == OrderStatus.FILLED) || (curItem.Value.Status == OrderStatus.IS_FILLED))
+                                if (curItem.Value.Status == OrderStatus.Filled)
                                 {
                                     foreach (Trading.OrderExecution execution in curItem.Value.Executions)
                                     {
@@ -1189,7 +1189,7 @@ namespace LorraRel
             origOrderID = (order.State == null) ? "" : order.State.ToString();
 
             DateTime ts = order.LastEvent.Timestamp;
-            dt = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(ts.ToLocalTime(), "Central Standard Time");
+            dt = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(ts.ToLocalTime(), Book.CentralTimeZoneId);
 
             // Book.ConvertToPlatformET encodes the Central-time value as the platform's integer
             // time.
@@ -1225,7 +1225,7 @@ namespace LorraRel
 
                 // On fills the timestamp is computed again from the order's last event, the same
                 // source as above, not from the execution.
-                dt = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(order.LastEvent.Timestamp.ToLocalTime(), "Central Standard Time");
+                dt = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(order.LastEvent.Timestamp.ToLocalTime(), Book.CentralTimeZoneId);
 
                 timeStamp = Book.ConvertToPlatformET(dt);
             }
@@ -1275,11 +1275,11 @@ namespace LorraRel
         {
             switch (order.Side)
             {
-                case Side.BUY:
+                case Side.Buy:
                     tType = DLLTradeTypes.Long;
                     break;
 
-                case Side.SELL:
+                case Side.Sell:
                     tType = DLLTradeTypes.Short;
                     break;
 
@@ -1290,26 +1290,26 @@ namespace LorraRel
 
             switch (order.OrderType)
             {
-                case OrderType.MARKET:
+                case OrderType.Market:
                     oType = DLLOrderTypes.Market;
                     // Market orders still report the limit price field.
                     price = Book.ConvertToTicks(order.LimitPrice.ToDouble(), order.Instrument.TickSize.ToDouble());
                     price2 = 0;
                     break;
 
-                case OrderType.LIMIT:
+                case OrderType.Limit:
                     oType = DLLOrderTypes.Limit;
                     price = Book.ConvertToTicks(order.LimitPrice.ToDouble(), order.Instrument.TickSize.ToDouble());
                     price2 = 0;
                     break;
 
-                case OrderType.STOP:
+                case OrderType.StopMarket:
                     oType = DLLOrderTypes.Stop;
                     price = Book.ConvertToTicks(order.TriggerPrice.ToDouble(), order.Instrument.TickSize.ToDouble());
                     price2 = 0;
                     break;
 
-                case OrderType.STOPLIMIT:
+                case OrderType.StopLimit:
                     oType = DLLOrderTypes.StopLimit;
                     price = Book.ConvertToTicks(order.TriggerPrice.ToDouble(), order.Instrument.TickSize.ToDouble());
                     price2 = Book.ConvertToTicks(order.LimitPrice.ToDouble(), order.Instrument.TickSize.ToDouble());
@@ -1348,7 +1348,7 @@ namespace LorraRel
             {
                 // For this status, no executions maps to Cancelled and any execution maps to
                 // BalanceCancelled.
-                case OrderStatus.BIG_BLUE_UNCERTAIN:
+                case OrderStatus.DoneForDay:
 
                     int nExecutions = 0;
 
@@ -1367,43 +1367,39 @@ namespace LorraRel
                     }
                 break;
 
-                case OrderStatus.CANCELED:
+                case OrderStatus.Canceled:
                     state = DLLOrderStates.Cancelled;
                 break;
 
-                case OrderStatus.EXPIRED:
+                case OrderStatus.Expired:
                     state = DLLOrderStates.Cancelled;
                 break;
 
-                case OrderStatus.FILLED:
+                case OrderStatus.Filled:
                     state = DLLOrderStates.Filled;
                 break;
 
-                case OrderStatus.PARTIALLY_FILLED:
+                case OrderStatus.PartiallyFilled:
                     state = DLLOrderStates.Working;
                 break;
 
-                case OrderStatus.IS_FILLED:
-                    state = DLLOrderStates.Filled;
-                break;
-
-                case OrderStatus.CANCEL_PENDING:
+                case OrderStatus.PendingCancel:
                     state = DLLOrderStates.Pending;
                 break;
 
-                case OrderStatus.MODIFY_PENDING:
+                case OrderStatus.PendingReplace:
                     state = DLLOrderStates.Pending;
                 break;
                 
-                case OrderStatus.NEW_PENDING:
+                case OrderStatus.PendingNew:
                     state = DLLOrderStates.Pending;
                 break;
                 
-                case OrderStatus.REJECTED:
+                case OrderStatus.Rejected:
                     state = DLLOrderStates.Rejected;
                 break;
                 
-                case OrderStatus.WORKING:
+                case OrderStatus.New:
                     state = DLLOrderStates.Working;
                 break;
             }
@@ -1471,49 +1467,49 @@ namespace LorraRel
                 switch (tradeType)
                 {
                     case DLLTradeTypes.Long:
-                        side = Side.BUY;
+                        side = Side.Buy;
                     break;
 
                     case DLLTradeTypes.Short:
-                        side = Side.SELL;
+                        side = Side.Sell;
                     break;
 
                     default:
-                        side = Side.UNKNOWN;
+                        side = Side.None;
                     break;
                 }
 
                 switch (orderType)
                 {
                     case DLLOrderTypes.Market:
-                        elnoRioOrderType = OrderType.MARKET;
+                        elnoRioOrderType = OrderType.Market;
                     break;
 
                     case DLLOrderTypes.Limit:
-                        elnoRioOrderType = OrderType.LIMIT;
+                        elnoRioOrderType = OrderType.Limit;
                     break;
 
                     case DLLOrderTypes.Stop:
-                        elnoRioOrderType = OrderType.STOP;
+                        elnoRioOrderType = OrderType.StopMarket;
                     break;
 
                     case DLLOrderTypes.StopLimit:
-                        elnoRioOrderType = OrderType.STOPLIMIT;
+                        elnoRioOrderType = OrderType.StopLimit;
                     break;
 
                     default:
-                        elnoRioOrderType = OrderType.UNKNOWN;
+                        elnoRioOrderType = OrderType.None;
                     break;
                 }
 
-                // An order that is not GTC is sent with TimeInForce.UNKNOWN.
+                // An order that is not GTC is sent with TimeInForce.Day.
                 if (isGTC)
                 {
                     tif = TimeInForce.GTC;
                 }
                 else
                 {
-                    tif = TimeInForce.UNKNOWN;
+                    tif = TimeInForce.Day;
                 }
 
                 double dPrice, dPrice2;
@@ -1640,12 +1636,12 @@ namespace LorraRel
 
                     // This uses the same price layout as NewOrder, chosen by the existing order's
                     // type.
-                    if (myOrder.OrderType == OrderType.STOP)
+                    if (myOrder.OrderType == OrderType.StopMarket)
                     {
                         zfPrice = myOrder.Instrument.MakePrice(0);
                         zfPrice2 = myOrder.Instrument.MakePrice(Book.ConvertToPrice(price, myOrder.Instrument.TickSize.ToDouble()));
                     }
-                    else if (myOrder.OrderType == OrderType.STOPLIMIT)
+                    else if (myOrder.OrderType == OrderType.StopLimit)
                     {
                         zfPrice = myOrder.Instrument.MakePrice(Book.ConvertToPrice(price2, myOrder.Instrument.TickSize.ToDouble()));
                         zfPrice2 = myOrder.Instrument.MakePrice(Book.ConvertToPrice(price, myOrder.Instrument.TickSize.ToDouble()));

@@ -698,7 +698,7 @@ namespace LorraRel
             DateTime orderTime = order.Timestamp;
             // The timestamp goes to local time, then to Central time, then to platform time
             // through ConvertToPlatformET.
-            dT = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(orderTime.ToLocalTime(), "Central Standard Time");
+            dT = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(orderTime.ToLocalTime(), Book.CentralTimeZoneId);
             tStamp = OECInterOp.Book.ConvertToPlatformET(dT);
 
             CreateDLLOrder(order, command, isFill, out tType, out oType, out oState, out tPrice, out tPrice2, out tLots, out tFlots);
@@ -723,7 +723,7 @@ namespace LorraRel
                 }
 
                 DateTime tradeExecutionTime = trade.Timestamp;
-                dT = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(tradeExecutionTime.ToLocalTime(), "Central Standard Time");
+                dT = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(tradeExecutionTime.ToLocalTime(), Book.CentralTimeZoneId);
                 tStamp = OECInterOp.Book.ConvertToPlatformET(dT);
             }
 

@@ -4,8 +4,6 @@ using System.Runtime.InteropServices;
 using System.IO;
 using T4;
 using T4.API;
-using BWUtils;
-using BWCommon;
 
 namespace LorraRel
 {
@@ -723,17 +721,17 @@ namespace LorraRel
             {
                 case T4.BuySell.Buy:
                 {
-                    tType = BWUtils.DLLTradeTypes.Long;
+                    tType = DLLTradeTypes.Long;
                     break;
                 }
                 case T4.BuySell.Sell:
                 {
-                    tType = BWUtils.DLLTradeTypes.Short;
+                    tType = DLLTradeTypes.Short;
                     break;
                 }
                 default:
                 {
-                    tType = BWUtils.DLLTradeTypes.Undefined;
+                    tType = DLLTradeTypes.Undefined;
                     break;
                 }
             }

@@ -16,6 +16,7 @@ namespace ElnoRio.MarketData
       #region FIELDS
       ElnoRio.Transport.MarketData.Nonce _nonce;
       Subscription _subscription;
+      Subscription _owner;
       #endregion
 
       public IInstrument Instrument { get; private set; }
@@ -28,7 +29,7 @@ namespace ElnoRio.MarketData
             ElnoRio.Transport.MarketData.Message.Header.Length,
             Subscription.BufferLength)
       {
-         _subscription = subscription;
+         _subscription = _owner = subscription;
       }
 
       public Connection(Subscription subscription, IInstrument instrument) : this(subscription)
@@ -64,6 +65,8 @@ namespace ElnoRio.MarketData
 
       protected override void connect()
       {
+         // A reopen after close reports to the subscription again.
+         _subscription = _owner;
          var serializer = new Serializer();
          var initMessage = new Init();
          initMessage.Serialize(serializer);

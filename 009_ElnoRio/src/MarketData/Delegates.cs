@@ -18,4 +18,8 @@ namespace ElnoRio.MarketData {
     public delegate void OnMarketBidLevel(Subscription subscription,
                                           MarketBidLevel marketEvent);
     public delegate void OnMarketVolume(Subscription subscription, MarketVolume marketEvent);
+    public delegate void OnMarketAsk(Subscription subscription, MarketAsk marketEvent);
+    public delegate void OnMarketAskDelete(Subscription subscription,
+                                           MarketAskDelete marketEvent);
+    public delegate void OnBookReset(Subscription subscription, BookReset marketEvent);
 }

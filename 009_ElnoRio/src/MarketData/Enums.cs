@@ -39,4 +39,21 @@ namespace ElnoRio.MarketData {
         Low = 2,
         First = 3
     }
+
+    /// <summary>
+    /// Sent to the feed server with each instrument's auth as 4 bytes; each kind of event is one
+    /// bit.
+    /// </summary>
+    [Flags]
+    public enum EventFilters {
+        Book = 1,
+        Best = 2,
+        Trade = 4,
+        OCS = 8,
+        Extreme = 16,
+        Volume = 32,
+        Status = 64,
+        ReplayBook = 128,
+        Default = Best | Trade | Status
+    }
 }

@@ -29,8 +29,8 @@ public class MarketTrade : MarketEvent
 	{
 		var description     = ToString(Price, Size);
 
-		// Only trade types other than Normal are shown in the text.
-		if (TradeType != TradeTypes.Normal)
+		// Only trade types other than None are shown in the text.
+		if (TradeType != TradeTypes.None)
 		{
 			description     += " (" + TradeType + ")";
 		}

@@ -191,7 +191,7 @@ namespace ElnoRio.Network
             if (_closing) return;
             if (received == 0)
             {
-               _close();
+               Close();
                throw new SocketException(10057);
             }
             _receive(eventData, received);

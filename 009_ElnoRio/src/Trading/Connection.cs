@@ -4,7 +4,6 @@ using System.Collections.Generic;
 
 using ElnoRio.Network;
 using ElnoRio.Transport;
-using ElnoRio.Transport.Interfaces;
 using ElnoRio.Transport.Trading;
 
 namespace ElnoRio.Trading
@@ -152,9 +151,13 @@ namespace ElnoRio.Trading
                 case TypeId.order_msgidmap:
                     {
                         var r = message as Transport.Trading.OrderReceipt;
-                        // Remove dereferences the lookup result, so a receipt with no matching
-                        // message id throws instead of returning null.
+                        // A receipt with no matching message id is logged and dropped.
                         IOrder order = _messageIdOrderMap.Remove(message.MessageId);
+                        if (order == null)
+                        {
+                            Logger.Error("no order for " + message);
+                            break;
+                        }
                         order.Id = r.Id;
                         _context.add(order);
                         Logger.Info("placed " + order);
@@ -218,10 +221,10 @@ namespace ElnoRio.Trading
             }
             public IOrder Remove(MessageId id)
             {
-                IOrder order;
+                Entry entry;
                 lock (_cache)
-                    order = _cache.Remove(e => e.MessageId == id).Order;
-                return order;
+                    entry = _cache.Remove(e => e.MessageId == id);
+                return entry == null ? null : entry.Order;
             }
 
             private Cache<Entry> _cache = new Cache<Entry>();

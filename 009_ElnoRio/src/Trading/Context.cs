@@ -11,27 +11,6 @@ using P = ElnoRio.Transport.Trading.Position;
 
 namespace ElnoRio.Trading
 {
-	public delegate void OnOrderRequest(IOrder order, OrderRequest result);
-	public delegate void OnOrderRejected(IOrder order, OrderRejected result);
-	public delegate void OnOrderAcknowledged(IOrder order, OrderAcknowledged result);
-	public delegate void OnCancelRequest(IOrder order, CancelRequest result);
-	public delegate void OnCancelRejected(IOrder order, CancelRejected result);
-	public delegate void OnOrderCanceled(IOrder order, OrderCanceled result);
-	public delegate void OnReplaceRequest(IOrder order, ReplaceRequest result);
-	public delegate void OnReplaceRejected(IOrder order, ReplaceRejected result);
-	public delegate void OnOrderReplaced(IOrder order, OrderReplaced result);
-	public delegate void OnOrderRestated(IOrder order, OrderRestated result);
-	public delegate void OnOrderExpired(IOrder order, OrderExpired result);
-	public delegate void OnOrderExecution(IOrder order, OrderExecution result);
-	public delegate void OnMultiLegOrder(IMultiLegOrder multiLegOrder, IOrder leg);
-	public delegate void OnPositionEvent(IPosition position, PositionEvent positionEvent);
-	public delegate void OnPositionMarkToMarket(IPosition position, PositionMarkToMarket markToMarket);
-	public delegate void OnPositionExecution(IPosition position, PositionExecution execution);
-	public delegate void OnBalanceEvent(IBalance balance, BalanceEvent balanceEvent);
-	public delegate void OnBalanceMarkToMarket(IBalance balance, BalanceMarkToMarket markToMarket);
-	public delegate void OnEndOfReplay(Context context);
-	public delegate void OnInstrument(Session session, IInstrument instrument);
-
 	/// <summary>
 	/// One trading session for a single account: owns the connection and dispatcher, keeps orders,
 	/// positions, balances and multi-leg orders, and turns transport messages into typed events for
@@ -263,7 +242,7 @@ namespace ElnoRio.Trading
                     _dispatch(accountEvent as BalanceMarkToMarket);
                 }
             }
-            catch (Exception exc) {
+            catch (System.Exception exc) {
                 Logger.Error(exc);
             }
 		}
@@ -285,7 +264,7 @@ namespace ElnoRio.Trading
 						_dispatch(markToMarket);
 					}
 				}
-			} catch (Exception exc) {
+			} catch (System.Exception exc) {
 				Logger.Error(exc);
 			}
 		}
@@ -514,7 +493,7 @@ namespace ElnoRio.Trading
 			if ((CancelMode & CancelModes.CancelOnClose) != 0) {
 				try {
 					CancelAllOrders();
-				} catch (Exception exc) {
+				} catch (System.Exception exc) {
 					Logger.Debug(exc);
 				}
 			}
@@ -822,7 +801,7 @@ namespace ElnoRio.Trading
                 try {
                     TimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById(standardName);
                 }
-                catch (Exception) {
+                catch (System.Exception) {
                     var displayName = "(UTC-06:00) Chicago";
                     var offset = new TimeSpan(-6, 0, 0);
                     var zfName = "ElnoRio Time";

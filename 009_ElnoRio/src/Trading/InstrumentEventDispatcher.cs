@@ -1,7 +1,5 @@
 using ElnoRio.Transport;
-using ElnoRio.Transport.Accounts;
 using ElnoRio.Transport.Control;
-using ElnoRio.Transport.TCP;
 
 namespace ElnoRio.Trading {
   /// <summary>

@@ -1,8 +1,6 @@
 using ElnoRio.Transport;
 using ElnoRio.Transport.Trading;
 
-using Cast = ElnoRio.Transport.Trading.Order.Cast;
-using Overlay = ElnoRio.Transport.MessageOverlay<ElnoRio.Transport.Trading.Order>;
 
 namespace ElnoRio.Trading
 {
@@ -11,7 +9,7 @@ namespace ElnoRio.Trading
 /// event type.
 /// </summary>
 public class OrderAcknowledged : OrderEvent {
-	internal OrderAcknowledged(Context context, Order impl) : base(context, impl) {
+	internal OrderAcknowledged(Context context, ElnoRio.Transport.Trading.Order impl) : base(context, impl) {
 		EventType = OrderEventType.OrderAcknowledged;
 	}
 }

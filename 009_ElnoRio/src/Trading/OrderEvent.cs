@@ -1,4 +1,3 @@
-using ElnoRio.Data;
 using ElnoRio.Transport.Trading;
 
 namespace ElnoRio.Trading {
@@ -101,7 +100,7 @@ namespace ElnoRio.Trading {
 		}
 		internal OrderId MultiLegOrderId {
 			get {
-				return _impl.LegType == LegType.Single ?
+				return _impl.LegType == LegType.None ?
 					new OrderId() : _impl.ParentId;
 			}
 		}

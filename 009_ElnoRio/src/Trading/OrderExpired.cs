@@ -1,8 +1,6 @@
 using ElnoRio.Transport;
 using ElnoRio.Transport.Trading;
 
-using Cast = ElnoRio.Transport.Trading.Order.Cast;
-using Overlay = ElnoRio.Transport.MessageOverlay<ElnoRio.Transport.Trading.Order>;
 
 namespace ElnoRio.Trading
 {
@@ -11,7 +9,7 @@ namespace ElnoRio.Trading
 /// type.
 /// </summary>
 public class OrderExpired : OrderEvent {
-	internal OrderExpired(Context context, Order impl) : base(context, impl) {
+	internal OrderExpired(Context context, ElnoRio.Transport.Trading.Order impl) : base(context, impl) {
 		EventType = OrderEventType.OrderExpired;
 	}
 }

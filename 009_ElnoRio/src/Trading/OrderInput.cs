@@ -173,7 +173,7 @@ namespace ElnoRio.Trading {
          return orderInput;
       }
 
-      internal void initializeRequest(Transport.OrderRequest orderRequest)
+      internal void initializeRequest(ElnoRio.Transport.Trading.OrderRequest orderRequest)
       {
          orderRequest.InstrumentId = Instrument.Id;
          orderRequest.AccountId = Account.Id;
@@ -188,7 +188,7 @@ namespace ElnoRio.Trading {
          // Subtypes is set to Automatic only when IsManual is false; otherwise it is left
          // unchanged.
          if(!IsManual) {
-            orderRequest.Subtypes = ElnoRio.Transport.Subtypes.Automatic;
+            orderRequest.Subtypes = Subtypes.Automatic;
          }
          orderRequest.LicenseType = LicenseType;
       }

@@ -1,8 +1,6 @@
 using ElnoRio.Transport;
 using ElnoRio.Transport.Trading;
 
-using Cast = ElnoRio.Transport.Trading.Order.Cast;
-using Overlay = ElnoRio.Transport.MessageOverlay<ElnoRio.Transport.Trading.Order>;
 
 namespace ElnoRio.Trading
 {
@@ -10,7 +8,7 @@ namespace ElnoRio.Trading
 /// Order event for a replace request, carrying the requested limit and trigger prices.
 /// </summary>
 public class ReplaceRequest : OrderEvent {
-	internal ReplaceRequest(Context context, Order impl) : base(context, impl) {
+	internal ReplaceRequest(Context context, ElnoRio.Transport.Trading.Order impl) : base(context, impl) {
 		EventType = OrderEventType.ReplaceRequest;
 		// Prices need the instrument's precision, so they are filled in by callback once the
 		// instrument is resolved; until then they keep their defaults.

@@ -1,8 +1,6 @@
 using System.Collections.Generic;
 using System.Linq;
 using ElnoRio.Transport;
-using ElnoRio.Transport.Accounts;
-using ElnoRio.Transport.Reporting;
 
 namespace ElnoRio.Trading {
   /// <summary>
@@ -168,10 +166,10 @@ namespace ElnoRio.Trading {
         }
 
         if ((_context.Filter & EventFilters.Balances) != 0) {
-          // Waits for at least one balance per distinct currency of loaded position instruments;
-          // e.g. positions in two currencies with one balance received returns and retries later.
+          // A currency of the positions without a balance is logged; its balance, if it comes
+          // later, is dispatched as a live event.
           if (_balanceEvents.Count < (_currencies = _positionCurrencies)) {
-            return;
+            Logger.Warning(_context.Account + ": " + _balanceEvents.Count + " balances for " + _currencies + " currencies");
           }
 
           foreach (var balanceEvent in _balanceEvents)
@@ -213,9 +211,8 @@ namespace ElnoRio.Trading {
         return;
 
       _positionsDispatched = true;
-      // Counts every holder, including ones without a position event, which never call back and so
-      // keep the counter above zero.
-      _positionsRemaining = _positionHolders.Count;
+      // Counts only holders with a position event, since only those call back.
+      _positionsRemaining = _positionHolders.Count(h => h.PositionEvent != null);
 
       PositionEvent positionEvent;
 

@@ -1,7 +1,5 @@
 using ElnoRio.Transport;
-using ElnoRio.Transport.Accounts;
 using ElnoRio.Transport.Control;
-using ElnoRio.Transport.Reporting;
 
 namespace ElnoRio.Trading {
   /// <summary>

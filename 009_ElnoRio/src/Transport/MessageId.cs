@@ -53,8 +53,8 @@ namespace ElnoRio.Transport
 	
 		internal MessageId( ISerializer serializer )
 		{
-			// The id is the four bytes at buffer offset 4, read in machine byte order.
-			_value = BitConverter.ToUInt32( serializer.Buffer, 4 );
+			// The id is the four bytes 4 past the frame start, read in machine byte order.
+			_value = BitConverter.ToUInt32( serializer.Buffer, serializer.Offset + 4 );
 		}
 
 		internal byte[] GetBytes()

@@ -7,7 +7,7 @@ namespace ElnoRio.Transport {
     /// <summary>
     /// Seconds since the Unix epoch plus microseconds.
     /// </summary>
-    internal struct Timestamp {
+    public partial struct Timestamp {
         static DateTime _unixEpoch = new DateTime(1970, 1, 1);
         uint _timestamp;
         uint _usec;

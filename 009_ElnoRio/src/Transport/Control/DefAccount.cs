@@ -1,6 +1,5 @@
 using System;
 
-using ElnoRio.Transport.Interfaces;
 
 namespace ElnoRio.Transport.Control
 {

@@ -39,10 +39,10 @@ namespace ElnoRio.Transport.Control {
       /// <summary>
       /// Returns null for an unknown type id, after logging it; callers must allow for that.
       /// </summary>
-      public static Message Deserialize(byte[] buffer)
+      public static Message Deserialize(byte[] buffer, int offset)
       {
          Message message = null;
-         Serializer serializer = new Serializer(buffer, 0);
+         Serializer serializer = new Serializer(buffer, offset);
          Header header = new Header(serializer);
          TypeId typeId = (TypeId) header.TypeId;
          switch(typeId) {
@@ -87,16 +87,17 @@ namespace ElnoRio.Transport.Control {
          public Header(ISerializer serializer)
          {
             byte[] buffer = serializer.Buffer;
+            int start = serializer.Offset;
             // BitConverter uses the machine's byte order, matching the byte order used when the
             // header is written.
-            MessageBodyLength = BitConverter.ToUInt16(buffer, 0);
-            TypeId = buffer[2];
-            WireVersion = buffer[3];
+            MessageBodyLength = BitConverter.ToUInt16(buffer, start);
+            TypeId = buffer[start + 2];
+            WireVersion = buffer[start + 3];
             MessageId = new MessageId(serializer);
 
             _validate();
             // Leaves the reader at the start of the body for the message constructor.
-            serializer.Offset = Length;
+            serializer.Offset = start + Length;
          }
 
          public void Serialize(byte[] buffer)

@@ -37,7 +37,7 @@ namespace ElnoRio.Transport.MarketData {
         /// <paramref name="offset"/>.</summary>
         /// <returns>Could be one of the types compatible with the return type: Message.</returns>
         public static Message Deserialize(Byte[] buffer, Int32 offset) {
-            // Unlike the trading header, this one reads at the serializer's current offset and
+            // Like the trading header, this one reads at the serializer's current offset and
             // moves past it.
             Serializer serializer = new Serializer(buffer, offset);
             Header header = new Header(serializer);

@@ -4,7 +4,7 @@ namespace ElnoRio.Transport.MarketData
 {
     class Ok : StatusMessage
     {
-        public Ok(Interfaces.ISerializer serializer)
+        public Ok(ISerializer serializer)
             : base(TypeId.ok, serializer)
         { }
         public Ok()
@@ -12,7 +12,7 @@ namespace ElnoRio.Transport.MarketData
         { }
     }
 
-    class Exception : StatusMessage, Interfaces.IException
+    class Exception : StatusMessage, IException
     {
         /// <summary>
         /// Exceptions read off the wire come from the server and cannot be retried; ones built
@@ -20,7 +20,7 @@ namespace ElnoRio.Transport.MarketData
         /// </summary>
         public bool CanRetry { get { return !_fromServer; } }
 
-        public Exception(Interfaces.ISerializer serializer)
+        public Exception(ISerializer serializer)
             : base(TypeId.exception, serializer)
         {
             // Only this constructor reads from the wire, so only it marks the exception as coming

@@ -10,14 +10,14 @@ namespace ElnoRio.Transport.Trading
     {
         public OrderId Id;
 
-        public OrderReceipt(Interfaces.ISerializer serializer)
+        public OrderReceipt(ISerializer serializer)
             : base(TypeId.order_msgidmap)
         {
             serializer.Deserialize(out Id);
         }
     }
 
-    class Exception : Message, Interfaces.IException
+    class Exception : Message, IException
     {
         /// <summary>
         /// Exceptions read off the wire come from the server and cannot be retried.
@@ -26,7 +26,7 @@ namespace ElnoRio.Transport.Trading
 
         public string Message { get { return _message; } }
 
-        public Exception(Interfaces.ISerializer serializer)
+        public Exception(ISerializer serializer)
             : this()
         {
             _fromServer = true;

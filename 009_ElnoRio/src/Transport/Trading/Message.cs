@@ -130,17 +130,18 @@ namespace ElnoRio.Transport.Trading {
             }
 
             /// <summary>
-            /// Always reads from buffer position 0, ignoring the serializer's starting offset,
-            /// unlike the market-data header.
+            /// Reads at the serializer's starting offset, where the frame begins in the receive
+            /// buffer.
             /// </summary>
             public Header(ISerializer serializer) {
                 Byte[] buffer = serializer.Buffer;
-                this.MessageBodyLength = BitConverter.ToUInt16(buffer, 0);
-                this.TypeId = buffer[2];
-                this.WireVersion = buffer[3];
+                Int32 start = serializer.Offset;
+                this.MessageBodyLength = BitConverter.ToUInt16(buffer, start);
+                this.TypeId = buffer[start + 2];
+                this.WireVersion = buffer[start + 3];
                 this.MessageId = new MessageId(serializer);
                 this._validate();
-                serializer.Offset = Length;
+                serializer.Offset = start + Length;
             }
 
             public void Serialize(Byte[] buffer) {

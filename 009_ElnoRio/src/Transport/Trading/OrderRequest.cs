@@ -1,9 +1,4 @@
-using ElnoRio.Common;
-using ElnoRio.Messages;
-using ElnoRio.Messaging;
-using ElnoRio.Serialization;
 using ElnoRio.Trading;
-using ElnoRio.Transport.Trading.Support;
 
 namespace ElnoRio.Transport.Trading
 {

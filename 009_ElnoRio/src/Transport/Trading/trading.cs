@@ -1,8 +1,6 @@
 using System;
-using ElnoRio.Trading.Order;
 using ElnoRio.Transport;
 using ElnoRio.Transport.Trading;
-using ElnoRio.Order;
 
 namespace ElnoRio.Transport.Trading
 {
