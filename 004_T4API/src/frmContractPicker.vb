@@ -132,11 +132,12 @@ Friend Class frmContractPicker
   End Sub
 
   Private Sub DisplayMarkets()
+    Dim loSelected As New ArrayList(lstMarket.SelectedItems)
     lstMarket.Items.Clear()
     If moMarkets Is Nothing Then Return
     For Each loMarket As Market In moMarkets.GetSortedList
       lstMarket.Items.Add(loMarket)
-      If moDefaultMarkets IsNot Nothing AndAlso moDefaultMarkets.Contains(loMarket) Then lstMarket.SetSelected(lstMarket.Items.Count - 1, True)
+      If loSelected.Contains(loMarket) OrElse (moDefaultMarkets IsNot Nothing AndAlso moDefaultMarkets.Contains(loMarket)) Then lstMarket.SetSelected(lstMarket.Items.Count - 1, True)
     Next
   End Sub
 

@@ -49,6 +49,9 @@ Friend Module Builders
         loMsg.Enabled = If(poAccount.Enabled, AccountEnabled.Enabled, AccountEnabled.Disabled)
         loMsg.MaxPosition = poAccount.MaxPosition
         loMsg.MaxClipSize = poAccount.MaxClipSize
+        loMsg.LossLimit = poAccount.LossLimit
+        loMsg.DayLossLimit = poAccount.DayLossLimit
+        loMsg.LossLimitPC = poAccount.LossLimitPC
         loMsg.Commission = poAccount.CommissionPerLot
         loMsg.Mode = AccountMode.ByAccount
         loMsg.OrderRouting = True

@@ -58,7 +58,7 @@ Partial Public Class Server
             loOrder.OrdersLinked = If(poMessage.OrdersLinked, "")
             loOrder.SubmitTime = Now
             loOrder.Time = loOrder.SubmitTime
-            loOrder.TradeDate = Today
+            loOrder.TradeDate = loMarket.TradeDateOf(loOrder.SubmitTime)
             loOrder.Sequence = 1
             loOrder.Triggered = loOrder.PriceType <> PriceType.StopMarket AndAlso loOrder.PriceType <> PriceType.StopLimit
 

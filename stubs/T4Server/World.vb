@@ -42,6 +42,9 @@ Public Class World
             loAccount.CommissionPerLot = Val(Attr(loNode, "CommissionPerLot", "0"))
             loAccount.MaxPosition = CInt(Attr(loNode, "MaxPosition", "0"))
             loAccount.MaxClipSize = CInt(Attr(loNode, "MaxClipSize", "0"))
+            loAccount.LossLimit = Val(Attr(loNode, "LossLimit", "0"))
+            loAccount.DayLossLimit = Val(Attr(loNode, "DayLossLimit", "0"))
+            loAccount.LossLimitPC = CInt(Attr(loNode, "LossLimitPC", "0"))
             loAccount.Enabled = CBool(Attr(loNode, "Enabled", "true"))
             Accounts.Add(loAccount.AccountID, loAccount)
         Next
@@ -255,6 +258,9 @@ Public Class WorldAccount
     Public CommissionPerLot As Double
     Public MaxPosition As Integer
     Public MaxClipSize As Integer
+    Public LossLimit As Double
+    Public DayLossLimit As Double
+    Public LossLimitPC As Integer
     Public Enabled As Boolean = True
     Public FeesAndCommissions As Double
     Public ReadOnly Positions As New List(Of WorldPosition)

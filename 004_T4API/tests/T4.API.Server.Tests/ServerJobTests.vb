@@ -4,17 +4,17 @@ Imports T4
 Imports T4.API
 
 ''' <summary>
-''' Each job of the T4 API run through New Host against the stand-in T4 server (stubs/T4Server),
-''' started in-process with a fresh world on the port of the appSetting T4ServerURL.
+''' The stand-in T4 server (stubs/T4Server), started in-process with a fresh world on the port of
+''' the appSetting T4ServerURL, and the steps the tests take against it.
 ''' </summary>
-Public Class ServerJobTests
+Public MustInherit Class StandInTests
     Implements IDisposable
 
-    Private Const mcsApp As String = "T4ServerTests"
-    Private Const mcsLicense As String = "0E1B7C9A-2F4D-4A6B-8C3E-5D7F9A1B3C5E"
-    Private Const mcsES As String = "XCME_Eq ES (H27)"
-    Private ReadOnly moServer As T4Server.Server
-    Private ReadOnly moHosts As New List(Of Host)
+    Protected Const mcsApp As String = "T4ServerTests"
+    Protected Const mcsLicense As String = "0E1B7C9A-2F4D-4A6B-8C3E-5D7F9A1B3C5E"
+    Protected Const mcsES As String = "XCME_Eq ES (H27)"
+    Protected ReadOnly moServer As T4Server.Server
+    Protected ReadOnly moHosts As New List(Of Host)
 
     Public Sub New()
         Dim loURL As New Uri(ConfigurationManager.AppSettings("T4ServerURL"))
@@ -28,7 +28,7 @@ Public Class ServerJobTests
         moServer.Dispose()
     End Sub
 
-    Private Shared Sub WaitFor(ByVal poCondition As Func(Of Boolean), ByVal psWhat As String)
+    Protected Shared Sub WaitFor(ByVal poCondition As Func(Of Boolean), ByVal psWhat As String)
         Dim ldEnd As Date = Now.AddSeconds(15)
         Do Until poCondition()
             If Now > ldEnd Then Throw New TimeoutException("Timed out waiting for " & psWhat)
@@ -39,7 +39,7 @@ Public Class ServerJobTests
     ''' <summary>
     ''' Logs in and waits for LoginSuccess or LoginFailure; the result is Unknown for success.
     ''' </summary>
-    Private Function Login(ByVal psUser As String, ByVal psPassword As String, ByRef penFailure As LoginResult, Optional ByVal psNewPassword As String = "") As Host
+    Protected Function Login(ByVal psUser As String, ByVal psPassword As String, ByRef penFailure As LoginResult, Optional ByVal psNewPassword As String = "") As Host
         Dim lbDone As Boolean = False
         Dim lenFailure As LoginResult = LoginResult.Unknown
         Dim loHost As New Host(APIServerType.Live, mcsApp, mcsLicense, "DemoFirm", psUser, psPassword, psNewPassword)
@@ -54,25 +54,33 @@ Public Class ServerJobTests
         Return loHost
     End Function
 
-    Private Function Login(ByVal psUser As String, ByVal psPassword As String) As Host
+    Protected Function Login(ByVal psUser As String, ByVal psPassword As String) As Host
         Dim lenFailure As LoginResult
         Dim loHost As Host = Login(psUser, psPassword, lenFailure)
         Assert.Equal(LoginResult.Unknown, lenFailure)
         Return loHost
     End Function
 
-    Private Shared Function Subscribe(ByVal poHost As Host, ByVal psAccountID As String) As Account
+    Protected Shared Function Subscribe(ByVal poHost As Host, ByVal psAccountID As String) As Account
         Dim loAccount As Account = poHost.Accounts(psAccountID)
         loAccount.Subscribe()
         WaitFor(Function() loAccount.Complete, "account " & psAccountID)
         Return loAccount
     End Function
 
-    Private Shared Function GetMarket(ByVal poHost As Host, ByVal psMarketID As String) As Market
-        Dim loFilter As MarketList = poHost.MarketData.CreateMarketFilter("CME_Eq", "ES")
+    Protected Shared Function GetMarket(ByVal poHost As Host, ByVal psMarketID As String, Optional ByVal psExchangeID As String = "CME_Eq", Optional ByVal psContractID As String = "ES") As Market
+        Dim loFilter As MarketList = poHost.MarketData.CreateMarketFilter(psExchangeID, psContractID)
         WaitFor(Function() loFilter(psMarketID) IsNot Nothing, "market " & psMarketID)
         Return loFilter(psMarketID)
     End Function
+
+End Class
+
+''' <summary>
+''' Each job of the T4 API run through New Host against the stand-in T4 server.
+''' </summary>
+Public Class ServerJobTests
+    Inherits StandInTests
 
     <Fact>
     Public Sub LoginGivesUserAccountsAndExchanges_WrongPasswordAndUnknownFirmAreRefused()
@@ -105,6 +113,23 @@ Public Class ServerJobTests
         Assert.Equal(599500.0, loPosition.AverageOpenTicks)
         Assert.Equal(1, loPosition.Orders.Count)
         Assert.Equal(598000, loPosition.Orders(0).CurrentLimitTicks)
+    End Sub
+
+    <Fact>
+    Public Sub AccountWarningLevelFollowsTheLossLimits()
+        Dim loHost As Host = Login("demo", "Demo1234")
+        Dim loMarket As Market = GetMarket(loHost, mcsES)
+        Dim loAccount As Account = Subscribe(loHost, "D1002")
+        Assert.Equal(350.0, loAccount.LossLimit)
+
+        ' Bought 5 at 6000.25 and sold 5 at 6000.00: a loss of 62.50, and 25.00 of fees.
+        Dim loBuy As Order = loAccount.SubmitNewOrder(loMarket, BuySell.Buy, PriceType.Limit, TimeType.Normal, 5, 6000.25, 0.0)
+        WaitFor(Function() loBuy.TotalFillVolume = 5, "the buy")
+        loAccount.SubmitNewOrder(loMarket, BuySell.Sell, PriceType.Limit, TimeType.Normal, 5, 6000.0, 0.0)
+        WaitFor(Function() loAccount.RPL = -62.5 AndAlso loAccount.FeesAndCommissions = 25.0, "the loss")
+        ' The day loss is 50% of the day limit of 125; with fees it is 25% of 350 and 18% of 1% of the balance.
+        Assert.Equal(50, loAccount.WarningLossLimit)
+        Assert.Equal(0, loAccount.WarningMargin)
     End Sub
 
     <Fact>
@@ -141,20 +166,62 @@ Public Class ServerJobTests
         Assert.Equal(600050, loMarket.LastDepth.Offers(0).Ticks)
     End Sub
 
+    ''' <summary>
+    ''' Begins a chart data request and waits for its callback.
+    ''' </summary>
+    Private Shared Function ChartData(ByVal poBegin As Func(Of IChartDataRequest.ChartDataCompleteEventHandler, IChartDataRequest)) As IChartDataRequest
+        Dim lbDone As Boolean = False
+        Dim loRequest As IChartDataRequest = poBegin(Sub(r) lbDone = True)
+        WaitFor(Function() lbDone, "the chart data")
+        Assert.Equal(ChartDataRequestStatus.Complete, loRequest.Status)
+        Return loRequest
+    End Function
+
     <Fact>
-    Public Sub ChartDataGivesTheTradesOfTheTradeDate()
+    Public Sub ChartDataGivesTheRecordedTradesAsTicksAndBars()
         Dim loHost As Host = Login("demo", "Demo1234")
         Dim loMarket As Market = GetMarket(loHost, mcsES)
         Dim loOrder As Order = Subscribe(loHost, "D1001").SubmitNewOrder(loMarket, BuySell.Buy, PriceType.Limit, TimeType.Normal, 10, 6000.5, 0.0)
         WaitFor(Function() loOrder.TotalFillVolume = 10, "the fills")
 
-        Dim loRequest As IChartDataRequest = loMarket.BeginRequestChartData(Today, Today.AddDays(1), ChartDataType.Tick, Nothing)
-        WaitFor(Function() loRequest.Status = ChartDataRequestStatus.Complete, "the chart data")
-        Dim loTrades As New List(Of Integer)
-        Do While loRequest.Data.Read()
-            If loRequest.Data.TradeVolume > 0 Then loTrades.Add(loRequest.Data.TradeVolume)
+        ' Today's trades are the fills above; those of 11 Dec 2026 come from the data file.
+        Dim loTicks As MarketChartData = ChartData(Function(cb) loMarket.BeginRequestChartData(Today, Today.AddDays(1), ChartDataType.Tick, cb)).Data
+        Dim loTrades As New List(Of Double)
+        Do While loTicks.Read()
+            If loTicks.Change = ChartDataChange.Trade Then loTrades.Add(loTicks.TradePrice)
         Loop
-        Assert.Equal(New Integer() {9, 1}, loTrades.ToArray)
+        Assert.Equal(New Double() {6000.25, 6000.5}, loTrades.ToArray)
+
+        Dim ldDay As New Date(2026, 12, 11)
+        Dim loBars As MarketChartData = ChartData(Function(cb) loMarket.BeginRequestChartData(ldDay, ldDay, ChartDataType.Minute, cb)).Data
+        Dim loVolumes As New List(Of Integer)
+        Do While loBars.Read()
+            If loBars.Change = ChartDataChange.TradeBar Then loVolumes.Add(loBars.BarVolume)
+        Loop
+        Assert.Equal(New Integer() {6, 7, 3}, loVolumes.ToArray)
+
+        ' A market that never traded completes with no data.
+        Dim loCrude As Market = GetMarket(loHost, "XNYM CL (G27)", "NYMEX", "CL")
+        Dim loNone As IChartDataRequest = ChartData(Function(cb) loCrude.BeginRequestChartData(ldDay, ldDay, ChartDataType.Tick, cb))
+        Assert.False(loNone.Data.Read())
+        Assert.Equal(0, loNone.TradeDaysProcessed)
+    End Sub
+
+    <Fact>
+    Public Sub ContractVolumesGiveEachMarketsVolumeAndTheActiveMarket()
+        Dim loHost As Host = Login("demo", "Demo1234")
+        Dim loContracts As ContractList = loHost.MarketData.Exchanges("CME_Eq").Contracts
+        WaitFor(Function() loContracts("ES") IsNot Nothing, "contract ES")
+        Dim loContract As Contract = loContracts("ES")
+        Dim ldDay As New Date(2026, 12, 11)
+        Dim liDone As Integer = 0
+        Dim loVolumes As ChartDataMarketVolumeRequest = loContract.BeginRequestMarketTradeVolumeData(ldDay, Sub(r) Interlocked.Increment(liDone))
+        Dim loActive As ActiveMarketRequest = loContract.BeginRequestActiveMarket(ldDay, Sub(r) Interlocked.Increment(liDone))
+        WaitFor(Function() liDone = 2, "the volume requests")
+
+        Assert.Equal(ChartDataRequestStatus.Complete, loVolumes.Status)
+        Assert.Equal({mcsES & "=16", "XCME_Eq ES (M27)=21"}, loVolumes.Data.Select(Function(m) m.MarketID & "=" & m.TTV).ToArray)
+        Assert.Equal("XCME_Eq ES (M27)", loActive.MarketID)
     End Sub
 
     <Fact>
