@@ -20,7 +20,7 @@ Partial Public Class Server
     Private moHttp As TcpListener
     Private moTcp As TcpListener
     Private ReadOnly moSessions As New List(Of Session)
-    Private moTraceTimer As Timer
+    Private moTimer As Timer
     Private mbDisposed As Boolean = False
     Private ReadOnly mdStarted As Date = Now
     Private miNextOrderID As Integer = 0
@@ -48,13 +48,13 @@ Partial Public Class Server
         moTcp.Start()
         StartThread("T4Server-Http", AddressOf AcceptHttp)
         StartThread("T4Server-Tcp", AddressOf AcceptTcp)
-        moTraceTimer = New Timer(AddressOf OnTraceTimer, Nothing, 5000, 5000)
+        moTimer = New Timer(AddressOf OnTimer, Nothing, 5000, 5000)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If mbDisposed Then Exit Sub
         mbDisposed = True
-        moTraceTimer.Dispose()
+        moTimer.Dispose()
         Try
             moHttp.Stop()
             moTcp.Stop()
@@ -279,13 +279,18 @@ Partial Public Class Server
         Next
     End Sub
 
-    Private Sub OnTraceTimer(ByVal poState As Object)
+    ''' <summary>
+    ''' Every 5 seconds: the figures to trace subscribers, and the trade date rolled in each market
+    ''' the clock has taken past its day change time.
+    ''' </summary>
+    Private Sub OnTimer(ByVal poState As Object)
         Try
             For Each loSession As Session In Sessions()
                 If loSession.TraceSubscribed Then SendPerformance(loSession)
             Next
+            CheckTradeDates()
         Catch ex As Exception
-            Trace.WriteLine("Server::OnTraceTimer Error: " & ex.ToString, "Error")
+            Trace.WriteLine("Server::OnTimer Error: " & ex.ToString, "Error")
         End Try
     End Sub
 

@@ -376,6 +376,54 @@ Partial Public Class Server
     End Sub
 #End Region
 
+#Region " Trade date "
+    ''' <summary>
+    ''' Rolls each market whose trade date the clock has passed.
+    ''' </summary>
+    Private Sub CheckTradeDates()
+        SyncLock SyncRoot
+            For Each loMarket As WorldMarket In World.Markets.Values
+                Dim ldTradeDate As Date = loMarket.TradeDateOf(Now)
+                If ldTradeDate > loMarket.TradeDate Then RollTradeDate(loMarket.MarketID, ldTradeDate)
+            Next
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' Starts trade date pdTradeDate in the market. Each account with orders or a position there
+    ''' drops the orders no longer working from earlier trade dates, keeps the working ones, and its
+    ''' subscribers get MsgAccountDayChange to do the same.
+    ''' </summary>
+    Public Sub RollTradeDate(ByVal psMarketID As String, ByVal pdTradeDate As Date)
+        SyncLock SyncRoot
+            Dim loMarket As WorldMarket = World.GetMarket(psMarketID)
+            If loMarket Is Nothing Then
+                Trace.WriteLine("Server::RollTradeDate Market [" & psMarketID & "] not known", "Warning")
+                Exit Sub
+            End If
+            loMarket.TradeDate = pdTradeDate
+            For Each loAccount As WorldAccount In World.Accounts.Values
+                Dim lbHeld As Boolean = loAccount.Positions.Exists(Function(p) p.Market Is loMarket)
+                For Each loOrder As WorldOrder In loAccount.Orders.ToArray
+                    If loOrder.Market IsNot loMarket Then Continue For
+                    lbHeld = True
+                    If loOrder.Status <> OrderStatus.Working AndAlso loOrder.TradeDate < pdTradeDate Then
+                        loAccount.Orders.Remove(loOrder)
+                        World.Orders.Remove(loOrder.UniqueID)
+                    End If
+                Next
+                If Not lbHeld Then Continue For
+
+                Dim loDayChange As New MsgAccountDayChange
+                loDayChange.AccountID = loAccount.AccountID
+                loDayChange.MarketID = loMarket.MarketID
+                loDayChange.TradeDate = pdTradeDate
+                SendToAccount(loAccount, loDayChange, Nothing)
+            Next
+        End SyncLock
+    End Sub
+#End Region
+
 #Region " Replies "
     Private Sub SendOrder(ByVal poOrder As WorldOrder, ByVal poUpdate As Message, ByVal poOrigin As Session)
         Dim loMulti As New MsgOrderUpdateMulti

@@ -100,6 +100,7 @@ Public Class World
                     loMarket.TickValue = Val(Attr(loMarketNode, "TickValue", "1"))
                     loMarket.MarginPerLot = Val(Attr(loMarketNode, "Margin", "0"))
                     loMarket.Mode = CType([Enum].Parse(GetType(MarketMode), Attr(loMarketNode, "Mode", "Open")), MarketMode)
+                    loMarket.TradeDate = loMarket.TradeDateOf(Now)
                     For Each loLevel As XmlNode In loMarketNode.SelectNodes("Bid|Offer")
                         Dim loLine As New BookLine
                         loLine.Ticks = CInt(Attr(loLevel, "Ticks", "0"))
@@ -335,6 +336,8 @@ Public Class WorldMarket
     Public TickValue As Double
     Public MarginPerLot As Double
     Public Mode As MarketMode
+    ' The trade date the market is in; Server.RollTradeDate moves it on.
+    Public TradeDate As Date
     ' Book levels from the data file, best first, and the client orders resting on the book.
     Public ReadOnly Bids As New List(Of BookLine)
     Public ReadOnly Offers As New List(Of BookLine)

@@ -256,6 +256,29 @@ Public Class ServerJobTests
     End Sub
 
     <Fact>
+    Public Sub TradeDateRollDropsOrdersFinishedBeforeItAndKeepsWorkingOnes()
+        Dim loHost As Host = Login("demo", "Demo1234")
+        Dim loMarket As Market = GetMarket(loHost, mcsES)
+        Dim loAccount As Account = Subscribe(loHost, "D1001")
+        Dim loRemoved As OrderList.UpdateList = Nothing
+        AddHandler loAccount.OrderRemoved, Sub(poAccount As Account, poPosition As Position, poOrders As OrderList.UpdateList) loRemoved = poOrders
+
+        ' A sell filled at once against the bid, and a buy left working below it.
+        Dim loSell As Order = loAccount.SubmitNewOrder(loMarket, BuySell.Sell, PriceType.Limit, TimeType.Normal, 1, 6000.0, 0.0)
+        Dim loBuy As Order = loAccount.SubmitNewOrder(loMarket, BuySell.Buy, PriceType.Limit, TimeType.Normal, 1, 5990.0, 0.0)
+        WaitFor(Function() loSell.Status = OrderStatus.Finished AndAlso loBuy.IsWorking, "the fill and the working order")
+        Dim loOrders As OrderList = loAccount.Positions(mcsES).Orders
+        Assert.Equal(3, loOrders.Count)
+
+        moServer.RollTradeDate(mcsES, loSell.TradeDate.AddDays(1))
+        WaitFor(Function() loRemoved IsNot Nothing, "the day change")
+        Assert.Equal(1, loRemoved.Count)
+        Assert.True(loRemoved.Contains(loSell.UniqueID))
+        Assert.Equal(2, loOrders.Count)
+        Assert.True(loOrders.Contains(loBuy.UniqueID))
+    End Sub
+
+    <Fact>
     Public Sub ChangePasswordThenLoginWithTheNewOne()
         Dim loHost As Host = Login("demo", "Demo1234")
         Dim lenResult As LoginResult = LoginResult.Unknown
