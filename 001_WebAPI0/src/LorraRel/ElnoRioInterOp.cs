@@ -1399,6 +1399,7 @@ namespace LorraRel
                     state = DLLOrderStates.Rejected;
                 break;
                 
+                case OrderStatus.Replaced:
                 case OrderStatus.New:
                     state = DLLOrderStates.Working;
                 break;

@@ -98,7 +98,7 @@ namespace LorraRel
                     log.LogMessage("Creating sim T4 connection, firm=" + firm + ", username=" + userName);
                     try
                     {
-                        t4Host = new T4.API.Host(T4.APIServerType.Simulation, "YOUR_T4_APP_NAME", "YOUR_T4_SIM_APP_LICENSE", firm, userName, password);
+                        t4Host = new T4.API.Host(T4.APIServerType.Simulator, "YOUR_T4_APP_NAME", "YOUR_T4_SIM_APP_LICENSE", firm, userName, password);
                         log.LogMessage("Successfully created sim T4 connection");
                     }
                     catch (Exception e)
@@ -161,7 +161,7 @@ namespace LorraRel
 
                 // Requests depth from creation with all levels. Market_MarketCheckSubscription
                 // keeps at least this much when other subscribers ask.
-                market.DepthSubscribe(DepthBuffer.Creation, DepthLevels.All);
+                market.DepthSubscribe(DepthBuffer.All, DepthLevels.All);
             }
             return true;
         }
@@ -331,7 +331,7 @@ namespace LorraRel
         {
             // DepthSubscribeAtLeast keeps the larger of the two requests, so this client's buffer
             // and level needs never drop below Creation/All.
-            penDepthBuffer = market.DepthSubscribeAtLeast(T4.DepthBuffer.Creation, penDepthBuffer);
+            penDepthBuffer = market.DepthSubscribeAtLeast(T4.DepthBuffer.All, penDepthBuffer);
             penDepthLevels = market.DepthSubscribeAtLeast(T4.DepthLevels.All, penDepthLevels);
         }
 
@@ -790,12 +790,12 @@ namespace LorraRel
             // are suppressed in DoOrderCallback.
             switch (order.Change)
             {
-                case T4.OrderChange.Accepted:
+                case T4.OrderChange.SubmissionSuccess:
                 {                
                     oState = DLLOrderStates.Working;
                     break;
                 }
-                case T4.OrderChange.Amended:
+                case T4.OrderChange.RevisionSuccess:
                 {                
                     if (order.Status == T4.OrderStatus.Rejected)
                         oState = DLLOrderStates.Rejected;
@@ -803,17 +803,17 @@ namespace LorraRel
                         oState = DLLOrderStates.Working;
                     break;
                 }
-                case T4.OrderChange.CancelRejected:
+                case T4.OrderChange.PullRejected:
                 {                
                     oState = DLLOrderStates.Rejected;
                     break;
                 }
-                case T4.OrderChange.CancelSubmitted:
+                case T4.OrderChange.PullSent:
                 {                
                     oState = DLLOrderStates.Pending;
                     break;
                 }
-                case T4.OrderChange.Cancelled:
+                case T4.OrderChange.PullSuccess:
                 {                
                     // A cancel after a partial fill is reported as BalanceCancelled, so the native
                     // side can keep the filled lots.
@@ -837,11 +837,11 @@ namespace LorraRel
                         oState = DLLOrderStates.Working;
                     break;
                 }
-                case T4.OrderChange.Filled:
+                case T4.OrderChange.Trade:
                 {
                     // A Filled change is final only when the status is Complete. Until then a
                     // partial fill keeps the order Working.
-                    if (order.Status == T4.OrderStatus.Complete)
+                    if (order.Status == T4.OrderStatus.Finished)
                         oState = GetCompleteState(order);
                     else
                         oState = DLLOrderStates.Working;
@@ -862,7 +862,7 @@ namespace LorraRel
                     }
                     break;
                 }
-                case T4.OrderChange.Rejected:
+                case T4.OrderChange.SubmissionRejected:
                 {                
                     oState = DLLOrderStates.Rejected;
                     break;
@@ -894,7 +894,7 @@ namespace LorraRel
                     }
                     break;
                 }
-                case T4.OrderChange.Submitted:
+                case T4.OrderChange.SubmissionSent:
                 {
                     // Submissions without a tag, meaning orders not placed through NewOrder with
                     // an ID, are not reported as pending.
@@ -902,13 +902,13 @@ namespace LorraRel
                         oState = DLLOrderStates.Pending;
                     break;
                 }
-                case T4.OrderChange.UpdatePending:
+                case T4.OrderChange.RevisionSent:
                 {
                     if (order.ResponsePending == T4.ResponsePending.Acknowledge)
                         oState = DLLOrderStates.Working;
                     break;
                 }
-                case T4.OrderChange.FillReport:
+                case T4.OrderChange.TradeCompleted:
                 {
                     oState = GetCompleteState(order);
                     break;
@@ -940,7 +940,7 @@ namespace LorraRel
                 {
                     break;
                 }
-                case T4.OrderChange.ModifyRejected:
+                case T4.OrderChange.RevisionRejected:
                 {
                     break;
                 }
@@ -1042,7 +1042,7 @@ namespace LorraRel
             if (isGTC)
                 tif = T4.TimeType.GoodTillCancelled;
             else
-                tif = T4.TimeType.Day;
+                tif = T4.TimeType.Normal;
 
             //
             // At this point we have the marketID (a T4 thing) and either market

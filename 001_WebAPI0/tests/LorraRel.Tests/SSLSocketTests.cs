@@ -45,21 +45,24 @@ namespace LorraRel.Tests
             {
                 TcpClient client;
                 try { client = listener.AcceptTcpClient(); } catch { return; }
-                try
+                ThreadPool.QueueUserWorkItem(_ =>
                 {
-                    using (client)
-                    using (var tls = new SslStream(client.GetStream()))
+                    try
                     {
-                        tls.AuthenticateAsServer(certificate);
-                        byte[] buffer = new byte[256];
-                        int n = tls.Read(buffer, 0, buffer.Length);
-                        received = Encoding.UTF8.GetString(buffer, 0, n);
-                        byte[] reply = Encoding.UTF8.GetBytes("ack " + received);
-                        tls.Write(reply, 0, reply.Length);
-                        while (tls.Read(buffer, 0, buffer.Length) > 0) { }
+                        using (client)
+                        using (var tls = new SslStream(client.GetStream()))
+                        {
+                            tls.AuthenticateAsServer(certificate);
+                            byte[] buffer = new byte[256];
+                            int n = tls.Read(buffer, 0, buffer.Length);
+                            received = Encoding.UTF8.GetString(buffer, 0, n);
+                            byte[] reply = Encoding.UTF8.GetBytes("ack " + received);
+                            tls.Write(reply, 0, reply.Length);
+                            while (tls.Read(buffer, 0, buffer.Length) > 0) { }
+                        }
                     }
-                }
-                catch (Exception) { }   // a client that refused the certificate
+                    catch (Exception) { }   // a client that refused the certificate
+                });
             }
         }
 

@@ -229,6 +229,21 @@ Namespace T4
     AddPitTradeSuccess = 33
     AddPitTradeFailed = 34
     AddPitTradeRejected = 35
+    ' Changes the LorraRel T4 connector maps that have no counterpart above
+    CurlOpenAdded = 36
+    CurlOpenRejected = 37
+    FillReceived = 38
+    OpenReceived = 39
+    RejectAccepted = 40
+    RejectCleared = 41
+    StopPlaced = 42
+    RevisionReport = 43
+    OvernightFill = 44
+    CancelReport = 45
+    LinkModify = 46
+    LinkTrigger = 47
+    Modified = 48
+    Rejecting = 49
   End Enum
   Public Enum OrderLink
     None = 0
@@ -409,6 +424,7 @@ Namespace T4
     Buy = 1
     ''' <summary>Transaction is a sale.</summary>
     Sell = -1
+    StoreOnly = 2
   End Enum
   Public Enum ChartDataChange
     None

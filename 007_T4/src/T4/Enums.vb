@@ -135,6 +135,8 @@ Namespace T4
 		SyntheticStopLimit
 		RFQ
 		Flatten
+		[Stop] = StopMarket
+		OverNight = OvernightPosition
 	End Enum
 
 	''' <summary>
@@ -337,6 +339,8 @@ Namespace T4
 		Pull = 3
 		Status = 4
 		NoChange = 5
+		Acknowledge = 6
+		Reject = 7
 	End Enum
 
 	''' <summary>
