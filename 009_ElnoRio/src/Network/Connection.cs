@@ -244,7 +244,8 @@ namespace ElnoRio.Network
       {
          _closing = true;
          if (!_impl.Connected) return;
-         _impl.Client.Shutdown(SocketShutdown.Both);
+         // The socket may already be disposed by the stream that wraps it.
+         try { _impl.Client.Shutdown(SocketShutdown.Both); } catch (ObjectDisposedException) { }
          _impl.Client.Close();
          _impl.Close();
          Logger.Info(String.Format("disconnected from {0}", EndPoint));
