@@ -159,7 +159,7 @@ namespace LorraRel
                 market.MarketDepthTrade       += new T4.API.Market.MarketDepthTradeEventHandler(Market_MarketDepthTrade);
                 market.MarketCheckSubscription += new T4.API.Market.MarketCheckSubscriptionEventHandler(Market_MarketCheckSubscription);
 
-                // Requests depth from creation with all levels. Market_MarketCheckSubscription
+                // Requests depth with all buffers and all levels. Market_MarketCheckSubscription
                 // keeps at least this much when other subscribers ask.
                 market.DepthSubscribe(DepthBuffer.All, DepthLevels.All);
             }
@@ -330,7 +330,7 @@ namespace LorraRel
         private void Market_MarketCheckSubscription(T4.API.Market market, ref T4.DepthBuffer penDepthBuffer, ref T4.DepthLevels penDepthLevels)
         {
             // DepthSubscribeAtLeast keeps the larger of the two requests, so this client's buffer
-            // and level needs never drop below Creation/All.
+            // and level needs never drop below All/All.
             penDepthBuffer = market.DepthSubscribeAtLeast(T4.DepthBuffer.All, penDepthBuffer);
             penDepthLevels = market.DepthSubscribeAtLeast(T4.DepthLevels.All, penDepthLevels);
         }
@@ -839,7 +839,7 @@ namespace LorraRel
                 }
                 case T4.OrderChange.Trade:
                 {
-                    // A Filled change is final only when the status is Complete. Until then a
+                    // A Trade change is final only when the status is Finished. Until then a
                     // partial fill keeps the order Working.
                     if (order.Status == T4.OrderStatus.Finished)
                         oState = GetCompleteState(order);

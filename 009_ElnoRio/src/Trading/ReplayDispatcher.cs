@@ -113,8 +113,8 @@ namespace ElnoRio.Trading {
         case TypeId.balance_replay:
           _add(accountEvent as BalanceEvent);
 
-          // Once synthesis has started, a late balance may be the one that was still missing, so
-          // release is retried.
+          // Once synthesis has started, a balance that arrives before the release is dispatched
+          // with the others; after it, as a live event.
           if (_state == State.Synthesizing)
             _dispatchPositionsAndBalances();
           break;
