@@ -218,13 +218,13 @@ Partial Public Class ConnectionLog
     Private Function LogType(ByVal poMessage As T4.Messages.Message) As Boolean
         Try
             Select Case poMessage.MessageType
-                Case T4.Messages.MessageType.Heartbeat, T4.Messages.MessageType.LoginResponse2
+                Case T4.Messages.MessageType.Heartbeat, T4.Messages.MessageType.LoginFailed
                     Return False
             End Select
 
             ' Categories are bit flags, so a message in several categories is logged if any
             ' enabled flag matches. Anything left over falls to mbLogMisc, so with LogMisc on,
-            ' every message except Heartbeat and LoginResponse2 (which carries a failed login) is written.
+            ' every message except Heartbeat and LoginFailed is written.
             If (poMessage.MessageCategory And Messages.MessageCategory.Account) = Messages.MessageCategory.Account _
             AndAlso Me.mbLogAccounts Then
                 Return True

@@ -350,7 +350,7 @@ Friend Class HostConnection
    End Sub
 
    Friend Sub FailAndRetry()
-      ' Sends LoginRejected instead of ServerDisconnect, then reconnects only if Start has been
+      ' Sends Failed instead of Logout, then reconnects only if Start has been
       ' called.
       SetupConnection(False, LoginResult.Failed)
    End Sub

@@ -860,7 +860,7 @@ Public Class Market
         ' The second argument is True only without an explicit trade feed, so trades are never
         ' counted twice from both depth and trade messages.
         oMsg = moDepth.ProcessDepth2(poMessage, (mbGettingTradeFeed = False))
-        ' Derived trades are forwarded only in the API, Trade and SmartRTS modes. In other
+        ' Derived trades are forwarded only in the Open, RestrictedOpen and Cross modes. In other
         ' modes the depth is still applied but no trade event or volume update is raised.
         Select Case moDepth.Mode
             Case MarketMode.Open, MarketMode.RestrictedOpen, MarketMode.Cross
@@ -927,7 +927,7 @@ Public Class Market
         mbGettingTradeFeed = True
 
         If blnNew Then
-            ' FreedomTrade only forwards the trade. Depth, trade history and the volume
+            ' TradeOnly only forwards the trade. Depth, trade history and the volume
             ' profile are left untouched, and the total passed is miTradeTTV as stored.
             If menDepthBuffer = DepthBuffer.TradeOnly Then
                 RaiseMarketDepthTrade(poMessage.LastTradeTicks, poMessage.LastTradeVolume, miLastTradeTotalVolume, miTradeTTV, poMessage.DueToSpread, poMessage.AtBidOrOffer, poMessage.Time)

@@ -456,8 +456,8 @@ Public Class Order
       moUpdateMessage.StatusDetail = loUpdate.StatusDetail
       moUpdateMessage.Time = loUpdate.Time
 
-      ' After a fill the order is reported with its resulting price type. TrailLimit becomes
-      ' Limit. TrailMarket becomes Limit, with the trailing stop price moved into the limit and
+      ' After a fill the order is reported with its resulting price type. StopLimit becomes
+      ' Limit. StopSameLimit becomes Limit, with the stop price moved into the limit and
       ' the stop cleared. StopMarket becomes Market. The copy into CurrentLimitTicks must happen
       ' before CurrentStopTicks is zeroed.
       Select Case moUpdateMessage.PriceType
@@ -2175,7 +2175,7 @@ Public Class Order
 
       Public ReadOnly Property WorkingVolume() As Int32
          Get
-            ' Outside Incomplete and Working, a history entry reports no working volume, whatever
+            ' Outside Held and Working, a history entry reports no working volume, whatever
             ' the message holds.
             Select Case moHistory.Status
                Case OrderStatus.Held, OrderStatus.Working

@@ -903,9 +903,9 @@ Public Class OrderList
 
                 For liOrder As Integer = 0 To moCol.Count - 1
                     Dim loOrder As Order = CType(moCol(liOrder), Order)
-                    ' For a Then or Either link, only the first order may start live. It goes
-                    ' Immediate if it was set to Hold or Price, and every later order is forced to
-                    ' Hold.
+                    ' For a Chain2 link, only the first order may start live. It goes Immediate if
+                    ' it was set to Hold, AtOrAboveTradeTicks or AtOrBelowTradeTicks, and every
+                    ' later order is forced to Hold.
                     Select Case menOrderLink
                         Case OrderLink.Chain2
                             If liOrder > 0 Then

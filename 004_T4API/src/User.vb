@@ -406,7 +406,7 @@ Public Class User
 
     Public Sub Logoff()
         ' Only a logged-in non-master user can log off. The state changes and LoginFailure
-        ' (LoggedOff) is raised only if the message was sent.
+        ' (Logout) is raised only if the message was sent.
         If Not mbMaster AndAlso Me.LoginResult = LoginResult.Success Then
 
             Dim loMsg As New MsgLoginResponse2

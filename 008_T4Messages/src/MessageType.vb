@@ -20,6 +20,7 @@ Public Enum MessageType
     ''' </summary>
     <Obsolete("This value not needed when 4.1.0 is minimum version.")> LoginResponse = 11
     UserAccounts = 12
+    LoginFailed = 13
     UserSettings = 14
     ConnectionSettings = 15
     LicenseCheck = 16

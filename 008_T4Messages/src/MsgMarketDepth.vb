@@ -413,61 +413,6 @@ Public Class MsgMarketDepth : Inherits MsgMarketBase
         Return stream.ToArray() 'Return the message buffer
     End Function
 
-    ''' <summary>
-    ''' Reads either layout of BuildMessageBytesImp, chosen by the leading bandwidth value. The
-    ''' first implied bid and offer come from the header; a zero volume there means none.
-    ''' </summary>
-    Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
-        Dim stream As New MemoryStream(pbData)
-        Dim reader As New BinaryReader(stream, Encoding.UTF8)
-        Dim iImpBidTicks, iImpBidVolume, iImpAskTicks, iImpAskVolume As Int32
-
-        InitMessageData()
-        Bandwidth = CType(reader.ReadInt32, BandwidthType)
-        Me.MarketID = reader.ReadString
-        Me.Time = New Date(reader.ReadInt64)
-        Me.Mode = CType(reader.ReadInt32, MarketMode)
-        If Bandwidth <> MessageSupport.BandwidthType.Low Then
-            Me.Flags = reader.ReadInt32
-        End If
-        Me.TotalTradedVolume = reader.ReadInt32
-        Me.LastTradeTicks = reader.ReadInt32
-        Me.LastTradeVolume = reader.ReadInt32
-        Me.LastTradeTotalVolume = reader.ReadInt32
-        iImpBidTicks = reader.ReadInt32
-        iImpBidVolume = reader.ReadInt32
-        iImpAskTicks = reader.ReadInt32
-        iImpAskVolume = reader.ReadInt32
-        If iImpBidVolume <> 0 Then moImpliedBids.AddImp(iImpBidTicks, iImpBidVolume, iImpBidTicks)
-        If iImpAskVolume <> 0 Then moImpliedOffers.AddImp(iImpAskTicks, iImpAskVolume, iImpAskTicks)
-        If Bandwidth <> MessageSupport.BandwidthType.Low Then
-            Me.ChangeLevel = CType(reader.ReadInt32, DepthLevels)
-            Me.ChangeBuffer = CType(reader.ReadInt32, DepthBuffer)
-        End If
-        moBids.ParseMessageBytes(reader)
-        moOffers.ParseMessageBytes(reader)
-        If Bandwidth <> MessageSupport.BandwidthType.Low Then
-            Me.LastTradeSpdTicks = reader.ReadInt32
-            Me.LastTradeSpdVolume = reader.ReadInt32
-            Me.LastTradeSpdTotalVolume = reader.ReadInt32
-        End If
-        Me.Sequence = reader.ReadInt64
-        moImpliedBids.ParseMessageBytes(reader, 1)
-        moImpliedOffers.ParseMessageBytes(reader, 1)
-        moBids.MaxItems = reader.ReadInt32
-        moOffers.MaxItems = reader.ReadInt32
-        moImpliedBids.MaxItems = reader.ReadInt32
-        moImpliedOffers.MaxItems = reader.ReadInt32
-        Me.DueToSpread = reader.ReadBoolean
-        Me.AtBidOrOffer = CType(reader.ReadInt32, BuySell)
-        If Bandwidth <> MessageSupport.BandwidthType.Low Then
-            Dim iLegs As Int32 = reader.ReadInt32
-            For ii As Int32 = 0 To iLegs - 1
-                UpdateImpliedLegItem(ii, reader.ReadInt32, reader.ReadInt32)
-            Next
-        End If
-    End Sub
-
     Protected Overrides Function BuildMessageXML() As String
         If AllDepth Is Nothing Then
 

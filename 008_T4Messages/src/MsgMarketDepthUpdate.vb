@@ -159,35 +159,6 @@ Public Class MsgMarketDepthUpdate
 
 	End Function
 
-	Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
-		Dim loMemoryStream As MemoryStream
-		Dim loReader As BinaryReader
-		Dim liTicks As Integer
-		Dim liVolume As Integer
-		Dim liCount As Integer
-
-		loMemoryStream = New MemoryStream(pbData)
-		loReader = New BinaryReader(loMemoryStream, Encoding.UTF8)
-
-		MarketID = loReader.ReadString
-		BuySell = CType(loReader.ReadInt32, Definitions.BuySell)
-		' The first line comes ahead of the header fields; it is 0 and 0 when the list is empty.
-		liTicks = loReader.ReadInt32
-		liVolume = loReader.ReadInt32
-		Time = New Date(loReader.ReadInt64)
-		Sequence = loReader.ReadInt64
-		Implied = loReader.ReadBoolean
-		Index = loReader.ReadInt32
-		liCount = loReader.ReadInt32
-		moList = New ArrayList()
-		If liCount > 0 Then
-			moList.Add(New DepthItem(liTicks, liVolume))
-		End If
-		For i As Integer = 1 To liCount - 1
-			moList.Add(New DepthItem(loReader.ReadInt32, loReader.ReadInt32))
-		Next
-	End Sub
-
 	Protected Overrides Function BuildMessageXML() As String
 
 		Dim loDoc As Xml.XmlDocument

@@ -100,25 +100,6 @@ Public Class MsgPerformanceUpdate
 		Return oMemStream.ToArray()
 	End Function
 
-	Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
-		Dim oMemStream As New System.IO.MemoryStream(pbData)
-		Dim oReader As New System.IO.BinaryReader(oMemStream, System.Text.Encoding.UTF8)
-		Dim iCount As Integer
-
-		ServerID = oReader.ReadString
-		Server = oReader.ReadString
-		Time = New DateTime(oReader.ReadInt64)
-		ConnectionState = CType(oReader.ReadInt32, ConnectionSvrState)
-		LoginState = CType(oReader.ReadInt32, LoginState)
-		LoginReason = oReader.ReadString
-		moHash = New Hashtable()
-		iCount = oReader.ReadInt32
-		For i As Integer = 0 To iCount - 1
-			Dim oCounter As New Counter(oReader.ReadString, oReader.ReadString, oReader.ReadInt64)
-			moHash(String.Format("{0}_{1}", oCounter.Name, oCounter.Instance)) = oCounter
-		Next
-	End Sub
-
 	Protected Overrides Function BuildMessageXML() As String
 
 		Dim oDoc As New XmlDocument

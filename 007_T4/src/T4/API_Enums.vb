@@ -229,7 +229,7 @@ Namespace T4
     AddPitTradeSuccess = 33
     AddPitTradeFailed = 34
     AddPitTradeRejected = 35
-    ' Changes the LorraRel T4 connector maps that have no counterpart above
+    ' Changes reported by the plug-in's T4 connector
     CurlOpenAdded = 36
     CurlOpenRejected = 37
     FillReceived = 38
