@@ -33,7 +33,7 @@ if [ "${1:-}" = "--run-tests" ]; then
       wait $pid || true
       [ -f "$LOG/$name.xml" ] || echo "<assembly name=\"$name\" passed=\"0\" failed=\"1\" errors=\"0\" />" >"$LOG/$name.xml"
     fi
-    grep -E "\[FAIL\]|Total:|runner stopped" "$LOG/$name.log" || tail -20 "$LOG/$name.log"
+    grep -aE "\[FAIL\]|Total:|runner stopped" "$LOG/$name.log" || tail -20 "$LOG/$name.log"
   done
   exit 0
 fi
