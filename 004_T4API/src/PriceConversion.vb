@@ -192,11 +192,14 @@ Public Class VTT
         For Each lsBand As String In psVTT.Split(";"c)
             Dim lsParts() As String = lsBand.Split("="c)
             Dim ldblPrice, ldblStep As Double
+            Dim liStep As Integer = 0
             If lsParts.Length = 2 AndAlso _
                Double.TryParse(lsParts(0).Trim, NumberStyles.Float, CultureInfo.InvariantCulture, ldblPrice) AndAlso _
-               Double.TryParse(lsParts(1).Trim, NumberStyles.Float, CultureInfo.InvariantCulture, ldblStep) AndAlso _
-               PriceConversion.ConvertPrice(ldblStep, psPriceCode, piDenominator) > 0 Then
-                loBands(PriceConversion.ConvertPrice(ldblPrice, psPriceCode, piDenominator)) = PriceConversion.ConvertPrice(ldblStep, psPriceCode, piDenominator)
+               Double.TryParse(lsParts(1).Trim, NumberStyles.Float, CultureInfo.InvariantCulture, ldblStep) Then
+                liStep = PriceConversion.ConvertPrice(ldblStep, psPriceCode, piDenominator)
+            End If
+            If liStep > 0 Then
+                loBands(PriceConversion.ConvertPrice(ldblPrice, psPriceCode, piDenominator)) = liStep
             ElseIf lsBand.Trim <> "" Then
                 Trace.WriteLine(String.Format("VTT::New Invalid band '{0}' in '{1}'", lsBand, psVTT), "Error")
             End If

@@ -8,7 +8,6 @@ Partial Friend Class frmChangePassword
         components.Dispose()
       End If
       moUser = Nothing
-      moHost = Nothing
     End If
     MyBase.Dispose(disposing)
   End Sub

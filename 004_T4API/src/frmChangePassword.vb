@@ -19,7 +19,6 @@ Friend Class frmChangePassword
 #Region "Public Methods"
 
   Friend Function Display(ByVal poHost As Host, ByVal poUser As User) As Boolean
-    moHost = poHost
     moUser = poUser
     mbSuccess = False
     lblDescription.Text = poHost.GetPasswordComplexityDescriptionDisplay
@@ -103,7 +102,6 @@ Friend Class frmChangePassword
 #Region "Private Member Variables"
 
   Private mbSuccess As Boolean
-  Private moHost As Host
 
 #End Region
 

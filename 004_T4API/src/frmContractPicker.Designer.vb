@@ -9,7 +9,6 @@ Partial Friend Class frmContractPicker
       End If
       moContracts = Nothing
       moMarkets = Nothing
-      moHost = Nothing
     End If
     MyBase.Dispose(disposing)
   End Sub

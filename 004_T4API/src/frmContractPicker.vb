@@ -77,7 +77,6 @@ Friend Class frmContractPicker
   ''' Fills the exchanges, selects the given exchange and contract and shows the dialog.
   ''' </summary>
   Private Overloads Sub Show(ByVal poHost As Host, ByVal poExchange As Exchange, ByVal poContract As Contract)
-    moHost = poHost
     moDefaultContract = poContract
     cboExchange.Items.Clear()
     For Each loExchange As Exchange In poHost.MarketData.Exchanges.GetSortedList
@@ -175,7 +174,6 @@ Friend Class frmContractPicker
 #Region "Private Member Variables"
 
   Private mbOK As Boolean
-  Private moHost As Host
   Private moDefaultContract As Contract
   Private moDefaultMarkets As ArrayList
 

@@ -13,9 +13,13 @@ using System.Security.Cryptography;
 using System.Text;
 using System.Threading;
 using ElnoRio.Transport;
+using ElnoRio.Trading;
 using C = ElnoRio.Transport.Control.Message;
 using T = ElnoRio.Transport.Trading.Message;
 using F = ElnoRio.Transport.MarketData.Message;
+using OrderStatus = ElnoRio.OrderStatus;
+using ServerStatus = ElnoRio.Server.OrderStatus;
+using Reason = ElnoRio.Server.Reason;
 
 namespace ElnoRioServer
 {
@@ -271,7 +275,7 @@ namespace ElnoRioServer
                     uint account2, instrument; ulong orderId;
                     s.Deserialize(out account2); s.Deserialize(out orderId); s.Deserialize(out instrument);
                     var order = _orders.Find(o => o.Id == orderId && o.Account == link.Account);
-                    if (order == null || order.Status != Status.Open) { _reject(link, order, orderId, TypeId.order_cancel_reject, 25, "order unknown or complete"); return; }
+                    if (order == null || order.Status != Status.Open) { _reject(link, order, orderId, TypeId.order_cancel_reject, ErrorCode.OrderUnknown, "order unknown or complete"); return; }
                     foreach (var leg in _group(order)) _cancel(leg);
                     break;
                 case TypeId.flatten_position:
@@ -306,18 +310,18 @@ namespace ElnoRioServer
             byte peg; double offset; s.Deserialize(out peg); s.Deserialize(out offset);
             s.Deserialize(out legType); s.Deserialize(out syntheticId);
             var instrument = World.Instruments.Find(i => i.Id == instrumentId);
-            ushort error = 0; string message = "";
+            var error = ErrorCode.None; string message = "";
             Func<int, bool> offTick = p => instrument != null && p % (int)instrument.Tick != 0;
-            if (accountId != link.Account) { error = 1; message = "account " + accountId; }
-            else if (instrument == null) { error = 3; message = "instrument " + instrumentId; }
-            else if (quantity == 0) { error = 17; message = "quantity 0"; }
-            else if (duration < 1 || duration > 3) { error = 14; message = "duration " + duration; }
-            else if (offTick(limit) || offTick(trigger)) { error = 8; message = "price off the tick grid"; }
+            if (accountId != link.Account) { error = ErrorCode.AccountInvalid; message = "account " + accountId; }
+            else if (instrument == null) { error = ErrorCode.InstrumentInvalid; message = "instrument " + instrumentId; }
+            else if (quantity == 0) { error = ErrorCode.SizeInvalid; message = "quantity 0"; }
+            else if (duration < 1 || duration > 3) { error = ErrorCode.DurationInvalid; message = "duration " + duration; }
+            else if (offTick(limit) || offTick(trigger)) { error = ErrorCode.PriceInvalid; message = "price off the tick grid"; }
             if (typeId == TypeId.modify_order)
             {
                 var order = _orders.Find(o => o.Id == orderId && o.Account == link.Account);
-                if (order == null || order.Status != Status.Open) { error = 25; message = "order unknown or complete"; }
-                if (error != 0) { _reject(link, order, orderId, TypeId.order_modify_reject, error, message); return; }
+                if (order == null || order.Status != Status.Open) { error = ErrorCode.OrderUnknown; message = "order unknown or complete"; }
+                if (error != ErrorCode.None) { _reject(link, order, orderId, TypeId.order_modify_reject, error, message); return; }
                 _order(_accountLinks(order.Account), order, TypeId.order_modify_pending, 0, 0, "");
                 order.Quantity = Math.Max(quantity, order.Filled); order.Limit = limit; order.Trigger = trigger;
                 _order(_accountLinks(order.Account), order, TypeId.order_modified, 0, 0, "");
@@ -334,7 +338,7 @@ namespace ElnoRioServer
             var receipt = _body(); receipt.Serialize(placed.Id);
             _send(link, TypeId.order_msgidmap, mid, receipt, true);
             _orders.Add(placed);
-            if (error != 0) { placed.Status = Status.Rejected; placed.Message = message; _reject(link, placed, placed.Id, TypeId.order_reject, error, message); return; }
+            if (error != ErrorCode.None) { placed.Status = Status.Rejected; placed.Message = message; _reject(link, placed, placed.Id, TypeId.order_reject, error, message); return; }
             _order(_accountLinks(accountId), placed, TypeId.order_pending, 0, 0, "");
             placed.Status = Status.Open;
             _order(_accountLinks(accountId), placed, TypeId.order_opened, 0, 0, "");
@@ -399,7 +403,7 @@ namespace ElnoRioServer
             _order(links, order, TypeId.order_canceled, 0, 0, "");
         }
 
-        void _reject(Link link, Order order, ulong orderId, TypeId typeId, ushort error, string message)
+        void _reject(Link link, Order order, ulong orderId, TypeId typeId, ErrorCode error, string message)
         {
             var o = order ?? new Order { Id = orderId, Account = link.Account };
             _order(new[] { link }, o, typeId, 0, 0, "", error, message);
@@ -410,13 +414,15 @@ namespace ElnoRioServer
             lock (_links) return _links.Where(l => l.Account == account).ToArray();
         }
 
-        void _order(IEnumerable<Link> links, Order o, TypeId typeId, int fillQuantity, int fillPrice, string execId, ushort error = 0, string message = null)
+        void _order(IEnumerable<Link> links, Order o, TypeId typeId, int fillQuantity, int fillPrice, string execId, ErrorCode error = ErrorCode.None, string message = null)
         {
             var i = World.Instruments.Find(x => x.Id == o.Instrument);
             var now = DateTime.UtcNow - new DateTime(1970, 1, 1);
-            byte serverStatus = (byte)(o.Status == Status.Open ? 4 : o.Status == Status.Pending ? 3 : 6);
-            byte reason = (byte)(o.Status == Status.Filled ? 1 : o.Status == Status.Canceled ? 3 : o.Status == Status.Rejected ? 5 : o.Filled > 0 ? 2 : 0);
-            byte status = (byte)(o.Status == Status.Filled ? 50 : o.Status == Status.Canceled ? 52 : o.Status == Status.Rejected ? 56 : o.Filled > 0 ? 49 : 48);
+            var serverStatus = o.Status == Status.Open ? ServerStatus.Open : o.Status == Status.Pending ? ServerStatus.Pending : ServerStatus.Complete;
+            var reason = o.Status == Status.Filled ? Reason.Filled : o.Status == Status.Canceled ? Reason.Canceled : o.Status == Status.Rejected ? Reason.Rejected
+                : o.Filled > 0 ? Reason.Partial : Reason.None;
+            var status = o.Status == Status.Filled ? OrderStatus.Filled : o.Status == Status.Canceled ? OrderStatus.Canceled : o.Status == Status.Rejected ? OrderStatus.Rejected
+                : o.Filled > 0 ? OrderStatus.PartiallyFilled : OrderStatus.New;
             var s = _body();
             s.Serialize(0ul); s.Serialize(o.Id); s.Serialize(o.Id); s.Serialize(o.Parent); s.Serialize(o.Id); s.Serialize((ushort)0);
             s.Serialize(o.Account); s.Serialize(o.Instrument); s.Serialize(0ul); s.Serialize(0u); s.Serialize((byte)0); s.Serialize((byte)0);
@@ -429,13 +435,12 @@ namespace ElnoRioServer
             s.Serialize(o.Subtypes); s.Serialize(o.License); s.Serialize(error);
             s.Serialize(message ?? o.Message); s.Serialize(""); s.Serialize(""); s.Serialize("");
             _money(s, 0); _money(s, 0); s.Serialize(_today); s.Serialize((byte)0); s.Serialize(o.LegType); s.Serialize("");
-            foreach (var link in links) { var copy = new Serializer((byte[])s.Buffer.Clone(), s.Offset); _send(link, typeId, default(MessageId), copy, true); }
+            foreach (var link in links) _send(link, typeId, default(MessageId), s, true);
         }
 
         void _position(Link link, Position p, TypeId typeId)
         {
-            var i = World.Instruments.Find(x => x.Id == p.Instrument);
-            double open = (i.Last / i.Scale - p.Average) * p.Size * i.PointValue;
+            double open = _openPL(p);
             var s = _body();
             s.Serialize(p.Account); s.Serialize(p.Instrument); _money(s, p.Average); s.Serialize(p.Size);
             _money(s, open); _money(s, p.Closed); _money(s, open); _money(s, p.Closed); s.Serialize(1.0);
@@ -447,6 +452,15 @@ namespace ElnoRioServer
             _send(link, typeId, default(MessageId), s, true);
         }
 
+        /// <summary>
+        /// Open profit of the position at the instrument's last trade.
+        /// </summary>
+        double _openPL(Position p)
+        {
+            var i = World.Instruments.Find(x => x.Id == p.Instrument);
+            return (i.Last / i.Scale - p.Average) * p.Size * i.PointValue;
+        }
+
         int _working(Position p, byte side)
         {
             return (int)_orders.Where(o => o.Account == p.Account && o.Instrument == p.Instrument && o.Side == side).Sum(o => o.Open);
@@ -455,7 +469,7 @@ namespace ElnoRioServer
         void _balance(Link link, Account a, TypeId typeId)
         {
             var positions = _positions.Where(p => p.Account == a.Id).ToList();
-            double open = positions.Sum(p => { var i = World.Instruments.Find(x => x.Id == p.Instrument); return (i.Last / i.Scale - p.Average) * p.Size * i.PointValue; });
+            double open = positions.Sum(p => _openPL(p));
             double closed = positions.Sum(p => p.Closed);
             var s = _body();
             s.Serialize(a.Currency); s.Serialize((ushort)0);
@@ -536,13 +550,10 @@ namespace ElnoRioServer
         {
             if (to == null) lock (_links) to = _links.Where(l => l.Instrument == i.Id).ToArray();
             var now = DateTime.UtcNow - new DateTime(1970, 1, 1);
-            foreach (var link in to)
-            {
-                var s = new Serializer(); s.Offset = F.Header.Length;
-                foreach (var v in new[] { BitConverter.GetBytes(price), BitConverter.GetBytes(size), BitConverter.GetBytes((uint)now.TotalSeconds),
-                                          BitConverter.GetBytes((uint)(now.Ticks / 10 % 1000000)), BitConverter.GetBytes(flags) }) s.Serialize(v);
-                _sendFeed(link, typeId, s);
-            }
+            var s = new Serializer(); s.Offset = F.Header.Length;
+            foreach (var v in new[] { BitConverter.GetBytes(price), BitConverter.GetBytes(size), BitConverter.GetBytes((uint)now.TotalSeconds),
+                                      BitConverter.GetBytes((uint)(now.Ticks / 10 % 1000000)), BitConverter.GetBytes(flags) }) s.Serialize(v);
+            foreach (var link in to) _sendFeed(link, typeId, s);
         }
 
         TcpListener[] _listeners;

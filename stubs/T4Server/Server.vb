@@ -132,7 +132,7 @@ Partial Public Class Server
                     lsBody = GetServers(New Uri("http://127.0.0.1" & laParts(1)))
                 Else
                     liStatus = 404
-                    lsBody = "<html><head><title>Not found</title></head><body><p id=""apimsg"">No such page: " & SecurityElement(If(laParts.Length >= 2, laParts(1), "")) & "</p></body></html>"
+                    lsBody = "<html><head><title>Not found</title></head><body><p id=""apimsg"">No such page: " & System.Security.SecurityElement.Escape(If(laParts.Length >= 2, laParts(1), "")) & "</p></body></html>"
                 End If
 
                 Dim lbBody As Byte() = Encoding.UTF8.GetBytes(lsBody)
@@ -146,10 +146,6 @@ Partial Public Class Server
             loClient.Close()
         End Try
     End Sub
-
-    Private Shared Function SecurityElement(ByVal psText As String) As String
-        Return System.Security.SecurityElement.Escape(psText)
-    End Function
 
     ''' <summary>
     ''' The server list for the firm in the query: this server as the trading and the chart-data

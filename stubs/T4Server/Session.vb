@@ -87,10 +87,6 @@ Friend Class Session
     ''' True when one of the users logged in here may use the account.
     ''' </summary>
     Public Function CanUseAccount(ByVal psAccountID As String) As Boolean
-        Return CanUse(psAccountID)
-    End Function
-
-    Private Function CanUse(ByVal psAccountID As String) As Boolean
         For Each loUser As WorldUser In moUsers.Values
             If loUser.CanUse(psAccountID) Then Return True
         Next
@@ -355,7 +351,7 @@ Friend Class Session
                 SyncLock moAccounts
                     moAccounts.Remove(loItem.AccountID)
                 End SyncLock
-            ElseIf loAccount Is Nothing OrElse Not CanUse(loAccount.AccountID) Then
+            ElseIf loAccount Is Nothing OrElse Not CanUseAccount(loAccount.AccountID) Then
                 Dim loUpdate As New MsgAccountUpdate2
                 loUpdate.AccountID = loItem.AccountID
                 loUpdate.Status = AccountStatus.NotAccessible
@@ -393,7 +389,7 @@ Friend Class Session
 
     Private Sub ProcessOrderHistory(ByVal poMessage As MsgOrderHistoryRequest)
         Dim loOrder As WorldOrder = Nothing
-        If Not moServer.World.Orders.TryGetValue(poMessage.UniqueID, loOrder) OrElse Not CanUse(loOrder.Account.AccountID) Then Exit Sub
+        If Not moServer.World.Orders.TryGetValue(poMessage.UniqueID, loOrder) OrElse Not CanUseAccount(loOrder.Account.AccountID) Then Exit Sub
         Dim loReply As New MsgOrderHistory2
         loReply.UniqueID = loOrder.UniqueID
         loReply.AccountID = loOrder.Account.AccountID

@@ -27,47 +27,47 @@ Public Class World
         loDoc.Load(psFile)
         Dim loRoot As XmlNode = loDoc.DocumentElement
 
-        ServerName = Attr(loRoot, "ServerName", ServerName)
-        ServerVersion = Attr(loRoot, "ServerVersion", ServerVersion)
-        NewVersion = Attr(loRoot, "NewVersion", "")
-        HeartbeatMs = CInt(Attr(loRoot, "HeartbeatMs", "0"))
-        MaxPendingHeartbeats = CInt(Attr(loRoot, "MaxPendingHeartbeats", "-1"))
+        ServerName = XMLUtil.GetAttribute(loRoot, "ServerName", ServerName)
+        ServerVersion = XMLUtil.GetAttribute(loRoot, "ServerVersion", ServerVersion)
+        NewVersion = XMLUtil.GetAttribute(loRoot, "NewVersion", "")
+        HeartbeatMs = CInt(XMLUtil.GetAttribute(loRoot, "HeartbeatMs", "0"))
+        MaxPendingHeartbeats = CInt(XMLUtil.GetAttribute(loRoot, "MaxPendingHeartbeats", "-1"))
 
         For Each loNode As XmlNode In loRoot.SelectNodes("Account")
             Dim loAccount As New WorldAccount
-            loAccount.AccountID = UCase(Attr(loNode, "ID", ""))
-            loAccount.Number = Attr(loNode, "Number", loAccount.AccountID)
-            loAccount.Name = Attr(loNode, "Name", loAccount.Number)
-            loAccount.Balance = Val(Attr(loNode, "Balance", "0"))
-            loAccount.CommissionPerLot = Val(Attr(loNode, "CommissionPerLot", "0"))
-            loAccount.MaxPosition = CInt(Attr(loNode, "MaxPosition", "0"))
-            loAccount.MaxClipSize = CInt(Attr(loNode, "MaxClipSize", "0"))
-            loAccount.LossLimit = Val(Attr(loNode, "LossLimit", "0"))
-            loAccount.DayLossLimit = Val(Attr(loNode, "DayLossLimit", "0"))
-            loAccount.LossLimitPC = CInt(Attr(loNode, "LossLimitPC", "0"))
-            loAccount.Enabled = CBool(Attr(loNode, "Enabled", "true"))
+            loAccount.AccountID = UCase(XMLUtil.GetAttribute(loNode, "ID", ""))
+            loAccount.Number = XMLUtil.GetAttribute(loNode, "Number", loAccount.AccountID)
+            loAccount.Name = XMLUtil.GetAttribute(loNode, "Name", loAccount.Number)
+            loAccount.Balance = Val(XMLUtil.GetAttribute(loNode, "Balance", "0"))
+            loAccount.CommissionPerLot = Val(XMLUtil.GetAttribute(loNode, "CommissionPerLot", "0"))
+            loAccount.MaxPosition = CInt(XMLUtil.GetAttribute(loNode, "MaxPosition", "0"))
+            loAccount.MaxClipSize = CInt(XMLUtil.GetAttribute(loNode, "MaxClipSize", "0"))
+            loAccount.LossLimit = Val(XMLUtil.GetAttribute(loNode, "LossLimit", "0"))
+            loAccount.DayLossLimit = Val(XMLUtil.GetAttribute(loNode, "DayLossLimit", "0"))
+            loAccount.LossLimitPC = CInt(XMLUtil.GetAttribute(loNode, "LossLimitPC", "0"))
+            loAccount.Enabled = CBool(XMLUtil.GetAttribute(loNode, "Enabled", "true"))
             Accounts.Add(loAccount.AccountID, loAccount)
         Next
 
         For Each loNode As XmlNode In loRoot.SelectNodes("Firm")
             Dim loFirm As New WorldFirm
-            loFirm.Name = Attr(loNode, "Name", "")
-            loFirm.Brand = Attr(loNode, "Brand", loFirm.Name)
-            loFirm.URL = Attr(loNode, "URL", "")
-            loFirm.PwdComplexity = CBool(Attr(loNode, "PwdComplexity", "false"))
-            loFirm.PwdExpireDays = CInt(Attr(loNode, "PwdExpireDays", "0"))
-            loFirm.PwdHistoryDays = CInt(Attr(loNode, "PwdHistoryDays", "0"))
+            loFirm.Name = XMLUtil.GetAttribute(loNode, "Name", "")
+            loFirm.Brand = XMLUtil.GetAttribute(loNode, "Brand", loFirm.Name)
+            loFirm.URL = XMLUtil.GetAttribute(loNode, "URL", "")
+            loFirm.PwdComplexity = CBool(XMLUtil.GetAttribute(loNode, "PwdComplexity", "false"))
+            loFirm.PwdExpireDays = CInt(XMLUtil.GetAttribute(loNode, "PwdExpireDays", "0"))
+            loFirm.PwdHistoryDays = CInt(XMLUtil.GetAttribute(loNode, "PwdHistoryDays", "0"))
             For Each loUserNode As XmlNode In loNode.SelectNodes("User")
                 Dim loUser As New WorldUser
                 loUser.Firm = loFirm
-                loUser.UserID = Attr(loUserNode, "ID", "")
-                loUser.Name = Attr(loUserNode, "Name", "")
-                loUser.Password = Attr(loUserNode, "Password", "")
-                loUser.Roles = Attr(loUserNode, "Roles", "")
-                loUser.Locked = CBool(Attr(loUserNode, "Locked", "false"))
-                loUser.MarketData = CType([Enum].Parse(GetType(MarketDataType), Attr(loUserNode, "MarketData", "Depth")), MarketDataType)
+                loUser.UserID = XMLUtil.GetAttribute(loUserNode, "ID", "")
+                loUser.Name = XMLUtil.GetAttribute(loUserNode, "Name", "")
+                loUser.Password = XMLUtil.GetAttribute(loUserNode, "Password", "")
+                loUser.Roles = XMLUtil.GetAttribute(loUserNode, "Roles", "")
+                loUser.Locked = CBool(XMLUtil.GetAttribute(loUserNode, "Locked", "false"))
+                loUser.MarketData = CType([Enum].Parse(GetType(MarketDataType), XMLUtil.GetAttribute(loUserNode, "MarketData", "Depth")), MarketDataType)
                 loUser.Settings = loUserNode.InnerXml.Trim
-                For Each lsAccount As String In Attr(loUserNode, "Accounts", "").Split(","c)
+                For Each lsAccount As String In XMLUtil.GetAttribute(loUserNode, "Accounts", "").Split(","c)
                     If lsAccount.Trim <> "" Then loUser.Accounts.Add(Accounts(lsAccount.Trim))
                 Next
                 loFirm.Users.Add(loUser)
@@ -77,34 +77,34 @@ Public Class World
 
         For Each loNode As XmlNode In loRoot.SelectNodes("Exchange")
             Dim loExchange As New WorldExchange
-            loExchange.ExchangeID = Attr(loNode, "ID", "")
-            loExchange.Description = Attr(loNode, "Description", loExchange.ExchangeID)
-            loExchange.ContractType = CType([Enum].Parse(GetType(ContractType), Attr(loNode, "ContractType", "Future")), ContractType)
+            loExchange.ExchangeID = XMLUtil.GetAttribute(loNode, "ID", "")
+            loExchange.Description = XMLUtil.GetAttribute(loNode, "Description", loExchange.ExchangeID)
+            loExchange.ContractType = CType([Enum].Parse(GetType(ContractType), XMLUtil.GetAttribute(loNode, "ContractType", "Future")), ContractType)
             For Each loContractNode As XmlNode In loNode.SelectNodes("Contract")
                 Dim loContract As New WorldContract
                 loContract.Exchange = loExchange
-                loContract.ContractID = Attr(loContractNode, "ID", "")
-                loContract.Description = Attr(loContractNode, "Description", loContract.ContractID)
-                loContract.Currency = Attr(loContractNode, "Currency", "USD")
-                loContract.DayChangeTime = Date.Parse("1900-01-01 " & Attr(loContractNode, "DayChangeTime", "17:00"))
+                loContract.ContractID = XMLUtil.GetAttribute(loContractNode, "ID", "")
+                loContract.Description = XMLUtil.GetAttribute(loContractNode, "Description", loContract.ContractID)
+                loContract.Currency = XMLUtil.GetAttribute(loContractNode, "Currency", "USD")
+                loContract.DayChangeTime = Date.Parse("1900-01-01 " & XMLUtil.GetAttribute(loContractNode, "DayChangeTime", "17:00"))
                 For Each loMarketNode As XmlNode In loContractNode.SelectNodes("Market")
                     Dim loMarket As New WorldMarket
                     loMarket.Contract = loContract
-                    loMarket.MarketID = Attr(loMarketNode, "ID", "")
-                    loMarket.Description = Attr(loMarketNode, "Description", loMarket.MarketID)
-                    loMarket.ExpiryDate = CInt(Attr(loMarketNode, "Expiry", "0"))
-                    loMarket.LastTradingDate = XmlConvert.ToDateTime(Attr(loMarketNode, "LastTradingDate", "2099-12-31"), XmlDateTimeSerializationMode.Unspecified)
-                    loMarket.Numerator = CInt(Attr(loMarketNode, "Numerator", "1"))
-                    loMarket.Denominator = CInt(Attr(loMarketNode, "Denominator", "1"))
-                    loMarket.PriceCode = Attr(loMarketNode, "PriceCode", "")
-                    loMarket.TickValue = Val(Attr(loMarketNode, "TickValue", "1"))
-                    loMarket.MarginPerLot = Val(Attr(loMarketNode, "Margin", "0"))
-                    loMarket.Mode = CType([Enum].Parse(GetType(MarketMode), Attr(loMarketNode, "Mode", "Open")), MarketMode)
+                    loMarket.MarketID = XMLUtil.GetAttribute(loMarketNode, "ID", "")
+                    loMarket.Description = XMLUtil.GetAttribute(loMarketNode, "Description", loMarket.MarketID)
+                    loMarket.ExpiryDate = CInt(XMLUtil.GetAttribute(loMarketNode, "Expiry", "0"))
+                    loMarket.LastTradingDate = XmlConvert.ToDateTime(XMLUtil.GetAttribute(loMarketNode, "LastTradingDate", "2099-12-31"), XmlDateTimeSerializationMode.Unspecified)
+                    loMarket.Numerator = CInt(XMLUtil.GetAttribute(loMarketNode, "Numerator", "1"))
+                    loMarket.Denominator = CInt(XMLUtil.GetAttribute(loMarketNode, "Denominator", "1"))
+                    loMarket.PriceCode = XMLUtil.GetAttribute(loMarketNode, "PriceCode", "")
+                    loMarket.TickValue = Val(XMLUtil.GetAttribute(loMarketNode, "TickValue", "1"))
+                    loMarket.MarginPerLot = Val(XMLUtil.GetAttribute(loMarketNode, "Margin", "0"))
+                    loMarket.Mode = CType([Enum].Parse(GetType(MarketMode), XMLUtil.GetAttribute(loMarketNode, "Mode", "Open")), MarketMode)
                     loMarket.TradeDate = loMarket.TradeDateOf(Now)
                     For Each loLevel As XmlNode In loMarketNode.SelectNodes("Bid|Offer")
                         Dim loLine As New BookLine
-                        loLine.Ticks = CInt(Attr(loLevel, "Ticks", "0"))
-                        loLine.Volume = CInt(Attr(loLevel, "Volume", "0"))
+                        loLine.Ticks = CInt(XMLUtil.GetAttribute(loLevel, "Ticks", "0"))
+                        loLine.Volume = CInt(XMLUtil.GetAttribute(loLevel, "Volume", "0"))
                         If loLevel.Name = "Bid" Then loMarket.Bids.Add(loLine) Else loMarket.Offers.Add(loLine)
                     Next
                     ' Earlier trades, for chart data; their total volume runs per trade date.
@@ -112,10 +112,10 @@ Public Class World
                     Dim ldTradeDate As Date = Date.MinValue
                     For Each loTradeNode As XmlNode In loMarketNode.SelectNodes("Trade")
                         Dim loTrade As New WorldTrade
-                        loTrade.Time = XmlConvert.ToDateTime(Attr(loTradeNode, "Time", ""), XmlDateTimeSerializationMode.Unspecified)
-                        loTrade.Ticks = CInt(Attr(loTradeNode, "Ticks", "0"))
-                        loTrade.Volume = CInt(Attr(loTradeNode, "Volume", "0"))
-                        loTrade.AtBidOrOffer = CType([Enum].Parse(GetType(BuySell), Attr(loTradeNode, "AtBidOrOffer", "Undefined")), BuySell)
+                        loTrade.Time = XmlConvert.ToDateTime(XMLUtil.GetAttribute(loTradeNode, "Time", ""), XmlDateTimeSerializationMode.Unspecified)
+                        loTrade.Ticks = CInt(XMLUtil.GetAttribute(loTradeNode, "Ticks", "0"))
+                        loTrade.Volume = CInt(XMLUtil.GetAttribute(loTradeNode, "Volume", "0"))
+                        loTrade.AtBidOrOffer = CType([Enum].Parse(GetType(BuySell), XMLUtil.GetAttribute(loTradeNode, "AtBidOrOffer", "Undefined")), BuySell)
                         If loMarket.TradeDateOf(loTrade.Time) <> ldTradeDate Then liTotal = 0
                         ldTradeDate = loMarket.TradeDateOf(loTrade.Time)
                         liTotal += loTrade.Volume
@@ -124,9 +124,9 @@ Public Class World
                     Next
                     Dim loLast As XmlNode = loMarketNode.SelectSingleNode("Last")
                     If loLast IsNot Nothing Then
-                        loMarket.LastTicks = CInt(Attr(loLast, "Ticks", "0"))
-                        loMarket.LastVolume = CInt(Attr(loLast, "Volume", "0"))
-                        loMarket.TotalVolume = CInt(Attr(loLast, "TotalVolume", "0"))
+                        loMarket.LastTicks = CInt(XMLUtil.GetAttribute(loLast, "Ticks", "0"))
+                        loMarket.LastVolume = CInt(XMLUtil.GetAttribute(loLast, "Volume", "0"))
+                        loMarket.TotalVolume = CInt(XMLUtil.GetAttribute(loLast, "TotalVolume", "0"))
                     End If
                     loContract.Markets.Add(loMarket)
                     Markets.Add(loMarket.MarketID, loMarket)
@@ -139,16 +139,16 @@ Public Class World
         ' Orders working from earlier days.
         For Each loNode As XmlNode In loRoot.SelectNodes("Order")
             Dim loOrder As New WorldOrder
-            loOrder.UniqueID = UCase(Attr(loNode, "UniqueID", Guid.NewGuid.ToString))
-            loOrder.ExchangeOrderID = Attr(loNode, "ExchangeOrderID", loOrder.UniqueID)
-            loOrder.Account = Accounts(Attr(loNode, "Account", ""))
-            loOrder.Market = Markets(Attr(loNode, "Market", ""))
-            loOrder.BuySell = CType([Enum].Parse(GetType(BuySell), Attr(loNode, "BuySell", "Buy")), BuySell)
+            loOrder.UniqueID = UCase(XMLUtil.GetAttribute(loNode, "UniqueID", Guid.NewGuid.ToString))
+            loOrder.ExchangeOrderID = XMLUtil.GetAttribute(loNode, "ExchangeOrderID", loOrder.UniqueID)
+            loOrder.Account = Accounts(XMLUtil.GetAttribute(loNode, "Account", ""))
+            loOrder.Market = Markets(XMLUtil.GetAttribute(loNode, "Market", ""))
+            loOrder.BuySell = CType([Enum].Parse(GetType(BuySell), XMLUtil.GetAttribute(loNode, "BuySell", "Buy")), BuySell)
             loOrder.PriceType = PriceType.Limit
             loOrder.TimeType = TimeType.GoodTillCancelled
             loOrder.OpenClose = OpenClose.Undefined
-            loOrder.Volume = CInt(Attr(loNode, "Volume", "1"))
-            loOrder.LimitTicks = CInt(Attr(loNode, "LimitTicks", "0"))
+            loOrder.Volume = CInt(XMLUtil.GetAttribute(loNode, "Volume", "1"))
+            loOrder.LimitTicks = CInt(XMLUtil.GetAttribute(loNode, "LimitTicks", "0"))
             loOrder.Status = OrderStatus.Working
             loOrder.Change = OrderChange.SubmissionSuccess
             loOrder.Triggered = True
@@ -163,17 +163,12 @@ Public Class World
 
         ' Positions held from earlier days: open lots at their average price.
         For Each loNode As XmlNode In loRoot.SelectNodes("Position")
-            Dim loPosition As WorldPosition = Accounts(Attr(loNode, "Account", "")).GetPosition(Markets(Attr(loNode, "Market", "")))
-            Dim liNet As Integer = CInt(Attr(loNode, "Net", "0"))
-            loPosition.AddFill(Math.Sign(liNet), Math.Abs(liNet), CInt(Attr(loNode, "AverageTicks", "0")))
+            Dim loPosition As WorldPosition = Accounts(XMLUtil.GetAttribute(loNode, "Account", "")).GetPosition(Markets(XMLUtil.GetAttribute(loNode, "Market", "")))
+            Dim liNet As Integer = CInt(XMLUtil.GetAttribute(loNode, "Net", "0"))
+            loPosition.AddFill(Math.Sign(liNet), Math.Abs(liNet), CInt(XMLUtil.GetAttribute(loNode, "AverageTicks", "0")))
         Next
     End Sub
 
-    Private Shared Function Attr(ByVal poNode As XmlNode, ByVal psName As String, ByVal psDefault As String) As String
-        Dim loAttr As XmlAttribute = poNode.Attributes(psName)
-        If loAttr Is Nothing Then Return psDefault
-        Return loAttr.Value
-    End Function
 #End Region
 
 #Region " Lookups "

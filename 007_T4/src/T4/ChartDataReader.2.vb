@@ -173,24 +173,6 @@ Partial Public MustInherit Class ChartDataReader
         Return False
     End Function
 
-    ''' <summary>
-    ''' Start of the bar that closes at plCloseTicks, for formats that store only the close time.
-    ''' </summary>
-    Private Function GetBarStartTicks(ByVal plCloseTicks As Long) As Long
-        Dim ldtClose As New Date(plCloseTicks)
-        Select Case DataType
-            Case ChartDataType.Second
-                Return New Date(ldtClose.Year, ldtClose.Month, ldtClose.Day, ldtClose.Hour, ldtClose.Minute, ldtClose.Second, 0).Ticks
-            Case ChartDataType.Minute, ChartDataType.TPO
-                Return New Date(ldtClose.Year, ldtClose.Month, ldtClose.Day, ldtClose.Hour, ldtClose.Minute, 0, 0).Ticks
-            Case ChartDataType.Hour
-                Return New Date(ldtClose.Year, ldtClose.Month, ldtClose.Day, ldtClose.Hour, 0, 0, 0).Ticks
-            Case ChartDataType.Day
-                Return mdtTradeDate.Date.Ticks
-        End Select
-        Return plCloseTicks
-    End Function
-
     Private Shared Function GetSide(ByVal penFlags As ChartFormat.TradeAttributes) As BuySell
         If (penFlags And ChartFormat.TradeAttributes.AtBid) = ChartFormat.TradeAttributes.AtBid Then Return BuySell.Buy
         If (penFlags And ChartFormat.TradeAttributes.AtOffer) = ChartFormat.TradeAttributes.AtOffer Then Return BuySell.Sell
@@ -276,7 +258,7 @@ Partial Public MustInherit Class ChartDataReader
                 Case 21, 22 'Bar up, bar down.
                     If iType = 22 Then iSign = -1
                     moMktState.BarCloseTime = GetIncrementedTime(moMktState.LastBarStartTime, EncodingUtil.Decode7BitLong(oRecord))
-                    moMktState.BarStartTime = GetBarStartTicks(moMktState.BarCloseTime)
+                    moMktState.BarStartTime = ChartDataWriter.GetBarStartTime(moMktState.BarCloseTime, DataType, mdtTradeDate)
                     If Not CheckAllowedTime(moMktState.BarStartTime) Then Return False
                     Dim iOpen As Integer = EncodingUtil.Decode7BitInt(oRecord)
                     Dim iHigh As Integer = EncodingUtil.Decode7BitInt(oRecord)

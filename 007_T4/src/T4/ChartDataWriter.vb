@@ -299,8 +299,16 @@ Namespace T4
     ''' and TPO give 10:15:00, and Hour gives 10:00:00.
     ''' </summary>
     Protected Function GetBarStartTime(ByVal plTimeTicks As Long) As Long
+      Return GetBarStartTime(plTimeTicks, DataType, mdtTradeDate)
+    End Function
+
+    ''' <summary>
+    ''' As above for the given data type and trade date; the readers use it for bars stored with
+    ''' their close time only.
+    ''' </summary>
+    Friend Shared Function GetBarStartTime(ByVal plTimeTicks As Long, ByVal penDataType As ChartDataType, ByVal pdTradeDate As Date) As Long
       Dim ldtCombinedTime As New Date(plTimeTicks)
-      Select Case DataType
+      Select Case penDataType
         Case ChartDataType.Second
           Dim dt As Date = New Date(ldtCombinedTime.Year, ldtCombinedTime.Month, ldtCombinedTime.Day, ldtCombinedTime.Hour, ldtCombinedTime.Minute, ldtCombinedTime.Second, 0)
           Return dt.Ticks
@@ -313,7 +321,7 @@ Namespace T4
         Case ChartDataType.Day
           ' Uses the trade date, not the event time, so a session running past midnight stays in
           ' one bar.
-          Return mdtTradeDate.Date.Ticks
+          Return pdTradeDate.Date.Ticks
       End Select
       ' Tick, TickChange and any other type keep the exact time, with no bucketing.
       Return plTimeTicks

@@ -203,9 +203,7 @@ Public NotInheritable Class LockFreeQueue
     End Sub
 
     Public Sub EnqueueRange(ByVal poItems As ICollection)
-        For Each loItem As Object In poItems
-            moQueue.Enqueue(loItem)
-        Next
+        moQueue.EnqueueRange(poItems.Cast(Of Object)())
     End Sub
 
     ''' <summary>

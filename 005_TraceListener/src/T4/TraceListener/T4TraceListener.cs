@@ -493,7 +493,6 @@ namespace T4.TraceListener
         private void BuildPath(string psInitData)
         {
             bool bDriveOK;
-            string sDrive;
             string sAppPath;
             string[] laPath;
             string lsDriveArray;
@@ -566,7 +565,6 @@ namespace T4.TraceListener
 
             // Compares the start of the path with the logical drive roots; an unknown drive is
             // replaced by C so logging can still go ahead.
-            sDrive = Strings.Left(msPath, 3).ToUpper();
             bDriveOK = false;
             foreach (String driveName in Directory.GetLogicalDrives())
             {
