@@ -164,7 +164,8 @@ namespace LorraRel
             EndPoint priceEndpoint   = new EndPoint(priceServer);
             EndPoint tradeEndpoint   = new EndPoint(tradeServer);
 
-            Configuration.Initialize(userName, password, primaryEndpoint, tradeEndpoint, priceEndpoint, apiDirectory, ElnoRio.LogLevel.ALL);
+            // the library's own log goes to a file in the host's folder
+            Configuration.Initialize(userName, password, primaryEndpoint, tradeEndpoint, priceEndpoint, apiDirectory + "\\elnorioLibrary.log", ElnoRio.LogLevel.ALL);
 
             if (log == null)
             {

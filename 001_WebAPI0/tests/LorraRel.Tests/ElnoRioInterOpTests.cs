@@ -76,6 +76,7 @@ namespace LorraRel.Tests
             LogIn();
             Assert.Equal(new[] { "StatusCallback|3||0" }, Calls(1));
             Assert.Equal(new[] { "[DEMO-SIM,1]", "[DEMO-LIVE,1]" }, File.ReadAllLines(Path.Combine(dir, "traders.txt")));
+            Assert.True(File.Exists(Path.Combine(dir, "elnorioLibrary.log")));     // the library's own log, beside the connector's
         }
 
         [Fact]
