@@ -903,7 +903,8 @@ namespace LorraRel
                 else if (pe.Side == Side.Sell)
                     day_sells += fillSize;
 
-                dAvgPosPrice += (fillSize * pe.FillPrice.ToDouble());
+                // a sell's value counts against the buys', so the sum over the signed net is the average
+                dAvgPosPrice += ((pe.Side == Side.Sell ? -fillSize : fillSize) * pe.FillPrice.ToDouble());
 
                 LogMessage("SOD-Fill", position.Instrument.Symbol.ToString() +
                                         ", Buys/Sells= (" + day_buys.ToString() + "/" + day_sells.ToString() +
@@ -944,7 +945,7 @@ namespace LorraRel
                                 else if (execution.Side == Side.Sell)
                                     sells = sells + fillSize;
 
-                                dAvgTradePrice += (fillSize * execution.FillPrice.ToDouble());
+                                dAvgTradePrice += ((execution.Side == Side.Sell ? -fillSize : fillSize) * execution.FillPrice.ToDouble());
 
                                 LogMessage("DAY-Fill", " (" + curItem.Key + ")" + position.Instrument.Symbol.ToString() +
                                             ", Buys/Sells= (" + buys.ToString() + "/" + sells.ToString() +
@@ -981,17 +982,17 @@ namespace LorraRel
                 // take the SOD price from the ZF position
                 // 
                 dAvgPosPrice = (double)position.LastEvent.AverageFillPrice.ToDouble();
-                // Divides by |netPos|, not by the total filled quantity, so this is an average
-                // only when every fill was on the same side. A net of zero gives an average price
+                // The signed sum over the signed net: buys 2@100 and a sell 1@99 give 101, and a
+                // short position's average is a price too. A net of zero gives an average price
                 // of 0.
-                dAvgTradePrice = netPos == 0 ? 0 : (dAvgTradePrice / Math.Abs(netPos));
+                dAvgTradePrice = netPos == 0 ? 0 : (dAvgTradePrice / netPos);
             }
             else
             {
-                // Example: start-of-day fills of 2@100 and 1@103 sum to 303 over |sodPos| 3,
+                // Example: start-of-day fills of 2@100 and 1@103 sum to 303 over sodPos 3,
                 // giving 101. A zero position gives 0 rather than dividing by zero.
-                dAvgPosPrice = sodPos == 0 ? 0 : (dAvgPosPrice / Math.Abs(sodPos));
-                dAvgTradePrice = netPos == 0 ? 0 : (dAvgTradePrice / Math.Abs(netPos));
+                dAvgPosPrice = sodPos == 0 ? 0 : (dAvgPosPrice / sodPos);
+                dAvgTradePrice = netPos == 0 ? 0 : (dAvgTradePrice / netPos);
             }
 
 

@@ -443,7 +443,7 @@ namespace LorraRel
                 {
                     // A fill without a SourceFill is taken as carried over from before the
                     // session. Its size goes into the start-of-day buy and sell totals and its
-                    // value into nCash.
+                    // value into nCash, a sell's value counting against the buys'.
                     if (fill.SourceFill == null)
                     {
 
@@ -457,7 +457,7 @@ namespace LorraRel
                             nsSz += fillSize;
                         }
 
-                        nCash += fillSize * fill.Price; ;
+                        nCash += fill.Quantity * fill.Price; ;
                         LogMessage("SOD-Fill", position.PositionContract.Symbol + ", Buys/Sells= (" + nbSz.ToString() + "/" + nsSz.ToString()
                             + "), Price=" + fill.Price.ToString() + ", Quantity=" + fill.Quantity.ToString());
 
@@ -481,8 +481,9 @@ namespace LorraRel
                         }
                         // Day fills add to tCash on top of the start-of-day cash. For example, an
                         // SOD buy of 2 at 100 and a day buy of 1 at 103 give tCash 303, nPos 3 and
-                        // an average of 101.
-                        tCash += fillSize * fill.Price; ;
+                        // an average of 101. A sell's value counts against the buys': buys 2 at 100
+                        // and a sell of 1 at 99 give tCash 101, nPos 1 and an average of 101.
+                        tCash += fill.Quantity * fill.Price; ;
 
                         LogMessage("DAY-Fill", position.Contract.Symbol + ", Buys/Sells= (" + buys.ToString() + "/" + sells.ToString()
                             +  "), Price=" + fill.Price.ToString() + ", Quantity=" + fill.Quantity.ToString());
@@ -514,14 +515,15 @@ namespace LorraRel
                     // On this path nCash takes the broker's average price directly rather than a
                     // per-lot average of the start-of-day fills.
                     nCash = pos.Net.Price;
-                    // Cash totals become per-lot averages by dividing by the absolute position. A
-                    // zero position gives 0 rather than a division by zero.
-                    tCash = nPos == 0 ? 0 : tCash / Math.Abs(nPos);
+                    // Signed cash totals become per-lot averages by dividing by the signed position,
+                    // so a short position's average is a price too. A zero position gives 0 rather
+                    // than a division by zero.
+                    tCash = nPos == 0 ? 0 : tCash / nPos;
                 }
                 else
                 {
-                    nCash = sodPos == 0 ? 0 : nCash / Math.Abs(sodPos);
-                    tCash = nPos == 0 ? 0 : tCash / Math.Abs(nPos);
+                    nCash = sodPos == 0 ? 0 : nCash / sodPos;
+                    tCash = nPos == 0 ? 0 : tCash / nPos;
                 }
                 LogMessage("CalcNP Complete",   "Position for " + pos.PositionContract.Symbol + 
                                                 ", SOD=" + sodPos.ToString() + "(" + nCash.ToString() + ")" +

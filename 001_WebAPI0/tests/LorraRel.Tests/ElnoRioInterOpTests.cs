@@ -116,13 +116,18 @@ namespace LorraRel.Tests
             Assert.True(elnoRio.NewOrder("DEMO-SIM", "CME", "ES", "ESZ6", "T2", DLLTradeTypes.Long, DLLOrderTypes.Market, false, 0, 0, 2));
             Assert.Equal(new[] { "7002 T2 Pending 0 2 0 0 0 0", "7002 T2 Working 0 2 0 0 0 0", "7002 T2 Filled 0 2 2 18001 2 1" },
                          Calls(3).Select(Order));
+            // a market sell of 3 fills at the bid: short 1 at (2 x 18001 - 3 x 18000) / -1
+            Assert.True(elnoRio.NewOrder("DEMO-SIM", "CME", "ES", "ESZ6", "T3", DLLTradeTypes.Short, DLLOrderTypes.Market, false, 0, 0, 3));
+            Assert.Equal(new[] { "7003 T3 Pending 0 3 0 0 0 0", "7003 T3 Working 0 3 0 0 0 0", "7003 T3 Filled 0 3 3 18000 3 1" },
+                         Calls(3).Select(Order));
 
             Assert.True(elnoRio.EnumerateAllPositionsAndOrders());
-            var calls = Calls(7);
-            Assert.Equal(new[] { "AccountCallback|DEMO-SIM|8|100000|6", "PositionCallback|DEMO-SIM|8|100000|6|CME|3|ES|2|ESZ6|4|0|18001|2|2|0" },
+            var calls = Calls(8);
+            Assert.Equal(new[] { "AccountCallback|DEMO-SIM|8|99975|5", "PositionCallback|DEMO-SIM|8|99975|5|CME|3|ES|2|ESZ6|4|0|17998|-1|2|3" },
                          calls.Take(2));
-            Assert.Equal(new[] { "7001 T1 Cancelled 17995 3 0 0 0 0", "7002 T2 Filled 0 2 2 0 0 0", "7002 T2 Filled 0 2 2 18001 2 1" },
-                         calls.Skip(2).Take(3).Select(Order));
+            Assert.Equal(new[] { "7001 T1 Cancelled 17995 3 0 0 0 0", "7002 T2 Filled 0 2 2 0 0 0", "7003 T3 Filled 0 3 3 0 0 0",
+                                 "7002 T2 Filled 0 2 2 18001 2 1", "7003 T3 Filled 0 3 3 18000 3 1" },
+                         calls.Skip(2).Take(5).Select(Order));
             Assert.Equal("AccountCallback|DEMO-LIVE|9|250000|6", calls.Last());
         }
 

@@ -166,21 +166,39 @@ namespace LorraRel.Tests
             Assert.Equal(DLLOrderStates.Undefined, map(OEC.Data.OrderState.CancelReject, null, false, none));
         }
 
-        [Fact]
-        public void NetPositionTakesTheBrokersNetWhenTheFillsDisagree()
+        /// <summary>
+        /// CalcNetPosition over fills of { quantity, price, 1 for a day fill } with the broker's net: the net,
+        /// then sodPos, sodPrice, buys, sells and avgPrice (prices in ticks of 0.5).
+        /// </summary>
+        object[] NetPosition(int brokerNet, params double[][] fills)
         {
-            // broker net 5 with day buys 3 and sells 1: start of day 3, net 2
             var c = new OEC.API.Contract { Symbol = "X", TickSize = 0.5 };
             var p = new OEC.API.Position { Contract = c };
-            p.Fills.Add(new OEC.API.PositionFill { SourceFill = new OEC.API.Fill(), Quantity = 3, Price = 100 });
-            p.Fills.Add(new OEC.API.PositionFill { SourceFill = new OEC.API.Fill(), Quantity = -1, Price = 104 });
-            p.Net.Volume = 5;
+            foreach (var f in fills) p.Fills.Add(new OEC.API.PositionFill { SourceFill = f[2] == 1 ? new OEC.API.Fill() : null, Quantity = (int)f[0], Price = f[1] });
+            p.Net.Volume = brokerNet;
             p.Net.Price = 101;
             var a = new OEC.API.Account();
             a.AvgPositions[c] = p;
             object[] args = { a, new OEC.API.PositionList { p }, 0, 0, 0, 0, 0 };
-            Assert.Equal(2, Call("CalcNetPosition", args));
-            Assert.Equal(new object[] { 3, 202, 3, 1, 404 }, args.Skip(2));     // sodPos, sodPrice 101, buys, sells, avgPrice (300 + 104) / 2
+            return new[] { Call("CalcNetPosition", args) }.Concat(args.Skip(2)).ToArray();
+        }
+
+        [Fact]
+        public void NetPositionTakesTheBrokersNetWhenTheFillsDisagree()
+        {
+            // broker net 5 with day buys 3 and sells 1: start of day 3 at the broker's 101, net 2 at (300 - 104) / 2
+            Assert.Equal(new object[] { 2, 3, 202, 3, 1, 196 }, NetPosition(5, new double[] { 3, 100, 1 }, new double[] { -1, 104, 1 }));
+        }
+
+        [Fact]
+        public void NetPositionAveragesSellsAgainstBuys()
+        {
+            // long: start of day 3 @ 100 and -1 @ 104 give 2 @ 98; the day's 2 @ 105 and -1 @ 106 give 3 @ (196 + 210 - 106) / 3
+            Assert.Equal(new object[] { 3, 2, 196, 2, 1, 200 },
+                         NetPosition(3, new double[] { 3, 100, 0 }, new double[] { -1, 104, 0 }, new double[] { 2, 105, 1 }, new double[] { -1, 106, 1 }));
+            // short: start of day -2 @ 100; the day's -2 @ 104 and 1 @ 102 give -3 @ (-200 - 208 + 102) / -3
+            Assert.Equal(new object[] { -3, -2, 200, 1, 2, 204 },
+                         NetPosition(-3, new double[] { -2, 100, 0 }, new double[] { -2, 104, 1 }, new double[] { 1, 102, 1 }));
         }
     }
 }
