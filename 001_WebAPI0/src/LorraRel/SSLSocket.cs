@@ -125,8 +125,9 @@ namespace LorraRel
 
                 // The next read starts only after this data has been passed on, so one read is
                 // pending at a time and the shared buffer is not overwritten while it is being
-                // decoded.
-                stream.BeginRead(buffer, 0, buffer.Length, new AsyncCallback(ReceiveCallback), stream); // block on next read
+                // decoded. 0 bytes mean the peer has closed: the empty string above tells the host
+                // once, and no further read starts.
+                if (bytesReceived > 0) stream.BeginRead(buffer, 0, buffer.Length, new AsyncCallback(ReceiveCallback), stream); // block on next read
             }
             catch (Exception e)
             {

@@ -38,7 +38,7 @@ namespace LorraRel.Tests
             File.Delete(callbacks);
         }
 
-        /// <summary>Each client gets "ack " and the first message it sends, then is read until it closes.</summary>
+        /// <summary>Each client gets "ack " and the first message it sends, then the peer closes.</summary>
         void Peer()
         {
             while (true)
@@ -58,7 +58,6 @@ namespace LorraRel.Tests
                             received = Encoding.UTF8.GetString(buffer, 0, n);
                             byte[] reply = Encoding.UTF8.GetBytes("ack " + received);
                             tls.Write(reply, 0, reply.Length);
-                            while (tls.Read(buffer, 0, buffer.Length) > 0) { }
                         }
                     }
                     catch (Exception) { }   // a client that refused the certificate
@@ -103,9 +102,11 @@ namespace LorraRel.Tests
                 string line = null;
                 for (int i = 0; i < 100 && line == null; i++, Thread.Sleep(50))
                     line = File.Exists(callbacks) ? File.ReadLines(callbacks).FirstOrDefault() : null;
+                Thread.Sleep(300);
                 socket.Close();
                 Assert.Equal("order 42", received);
                 Assert.Matches("^SSLCallback\tutf8\t\\d+\tack order 42$", line);
+                Assert.Equal(new[] { "ack order 42", "" }, File.ReadLines(callbacks).Select(l => l.Split('\t').Last()));   // the peer's close, once
             }
             finally
             {
