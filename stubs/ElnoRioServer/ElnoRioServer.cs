@@ -38,6 +38,7 @@ namespace ElnoRioServer
         public ulong Id, Parent; public uint Account, Instrument, Quantity, Filled, License, LegType, Subtypes;
         public int Limit, Trigger, SyntheticId, AverageFill; public byte Type, Side, Duration;
         public Server.Status Status; public string Message = "";
+        public List<long[]> Fills = new List<long[]>();     // quantity, price, execution number of each fill
         public uint Open { get { return Status == Server.Status.Open ? Quantity - Filled : 0; } }
     }
 
@@ -264,7 +265,10 @@ namespace ElnoRioServer
                     if ((filters & 256) == 0) return;
                     _balance(link, account, TypeId.balance_replay);
                     foreach (var p in _positions.Where(p => p.Account == accountId)) _position(link, p, TypeId.position_replay);
-                    foreach (var o in _orders.Where(o => o.Account == accountId)) _order(new[] { link }, o, TypeId.order_replay, 0, 0, "");
+                    // each order as it stands, once with each fill it had (once with none if it has none)
+                    foreach (var o in _orders.Where(o => o.Account == accountId))
+                        foreach (var f in o.Fills.DefaultIfEmpty(new long[3]))
+                            _order(new[] { link }, o, TypeId.order_replay, (int)f[0], (int)f[1], f[2] == 0 ? "" : "E" + f[2]);
                     _send(link, TypeId.order_eor, default(MessageId), _body(), true);
                     break;
                 case TypeId.place_order:
@@ -366,7 +370,8 @@ namespace ElnoRioServer
             i.Last = price; i.LastSize = quantity; i.Volume += quantity;
             i.High = Math.Max(i.High, price); i.Low = Math.Min(i.Low, price);
             var links = _accountLinks(order.Account);
-            _order(links, order, TypeId.fill_report, quantity, price, "E" + (++_executionId));
+            order.Fills.Add(new long[] { quantity, price, ++_executionId });
+            _order(links, order, TypeId.fill_report, quantity, price, "E" + _executionId);
             var account = World.Accounts.Find(a => a.Id == order.Account);
             var position = _positions.Find(p => p.Account == order.Account && p.Instrument == order.Instrument);
             if (position == null) _positions.Add(position = new Position { Account = order.Account, Instrument = order.Instrument });

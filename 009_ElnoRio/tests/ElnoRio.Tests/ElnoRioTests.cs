@@ -287,9 +287,13 @@ namespace ElnoRio.Tests
             {
                 var replays = 0;
                 var context = Open(client, 1);
+                var order = Place(context, Get(client, "ESZ6"), OrderType.Market, Side.Buy, 1);
+                Assert.True(Until(() => order.Executions.Count() == 1));
                 context.OnEndOfReplay = x => replays++;
                 _stand.Server.DropTrading();
                 Assert.True(Until(() => replays == 1 && context.ConnectionStatus.IsConnected));
+                // the filled order comes back with its fill, which the order already has
+                Assert.Equal(1, Assert.Single(order.Executions).FillQuantity);
             }
         }
 
