@@ -4,6 +4,7 @@ using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Runtime.Serialization;
+using System.Threading;
 using LorraRel;
 using T4;
 using Xunit;
@@ -18,6 +19,7 @@ namespace LorraRel.Tests
     {
         readonly string dir = Path.Combine(Path.GetTempPath(), "t4-" + Guid.NewGuid().ToString("N"));
         readonly T4Server.Server server;
+        int seen;
 
         public T4InterOpTests()
         {
@@ -44,6 +46,73 @@ namespace LorraRel.Tests
             string[] calls = File.ReadAllLines(Path.Combine(dir, "callbacks.txt"));
             Assert.Equal(2, calls.Length);
             Assert.All(calls, c => Assert.StartsWith("ExceptionCallback\tutf8\t4\t", c));
+        }
+
+        /// <summary>
+        /// The next callback of <paramref name="export"/> after the last one taken, waited for up to 15 s: its
+        /// arguments joined by '|'.
+        /// </summary>
+        string Next(string export)
+        {
+            string file = Path.Combine(dir, "callbacks.txt");
+            for (int i = 0; i < 300; i++, Thread.Sleep(50))
+            {
+                string[] all = File.Exists(file) ? File.ReadAllLines(file) : new string[0];
+                int at = Array.FindIndex(all, Math.Min(seen, all.Length), l => l.StartsWith(export + "\t"));
+                if (at < 0) continue;
+                seen = at + 1;
+                return string.Join("|", all[at].Split('\t').Skip(2));
+            }
+            throw new TimeoutException(export);
+        }
+
+        /// <summary>The next OrderCallback as "tmpID state price lots".</summary>
+        string Order()
+        {
+            string[] f = Next("OrderCallback").Split('|');
+            return string.Join(" ", f[10], (DLLOrderStates)int.Parse(f[16]), f[17], f[19]);
+        }
+
+        [Fact]
+        public void CallsBehindTheLicenceCheckDriveAHostTheTestLoggedIn()
+        {
+            var t4 = new T4InterOp();
+            Assert.False(t4.Initialize("DemoFirm", false, "demo", "Demo1234", dir));    // exception callback 4; the log is open
+            try
+            {
+                // the test's own host, with its own app licence, where Initialize would have kept one
+                var host = new T4.API.Host(APIServerType.Simulator, "LorraRelTests", "3F2A6C1E-8B4D-4E7A-9C5B-1D2E3F4A5B6C",
+                                           "DemoFirm", "demo", "Demo1234");
+                typeof(T4InterOp).GetField("t4Host", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, host);
+                host.LoginSuccess += t4.T4Host_LoginSuccess;
+                Assert.Equal("3||0", Next("StatusCallback"));
+
+                // the market's book from T4World.xml (ticks / Numerator 25), with D1001's resting buy at 598000
+                const string es = "XCME_Eq ES (H27)";
+                Assert.True(t4.Subscribe("CME_Eq", "ES", es));
+                Assert.Equal(es + "|0|0|0|24000,23999,23998,23920,0,0,0,0,0,0|12,20,31,1,0,0,0,0,0,0" +
+                             "|24001,24002,24003,0,0,0,0,0,0,0|9,18,25,0,0,0,0,0,0,0", Next("PriceUpdateCallback"));
+
+                for (int i = 0; i < 150 && !t4.WaitForPositionsAndOrdersToLoad(); i++) Thread.Sleep(100);
+                Assert.True(t4.EnumerateAllPositionsAndOrders());
+                Assert.Equal("DEMO-1001|9|100000|6", Next("AccountCallback"));
+                Assert.Equal("DEMO-1001|9|100000|6|CME_Eq|6|ES|2|" + es + "|16|0|23980|2|2|0", Next("PositionCallback"));
+                Assert.Equal(" Working 23920 1", Order());
+                Assert.Equal("DEMO-1002|9|50000|5", Next("AccountCallback"));
+
+                // a buy below the market works, is amended (revision sent, then done) and cancelled (pull sent, then done)
+                Assert.True(t4.NewOrder("DEMO-1001", "CME_Eq", "ES", es, "T1", DLLTradeTypes.Long, DLLOrderTypes.Limit, false, 23990, 0, 1));
+                Assert.Equal("T1 Working 23990 1", Order());
+                Assert.True(t4.AmendOrder("T1", 23995, 0, 2));
+                Assert.Equal(new[] { "T1 Working 23990 1", "T1 Working 23995 2" }, new[] { Order(), Order() });
+                Assert.True(t4.CancelOrder("T1"));
+                Assert.Equal(new[] { "T1 Working 23995 2", "T1 Cancelled 23995 0" }, new[] { Order(), Order() });
+                Assert.True(t4.Unsubscribe("CME_Eq", "ES", es));
+            }
+            finally
+            {
+                t4.Shutdown();    // disposes the host and clears t4Host
+            }
         }
 
         /// <summary>MapOrderState for an order in the given state (no public path: T4InterOp gets no orders
