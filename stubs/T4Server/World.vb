@@ -65,6 +65,7 @@ Public Class World
                 loUser.Password = XMLUtil.GetAttribute(loUserNode, "Password", "")
                 loUser.Roles = XMLUtil.GetAttribute(loUserNode, "Roles", "")
                 loUser.Locked = CBool(XMLUtil.GetAttribute(loUserNode, "Locked", "false"))
+                loUser.PasswordChanged = XmlConvert.ToDateTime(XMLUtil.GetAttribute(loUserNode, "PasswordChanged", "0001-01-01"), XmlDateTimeSerializationMode.Unspecified)
                 loUser.MarketData = CType([Enum].Parse(GetType(MarketDataType), XMLUtil.GetAttribute(loUserNode, "MarketData", "Depth")), MarketDataType)
                 loUser.Settings = loUserNode.InnerXml.Trim
                 For Each lsAccount As String In XMLUtil.GetAttribute(loUserNode, "Accounts", "").Split(","c)

@@ -11,15 +11,16 @@ Public Class DialogTests
     ''' <summary>
     ''' Calls poStep with the open form named psForm on every tick until it returns True.
     ''' </summary>
-    Private Shared Sub Drive(ByVal psForm As String, ByVal poStep As Func(Of Form, Boolean))
+    Private Shared Function Drive(ByVal psForm As String, ByVal poStep As Func(Of Form, Boolean)) As Timer
         Dim loTimer As New Timer With {.Interval = 200}
         AddHandler loTimer.Tick, Sub()
-                                     For Each loForm As Form In System.Windows.Forms.Application.OpenForms
+                                     For Each loForm As Form In System.Windows.Forms.Application.OpenForms.Cast(Of Form).ToArray
                                          If loForm.Name = psForm AndAlso loForm.Visible AndAlso poStep(loForm) Then loTimer.Stop()
                                      Next
                                  End Sub
         loTimer.Start()
-    End Sub
+        Return loTimer
+    End Function
 
     Private Shared Function Ctl(Of T As Control)(ByVal poForm As Form, ByVal psName As String) As T
         Return DirectCast(poForm.Controls.Find(psName, True)(0), T)
@@ -45,17 +46,30 @@ Public Class DialogTests
     End Function
 
     <Fact>
-    Public Sub TheLoginDialogGivesAConnectedHost()
+    Public Sub TheLoginDialogRenewsAnExpiredPasswordAndGivesAConnectedHost()
         Drive("frmLogin", Function(poForm)
                               Ctl(Of TextBox)(poForm, "txtFirm").Text = "DemoFirm"
-                              Ctl(Of TextBox)(poForm, "txtUsername").Text = "demo"
-                              Ctl(Of TextBox)(poForm, "txtPassword").Text = "Demo1234"
+                              Ctl(Of TextBox)(poForm, "txtUsername").Text = "expired"
+                              Ctl(Of TextBox)(poForm, "txtPassword").Text = "Expired1"
+                              Return Click(poForm)
+                          End Function)
+        ' Message boxes have no name: each one ("Password Expired", "Password Changed") is closed.
+        Dim loBoxes As Timer = Drive("", Function(poForm)
+                                             poForm.Close()
+                                             Return False
+                                         End Function)
+        Drive("frmLogin", Function(poForm)
+                              If Not Ctl(Of Panel)(poForm, "pnlChangePass").Visible Then Return False
+                              Ctl(Of TextBox)(poForm, "txtOldPass").Text = "Expired1"
+                              Ctl(Of TextBox)(poForm, "txtNewPass").Text = "Renewed22"
+                              Ctl(Of TextBox)(poForm, "txtNewPass2").Text = "Renewed22"
                               Return Click(poForm)
                           End Function)
         Dim loHost As Host = Host.Login(APIServerType.Live, mcsApp, mcsLicense)
+        loBoxes.Stop()
         Assert.NotNull(loHost)
         moHosts.Add(loHost)
-        Assert.Equal("U1001", loHost.UserID)
+        Assert.Equal("U1004", loHost.UserID)
         Assert.True(loHost.IsInRole("Trading"))
     End Sub
 

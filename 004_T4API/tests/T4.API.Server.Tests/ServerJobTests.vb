@@ -295,6 +295,16 @@ Public Class ServerJobTests
     End Sub
 
     <Fact>
+    Public Sub ExpiredPasswordIsRefusedUntilLoginGivesANewOne()
+        Dim lenFailure As LoginResult
+        Login("expired", "Expired1", lenFailure)
+        Assert.Equal(LoginResult.PasswordExpired, lenFailure)
+        Login("expired", "Expired1", lenFailure, "Renewed22")
+        Assert.Equal(LoginResult.Unknown, lenFailure)
+        Login("expired", "Renewed22")
+    End Sub
+
+    <Fact>
     Public Sub AdditionalUserLogsInOnTheSameConnection()
         Dim loHost As Host = Login("demo", "Demo1234")
         Dim lbDone As Boolean = False
