@@ -276,12 +276,13 @@ Partial Public Class Server
     End Sub
 
     ''' <summary>
-    ''' Every 5 seconds: the figures to trace subscribers, and the trade date rolled in each market
-    ''' the clock has taken past its day change time.
+    ''' Every 5 seconds: a heartbeat to each logged-in session, the figures to trace subscribers,
+    ''' and the trade date rolled in each market the clock has taken past its day change time.
     ''' </summary>
     Private Sub OnTimer(ByVal poState As Object)
         Try
             For Each loSession As Session In Sessions()
+                If loSession.LoggedIn Then loSession.SendHeartbeat()
                 If loSession.TraceSubscribed Then SendPerformance(loSession)
             Next
             CheckTradeDates()

@@ -26,6 +26,8 @@ Friend Class Session
     Private menBandwidth As BandwidthType
     Private mbCompressed As Boolean = False
     Private mbTrace As Boolean = False
+    ' Round trip in ms of the last heartbeat of this server the client answered.
+    Private miLastPingTime As Integer = 0
 #End Region
 
 #Region " Construction "
@@ -56,6 +58,12 @@ Friend Class Session
     Public ReadOnly Property Description() As String
         Get
             Return msDescription
+        End Get
+    End Property
+
+    Public ReadOnly Property LoggedIn() As Boolean
+        Get
+            Return moMaster IsNot Nothing
         End Get
     End Property
 
@@ -133,6 +141,7 @@ Friend Class Session
                 Send(loReply)
                 Exit Sub
             Case MessageType.HeartbeatResponse
+                miLastPingTime = CInt((moServer.World.Clock.Ticks - CType(poMessage, MsgHeartbeatResponse).TimeStamp) \ 10000)
                 Exit Sub
             Case MessageType.Login
                 ProcessLogin(CType(poMessage, MsgLogin))
@@ -175,6 +184,16 @@ Friend Class Session
 #End Region
 
 #Region " Sending "
+    ''' <summary>
+    ''' This server's heartbeat: its clock, and the round trip of the last one the client answered.
+    ''' </summary>
+    Public Sub SendHeartbeat()
+        Dim loBeat As New MsgHeartbeat
+        loBeat.TimeStamp = moServer.World.Clock.Ticks
+        loBeat.LastPingTime = miLastPingTime
+        Send(loBeat)
+    End Sub
+
     Public Function Send(ByVal poMessage As Message) As Boolean
         If mbClosed Then Return False
         Try

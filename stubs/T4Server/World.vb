@@ -14,6 +14,7 @@ Public Class World
     Public NewVersion As String = ""
     Public HeartbeatMs As Integer = 0
     Public MaxPendingHeartbeats As Integer = -1
+    Public ClockOffsetSeconds As Double = 0
     Public ReadOnly Firms As New List(Of WorldFirm)
     Public ReadOnly Accounts As New Dictionary(Of String, WorldAccount)(StringComparer.OrdinalIgnoreCase)
     Public ReadOnly Exchanges As New List(Of WorldExchange)
@@ -32,6 +33,7 @@ Public Class World
         NewVersion = XMLUtil.GetAttribute(loRoot, "NewVersion", "")
         HeartbeatMs = CInt(XMLUtil.GetAttribute(loRoot, "HeartbeatMs", "0"))
         MaxPendingHeartbeats = CInt(XMLUtil.GetAttribute(loRoot, "MaxPendingHeartbeats", "-1"))
+        ClockOffsetSeconds = Val(XMLUtil.GetAttribute(loRoot, "ClockOffsetSeconds", "0"))
 
         For Each loNode As XmlNode In loRoot.SelectNodes("Account")
             Dim loAccount As New WorldAccount
@@ -173,6 +175,13 @@ Public Class World
 #End Region
 
 #Region " Lookups "
+    ''' <summary>
+    ''' The server's clock, ClockOffsetSeconds ahead of this machine's; it stamps the heartbeats.
+    ''' </summary>
+    Public Function Clock() As Date
+        Return Now.AddSeconds(ClockOffsetSeconds)
+    End Function
+
     Public Function GetFirm(ByVal psName As String) As WorldFirm
         For Each loFirm As WorldFirm In Firms
             If String.Equals(loFirm.Name, psName, StringComparison.OrdinalIgnoreCase) Then Return loFirm

@@ -342,4 +342,10 @@ Public Class ServerJobTests
         Assert.Equal("Wide", Login("demo", "Demo1234").UserSettings.DocumentElement.GetAttribute("Layout"))
     End Sub
 
+    <Fact>
+    Public Sub RemoteTimeFollowsTheServersHeartbeats()
+        Dim loHost As Host = Login("demo", "Demo1234")
+        WaitFor(Function() Math.Abs((loHost.RemoteTime - moServer.World.Clock).TotalSeconds) < 2, "the server's clock")
+    End Sub
+
 End Class
