@@ -97,6 +97,13 @@ Friend Module Builders
         Return loMsg
     End Function
 
+    Friend Function AccountCurrency(ByVal psCurrency As String, ByVal pdblRate As Double) As MsgAccountCurrency
+        Dim loMsg As New MsgAccountCurrency
+        loMsg.Currency = psCurrency
+        loMsg.Rate = pdblRate
+        Return loMsg
+    End Function
+
     ''' <summary>
     ''' The full state of an order, with every fill so far.
     ''' </summary>

@@ -243,6 +243,18 @@ Partial Public Class Server
     End Sub
 
     ''' <summary>
+    ''' A new rate for a currency, sent to every logged-in session.
+    ''' </summary>
+    Public Sub SetCurrencyRate(ByVal psCurrency As String, ByVal pdblRate As Double)
+        SyncLock SyncRoot
+            World.Currencies(psCurrency) = pdblRate
+        End SyncLock
+        For Each loSession As Session In Sessions()
+            If loSession.LoggedIn Then loSession.Send(AccountCurrency(psCurrency, pdblRate))
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Sends to every session subscribed to the market's depth; with no message, the book at
     ''' each session's own depth levels.
     ''' </summary>

@@ -222,8 +222,9 @@ Friend Class Session
 #Region " Login "
     ''' <summary>
     ''' Checks firm, user, lock and password in that order and answers with the first failure, or
-    ''' with Success, the user's exchanges, accounts and the details of every market the accounts
-    ''' hold. A new password, when given, replaces the old one once the old one is right.
+    ''' with Success, the user's exchanges, accounts, the details of every market the accounts
+    ''' hold and the currency rates. A new password, when given, replaces the old one once the old
+    ''' one is right.
     ''' </summary>
     Private Sub ProcessLogin(ByVal poLogin As MsgLogin)
         Dim loReply As New MsgLoginResponse2
@@ -287,6 +288,9 @@ Friend Class Session
             Next
             For Each loMarket As WorldMarket In loMarkets
                 loReply.Messages.Add(MarketDetails(loMarket))
+            Next
+            For Each loRate As KeyValuePair(Of String, Double) In moServer.World.Currencies
+                loReply.Messages.Add(AccountCurrency(loRate.Key, loRate.Value))
             Next
 
             If moMaster Is Nothing Then

@@ -15,6 +15,8 @@ Public Class World
     Public HeartbeatMs As Integer = 0
     Public MaxPendingHeartbeats As Integer = -1
     Public ClockOffsetSeconds As Double = 0
+    ' Each currency's rate to USD, by currency code.
+    Public ReadOnly Currencies As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase)
     Public ReadOnly Firms As New List(Of WorldFirm)
     Public ReadOnly Accounts As New Dictionary(Of String, WorldAccount)(StringComparer.OrdinalIgnoreCase)
     Public ReadOnly Exchanges As New List(Of WorldExchange)
@@ -34,6 +36,9 @@ Public Class World
         HeartbeatMs = CInt(XMLUtil.GetAttribute(loRoot, "HeartbeatMs", "0"))
         MaxPendingHeartbeats = CInt(XMLUtil.GetAttribute(loRoot, "MaxPendingHeartbeats", "-1"))
         ClockOffsetSeconds = Val(XMLUtil.GetAttribute(loRoot, "ClockOffsetSeconds", "0"))
+        For Each loNode As XmlNode In loRoot.SelectNodes("Currency")
+            Currencies(XMLUtil.GetAttribute(loNode, "Code", "")) = Val(XMLUtil.GetAttribute(loNode, "Rate", "1"))
+        Next
 
         For Each loNode As XmlNode In loRoot.SelectNodes("Account")
             Dim loAccount As New WorldAccount

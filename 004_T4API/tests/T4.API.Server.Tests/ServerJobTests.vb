@@ -348,4 +348,17 @@ Public Class ServerJobTests
         WaitFor(Function() Math.Abs((loHost.RemoteTime - moServer.World.Clock).TotalSeconds) < 2, "the server's clock")
     End Sub
 
+    <Fact>
+    Public Sub CurrencyRatesArriveAtLoginAndAChangeRaisesRateChange()
+        Dim loHost As Host = Login("demo", "Demo1234")
+        Dim loEuro As Currency = loHost.CurrencyData.GetCurrency("EUR")
+        Assert.Equal(1.0825, loEuro.Rate)
+        Dim loChanged As Currency = Nothing
+        AddHandler loHost.CurrencyData.RateChange, Sub(poCurrency As Currency) loChanged = poCurrency
+        moServer.SetCurrencyRate("EUR", 1.1)
+        WaitFor(Function() loChanged IsNot Nothing, "the rate change")
+        Assert.Same(loEuro, loChanged)
+        Assert.Equal(110.0, loEuro.ToUSD(100.0), 6)
+    End Sub
+
 End Class
