@@ -223,8 +223,8 @@ Friend Class Session
     ''' <summary>
     ''' Checks firm, user, lock and password in that order and answers with the first failure, or
     ''' with Success, the user's exchanges, accounts, the details of every market the accounts
-    ''' hold and the currency rates. A new password, when given, replaces the old one once the old
-    ''' one is right.
+    ''' hold, the currency rates and the firm's notice. A new password, when given, replaces the
+    ''' old one once the old one is right.
     ''' </summary>
     Private Sub ProcessLogin(ByVal poLogin As MsgLogin)
         Dim loReply As New MsgLoginResponse2
@@ -292,6 +292,13 @@ Friend Class Session
             For Each loRate As KeyValuePair(Of String, Double) In moServer.World.Currencies
                 loReply.Messages.Add(AccountCurrency(loRate.Key, loRate.Value))
             Next
+            If loFirm.Notice <> "" Then
+                Dim loNotice As New MsgNotification
+                loNotice.Text = loFirm.Notice
+                loNotice.FirmID = loFirm.Name
+                loNotice.UserID = loUser.UserID
+                loReply.Messages.Add(loNotice)
+            End If
 
             If moMaster Is Nothing Then
                 moMaster = loUser
@@ -361,8 +368,9 @@ Friend Class Session
 
 #Region " Accounts "
     ''' <summary>
-    ''' Per account: details, balance, then per market its details, position and orders, and last
-    ''' AccountComplete. An account none of the session's users may use is answered NotAccessible.
+    ''' Per account: details, balance, its notice, then per market its details, position and
+    ''' orders, and last AccountComplete. An account none of the session's users may use is
+    ''' answered NotAccessible.
     ''' </summary>
     Private Sub ProcessAccountSubscribe(ByVal poMessage As MsgAccountSubscribe)
         Dim loComplete As New MsgAccountComplete
@@ -385,6 +393,12 @@ Friend Class Session
                 End SyncLock
                 Send(AccountDetails(loAccount))
                 Send(AccountUpdate(loAccount))
+                If loAccount.Notice <> "" Then
+                    Dim loNotice As New MsgAccountNotify
+                    loNotice.AccountID = loAccount.AccountID
+                    loNotice.Text = loAccount.Notice
+                    Send(loNotice)
+                End If
                 Dim loMarkets As New List(Of WorldMarket)
                 For Each loPosition As WorldPosition In loAccount.Positions
                     loMarkets.Add(loPosition.Market)

@@ -53,6 +53,7 @@ Public Class World
             loAccount.DayLossLimit = Val(XMLUtil.GetAttribute(loNode, "DayLossLimit", "0"))
             loAccount.LossLimitPC = CInt(XMLUtil.GetAttribute(loNode, "LossLimitPC", "0"))
             loAccount.Enabled = CBool(XMLUtil.GetAttribute(loNode, "Enabled", "true"))
+            loAccount.Notice = XMLUtil.GetAttribute(loNode, "Notice", "")
             Accounts.Add(loAccount.AccountID, loAccount)
         Next
 
@@ -64,6 +65,7 @@ Public Class World
             loFirm.PwdComplexity = CBool(XMLUtil.GetAttribute(loNode, "PwdComplexity", "false"))
             loFirm.PwdExpireDays = CInt(XMLUtil.GetAttribute(loNode, "PwdExpireDays", "0"))
             loFirm.PwdHistoryDays = CInt(XMLUtil.GetAttribute(loNode, "PwdHistoryDays", "0"))
+            loFirm.Notice = XMLUtil.GetAttribute(loNode, "Notice", "")
             For Each loUserNode As XmlNode In loNode.SelectNodes("User")
                 Dim loUser As New WorldUser
                 loUser.Firm = loFirm
@@ -217,6 +219,8 @@ Public Class WorldFirm
     Public PwdComplexity As Boolean
     Public PwdExpireDays As Integer
     Public PwdHistoryDays As Integer
+    ' A notice to the firm's users, sent at each login; "" for none.
+    Public Notice As String
     Public ReadOnly Users As New List(Of WorldUser)
 
     Public Function GetUser(ByVal psName As String) As WorldUser
@@ -273,6 +277,8 @@ Public Class WorldAccount
     Public DayLossLimit As Double
     Public LossLimitPC As Integer
     Public Enabled As Boolean = True
+    ' A notice to the account's holders, sent at each subscribe; "" for none.
+    Public Notice As String
     Public FeesAndCommissions As Double
     Public ReadOnly Positions As New List(Of WorldPosition)
     Public ReadOnly Orders As New List(Of WorldOrder)

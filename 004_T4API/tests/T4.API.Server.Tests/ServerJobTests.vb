@@ -361,4 +361,17 @@ Public Class ServerJobTests
         Assert.Equal(110.0, loEuro.ToUSD(100.0), 6)
     End Sub
 
+    <Fact>
+    Public Sub FirmNoticeAtLoginAndAccountNoticeAtSubscribe()
+        Dim loNotices As New List(Of String)
+        Dim loHost As New Host(APIServerType.Live, mcsApp, mcsLicense, "DemoFirm", "demo", "Demo1234")
+        moHosts.Add(loHost)
+        AddHandler loHost.Notification, Sub(psText As String, pbImportant As Boolean, psExchangeID As String, psMarketID As String) loNotices.Add(psText)
+        AddHandler loHost.Accounts.AccountNotify, Sub(poAccount As Account, psText As String, pbImportant As Boolean) loNotices.Add(poAccount.AccountID & ": " & psText)
+        WaitFor(Function() loNotices.Count = 1, "the firm's notice")
+        Subscribe(loHost, "D1002")
+        WaitFor(Function() loNotices.Count = 2, "the account's notice")
+        Assert.Equal({"Markets close at 12:15 CT on 24 December.", "D1002: Loss limits on this account are reviewed each Friday."}, loNotices.ToArray)
+    End Sub
+
 End Class
