@@ -26,6 +26,8 @@ Friend Class Session
     Private menBandwidth As BandwidthType
     Private mbCompressed As Boolean = False
     Private mbTrace As Boolean = False
+    ' Round trip in ms of the last heartbeat of this server the client answered.
+    Private miLastPingTime As Integer = 0
 #End Region
 
 #Region " Construction "
@@ -56,6 +58,12 @@ Friend Class Session
     Public ReadOnly Property Description() As String
         Get
             Return msDescription
+        End Get
+    End Property
+
+    Public ReadOnly Property LoggedIn() As Boolean
+        Get
+            Return moMaster IsNot Nothing
         End Get
     End Property
 
@@ -133,6 +141,7 @@ Friend Class Session
                 Send(loReply)
                 Exit Sub
             Case MessageType.HeartbeatResponse
+                miLastPingTime = CInt((moServer.World.Clock.Ticks - CType(poMessage, MsgHeartbeatResponse).TimeStamp) \ 10000)
                 Exit Sub
             Case MessageType.Login
                 ProcessLogin(CType(poMessage, MsgLogin))
@@ -175,6 +184,16 @@ Friend Class Session
 #End Region
 
 #Region " Sending "
+    ''' <summary>
+    ''' This server's heartbeat: its clock, and the round trip of the last one the client answered.
+    ''' </summary>
+    Public Sub SendHeartbeat()
+        Dim loBeat As New MsgHeartbeat
+        loBeat.TimeStamp = moServer.World.Clock.Ticks
+        loBeat.LastPingTime = miLastPingTime
+        Send(loBeat)
+    End Sub
+
     Public Function Send(ByVal poMessage As Message) As Boolean
         If mbClosed Then Return False
         Try
@@ -203,8 +222,9 @@ Friend Class Session
 #Region " Login "
     ''' <summary>
     ''' Checks firm, user, lock and password in that order and answers with the first failure, or
-    ''' with Success, the user's exchanges, accounts and the details of every market the accounts
-    ''' hold. A new password, when given, replaces the old one once the old one is right.
+    ''' with Success, the user's exchanges, accounts, the details of every market the accounts
+    ''' hold, the currency rates and the firm's notice. A new password, when given, replaces the
+    ''' old one once the old one is right.
     ''' </summary>
     Private Sub ProcessLogin(ByVal poLogin As MsgLogin)
         Dim loReply As New MsgLoginResponse2
@@ -269,6 +289,16 @@ Friend Class Session
             For Each loMarket As WorldMarket In loMarkets
                 loReply.Messages.Add(MarketDetails(loMarket))
             Next
+            For Each loRate As KeyValuePair(Of String, Double) In moServer.World.Currencies
+                loReply.Messages.Add(AccountCurrency(loRate.Key, loRate.Value))
+            Next
+            If loFirm.Notice <> "" Then
+                Dim loNotice As New MsgNotification
+                loNotice.Text = loFirm.Notice
+                loNotice.FirmID = loFirm.Name
+                loNotice.UserID = loUser.UserID
+                loReply.Messages.Add(loNotice)
+            End If
 
             If moMaster Is Nothing Then
                 moMaster = loUser
@@ -338,8 +368,9 @@ Friend Class Session
 
 #Region " Accounts "
     ''' <summary>
-    ''' Per account: details, balance, then per market its details, position and orders, and last
-    ''' AccountComplete. An account none of the session's users may use is answered NotAccessible.
+    ''' Per account: details, balance, its notice, then per market its details, position and
+    ''' orders, and last AccountComplete. An account none of the session's users may use is
+    ''' answered NotAccessible.
     ''' </summary>
     Private Sub ProcessAccountSubscribe(ByVal poMessage As MsgAccountSubscribe)
         Dim loComplete As New MsgAccountComplete
@@ -362,6 +393,12 @@ Friend Class Session
                 End SyncLock
                 Send(AccountDetails(loAccount))
                 Send(AccountUpdate(loAccount))
+                If loAccount.Notice <> "" Then
+                    Dim loNotice As New MsgAccountNotify
+                    loNotice.AccountID = loAccount.AccountID
+                    loNotice.Text = loAccount.Notice
+                    Send(loNotice)
+                End If
                 Dim loMarkets As New List(Of WorldMarket)
                 For Each loPosition As WorldPosition In loAccount.Positions
                     loMarkets.Add(loPosition.Market)

@@ -14,6 +14,9 @@ Public Class World
     Public NewVersion As String = ""
     Public HeartbeatMs As Integer = 0
     Public MaxPendingHeartbeats As Integer = -1
+    Public ClockOffsetSeconds As Double = 0
+    ' Each currency's rate to USD, by currency code.
+    Public ReadOnly Currencies As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase)
     Public ReadOnly Firms As New List(Of WorldFirm)
     Public ReadOnly Accounts As New Dictionary(Of String, WorldAccount)(StringComparer.OrdinalIgnoreCase)
     Public ReadOnly Exchanges As New List(Of WorldExchange)
@@ -32,6 +35,10 @@ Public Class World
         NewVersion = XMLUtil.GetAttribute(loRoot, "NewVersion", "")
         HeartbeatMs = CInt(XMLUtil.GetAttribute(loRoot, "HeartbeatMs", "0"))
         MaxPendingHeartbeats = CInt(XMLUtil.GetAttribute(loRoot, "MaxPendingHeartbeats", "-1"))
+        ClockOffsetSeconds = Val(XMLUtil.GetAttribute(loRoot, "ClockOffsetSeconds", "0"))
+        For Each loNode As XmlNode In loRoot.SelectNodes("Currency")
+            Currencies(XMLUtil.GetAttribute(loNode, "Code", "")) = Val(XMLUtil.GetAttribute(loNode, "Rate", "1"))
+        Next
 
         For Each loNode As XmlNode In loRoot.SelectNodes("Account")
             Dim loAccount As New WorldAccount
@@ -46,6 +53,7 @@ Public Class World
             loAccount.DayLossLimit = Val(XMLUtil.GetAttribute(loNode, "DayLossLimit", "0"))
             loAccount.LossLimitPC = CInt(XMLUtil.GetAttribute(loNode, "LossLimitPC", "0"))
             loAccount.Enabled = CBool(XMLUtil.GetAttribute(loNode, "Enabled", "true"))
+            loAccount.Notice = XMLUtil.GetAttribute(loNode, "Notice", "")
             Accounts.Add(loAccount.AccountID, loAccount)
         Next
 
@@ -57,6 +65,7 @@ Public Class World
             loFirm.PwdComplexity = CBool(XMLUtil.GetAttribute(loNode, "PwdComplexity", "false"))
             loFirm.PwdExpireDays = CInt(XMLUtil.GetAttribute(loNode, "PwdExpireDays", "0"))
             loFirm.PwdHistoryDays = CInt(XMLUtil.GetAttribute(loNode, "PwdHistoryDays", "0"))
+            loFirm.Notice = XMLUtil.GetAttribute(loNode, "Notice", "")
             For Each loUserNode As XmlNode In loNode.SelectNodes("User")
                 Dim loUser As New WorldUser
                 loUser.Firm = loFirm
@@ -65,6 +74,7 @@ Public Class World
                 loUser.Password = XMLUtil.GetAttribute(loUserNode, "Password", "")
                 loUser.Roles = XMLUtil.GetAttribute(loUserNode, "Roles", "")
                 loUser.Locked = CBool(XMLUtil.GetAttribute(loUserNode, "Locked", "false"))
+                loUser.PasswordChanged = XmlConvert.ToDateTime(XMLUtil.GetAttribute(loUserNode, "PasswordChanged", "0001-01-01"), XmlDateTimeSerializationMode.Unspecified)
                 loUser.MarketData = CType([Enum].Parse(GetType(MarketDataType), XMLUtil.GetAttribute(loUserNode, "MarketData", "Depth")), MarketDataType)
                 loUser.Settings = loUserNode.InnerXml.Trim
                 For Each lsAccount As String In XMLUtil.GetAttribute(loUserNode, "Accounts", "").Split(","c)
@@ -172,6 +182,13 @@ Public Class World
 #End Region
 
 #Region " Lookups "
+    ''' <summary>
+    ''' The server's clock, ClockOffsetSeconds ahead of this machine's; it stamps the heartbeats.
+    ''' </summary>
+    Public Function Clock() As Date
+        Return Now.AddSeconds(ClockOffsetSeconds)
+    End Function
+
     Public Function GetFirm(ByVal psName As String) As WorldFirm
         For Each loFirm As WorldFirm In Firms
             If String.Equals(loFirm.Name, psName, StringComparison.OrdinalIgnoreCase) Then Return loFirm
@@ -202,6 +219,8 @@ Public Class WorldFirm
     Public PwdComplexity As Boolean
     Public PwdExpireDays As Integer
     Public PwdHistoryDays As Integer
+    ' A notice to the firm's users, sent at each login; "" for none.
+    Public Notice As String
     Public ReadOnly Users As New List(Of WorldUser)
 
     Public Function GetUser(ByVal psName As String) As WorldUser
@@ -258,6 +277,8 @@ Public Class WorldAccount
     Public DayLossLimit As Double
     Public LossLimitPC As Integer
     Public Enabled As Boolean = True
+    ' A notice to the account's holders, sent at each subscribe; "" for none.
+    Public Notice As String
     Public FeesAndCommissions As Double
     Public ReadOnly Positions As New List(Of WorldPosition)
     Public ReadOnly Orders As New List(Of WorldOrder)

@@ -295,6 +295,16 @@ Public Class ServerJobTests
     End Sub
 
     <Fact>
+    Public Sub ExpiredPasswordIsRefusedUntilLoginGivesANewOne()
+        Dim lenFailure As LoginResult
+        Login("expired", "Expired1", lenFailure)
+        Assert.Equal(LoginResult.PasswordExpired, lenFailure)
+        Login("expired", "Expired1", lenFailure, "Renewed22")
+        Assert.Equal(LoginResult.Unknown, lenFailure)
+        Login("expired", "Renewed22")
+    End Sub
+
+    <Fact>
     Public Sub AdditionalUserLogsInOnTheSameConnection()
         Dim loHost As Host = Login("demo", "Demo1234")
         Dim lbDone As Boolean = False
@@ -330,6 +340,38 @@ Public Class ServerJobTests
         loHost.Dispose()
 
         Assert.Equal("Wide", Login("demo", "Demo1234").UserSettings.DocumentElement.GetAttribute("Layout"))
+    End Sub
+
+    <Fact>
+    Public Sub RemoteTimeFollowsTheServersHeartbeats()
+        Dim loHost As Host = Login("demo", "Demo1234")
+        WaitFor(Function() Math.Abs((loHost.RemoteTime - moServer.World.Clock).TotalSeconds) < 2, "the server's clock")
+    End Sub
+
+    <Fact>
+    Public Sub CurrencyRatesArriveAtLoginAndAChangeRaisesRateChange()
+        Dim loHost As Host = Login("demo", "Demo1234")
+        Dim loEuro As Currency = loHost.CurrencyData.GetCurrency("EUR")
+        Assert.Equal(1.0825, loEuro.Rate)
+        Dim loChanged As Currency = Nothing
+        AddHandler loHost.CurrencyData.RateChange, Sub(poCurrency As Currency) loChanged = poCurrency
+        moServer.SetCurrencyRate("EUR", 1.1)
+        WaitFor(Function() loChanged IsNot Nothing, "the rate change")
+        Assert.Same(loEuro, loChanged)
+        Assert.Equal(110.0, loEuro.ToUSD(100.0), 6)
+    End Sub
+
+    <Fact>
+    Public Sub FirmNoticeAtLoginAndAccountNoticeAtSubscribe()
+        Dim loNotices As New List(Of String)
+        Dim loHost As New Host(APIServerType.Live, mcsApp, mcsLicense, "DemoFirm", "demo", "Demo1234")
+        moHosts.Add(loHost)
+        AddHandler loHost.Notification, Sub(psText As String, pbImportant As Boolean, psExchangeID As String, psMarketID As String) loNotices.Add(psText)
+        AddHandler loHost.Accounts.AccountNotify, Sub(poAccount As Account, psText As String, pbImportant As Boolean) loNotices.Add(poAccount.AccountID & ": " & psText)
+        WaitFor(Function() loNotices.Count = 1, "the firm's notice")
+        Subscribe(loHost, "D1002")
+        WaitFor(Function() loNotices.Count = 2, "the account's notice")
+        Assert.Equal({"Markets close at 12:15 CT on 24 December.", "D1002: Loss limits on this account are reviewed each Friday."}, loNotices.ToArray)
     End Sub
 
 End Class
