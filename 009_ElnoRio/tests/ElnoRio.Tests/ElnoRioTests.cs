@@ -153,9 +153,12 @@ namespace ElnoRio.Tests
                 subscription.OnMarketTrade = (s, e) => { lock (events) events.Add(e); };
                 subscription.Start();
                 subscription.Add(instrument);
-                Assert.True(Until(() => events.OfType<MarketTrade>().Any()));
-                Assert.IsType<BookReset>(events[0]);
-                Assert.Equal(instrument.MakePrice(4500.00), events.OfType<MarketBidLevel>().First().Price);
+                Assert.True(Until(() => { lock (events) return events.OfType<MarketTrade>().Any(); }));
+                lock (events)
+                {
+                    Assert.IsType<BookReset>(events[0]);
+                    Assert.Equal(instrument.MakePrice(4500.00), events.OfType<MarketBidLevel>().First().Price);
+                }
 
                 subscription.Stop();
                 lock (events) events.Clear();
@@ -163,7 +166,7 @@ namespace ElnoRio.Tests
                 subscription.OnMarketTrade = (s, e) => { s.Stop(); stopped = true; };
                 subscription.Start();
                 Assert.True(Until(() => stopped));
-                Assert.Contains(events, e => e is MarketBidLevel);
+                lock (events) Assert.Contains(events, e => e is MarketBidLevel);
             }
         }
 
