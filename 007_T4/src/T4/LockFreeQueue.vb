@@ -96,6 +96,7 @@ Public NotInheritable Class LockFreeQueue(Of T As {Class})
                 If oSelfNode Is oTailNode Then
                     ' Empty
                     If oNextNode Is Nothing Then
+                        item = Nothing
                         Return False
                     End If
                     ' The tail lags behind the head's successor. Advance it first so the head
@@ -105,7 +106,8 @@ Public NotInheritable Class LockFreeQueue(Of T As {Class})
                     ' Dequeue
                     item = oNextNode.Item
                     ' The item is read before the CAS. If another consumer wins the CAS, the loop
-                    ' runs again and overwrites item. The dequeued node becomes the new sentinel.
+                    ' runs again and overwrites item, or clears it if the queue is then empty. The
+                    ' dequeued node becomes the new sentinel.
                     bRead = CAS(mHead, oNextNode, oSelfNode)
                 End If
             End If
