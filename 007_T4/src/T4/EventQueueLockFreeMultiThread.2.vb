@@ -39,8 +39,8 @@ Public Class EventQueueLockFreeMultiThread(Of T As Class)
 
             ' Exit loop lock
             For Each oThread In moThreads
-                ' AutoResetEvent releases one waiting thread per Set, so one Set is sent per
-                ' worker.
+                ' Sets sent back to back may wake only one worker; each worker that leaves its loop
+                ' sets the event again to wake the next.
                 moWaitHandle.Set()
             Next
 
@@ -121,6 +121,7 @@ Public Class EventQueueLockFreeMultiThread(Of T As Class)
             End If
 
         End While
+        moWaitHandle.Set()
 
         ' On quit, each worker drains what is left, so messages queued before shutdown are still
         ' delivered.

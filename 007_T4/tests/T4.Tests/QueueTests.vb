@@ -4,7 +4,8 @@ Public Class QueueTests
 
     <Fact>
     Public Sub EachEventQueueDeliversInOrderAndJoinsPromptly()
-        For Each lsKind In {"Thread", "LockFree", "LockFreeMulti", "Self"}
+        ' Which of two waiting workers a Set wakes varies, so the two-worker queue is tried six times.
+        For Each lsKind In {"Thread", "LockFree", "Self"}.Concat(Enumerable.Repeat("LockFreeMulti", 6))
             Dim loGot As New List(Of Object)
             Dim loCallback As EventQueue.OnMessages = Sub(c)
                                                           SyncLock loGot
@@ -15,7 +16,7 @@ Public Class QueueTests
             Select Case lsKind
                 Case "Thread" : loQueue = New EventQueueThread(lsKind, loCallback)
                 Case "LockFree" : loQueue = New EventQueueLockFreeThread(lsKind, loCallback)
-                Case "LockFreeMulti" : loQueue = New EventQueueLockFreeMultiThread(lsKind, loCallback, 1)
+                Case "LockFreeMulti" : loQueue = New EventQueueLockFreeMultiThread(lsKind, loCallback, 2)
                 Case Else : loQueue = New EventQueueSelfThread(lsKind, loCallback)
             End Select
             For i = 1 To 200
@@ -27,9 +28,12 @@ Public Class QueueTests
                     DirectCast(loQueue, EventQueueSelfThread).CallbackComplete(True)
                 End While
             End If
+            If lsKind = "LockFreeMulti" Then Thread.Sleep(50) ' both workers wait on the event
             Dim loWatch = Stopwatch.StartNew()
             loQueue.JoinAndDispose()
             Assert.True(loWatch.ElapsedMilliseconds < 2000, lsKind & " took " & loWatch.ElapsedMilliseconds & "ms")
+            ' Two workers deliver every message once but not in order.
+            If lsKind = "LockFreeMulti" Then loGot = loGot.OrderBy(Function(o) CInt(o)).ToList()
             Assert.True(Enumerable.Range(1, 202).Cast(Of Object).SequenceEqual(loGot), lsKind & ": " & String.Join(",", loGot))
         Next
     End Sub
