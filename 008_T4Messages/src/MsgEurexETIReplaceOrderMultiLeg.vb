@@ -159,6 +159,7 @@ Imports System.IO
     Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
         Dim m As New IO.MemoryStream(pbData)
         Dim r As New IO.BinaryReader(m, Text.Encoding.UTF8)
+        LegOrds = New List(Of ETILegOrd)
 
         Select Case Me.MessageVersion
             Case 1
