@@ -61,11 +61,8 @@ Public MustInherit Class MsgICEImpactMessageBase
     End Sub
 
     Protected Sub EncodeByteValue(ByVal piValue As Byte, ByVal poWriter As System.IO.BinaryWriter)
-        If BitConverter.IsLittleEndian Then
-            poWriter.Write(IPAddress.HostToNetworkOrder(CType(piValue, Short)))
-        Else
-            poWriter.Write(piValue)
-        End If
+        ' One byte, as DecodeByteValue reads it; a byte has no byte order.
+        poWriter.Write(piValue)
     End Sub
 
     Protected Sub EncodeShortValue(ByVal piValue As Int16, ByVal poWriter As System.IO.BinaryWriter)
