@@ -64,6 +64,22 @@ Public Class RoundTripTests
         RoundTrip(Of MsgRDGetFile)()                ' RD
     End Sub
 
+    ''' <summary>
+    ''' Messages that carry legs read each leg back where the builder wrote it.
+    ''' </summary>
+    <Fact>
+    Public Sub MessagesWithLegs()
+        Dim loReplace As New MsgEurexETIReplaceOrderMultiLeg With {.OrderID = 41, .FreeText1 = "LEGS"}
+        loReplace.LegOrds.Add(New ETILegOrd With {.LegAccount = "A1", .LegPositionEffect = "C"c})
+        Dim loStrategy As New MsgICEImpactFuturesStrategyDefinition With {.MarketID = 7, .ContractSymbol = "BRN", .TradingStatus = "O", .MinQty = 5}
+        For Each liMarket In {8, 9}
+            loStrategy.Legs.Add(New MsgICEImpactFuturesStrategyDefinition.StrategyLeg With {.LegMarketID = liMarket, .LegRatio = CShort(liMarket - 10), .LegSide = "B"})
+        Next
+        For Each loMsg As Message In {loReplace, loStrategy}
+            Assert.Equal(loMsg.ToXML, Back(loMsg).ToXML)
+        Next
+    End Sub
+
     <Fact>
     Public Sub CompactOrderUpdateCarriesTheBaseFields()
         Dim loUpdate = Filled(Of MsgOrderUpdateStatus)()

@@ -106,28 +106,28 @@ Imports System.Linq
 
             Dim liIter As Int32 ' Used for repeating group loops
 
-            ' The fixed part is read at set offsets. ContractSymbol spans 16 to 50, so
-            ' TradingStatus is at 51 and MinQty ends at 64.
+            ' The fixed part is read at set offsets, in the order the builder writes it.
+            ' ContractSymbol spans 12 to 46, so TradingStatus is at 47 and MinQty ends at 60.
             Me.RequestSeqID = DecodeIntegerValue(pbData, 0)
             Me.RequestMarketType = DecodeShortValue(pbData, 4)
             Me.NumOfMarkets = DecodeShortValue(pbData, 6)
             Me.MarketID = DecodeIntegerValue(pbData, 8)
-            Me.ContractSymbol = DecodeStringValue(pbData, 16, 35)
-            Me.TradingStatus = DecodeStringValue(pbData, 51, 1)
-            Me.OrderPriceDenominator = DecodeStringValue(pbData, 52, 1)
-            Me.IncrementPrice = DecodeIntegerValue(pbData, 53)
-            Me.IncrementQty = DecodeIntegerValue(pbData, 57)
-            Me.MinQty = DecodeIntegerValue(pbData, 61)
+            Me.ContractSymbol = DecodeStringValue(pbData, 12, 35)
+            Me.TradingStatus = DecodeStringValue(pbData, 47, 1)
+            Me.OrderPriceDenominator = DecodeStringValue(pbData, 48, 1)
+            Me.IncrementPrice = DecodeIntegerValue(pbData, 49)
+            Me.IncrementQty = DecodeIntegerValue(pbData, 53)
+            Me.MinQty = DecodeIntegerValue(pbData, 57)
 
             Dim lNumEntries As Int32 = 0
             Dim lRepeatingGroupSize As Int32 = 0
             Dim lCurrentOffset As Int32 = 0
             Dim lNewRepeatingGroupEntry As StrategyLeg
 
-            ' The leg count is at 65 and the first leg starts at 66. A count of zero leaves Legs
+            ' The leg count is at 61 and the first leg starts at 62. A count of zero leaves Legs
             ' empty.
-            lNumEntries = DecodeByteValue(pbData, 65)
-            lCurrentOffset = 66
+            lNumEntries = DecodeByteValue(pbData, 61)
+            lCurrentOffset = 62
 
             For liIter = 1 To lNumEntries
                 ' The step to the next leg comes from each leg's own size byte, not from
@@ -136,8 +136,8 @@ Imports System.Linq
                 lNewRepeatingGroupEntry = New StrategyLeg()
 
                 lNewRepeatingGroupEntry.LegMarketID = DecodeIntegerValue(pbData, lCurrentOffset + 1)
-                lNewRepeatingGroupEntry.LegRatio = DecodeShortValue(pbData, lCurrentOffset + 9)
-                lNewRepeatingGroupEntry.LegSide = DecodeStringValue(pbData, lCurrentOffset + 11, 1)
+                lNewRepeatingGroupEntry.LegRatio = DecodeShortValue(pbData, lCurrentOffset + 5)
+                lNewRepeatingGroupEntry.LegSide = DecodeStringValue(pbData, lCurrentOffset + 7, 1)
                 Me.Legs.Add(lNewRepeatingGroupEntry)
 
                 lCurrentOffset += lRepeatingGroupSize
