@@ -486,7 +486,7 @@ Public Class AccountList
   Private Sub ProcessOrderUpdate(ByVal poMessage As Message)
     Dim loMessage As MsgOrderUpdateMulti
     If poMessage.MessageType = MessageType.OrderUpdateMulti2 Then
-      ' OrderUpdate2 wraps the same multi-update payload.
+      ' OrderUpdateMulti2 wraps the same multi-update payload.
       loMessage = CType(poMessage, MsgOrderUpdateMulti2).Update
     Else
       loMessage = CType(poMessage, MsgOrderUpdateMulti)

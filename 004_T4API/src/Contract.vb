@@ -494,7 +494,7 @@ Public Class ContractList
         Dim oUserExchange As UserExchange
         oUserExchange = Host.MasterUser.Exchanges(Exchange.ExchangeID)
 
-        ' only scalp exchanges are restricted
+        ' only exchanges with EMini market data are restricted
         If pbPermissionedOnly AndAlso _
            oUserExchange IsNot Nothing AndAlso _
            oUserExchange.MarketDataType = MarketDataType.EMini Then

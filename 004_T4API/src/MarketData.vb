@@ -124,8 +124,8 @@ Public Class MarketData
     End Sub
 
     ''' <summary>
-    ''' Markets are loaded only in Standing and GUI modes. Any other mode leaves the market list
-    ''' uninitialised.
+    ''' Markets are loaded only in ExecuteAndQuote and QuoteOnly modes. ExecuteOnly leaves the
+    ''' market list uninitialised.
     ''' </summary>
     Friend Sub InitialiseConnectionData(ByVal penMode As DriverMode)
 
@@ -144,7 +144,7 @@ Public Class MarketData
     End Sub
 
     ''' <summary>
-    ''' This runs for every mode, including Execution, where the market list was never
+    ''' This runs for every mode, including ExecuteOnly, where the market list was never
     ''' initialised.
     ''' </summary>
     Friend Sub DeInitialiseConnectionData()

@@ -329,7 +329,7 @@ Public Class Order
       moUpdateMessage.Change = loUpdate.Change
       moUpdateMessage.ExchangeTime = loUpdate.ExchangeTime
 
-      ' A rejected submission is marked Failed with nothing working. The requested New values are
+      ' A rejected submission is marked Rejected with nothing working. The requested New values are
       ' copied into Current so the order shows what was asked for. A rejected revision rolls the
       ' New values back to the last accepted Current values, so the order keeps its previous
       ' terms.
@@ -618,7 +618,7 @@ Public Class Order
          moUpdateMessage.OmnibusAccount = poAccountRouting.OmnibusAccount
       End If
 
-      ' An order with an activation condition starts in Trigger. This lets it be revised or pulled
+      ' An order with an activation condition starts in Held. This lets it be revised or pulled
       ' before it is working.
       If penActivationType <> ActivationType.Immediate Then
          moUpdateMessage.Status = OrderStatus.Held
@@ -967,7 +967,7 @@ Public Class Order
 
    Friend Function CreateStatusRequest(ByVal poUser As User) As Boolean
       ' There is no status or pending check here. Any outstanding pending state is overwritten
-      ' with StatusRequest, and the method always returns True.
+      ' with ResponsePending.Status, and the method always returns True.
       moUpdateMessage.ResponsePending = ResponsePending.Status
 
       ' --- Set the user
@@ -1126,7 +1126,7 @@ Public Class Order
 #End Region
 
    ''' <summary>
-   ''' Working and Trigger orders are marked "Status Unknown" and True is returned. For any other
+   ''' Working and Held orders are marked "Status Unknown" and True is returned. For any other
    ''' status the function ends without Return, so it yields False and raises no event.
    ''' </summary>
    Friend Function Logoff() As Boolean

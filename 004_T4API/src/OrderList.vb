@@ -90,7 +90,7 @@ Public Class OrderList
 
             Dim loOrder As Order = Me.Item(loUpdate.UniqueID)
 
-            ' Orders not yet in the list are created only from a full Msg_Order_Update. Failed,
+            ' Orders not yet in the list are created only from a full OrderUpdate message. Failed,
             ' status and trade messages carry too little to build an Order, so they are traced and
             ' dropped. A complete update arriving later still adds the order.
             If loOrder Is Nothing Then
