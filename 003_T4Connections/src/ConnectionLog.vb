@@ -121,7 +121,6 @@ Partial Public Class ConnectionLog
         End Try
 
         'secondly.  ensure the drive exists, if it doesn't then revert to a local drive
-        Dim drive_letter As String = Left(msPath, 3).ToUpper
         Dim drive_exists As Boolean = False
         For Each drive As String In Directory.GetLogicalDrives()
             If msPath.ToUpper.StartsWith(drive.ToUpper) Then
