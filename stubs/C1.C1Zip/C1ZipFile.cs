@@ -13,10 +13,6 @@ namespace C1.C1Zip
         private ZipArchive moArchive;
         private C1ZipEntryCollection moEntries = new C1ZipEntryCollection();
 
-        public C1ZipFile()
-        {
-        }
-
         public C1ZipFile(string fileName)
         {
             Open(fileName);
@@ -62,11 +58,6 @@ namespace C1.C1Zip
             get { return moEntry.FullName; }
         }
 
-        public long SizeUncompressed
-        {
-            get { return moEntry.Length; }
-        }
-
         /// <summary>A stream of the entry's uncompressed bytes.</summary>
         public Stream OpenReader()
         {
@@ -74,20 +65,10 @@ namespace C1.C1Zip
         }
     }
 
-    /// <summary>The entries of an archive, by position or by file name.</summary>
-    public class C1ZipEntryCollection : IEnumerable
+    /// <summary>The entries of an archive, by file name.</summary>
+    public class C1ZipEntryCollection
     {
         private readonly ArrayList moList = new ArrayList();
-
-        public int Count
-        {
-            get { return moList.Count; }
-        }
-
-        public C1ZipEntry this[int index]
-        {
-            get { return (C1ZipEntry)moList[index]; }
-        }
 
         /// <summary>The entry with this file name (case-insensitive), or null.</summary>
         public C1ZipEntry this[string fileName]
@@ -109,11 +90,6 @@ namespace C1.C1Zip
         internal void Clear()
         {
             moList.Clear();
-        }
-
-        public IEnumerator GetEnumerator()
-        {
-            return moList.GetEnumerator();
         }
     }
 }
