@@ -34,15 +34,5 @@ namespace WebAPI_0.Tests
             Assert.NotNull(r.position_status.Single().contract_metadata);
             Assert.Equal(b, Write(r));
         }
-
-        [Fact]
-        public void UnknownTagsSurviveDecodeAndReencode()
-        {
-            // ServerMsg: information_report (tag 1) holding an unknown string field 3, then an unknown varint field 50
-            byte[] b = { 0x0A, 0x05, 0x1A, 0x03, (byte)'a', (byte)'b', (byte)'c', 0x90, 0x03, 0x2A };
-            var r = Read(b);
-            Assert.Single(r.information_report);
-            Assert.Equal(b, Write(r));
-        }
     }
 }

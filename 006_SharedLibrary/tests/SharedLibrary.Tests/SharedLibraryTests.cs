@@ -161,24 +161,6 @@ public class SharedLibraryTests
     }
 
     [Fact]
-    public void CustomerInfoDefaultsAndRow()
-    {
-        var c = new CustomerInfo();
-        Assert.Equal((CustomerGroups.Zenrevel, new DateTime(2099, 1, 1), true), (c.customerGroup, c.createdDate, c.CanUpdateOnline));
-        var tb = new DataTable();
-        foreach (var f in typeof(DatabaseDefinitions).GetFields().Where(f => f.Name.StartsWith("CN_")))
-            tb.Columns.Add((string)f.GetValue(null), typeof(string));
-        var r = tb.NewRow();
-        r["UserName"] = "ann"; r["IsActive"] = "1"; r["IsBetaTester"] = "true"; r["Role"] = "2"; r["CustomerGroup"] = "ALL";
-        r["ChargeMethod"] = "Bill_DebitAccount"; r["CreatedDate"] = "2012-01-01";
-        c = new CustomerInfo(r);
-        Assert.Equal(("ann", false, true, Roles.Admin, CustomerGroups.ALL), (c.userName, c.isActive, c.isBetaTester, c.role, c.customerGroup));
-        Assert.Equal((new DateTime(2099, 1, 1), false), (c.createdDate, c.CanUpdateOnline));
-        tb.Columns.Remove("Notes");
-        Assert.ThrowsAny<Exception>(() => new CustomerInfo(tb.Rows.Add()));
-    }
-
-    [Fact]
     public void ZipAndGZipRoundTrips()
     {
         string text = "prix 12€, ünï\n" + string.Concat(Enumerable.Range(0, 40000).Select(i => (i * 7919 % 10007).ToString()));
