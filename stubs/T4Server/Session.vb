@@ -95,10 +95,17 @@ Friend Class Session
     ''' True when one of the users logged in here may use the account.
     ''' </summary>
     Public Function CanUseAccount(ByVal psAccountID As String) As Boolean
+        Return AccountUser(psAccountID) IsNot Nothing
+    End Function
+
+    ''' <summary>
+    ''' The first user logged in here who may use the account: the user an order sent without one is booked for.
+    ''' </summary>
+    Public Function AccountUser(ByVal psAccountID As String) As WorldUser
         For Each loUser As WorldUser In moUsers.Values
-            If loUser.CanUse(psAccountID) Then Return True
+            If loUser.CanUse(psAccountID) Then Return loUser
         Next
-        Return False
+        Return Nothing
     End Function
 #End Region
 

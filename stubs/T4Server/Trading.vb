@@ -40,8 +40,9 @@ Partial Public Class Server
             loOrder.ExchangeOrderID = NextOrderID()
             loOrder.Account = loAccount
             loOrder.Market = loMarket
-            loOrder.UserID = poMessage.UserID
-            loOrder.UserName = poMessage.UserName
+            Dim loUser As WorldUser = poSession.AccountUser(loAccount.AccountID)
+            loOrder.UserID = If(poMessage.UserID <> "", poMessage.UserID, loUser.UserID)
+            loOrder.UserName = If(poMessage.UserID <> "", poMessage.UserName, loUser.Name)
             loOrder.BuySell = loItem.BuySell
             loOrder.PriceType = loItem.PriceType
             loOrder.TimeType = loItem.TimeType

@@ -66,11 +66,11 @@ namespace LorraRel.Tests
             throw new TimeoutException(export);
         }
 
-        /// <summary>The next OrderCallback as "tmpID state price lots".</summary>
+        /// <summary>The next OrderCallback as "tmpID state price lots user".</summary>
         string Order()
         {
             string[] f = Next("OrderCallback").Split('|');
-            return string.Join(" ", f[10], (DLLOrderStates)int.Parse(f[16]), f[17], f[19]);
+            return string.Join(" ", f[10], (DLLOrderStates)int.Parse(f[16]), f[17], f[19], f[12]);
         }
 
         [Fact]
@@ -97,16 +97,17 @@ namespace LorraRel.Tests
                 Assert.True(t4.EnumerateAllPositionsAndOrders());
                 Assert.Equal("DEMO-1001|9|100000|6", Next("AccountCallback"));
                 Assert.Equal("DEMO-1001|9|100000|6|CME_Eq|6|ES|2|" + es + "|16|0|23980|2|2|0", Next("PositionCallback"));
-                Assert.Equal(" Working 23920 1", Order());
+                Assert.Equal(" Working 23920 1 ", Order());    // carried from an earlier day, by no user
                 Assert.Equal("DEMO-1002|9|50000|5", Next("AccountCallback"));
 
-                // a buy below the market works, is amended (revision sent, then done) and cancelled (pull sent, then done)
+                // a buy below the market works, is amended (revision sent, then done) and cancelled (pull sent, then done); the server's
+                // updates name the session's user, the sent states none (Revise and Pull without a user clear it)
                 Assert.True(t4.NewOrder("DEMO-1001", "CME_Eq", "ES", es, "T1", DLLTradeTypes.Long, DLLOrderTypes.Limit, false, 23990, 0, 1));
-                Assert.Equal("T1 Working 23990 1", Order());
+                Assert.Equal("T1 Working 23990 1 demo", Order());
                 Assert.True(t4.AmendOrder("T1", 23995, 0, 2));
-                Assert.Equal(new[] { "T1 Working 23990 1", "T1 Working 23995 2" }, new[] { Order(), Order() });
+                Assert.Equal(new[] { "T1 Working 23990 1 ", "T1 Working 23995 2 demo" }, new[] { Order(), Order() });
                 Assert.True(t4.CancelOrder("T1"));
-                Assert.Equal(new[] { "T1 Working 23995 2", "T1 Cancelled 23995 0" }, new[] { Order(), Order() });
+                Assert.Equal(new[] { "T1 Working 23995 2 ", "T1 Cancelled 23995 0 demo" }, new[] { Order(), Order() });
                 Assert.True(t4.Unsubscribe("CME_Eq", "ES", es));
             }
             finally
