@@ -43,13 +43,14 @@ namespace ElnoRioServer
     }
 
     /// <summary>
-    /// The world read from the data file.
+    /// The world read from the data file, with the positions carried from earlier days.
     /// </summary>
     public class World
     {
         public Dictionary<string, string> Users = new Dictionary<string, string>();
         public List<Account> Accounts = new List<Account>();
         public List<Instrument> Instruments = new List<Instrument>();
+        public List<Position> Positions = new List<Position>();
 
         public World(string path)
         {
@@ -71,6 +72,10 @@ namespace ElnoRioServer
                     case "ask": instrument.Asks.Add(new[] { i(2), i(3) }); break;
                     case "last": instrument.Last = i(2); instrument.LastSize = i(3); instrument.Volume = long.Parse(w[4]); break;
                     case "session": instrument.Open = i(2); instrument.High = i(3); instrument.Low = i(4); instrument.Settlement = i(5); break;
+                    case "position":
+                        Positions.Add(new Position { Account = uint.Parse(w[1]), Instrument = uint.Parse(w[2]), Size = i(3),
+                            Average = i(4) / Instruments.Find(x => x.Id.ToString() == w[2]).Scale });
+                        break;
                 }
             }
         }
@@ -122,6 +127,7 @@ namespace ElnoRioServer
         public Server(string worldPath, int controlPort = 0, int tradingPort = 0, int feedPort = 0)
         {
             World = new World(worldPath);
+            _positions.AddRange(World.Positions);
             _listeners = new[] { controlPort, tradingPort, feedPort }.Select(p => new TcpListener(IPAddress.Loopback, p)).ToArray();
             var handlers = new Action<Link, byte[]>[] { _control, _trading, _feed };
             var headers = new[] { 8, 8, 4 };

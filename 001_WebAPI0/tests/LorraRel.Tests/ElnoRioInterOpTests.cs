@@ -11,19 +11,23 @@ using Xunit;
 namespace LorraRel.Tests
 {
     /// <summary>
-    /// ElnoRioInterOp against the ElnoRio stand-in server (stubs/ElnoRioServer, world.txt) started on free
-    /// loopback ports, each callback read back from the file the BWInterOp stand-in writes.
+    /// ElnoRioInterOp against the ElnoRio stand-in server (stubs/ElnoRioServer, world.txt, with DEMO-LIVE long 3 CLF7
+    /// at 71.80 carried from an earlier day) started on free loopback ports, each callback read back from the file
+    /// the BWInterOp stand-in writes.
     /// </summary>
     public class ElnoRioInterOpTests : IDisposable
     {
         readonly string dir = Path.Combine(Path.GetTempPath(), "elnorio-" + Guid.NewGuid().ToString("N"));
-        readonly ElnoRioServer.Server server = new ElnoRioServer.Server(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "world.txt"));
+        readonly ElnoRioServer.Server server;
         readonly ElnoRioInterOp elnoRio = new ElnoRioInterOp();
         int seen;
 
         public ElnoRioInterOpTests()
         {
             Directory.CreateDirectory(dir);
+            string world = Path.Combine(dir, "world.txt");
+            File.WriteAllLines(world, File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "world.txt")).Concat(new[] { "position 1002 5002 3 7180" }));
+            server = new ElnoRioServer.Server(world);
             Environment.SetEnvironmentVariable("BWINTEROP_LOG", Path.Combine(dir, "callbacks.txt"));
         }
 
@@ -100,8 +104,11 @@ namespace LorraRel.Tests
             LogIn();
             Calls(1);
             for (int i = 0; i < 150 && !elnoRio.WaitForPositionsAndOrdersToLoad(); i++) Thread.Sleep(100);
-            Assert.False(elnoRio.EnumerateAllPositionsAndOrders());
-            Assert.Equal(new[] { "AccountCallback|DEMO-SIM|8|100000|6", "AccountCallback|DEMO-LIVE|9|250000|6" }, Calls(2));
+            // the carried position: its start-of-day part at its average in ticks, then a day part with no fills
+            Assert.True(elnoRio.EnumerateAllPositionsAndOrders());
+            string live = "PositionCallback|DEMO-LIVE|9|250000|6|NYMEX|5|CL|2|CLF7|4|";
+            Assert.Equal(new[] { "AccountCallback|DEMO-SIM|8|100000|6", "AccountCallback|DEMO-LIVE|9|250000|6", live + "1|7180|3|0|0", live + "0|0|0|0|0" },
+                         Calls(4));
 
             // a buy limit below the market works; amended to 3 @ 17995 and cancelled
             Assert.True(elnoRio.NewOrder("DEMO-SIM", "CME", "ES", "ESZ6", "T1", DLLTradeTypes.Long, DLLOrderTypes.Limit, false, 17990, 0, 2));
@@ -121,14 +128,22 @@ namespace LorraRel.Tests
             Assert.Equal(new[] { "7003 T3 Pending 0 3 0 0 0 0", "7003 T3 Working 0 3 0 0 0 0", "7003 T3 Filled 0 3 3 18000 3 1" },
                          Calls(3).Select(Order));
 
+            // a market sell of 1 on the carried CLF7 long fills at the bid
+            Assert.True(elnoRio.NewOrder("DEMO-LIVE", "NYMEX", "CL", "CLF7", "T4", DLLTradeTypes.Short, DLLOrderTypes.Market, false, 0, 0, 1));
+            Assert.Equal(new[] { "7004 T4 Pending 0 1 0 0 0 0", "7004 T4 Working 0 1 0 0 0 0", "7004 T4 Filled 0 1 1 7215 1 1" },
+                         Calls(3).Select(Order));
+
             Assert.True(elnoRio.EnumerateAllPositionsAndOrders());
-            var calls = Calls(8);
+            var calls = Calls(12);
             Assert.Equal(new[] { "AccountCallback|DEMO-SIM|8|99975|5", "PositionCallback|DEMO-SIM|8|99975|5|CME|3|ES|2|ESZ6|4|0|17998|-1|2|3" },
                          calls.Take(2));
             Assert.Equal(new[] { "7001 T1 Cancelled 17995 3 0 0 0 0", "7002 T2 Filled 0 2 2 0 0 0", "7003 T3 Filled 0 3 3 0 0 0",
                                  "7002 T2 Filled 0 2 2 18001 2 1", "7003 T3 Filled 0 3 3 18000 3 1" },
                          calls.Skip(2).Take(5).Select(Order));
-            Assert.Equal("AccountCallback|DEMO-LIVE|9|250000|6", calls.Last());
+            // the broker's 2 less the day's sell of 1 gives the 3 carried at 71.80; the day is 1 sold at 72.15
+            live = live.Replace("250000|6", "250350|6");
+            Assert.Equal(new[] { "AccountCallback|DEMO-LIVE|9|250350|6", live + "1|7180|3|0|0", live + "0|7215|-1|0|1" }, calls.Skip(7).Take(3));
+            Assert.Equal(new[] { "7004 T4 Filled 0 1 1 0 0 0", "7004 T4 Filled 0 1 1 7215 1 1" }, calls.Skip(10).Select(Order));
         }
 
         /// <summary>MapOrderState for an order whose last event has the status (the stand-in sends none of these).</summary>
