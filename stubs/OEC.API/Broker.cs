@@ -174,6 +174,13 @@ namespace OEC.API
             client.RaiseLoginComplete();
         }
 
+        internal void Logout(OECClient client)
+        {
+            sessions.Remove(client);
+            client.broker = null;
+            client.RaiseDisconnected(false);
+        }
+
         /// <summary>Every contract whose symbol starts with the search text.</summary>
         internal void Lookup(OECClient client, SymbolLookupCriteria criteria)
         {

@@ -72,6 +72,13 @@ namespace OEC.API
             found.Post(this, () => found.Login(this, user, password));
         }
 
+        /// <summary>Logs out: the broker drops this client and raises OnDisconnected(false).</summary>
+        public void Disconnect()
+        {
+            Broker session = broker;
+            if (session != null) session.Post(this, () => session.Logout(this));
+        }
+
         public void SymbolLookup(SymbolLookupCriteria criteria) { Request(b => b.Lookup(this, criteria)); }
         public void SubscribeTicks(Contract contract, DateTime since) { Request(b => b.SubscribeTicks(this, contract, since)); }
         public void SubscribeDOM(Contract contract) { Request(b => b.SubscribeDOM(this, contract)); }

@@ -178,6 +178,7 @@ namespace LorraRel
         public bool Shutdown()
         {
             LogMessage("Shutting down ..");
+            if (oecClient != null) { oecClient.Disconnect(); }
             if (log != null) { log.Shutdown(); }
             log = null;
             return true;
@@ -279,9 +280,11 @@ namespace LorraRel
                     {
                         oecClient.SubscribeTicks(contracts.First, DateTime.UtcNow);
                         oecClient.SubscribeDOM(contracts.First);
-                        // Dictionary.Add throws when the symbol is already a key, so a second
-                        // successful lookup for a subscribed symbol would fail here.
-                        subscribedSymbols.Add(contracts.First.Symbol, new Book(contracts.First.Symbol));
+                        // A symbol that is already a key keeps its existing book.
+                        if (!subscribedSymbols.ContainsKey(contracts.First.Symbol))
+                        {
+                            subscribedSymbols.Add(contracts.First.Symbol, new Book(contracts.First.Symbol));
+                        }
                         symbolLookupDictionary.Remove(symbolLookup.ID);
                     }
                     else
@@ -513,7 +516,8 @@ namespace LorraRel
                     LogMessage("WORKAROUND", "Position inconsistency, FORCE RE-CALCULATED=" + sodPos.ToString() + ", NetPos=" + nPos.ToString());
 
                     // On this path nCash takes the broker's average price directly rather than a
-                    // per-lot average of the start-of-day fills.
+                    // per-lot average of the start-of-day fills, and tCash keeps only the day fills.
+                    tCash -= nCash;
                     nCash = pos.Net.Price;
                     // Signed cash totals become per-lot averages by dividing by the signed position,
                     // so a short position's average is a price too. A zero position gives 0 rather
@@ -966,7 +970,7 @@ namespace LorraRel
                             draft.Start     = OEC.API.Version.MinimumStart;
                             draft.End = OEC.API.Version.MaximumEnd;
 
-                            // Invalid drafts are only logged, and the method still returns true.
+                            // Invalid drafts are logged, and the method returns false.
                             if (draft.GetInvalidParts() == OEC.API.OrderParts.None)
                             {
                                 oecClient.SendOrder(draft);
@@ -974,6 +978,7 @@ namespace LorraRel
                             else
                             {
                                 LogMessage("NewOrder", "Invalid order parts, not submitted");
+                                retVal = false;
                             }
                         }
                         catch
@@ -981,10 +986,11 @@ namespace LorraRel
                             retVal = false;
                         }
                         // Only the first account with a matching name is used. With no matching
-                        // account nothing is sent, and the method still returns true.
+                        // account nothing is sent, and the method returns false.
                         break;
                     }
                 }
+                if (account == null) { retVal = false; }
             }
             else
             {
@@ -1030,7 +1036,7 @@ namespace LorraRel
                     draft.Start = OEC.API.Version.MinimumStart;
                     draft.End = OEC.API.Version.MaximumEnd;
 
-                    // As with new orders, an invalid draft is logged and true is still returned.
+                    // An invalid draft is logged, and the method returns false.
                     if (draft.GetInvalidParts() == OEC.API.OrderParts.None)
                     {
                         oecClient.ModifyOrder(draft);
@@ -1038,6 +1044,7 @@ namespace LorraRel
                     else
                     {
                         LogMessage("AmendOrder", "Invalid order parts, not submitted");
+                        retVal = false;
                     }
                 }
                 catch

@@ -75,6 +75,12 @@ namespace LorraRel.Tests
             Assert.Equal(new[] { "StatusCallback|1||0", "StatusCallback|3||0" }, Calls(2));
             Assert.Equal(new[] { "[ACC1,1]", "[ACC2,1]" }, File.ReadAllLines(Path.Combine(dir, "traders.txt")));
 
+            // Shutdown logs the client out, so after a new login only one client hears the broker stop
+            oec.Shutdown();
+            Assert.Equal(new[] { "StatusCallback|2||0" }, Calls(1));
+            LogIn();
+            Calls(2);
+
             broker.Stop();
             Assert.Equal(new[] { "StatusCallback|2||0" }, Calls(1));
             Assert.False(oec.Initialize("alice", "secret", "", "", "127.0.0.1", dir, "uuid"));   // nothing listens any more
@@ -119,6 +125,10 @@ namespace LorraRel.Tests
             // a working stop is cancelled; an order above the account's maximum is rejected
             oec.NewOrder("ACC1", "CME", "ES", "ESZ6", "T2", DLLTradeTypes.Long, DLLOrderTypes.Stop, true, 18010, 0, 1);
             Assert.Equal("1002 T2 Working 0 0 0 0", Order(Calls(3).Last()));
+            // an invalid draft (no lots) or an unknown account sends nothing and returns false
+            Assert.False(oec.AmendOrder("1002", 18010, 0, 0));
+            Assert.False(oec.NewOrder("ACC1", "CME", "ES", "ESZ6", "T5", DLLTradeTypes.Long, DLLOrderTypes.Market, false, 0, 0, 0));
+            Assert.False(oec.NewOrder("NOACC", "CME", "ES", "ESZ6", "T6", DLLTradeTypes.Long, DLLOrderTypes.Market, false, 0, 0, 1));
             oec.CancelOrder("1002");
             Assert.Equal(new[] { "1002 T2 Working 0 0 0 0", "1002 T2 Cancelled 0 0 0 0" }, Calls(2).Select(Order));
             oec.NewOrder("ACC2", "CME", "ES", "ESZ6", "T3", DLLTradeTypes.Short, DLLOrderTypes.Market, false, 0, 0, 6);
@@ -188,6 +198,9 @@ namespace LorraRel.Tests
         {
             // broker net 5 with day buys 3 and sells 1: start of day 3 at the broker's 101, net 2 at (300 - 104) / 2
             Assert.Equal(new object[] { 2, 3, 202, 3, 1, 196 }, NetPosition(5, new double[] { 3, 100, 1 }, new double[] { -1, 104, 1 }));
+            // broker net 6 with start of day 3 @ 100: the day's 3 @ 102 and -1 @ 104 average (306 - 104) / 2 without the start of day
+            Assert.Equal(new object[] { 2, 4, 202, 3, 1, 202 },
+                         NetPosition(6, new double[] { 3, 100, 0 }, new double[] { 3, 102, 1 }, new double[] { -1, 104, 1 }));
         }
 
         [Fact]
