@@ -20,6 +20,7 @@ namespace LorraRel
         private string server;
         private int port;
         private byte[] buffer;
+        private Decoder decoder = Encoding.UTF8.GetDecoder();
 
         private List<byte[]> pendingMessages; // used so that only one message is being sent at a time
 
@@ -113,7 +114,6 @@ namespace LorraRel
                 SslStream stream = (SslStream)ar.AsyncState; // get the sslStream
                 bytesReceived = stream.EndRead(ar);
 
-                Decoder decoder = Encoding.UTF8.GetDecoder();
                 // For example, 5 bytes of ASCII decode to 5 chars, so the array is 6 long with
                 // '\0' last for the native side.
                 int charsNeeded = decoder.GetCharCount(buffer, 0, bytesReceived) + 1; // 1 extra char for NULL character
@@ -146,14 +146,17 @@ namespace LorraRel
                     // native memory after BeginSend returns.
                     byte[] buffer = new byte[nBytes];
                     for (int i = 0; i < nBytes; i++) buffer[i] = message[i];
-                    pendingMessages.Add(buffer); // add a new pending message
-                    // Only the call that makes the queue length one starts a write. Later messages
-                    // wait in the queue for SendCallback, so the stream never has two writes in
-                    // flight.
-                    if (pendingMessages.Count == 1)
+                    lock (pendingMessages)
                     {
-                        // begin async. send
-                        sslStream.BeginWrite(buffer, 0, buffer.Length, new AsyncCallback(SendCallback), sslStream);
+                        pendingMessages.Add(buffer); // add a new pending message
+                        // Only the call that makes the queue length one starts a write. Later messages
+                        // wait in the queue for SendCallback, so the stream never has two writes in
+                        // flight.
+                        if (pendingMessages.Count == 1)
+                        {
+                            // begin async. send
+                            sslStream.BeginWrite(buffer, 0, buffer.Length, new AsyncCallback(SendCallback), sslStream);
+                        }
                     }
                 }
             }
@@ -172,18 +175,22 @@ namespace LorraRel
                 stream.EndWrite(ar);
                 // The sent message stays at index 0 until its write ends. That non-empty queue is
                 // what stops BeginSend from starting a second write.
-                pendingMessages.RemoveAt(0);
-                if (pendingMessages.Count > 0)
+                lock (pendingMessages)
                 {
-                    // still have more messages to send, send the next one
-                    byte[] buffer = pendingMessages[0];
-                    stream.BeginWrite(buffer, 0, buffer.Length, new AsyncCallback(SendCallback), stream);
+                    pendingMessages.RemoveAt(0);
+                    if (pendingMessages.Count > 0)
+                    {
+                        // still have more messages to send, send the next one
+                        byte[] buffer = pendingMessages[0];
+                        stream.BeginWrite(buffer, 0, buffer.Length, new AsyncCallback(SendCallback), stream);
+                    }
                 }
             }
             catch (Exception e)
             {
                 // error
                 string err = e.Message;
+                lock (pendingMessages) pendingMessages.Clear();
             }
         }
     }
