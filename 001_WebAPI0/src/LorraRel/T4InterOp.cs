@@ -650,9 +650,8 @@ namespace LorraRel
             fillPrice = 0;
             fillSize = 0;
             avgPrice  =0;
-            // The last traded price is passed as raw ticks, not divided by Numerator like the
-            // other prices.
-            lastTradePrice = order.Market.LastDepth.LastTradeTicks;
+            // The last traded price is divided by Numerator like the other prices.
+            lastTradePrice = order.Market.LastDepth.LastTradeTicks / order.Market.Numerator;
 
             if(trade != null)
             {
@@ -660,9 +659,9 @@ namespace LorraRel
                 fillSize = (int)trade.Volume;
                 try
                 {
-                    // The average fill is also passed in ticks without division. If
+                    // The average fill is also divided by Numerator. If
                     // AverageFillTicks throws, the exception is logged and the average stays 0.
-                    avgPrice = (int)order.Trades.AverageFillTicks();
+                    avgPrice = (int)order.Trades.AverageFillTicks() / order.Market.Numerator;
                 }
                 catch(Exception e)
                 {

@@ -20,6 +20,7 @@ namespace LorraRel.Tests
         readonly string dir = Path.Combine(Path.GetTempPath(), "t4-" + Guid.NewGuid().ToString("N"));
         readonly T4Server.Server server;
         int seen;
+        string lastTrade;
 
         public T4InterOpTests()
         {
@@ -66,10 +67,11 @@ namespace LorraRel.Tests
             throw new TimeoutException(export);
         }
 
-        /// <summary>The next OrderCallback as "tmpID state price lots user".</summary>
+        /// <summary>The next OrderCallback as "tmpID state price lots user"; its last trade price goes to lastTrade.</summary>
         string Order()
         {
             string[] f = Next("OrderCallback").Split('|');
+            lastTrade = f[21];
             return string.Join(" ", f[10], (DLLOrderStates)int.Parse(f[16]), f[17], f[19], f[12]);
         }
 
@@ -104,6 +106,7 @@ namespace LorraRel.Tests
                 // updates name the session's user, the sent states none (Revise and Pull without a user clear it)
                 Assert.True(t4.NewOrder("DEMO-1001", "CME_Eq", "ES", es, "T1", DLLTradeTypes.Long, DLLOrderTypes.Limit, false, 23990, 0, 1));
                 Assert.Equal("T1 Working 23990 1 demo", Order());
+                Assert.Equal("24000", lastTrade);    // the last trade's 600000 ticks / Numerator 25, as the other prices
                 Assert.True(t4.AmendOrder("T1", 23995, 0, 2));
                 Assert.Equal(new[] { "T1 Working 23990 1 ", "T1 Working 23995 2 demo" }, new[] { Order(), Order() });
                 Assert.True(t4.CancelOrder("T1"));
