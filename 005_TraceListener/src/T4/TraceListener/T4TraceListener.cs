@@ -257,12 +257,13 @@ namespace T4.TraceListener
         }
 
         /// <summary>
-        /// Timer callback, also called directly by Close for a final flush. Returns at once if
-        /// another flush holds the lock, so that tick's messages wait for the next one.
+        /// Timer callback, also called directly by Close for a final flush. A tick returns at once
+        /// if another flush holds the lock, so that tick's messages wait for the next one; once
+        /// closed, it waits for the lock instead.
         /// </summary>
         private void OnTimer(System.Object state)
         {
-            if (Monitor.TryEnter(moTimerSyncRoot, 0))
+            if (Monitor.TryEnter(moTimerSyncRoot, mbClosed ? Timeout.Infinite : 0))
             {
                 try
                 {
