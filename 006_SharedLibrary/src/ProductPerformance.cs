@@ -612,6 +612,16 @@ namespace SharedLibrary
                         }
                         nTrades++;
                         timeInMarket += span;
+                        if (netPos > 0)
+                        {
+                            nLongContractsTraded += nContractsInTrade;
+                            timeInLongTrade += span;
+                        }
+                        else
+                        {
+                            nShortContractsTraded += nContractsInTrade;
+                            timeInShortTrade += span;
+                        }
                         nContractsTraded += lotsToProcess;
                         profitLoss += fillProfit;
                         if (fillProfit == 0)
@@ -657,7 +667,8 @@ namespace SharedLibrary
                     }
                     else if (netPos <= 0 && newPos < 0)
                     {
-                        nShortTrades++;
+                        if (netPos == 0)
+                            nShortTrades++;
                         if (trade == null)
                             trade = new ProductTrade(fill);
                         trade.AddFill(fill,false);
@@ -666,10 +677,13 @@ namespace SharedLibrary
                             nContractsTraded += lotsToProcess;
                             fill.IsReducingPosition = true;
                         }
+                        else
+                            nContractsInTrade += lotsToProcess;
                     }
                     else if (netPos >= 0 && newPos > 0)
                     {
-                        nLongTrades++;
+                        if (netPos == 0)
+                            nLongTrades++;
                         if (trade == null)
                             trade = new ProductTrade(fill);
                         trade.AddFill(fill,false);
@@ -678,6 +692,8 @@ namespace SharedLibrary
                             nContractsTraded += lotsToProcess;
                             fill.IsReducingPosition = true;
                         }
+                        else
+                            nContractsInTrade += lotsToProcess;
                     }
                     else
                     {

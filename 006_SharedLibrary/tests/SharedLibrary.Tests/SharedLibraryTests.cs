@@ -101,7 +101,7 @@ public class SharedLibraryTests
         var d = new DateTime(2012, 12, 3);   // a Monday
         var user = new UserPerformance("ann");
         foreach (var (h, m, side, px, q) in new[] {
-            (10, 0, "Long", 140000, 2), (10, 30, "Short", 140100, 2),   // +200 ticks = $100
+            (10, 0, "Long", 140000, 1), (10, 5, "Long", 140000, 1), (10, 30, "Short", 140100, 2),   // +200 ticks = $100
             (11, 0, "Short", 140100, 1), (11, 20, "Long", 140150, 1),   // -$25
             (12, 0, "Long", 140000, 1), (12, 10, "Short", 140000, 1),   // scratch
             (16, 0, "Long", 140000, 1), (33, 45, "Short", 140200, 1) }) // held into the next session, +$100
@@ -112,6 +112,9 @@ public class SharedLibraryTests
         Assert.Equal(175.0 - 5 * 2.0, perf.NetProfitLoss);
         Assert.Equal((1, 2), (perf.MaxOvernightPosition, perf.NumberOfDays));
         Assert.True(user.Performance["ACCT1"].CarriedOvernightPosition);
+        Assert.Equal((3, 1, 4, 1, 3), (perf.LongTrades, perf.ShortTrades, perf.NumberOfLongContractsTraded,
+            perf.NumberOfShortContractsTraded, perf.NumberOfWinningContractsTraded));
+        Assert.Equal(TimeSpan.FromMinutes(20), perf.AverageTimeInShortTrade);
 
         var bars = new WebBarCollection(BarTable((d.AddHours(10), 140050, 139980), (d.AddHours(10).AddMinutes(10), 140120, 140000)), 20);
         perf.CalculateTimebasedMetrics(bars);
