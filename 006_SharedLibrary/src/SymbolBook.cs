@@ -207,6 +207,10 @@ namespace SharedLibrary
                                                 }
                                                 e = e.Next;
                                         }
+                                        if (e == null)
+                                        {
+                                                bids.AddFirst(be);
+                                        }
                                 }
                                 // The side is non-empty here: either it was just seeded, or the
                                 // loop kept or inserted the new entry. So First is never null, and
@@ -247,6 +251,10 @@ namespace SharedLibrary
                                                         continue;
                                                 }
                                                 e = e.Next;
+                                        }
+                                        if (e == null)
+                                        {
+                                                asks.AddFirst(be);
                                         }
                                 }
                                 asks.First.Value.IsUpdated = true;

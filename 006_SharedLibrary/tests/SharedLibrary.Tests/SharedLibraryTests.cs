@@ -78,6 +78,12 @@ public class SharedLibraryTests
         Assert.Equal(TradeType.Short, book.NextTrade.TradeType);
         Assert.Null(book.NextTrade);
         Assert.Equal(102, book.LastPrice);
+
+        var moved = new Tick(DateTime.Now, 100, 1);   // a top below every bid and above every ask
+        moved.TopOfBook.Bid = new BookEntry(true, 0, 100, 5);
+        moved.TopOfBook.Ask = new BookEntry(false, 0, 107, 5);
+        book.UpdateBook(moved);
+        Assert.Equal((100, 107), (book.BestBid, book.BestAsk));
     }
 
     [Fact]
