@@ -118,6 +118,8 @@ namespace SharedLibrary
                         exchangeSymbol = "";
                         symbolName = "";
                         description = "";
+                        currency = "USD";
+                        toUSDRate = 1.0;
 
                         exchangeName = row[DatabaseDefinitions.PDEF_ExchangeName].ToString();
                         productName = row[DatabaseDefinitions.PDEF_ProductName].ToString();
