@@ -15,6 +15,7 @@ namespace ElnoRio {
 
         protected List<EventType> _dispatching = new List<EventType>();
         protected List<EventType> _pending = new List<EventType>();
+        private readonly Object _pendingLock = new Object();
 
         public DispatcherStatistics Statistics { get; private set; }
 
@@ -28,7 +29,7 @@ namespace ElnoRio {
             // Signalling only on the change from empty to non-empty avoids repeated Set calls
             // while a batch waits.
             Boolean wasEmpty = false;
-            lock (this._pending) {
+            lock (this._pendingLock) {
                 if (this._pending.Count == 0) { wasEmpty = true; }
                 this._pending.Add(dispatchEvent);
             }
@@ -43,7 +44,7 @@ namespace ElnoRio {
         /// </summary>
         protected override void onResetEvent() {
             List<EventType> dispatch;
-            lock (this._pending) {
+            lock (this._pendingLock) {
                 dispatch = this._pending;
                 this._pending = this._dispatching;
                 this._dispatching = dispatch;
