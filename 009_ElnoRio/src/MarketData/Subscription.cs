@@ -193,18 +193,16 @@ namespace ElnoRio.MarketData
         /// <param name="instrument"></param>
         public void Remove(IInstrument instrument)
 		{
-			// The removal is done on a copy, and the list reference is swapped afterwards, so
-			// readers of _connections never see a partly changed list.
-			Cache<Connection> newConnections = new Cache<Connection>();
+			// The removal is done in place under the lock on _connections, so readers of
+			// _connections never see a partly changed list.
 					
 			Connection remove;
-			lock(_connections)
-				newConnections.AddRange(_connections);
 			
-			remove = newConnections.Remove(
-				delegate(Connection c) {
-					return (c.Instrument == instrument);
-				});
+			lock(_connections)
+				remove = _connections.Remove(
+					delegate(Connection c) {
+						return (c.Instrument == instrument);
+					});
 
 			// Removing an instrument that is not held is logged as an error and changes nothing.
 			if(remove == null) {
@@ -212,12 +210,17 @@ namespace ElnoRio.MarketData
 				return;
 			}
 			
-			// Once the new list is in place, selected(instrument) is false for the removed
+			// Once removed from the list, selected(instrument) is false for the removed
 			// instrument, so its later ticks are dropped before the connection is even closed.
-			lock(_connections) 
-				_connections = newConnections;
 			
 			remove.Close();
+
+			lock (_status)
+			{
+				_status.RemoveAll(s => s.Instrument == instrument);
+				if (_status.Count > 0)
+					ConnectionStatus = ElnoRio.ConnectionStatus.worstStatus(_status.Cast<ElnoRio.ConnectionStatus>());
+			}
 				
 			Logger.Info(this + " removed " + instrument);
 			
@@ -438,6 +441,11 @@ namespace ElnoRio.MarketData
             if (!selected(instrument))
                 return;
 
+            // A local copy is used so that a concurrent Stop cannot clear it mid-dispatch.
+            Dispatcher _dispatcher = this._dispatcher;
+            if (_dispatcher == null)
+                return;
+
             // TypeIds that are not listed produce no event.
             switch (tick.TypeId)
             {
@@ -503,7 +511,8 @@ namespace ElnoRio.MarketData
 
                 case TypeId.tick_mode:
                     // Mode ticks with Flags 0 reset the book, and any other Flags value is
-                    // reported as a market state change. Both are gated on Book, not on Status.
+                    // reported as a market state change. The reset is gated on Book, the state on
+                    // Status.
                     if (tick.Flags == 0)
                     {
                         if (selected(EventFilters.Book))
@@ -511,7 +520,7 @@ namespace ElnoRio.MarketData
                     }
                     else
                     {
-                        if (selected(EventFilters.Book))
+                        if (selected(EventFilters.Status))
                             _dispatcher.Add(new MarketState(instrument, tick));
                     }
                     return;
