@@ -113,6 +113,16 @@ namespace ElnoRio
 
     public static bool operator == (Money money1, Money money2)
     {
+      if (ReferenceEquals(money1, money2))
+      {
+        return true;
+      }
+
+      if (ReferenceEquals(money1, null) || ReferenceEquals(money2, null))
+      {
+        return false;
+      }
+
       return money1._significand == money2._significand;
     }
 
