@@ -405,25 +405,28 @@ namespace ElnoRio
 
       // Executions are matched by exchange execution id. A new id is appended, and a different
       // instance with the same id replaces the old one.
-      int i = _executions.FindIndex(e =>
+      lock (_executions)
       {
-        return
-          e.ExchangeExecutionId == id;
-      });
+        int i = _executions.FindIndex(e =>
+        {
+          return
+            e.ExchangeExecutionId == id;
+        });
 
-      if (i < 0)
-      {
-        _executions.Add(orderExecution);
-      }
-      else if (_executions[i] != orderExecution)
-      {
-        Logger.Info("updating " + _executions[i]);
-        _executions[i] = orderExecution;
-      }
-      else
-      {
-        // The same instance seen again is returned unchanged and does not touch LastEvent.
-        return _executions[i]; // already have this one
+        if (i < 0)
+        {
+          _executions.Add(orderExecution);
+        }
+        else if (_executions[i] != orderExecution)
+        {
+          Logger.Info("updating " + _executions[i]);
+          _executions[i] = orderExecution;
+        }
+        else
+        {
+          // The same instance seen again is returned unchanged and does not touch LastEvent.
+          return _executions[i]; // already have this one
+        }
       }
 
       // update last event _after_ updating executions
