@@ -66,7 +66,7 @@ namespace ElnoRio
             get
             {
                 IEnumerable<PositionExecution> result;
-                lock (_executions) {
+                lock (_executionsLock) {
                     result = _executions.ToArray();
                 }
                 return result;
@@ -95,6 +95,7 @@ namespace ElnoRio
         }
         List<PositionExecution> _executions = new List<PositionExecution>();
         List<PositionExecution> _oldExecutions = new List<PositionExecution>();
+        readonly object _executionsLock = new object();
         List<IOrder>            _orders = new List<IOrder>();
 
 
@@ -119,7 +120,10 @@ namespace ElnoRio
 
         internal void clearOldExecutions()
         {
-            _oldExecutions.Clear();
+            lock (_executionsLock)
+            {
+                _oldExecutions.Clear();
+            }
         }
 
         public void ClearOrders()
@@ -132,19 +136,26 @@ namespace ElnoRio
 
         internal void saveOldExecutions()
         {
-            var swap = _oldExecutions;
-            _oldExecutions = _executions;
-            _executions = swap;
+            lock (_executionsLock)
+            {
+                var swap = _oldExecutions;
+                _oldExecutions = _executions;
+                _executions = swap;
+            }
         }
 
         public PositionExecution update(PositionExecution positionExecution)
         {
-            var keep = _oldExecutions.Find(e => e == positionExecution);
-            if (keep == null)
+            PositionExecution keep;
+            lock (_executionsLock)
             {
-                keep = positionExecution;
+                keep = _oldExecutions.Find(e => e == positionExecution);
+                if (keep == null)
+                {
+                    keep = positionExecution;
+                }
+                _executions.Add(keep);
             }
-            _executions.Add(keep);
             keep.Position = this;
             return keep;
         }
