@@ -30,9 +30,8 @@ namespace ElnoRio.Trading
 
             AccountId aid = _context.Account.Id;
             InstrumentId iid = order.Instrument.Id;
-            // Ids are not assigned under a lock, so sends from several threads can race for the
-            // same id.
-            MessageId mid = _messageId = ++_messageId;
+            // Ids are assigned under a lock, so sends from several threads each get their own id.
+            MessageId mid = nextMessageId();
             var m = new Cancel(aid, iid, order.Id, mid);
             var s = new Transport.Serializer();
             m.Serialize(s);
@@ -45,7 +44,7 @@ namespace ElnoRio.Trading
         {
             if (!IsOpen)
                 return false;
-            MessageId mid = _messageId = ++_messageId;
+            MessageId mid = nextMessageId();
             var s = new Transport.Serializer();
             OrderUtil.Serialize(s, order, TypeId.modify_order, mid);
             this.Send(s);
@@ -56,7 +55,7 @@ namespace ElnoRio.Trading
         {
             if (!IsOpen)
                 return false;
-            MessageId mid = _messageId = ++_messageId;
+            MessageId mid = nextMessageId();
             // Registered before sending so the receipt, which refers only to the message id, can
             // find the order.
             _messageIdOrderMap.Add(mid, order);
@@ -73,7 +72,7 @@ namespace ElnoRio.Trading
 
             AccountId aid = _context.Account.Id;
             InstrumentId iid = position.Instrument.Id;
-            MessageId mid = _messageId = ++_messageId;
+            MessageId mid = nextMessageId();
             var m = new Flatten(aid, iid, mid);
             var s = new Transport.Serializer();
             m.Serialize(s);
@@ -84,7 +83,7 @@ namespace ElnoRio.Trading
 
         protected override void close()
         {
-            var m = new Transport.Trading.Close(_messageId = ++_messageId);
+            var m = new Transport.Trading.Close(nextMessageId());
             var s = new Transport.Serializer();
             m.Serialize(s);
             this.Send(s);
@@ -144,7 +143,8 @@ namespace ElnoRio.Trading
 
         private void _receive(Transport.Trading.Message message)
         {
-            if (_context == null || message == null)
+            Context context = _context;
+            if (context == null || message == null)
                 return;
             switch (message.TypeId)
             {
@@ -159,7 +159,7 @@ namespace ElnoRio.Trading
                             break;
                         }
                         order.Id = r.Id;
-                        _context.add(order);
+                        context.add(order);
                         Logger.Info("placed " + order);
                     }
                     break;
@@ -189,7 +189,7 @@ namespace ElnoRio.Trading
                 case TypeId.order_replay:
                 case TypeId.order_eor:
                     ++Messages;
-                    _context.onAccountEvent(message);
+                    context.onAccountEvent(message);
                     break;
 
                 case TypeId.exception:
@@ -200,8 +200,8 @@ namespace ElnoRio.Trading
                 case TypeId.session:
                     // On a live session, as opposed to replay only, the connection is handed to
                     // the session for monitoring.
-                    if (_context.selected(EventFilters.Replay) == false)
-                        _context.Account.Session.monitorConnection(this, true);
+                    if (context.selected(EventFilters.Replay) == false)
+                        context.Account.Session.monitorConnection(this, true);
                     break;
 
                 case TypeId.ping:
@@ -243,5 +243,12 @@ namespace ElnoRio.Trading
 
         private Context _context;
         private MessageId _messageId;
+        private readonly object _messageIdLock = new object();
+
+        private MessageId nextMessageId()
+        {
+            lock (_messageIdLock)
+                return _messageId = ++_messageId;
+        }
     }
 }
