@@ -1522,10 +1522,12 @@ namespace LorraRel
                 dPrice = Book.ConvertToPrice(price, newOrderInstrument.TickSize.ToDouble());
                 dPrice2 = Book.ConvertToPrice(price2, newOrderInstrument.TickSize.ToDouble());
 
+                bool accountFound = false;
                 foreach (IAccount iAcct in session.Accounts)
                 {
                     if (iAcct.Name == accountStr)
                     {
+                        accountFound = true;
 
                         Trading.Context tradingContext = session.GetTradingContext(iAcct);
 
@@ -1603,6 +1605,8 @@ namespace LorraRel
                     }
 
                 }
+                // With no matching account nothing is sent, and the method returns false.
+                if (!accountFound) { isSuccessful = false; }
             }
 
             else

@@ -1007,6 +1007,7 @@ namespace LorraRel
             T4.PriceType oType = T4.PriceType.Undefined;
             T4.TimeType tif;
             double limit, stop, norm1, norm2;
+            bool submitted = false;
             
             switch (tradeType)
             {
@@ -1057,7 +1058,7 @@ namespace LorraRel
                 norm2 = market.ConvertTicks(price2*market.Numerator);
 
                 // If no account number matches, nothing is submitted and nothing is logged. The
-                // method still returns true.
+                // method then returns false.
                 foreach (T4.API.Account a in t4Host.Accounts)
                 {
                     if (a.AccountNumber == accountStr)
@@ -1090,6 +1091,7 @@ namespace LorraRel
                             limit, stop, 
                             T4.OpenClose.Undefined, 
                             tmpOrderID, 0, T4.ActivationType.Immediate, "");
+                        submitted = true;
 
                         break;
                     }
@@ -1100,9 +1102,8 @@ namespace LorraRel
                 log.LogMessage("NewOrder", "did not find a market for "
                     + exchangeStr + "/" + productStr + "/" + symbolStr);
             }
-            // Always returns true, even when the market or account is not found. Failures show
-            // only in the log.
-            return true;
+            // False when the market or account is not found, so nothing was submitted.
+            return submitted;
         }
         
         public bool AmendOrder(string orderID, int price, int price2, int lots)

@@ -118,6 +118,7 @@ namespace LorraRel.Tests
             Assert.True(elnoRio.CancelOrder("7001"));
             Assert.Equal(new[] { "7001 T1 Pending 17995 3 0 0 0 0", "7001 T1 Cancelled 17995 3 0 0 0 0" }, Calls(2).Select(Order));
             Assert.False(elnoRio.AmendOrder("999", 1, 0, 1));
+            Assert.False(elnoRio.NewOrder("NOACC", "CME", "ES", "ESZ6", "T9", DLLTradeTypes.Long, DLLOrderTypes.Limit, false, 17990, 0, 2));   // nothing sent
 
             // a market buy fills 2 at the ask
             Assert.True(elnoRio.NewOrder("DEMO-SIM", "CME", "ES", "ESZ6", "T2", DLLTradeTypes.Long, DLLOrderTypes.Market, false, 0, 0, 2));

@@ -111,6 +111,7 @@ namespace LorraRel.Tests
                 Assert.Equal(new[] { "T1 Working 23990 1 ", "T1 Working 23995 2 demo" }, new[] { Order(), Order() });
                 Assert.True(t4.CancelOrder("T1"));
                 Assert.Equal(new[] { "T1 Working 23995 2 ", "T1 Cancelled 23995 0 demo" }, new[] { Order(), Order() });
+                Assert.False(t4.NewOrder("NOACC", "CME_Eq", "ES", es, "T2", DLLTradeTypes.Long, DLLOrderTypes.Limit, false, 23990, 0, 1));   // nothing sent
                 Assert.True(t4.Unsubscribe("CME_Eq", "ES", es));
             }
             finally
