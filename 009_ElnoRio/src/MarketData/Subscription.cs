@@ -442,8 +442,8 @@ namespace ElnoRio.MarketData
                 return;
 
             // A local copy is used so that a concurrent Stop cannot clear it mid-dispatch.
-            Dispatcher _dispatcher = this._dispatcher;
-            if (_dispatcher == null)
+            Dispatcher dispatcher = this._dispatcher;
+            if (dispatcher == null)
                 return;
 
             // TypeIds that are not listed produce no event.
@@ -455,9 +455,9 @@ namespace ElnoRio.MarketData
                         // A bid with size 0 means the price level is gone, so it becomes a delete
                         // rather than a level update.
                         if (tick.Size == 0)
-                            _dispatcher.Add(new MarketBidDelete(instrument, tick));
+                            dispatcher.Add(new MarketBidDelete(instrument, tick));
                         else
-                            _dispatcher.Add(new MarketBidLevel(instrument, tick));
+                            dispatcher.Add(new MarketBidLevel(instrument, tick));
                     }
                     return;
 
@@ -466,47 +466,47 @@ namespace ElnoRio.MarketData
                     {
                         // As with bids, an ask with size 0 removes the level.
                         if (tick.Size == 0)
-                            _dispatcher.Add(new MarketAskDelete(instrument, tick));
+                            dispatcher.Add(new MarketAskDelete(instrument, tick));
                         else
-                            _dispatcher.Add(new MarketAskLevel(instrument, tick));
+                            dispatcher.Add(new MarketAskLevel(instrument, tick));
                     }
                     return;
 
                 case TypeId.tick_best_bid:
                     if (selected(EventFilters.Best))
-                        _dispatcher.Add(new MarketBid(instrument, tick));
+                        dispatcher.Add(new MarketBid(instrument, tick));
                     return;
 
                 case TypeId.tick_best_ask:
                     if (selected(EventFilters.Best))
-                        _dispatcher.Add(new MarketAsk(instrument, tick));
+                        dispatcher.Add(new MarketAsk(instrument, tick));
                     return;
 
                 case TypeId.tick_trade:
                     if (selected(EventFilters.Trade))
-                        _dispatcher.Add(new MarketTrade(instrument, tick));
+                        dispatcher.Add(new MarketTrade(instrument, tick));
                     return;
 
                 case TypeId.tick_open:
                     // Open, close and settlement are all gated by OCS.
                     if (selected(EventFilters.OCS))
-                        _dispatcher.Add(new MarketOpen(instrument, tick));
+                        dispatcher.Add(new MarketOpen(instrument, tick));
                     return;
 
                 case TypeId.tick_high:
                     // High and low are both gated by Extreme.
                     if (selected(EventFilters.Extreme))
-                        _dispatcher.Add(new MarketHigh(instrument, tick));
+                        dispatcher.Add(new MarketHigh(instrument, tick));
                     return;
 
                 case TypeId.tick_low:
                     if (selected(EventFilters.Extreme))
-                        _dispatcher.Add(new MarketLow(instrument, tick));
+                        dispatcher.Add(new MarketLow(instrument, tick));
                     return;
 
                 case TypeId.tick_close:
                     if (selected(EventFilters.OCS))
-                        _dispatcher.Add(new MarketClose(instrument, tick));
+                        dispatcher.Add(new MarketClose(instrument, tick));
                     return;
 
                 case TypeId.tick_mode:
@@ -516,23 +516,23 @@ namespace ElnoRio.MarketData
                     if (tick.Flags == 0)
                     {
                         if (selected(EventFilters.Book))
-                            _dispatcher.Add(new BookReset(instrument, tick));
+                            dispatcher.Add(new BookReset(instrument, tick));
                     }
                     else
                     {
                         if (selected(EventFilters.Status))
-                            _dispatcher.Add(new MarketState(instrument, tick));
+                            dispatcher.Add(new MarketState(instrument, tick));
                     }
                     return;
 
                 case TypeId.tick_volume:
                     if (selected(EventFilters.Volume))
-                        _dispatcher.Add(new MarketVolume(instrument, tick));
+                        dispatcher.Add(new MarketVolume(instrument, tick));
                     return;
 
                 case TypeId.tick_settlement:
                     if (selected(EventFilters.OCS))
-                        _dispatcher.Add(new MarketSettlement(instrument, tick));
+                        dispatcher.Add(new MarketSettlement(instrument, tick));
                     return;
             }
         }
