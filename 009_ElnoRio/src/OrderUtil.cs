@@ -104,10 +104,10 @@ namespace ElnoRio
         }
         else
         {
-          var s = order.MultiLegOrder as MultiLegOrder;
-          if (s != null)
+          var multiLegOrder = order.MultiLegOrder as MultiLegOrder;
+          if (multiLegOrder != null)
           {
-            message.SyntheticId = s.TemporaryId;
+            message.SyntheticId = multiLegOrder.TemporaryId;
           }
         }
       }

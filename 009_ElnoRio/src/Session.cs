@@ -51,7 +51,7 @@ public sealed class Session : IDisposable
 	/// </summary>
 	internal void       add(IAccount account)
 	{
-		var keepRecreatedAccount = false;
+		var isLastAccount = false;
 		// Throws if initialize has not run, since _originalAccounts is still null then.
 		var recreatedAccount = _originalAccounts.Find(_ => _.Id == account.Id);
 
@@ -75,11 +75,11 @@ public sealed class Session : IDisposable
 			
 			// True once every expected account is either kept or rejected; for example, 3 expected
 			// and 1 rejected means Capacity 2, which is reached after 2 adds.
-			keepRecreatedAccount = _accounts.Count == _accounts.Capacity;
+			isLastAccount = _accounts.Count == _accounts.Capacity;
 		}
 		
 		// last account
-		if (keepRecreatedAccount)
+		if (isLastAccount)
 		{
 			var accounts = _accounts.Select(_ => _.Name + " (" + _.AccountType + ")");
 			var accountList = Format.CommaSeparatedList(accounts);

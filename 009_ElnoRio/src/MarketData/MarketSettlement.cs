@@ -31,8 +31,8 @@ namespace ElnoRio.MarketData
     {
       // The short date format follows the current culture, so this text is for display and is not
       // meant to be parsed.
-      var since = SettlementDate.ToShortDateString();
-      return ToString(Price) + " (" + since + ")";
+      var settlementDate = SettlementDate.ToShortDateString();
+      return ToString(Price) + " (" + settlementDate + ")";
     }
     #endregion
 
