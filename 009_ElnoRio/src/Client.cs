@@ -66,8 +66,7 @@ namespace ElnoRio
               Logger.Error("Exception on connect: " + e.Message + " : " + e.StackTrace);
             // Report the failure (for example invalid credentials) through the callback
             // instead of letting the exception escape.
-            ConnectionTypes connectionType = ConnectionTypes.Session;
-            ConnectionStatus connectionStatus = new ConnectionStatus(connectionType, e);
+            ConnectionStatus connectionStatus = new ConnectionStatus(ConnectionTypes.Session, e);
             onConnectionStatus(this.Session, connectionStatus);
           }
       }         

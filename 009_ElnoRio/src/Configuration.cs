@@ -71,8 +71,7 @@ namespace ElnoRio
 
         public static void Initialize(string name)
         {
-            var level = ConfigurationUserLevel.PerUserRoaming;
-            ConfigurationManager.OpenExeConfiguration(level);
+            ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.PerUserRoaming);
             var section = ConfigurationManager.GetSection(name);
             var nvp = section as System.Collections.Specialized.NameValueCollection;
 

@@ -92,8 +92,7 @@ namespace ElnoRio
 
       public void OnConnect()
       {
-         const ConnectionStatusType connectedType = ConnectionStatusType.Connected;
-         this.ConnectionStatus = new ConnectionStatus(_connectionType, connectedType);
+         this.ConnectionStatus = new ConnectionStatus(_connectionType, ConnectionStatusType.Connected);
          // A successful connect restarts the back-off from the shortest delay.
          _retryIndex = _retryIterations = 0;
          this.onConnectionStatus();
@@ -101,11 +100,10 @@ namespace ElnoRio
 
       public void OnConnectError(object exc)
       {
-         const ConnectionStatusType disconnectedType = ConnectionStatusType.Disconnected;
          var connectionStatus = new ConnectionStatus(_connectionType, exc);
          // True when the error carries a status other than plain Disconnected, and only then does
          // the retry countdown advance.
-         bool connectionCheck = connectionStatus.StatusType != disconnectedType;
+         bool connectionCheck = connectionStatus.StatusType != ConnectionStatusType.Disconnected;
          // Give up on this round when no status exists yet, when already down with a plain
          // disconnect, or when the countdown ran past its limit; the next round waits longer.
          if (this.ConnectionStatus == null 

@@ -248,8 +248,7 @@ namespace ElnoRio
                 _context = context;
                 _legEvent = legEvent;
 
-                var s = context.Account.Session;
-                s.getInstrument(_dispatch, _legEvent.InstrumentId);
+                context.Account.Session.getInstrument(_dispatch, _legEvent.InstrumentId);
             }
 
             private void _dispatch(Session ignored, IInstrument instrument)

@@ -299,8 +299,7 @@ namespace ElnoRio.Trading
 		internal void onAccountEvent(M message) {
 			var order = message as ElnoRio.Transport.Trading.Order;
 			if (_isStale(order)) {
-			    var tradeDate = order.TradeDate;
-				Logger.Debug("ignoring " + order + " (" + tradeDate + ")");
+				Logger.Debug("ignoring " + order + " (" + order.TradeDate + ")");
 				return;
 			}
 			switch (message.TypeId) {

@@ -241,16 +241,14 @@ namespace ElnoRio.Trading {
             || IsManual != oldProperties.IsManual || LicenseType != oldProperties.LicenseType
             )
          {
-            const OrderInputErrorType e = OrderInputErrorType.InvalidReplace;
-            throw new OrderInputException(this, Enumerable.Repeat(e, 1));
+            throw new OrderInputException(this, Enumerable.Repeat(OrderInputErrorType.InvalidReplace, 1));
          }
 
          // Equal quantity and prices mean nothing would change, so NoChange is thrown.
          if(Quantity == oldProperties.Quantity && LimitPrice == oldProperties.LimitPrice 
             && TriggerPrice == oldProperties.TriggerPrice)
          {
-            const OrderInputErrorType e = OrderInputErrorType.NoChange;
-            throw new OrderInputException(this, Enumerable.Repeat(e, 1));
+            throw new OrderInputException(this, Enumerable.Repeat(OrderInputErrorType.NoChange, 1));
          }
 
          return _clone();
@@ -280,19 +278,16 @@ namespace ElnoRio.Trading {
       {
          // A non-positive significand is reported as Invalid, and the tick checks are skipped.
          if(price.Significand <= 0) {
-            const OrderInputErrorValues t = OrderInputErrorValues.Invalid;
-            errors.Add((OrderInputErrorType) (priceType | t));
+            errors.Add((OrderInputErrorType) (priceType | OrderInputErrorValues.Invalid));
          } else if(Instrument != null) {
             Price tickSize = Instrument.TickSize;
             // Precision must match the tick size before the modulo is meaningful; for example a
             // tick of 25 at precision 2 accepts 1.50 but rejects 1.55.
             if(price.Precision != tickSize.Precision) {
-               const OrderInputErrorValues t = OrderInputErrorValues.Precision;
-               errors.Add((OrderInputErrorType) (priceType | t));
+               errors.Add((OrderInputErrorType) (priceType | OrderInputErrorValues.Precision));
             } else {
                if(price % tickSize != 0) {
-                  const OrderInputErrorValues t = OrderInputErrorValues.TickSize;
-                  errors.Add((OrderInputErrorType) (priceType | t));
+                  errors.Add((OrderInputErrorType) (priceType | OrderInputErrorValues.TickSize));
                }
             }
          }
