@@ -268,7 +268,7 @@ namespace ElnoRioServer
                     }
                     link.User = user; link.Account = accountId;
                     _send(link, TypeId.session, mid, _body(), true);
-                    if ((filters & 256) == 0) return;
+                    if ((filters & (uint)EventFilters.Replay) == 0) return;
                     _balance(link, account, TypeId.balance_replay);
                     foreach (var p in _positions.Where(p => p.Account == accountId)) _position(link, p, TypeId.position_replay);
                     // each order as it stands, once with each fill it had (once with none if it has none)
