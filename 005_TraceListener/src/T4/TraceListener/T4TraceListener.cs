@@ -90,7 +90,7 @@ namespace T4.TraceListener
         private TraceConnection moTraceConnection;
 
         /// <summary>
-        /// Set to false in both constructors and read nowhere in the shown code.
+        /// Set to false in both constructors and read nowhere.
         /// </summary>
         private bool mbDeleteOldFilesRunning;
 
@@ -330,8 +330,8 @@ namespace T4.TraceListener
                         if (moTraceConnection != null && oErrorList.Count > 0 )
                             moTraceConnection.WriteLine(oErrorList );
 
-                        // mbTiming is set to false in the constructors and nothing shown sets it
-                        // true, so this branch depends on code elsewhere.
+                        // mbTiming is set to false in the constructors and nothing sets it true,
+                        // so timing messages are not written to a timing file.
                         if (mbTiming && (oTimingList.Count > 0))
                             moTimingFile = WriteToTimingFile(moTimingFile, oTimingList);
 
@@ -496,7 +496,6 @@ namespace T4.TraceListener
             bool bDriveOK;
             string sAppPath;
             string[] laPath;
-            string lsDriveArray;
             int liPointer;
 
             // Check if the trace listener is configured with a drive and file for trace logs
@@ -569,8 +568,7 @@ namespace T4.TraceListener
             bDriveOK = false;
             foreach (String driveName in Directory.GetLogicalDrives())
             {
-                lsDriveArray = driveName;
-                if (msPath.StartsWith(lsDriveArray, StringComparison.OrdinalIgnoreCase))
+                if (msPath.StartsWith(driveName, StringComparison.OrdinalIgnoreCase))
                 {
                     bDriveOK = true;
                     break;
@@ -628,7 +626,7 @@ namespace T4.TraceListener
         }
 
         /// <summary>
-        /// Not called by the shown code, since WriteIndent writes nothing.
+        /// Not called, since WriteIndent writes nothing.
         /// </summary>
         private string GetIndent()
         {
@@ -742,7 +740,6 @@ namespace T4.TraceListener
         /// </summary>
         public string GetCPUVersion()
         {
-            string sInfo;
             string sCores;
             string sArchitecture;
             string sIdentifer;
@@ -755,9 +752,7 @@ namespace T4.TraceListener
             sLevel = Environment.GetEnvironmentVariable("PROCESSOR_LEVEL");
             sRevision = Environment.GetEnvironmentVariable("PROCESSOR_REVISION");
 
-            sInfo = string.Format("Architecture: {0}, Level: {1}, Revision: {2}, Identifier: {3}, Cores: {4}", sArchitecture, sLevel, sRevision, sIdentifer, sCores);
-
-            return sInfo;
+            return string.Format("Architecture: {0}, Level: {1}, Revision: {2}, Identifier: {3}, Cores: {4}", sArchitecture, sLevel, sRevision, sIdentifer, sCores);
         }
 
         /// <summary>
@@ -768,7 +763,6 @@ namespace T4.TraceListener
         {
             string sPath;
             string sDrive;
-            string lsDriveArray;
             bool bDriveOK;
 
             sPath = "d:\\t4\\trace\\";
@@ -785,8 +779,7 @@ namespace T4.TraceListener
             bDriveOK = false;
             foreach (String driveName in Directory.GetLogicalDrives())
             {
-                lsDriveArray = driveName;
-                if (Strings.UCase(sDrive) == Strings.UCase(lsDriveArray))
+                if (Strings.UCase(sDrive) == Strings.UCase(driveName))
                 {
                     bDriveOK = true;
                     break;

@@ -18,14 +18,12 @@ namespace T4.TraceListener
 
         public TimingFile(string psPathFile, string psInstance)
         {
-            int liProcessID;
             string lsProcessID;
             string lsInstance;
 
             try
             {
-                liProcessID = System.Diagnostics.Process.GetCurrentProcess().Id;
-                lsProcessID = liProcessID.ToString();
+                lsProcessID = System.Diagnostics.Process.GetCurrentProcess().Id.ToString();
 
                 lsInstance = "";
                 if (psInstance != "")
