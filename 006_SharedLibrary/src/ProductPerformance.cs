@@ -424,7 +424,7 @@ namespace SharedLibrary
             get 
             { 
                 if(nTrades > 0)
-                    return nContractsTraded/((int)nTrades);
+                    return nContractsTraded/nTrades;
                 return 0;
             }
         }

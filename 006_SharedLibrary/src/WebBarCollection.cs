@@ -19,9 +19,9 @@ namespace SharedLibrary
             barTimeInSeconds = _barTimeInSeconds;
             // Splits the bar length into hours, minutes and seconds. Example: 3725 seconds becomes
             // 1:02:05.
-            int barBinFullHours = (int)(barTimeInSeconds / (60 * 60));
-            int barBinMinutes = (int)((barTimeInSeconds - (barBinFullHours * 3600)) / (60));
-            int barBinSeconds = (int)barTimeInSeconds - (barBinFullHours * 3600) - (barBinMinutes * 60);
+            int barBinFullHours = barTimeInSeconds / (60 * 60);
+            int barBinMinutes = (barTimeInSeconds - (barBinFullHours * 3600)) / (60);
+            int barBinSeconds = barTimeInSeconds - (barBinFullHours * 3600) - (barBinMinutes * 60);
             barTime = new TimeSpan(barBinFullHours, barBinMinutes, barBinSeconds);
             WebBar bar;
             foreach (DataRow row in table.Rows)
