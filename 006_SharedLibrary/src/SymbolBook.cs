@@ -271,14 +271,11 @@ namespace SharedLibrary
 
                 public void UpdateBook(bool isBid, int pos, float price, int size)
                 {
-                        BookEntry be;
-
                         lock (this)
                         {
                                 if (price != 0)
                                 {
-                                        be = new BookEntry(isBid, pos, symbol.ConvertPriceToTicks(price), size);
-                                        UpdateBookEntry(be);
+                                        UpdateBookEntry(new BookEntry(isBid, pos, symbol.ConvertPriceToTicks(price), size));
                                 }
                         }
                 }
@@ -383,7 +380,7 @@ namespace SharedLibrary
                         // A crossed or locked book (best bid >= best ask) is resolved by dropping
                         // both best levels, repeating until the book is uncrossed or a side
                         // empties.
-                        while ((asks.Count > 0) && (bids.Count > 0))        // cap the available space
+                        while ((asks.Count > 0) && (bids.Count > 0))        // uncross the book
                         {
                                 if (bids.First.Value.Price >= asks.First.Value.Price)        // not allowed
                                 {

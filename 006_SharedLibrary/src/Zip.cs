@@ -20,7 +20,7 @@ namespace SharedLibrary
         /// </summary>
         public bool ProcessZipFile(string fileName, ZipFileEnumCallback zCallback)
         {
-            bool exists = true;
+            bool succeeded = true;
             FileStream file = null;
             ZipInputStream z = null;
 
@@ -31,15 +31,14 @@ namespace SharedLibrary
                 ZipEntry theEntry;
                 while ((theEntry = z.GetNextEntry()) != null)
                 {
-                    string file2 = theEntry.Name;
                     // The callback must read the entry before returning; the next GetNextEntry
                     // moves the shared stream on.
-                    zCallback(file2, z);
+                    zCallback(theEntry.Name, z);
                 }
             }
             catch
             {
-                exists = false;
+                succeeded = false;
             }
 
             if (z != null)
@@ -47,7 +46,7 @@ namespace SharedLibrary
             if (file != null)
                 file.Close();
 
-            return exists;
+            return succeeded;
         }
 
         /// <summary>
