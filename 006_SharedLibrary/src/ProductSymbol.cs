@@ -113,7 +113,7 @@ namespace SharedLibrary
         
         /// <summary>
         /// All six session times start at the application time when the object is built; nothing
-        /// shown here ever updates them.
+        /// in this library updates them.
         /// </summary>
         protected DateTime weekSessionOpen = SharedAcrossApp.GetApplicationTime();
         protected DateTime weekSessionClose = SharedAcrossApp.GetApplicationTime();
