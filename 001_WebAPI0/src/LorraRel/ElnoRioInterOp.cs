@@ -291,7 +291,7 @@ namespace LorraRel
                 if (!isTradeLoggedIn)
                 {
                     LogMessage("OnConnectionStatus", "LoginFailure - verify that username, password is correct AND that the platform is permissioned, msg=" + status.Message);
-                    StatusCallback(4, "", 0);
+                    StatusCallback((int)StatusCallbackCodes.LoginFailure, "", 0);
                 }
             }
         }
@@ -461,7 +461,7 @@ namespace LorraRel
                     LogMessage("OnPriceConnectionStatus", "Price Login Success");
 
                     // Status 3 is sent once, on the first price connection.
-                    StatusCallback(3, "", 0);
+                    StatusCallback((int)StatusCallbackCodes.LoginSuccess, "", 0);
                 }
             }
 

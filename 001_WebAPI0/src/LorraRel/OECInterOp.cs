@@ -105,14 +105,14 @@ namespace LorraRel
         private void oecClient_OnDisconnected(bool unexpected)
         {
             LogMessage("OnDisconnected", "Disconnected, unexpected=" + unexpected.ToString());
-            StatusCallback(2, "", 0);
+            StatusCallback((int)StatusCallbackCodes.Disconnected, "", 0);
         }
 
         private void oecClient_OnLoginFailed(OEC.Data.FailReason reason)
         {
             LogMessage("OnLoginFailed", "LoginFailure - verify that username, password is correct AND that the platform is permissioned, msg=" + reason);
             // Code 4 carries the failure reason text and its length.
-            StatusCallback(4, reason.ToString(), reason.ToString().Length);
+            StatusCallback((int)StatusCallbackCodes.LoginFailure, reason.ToString(), reason.ToString().Length);
         }
 
         /// <summary>
@@ -122,9 +122,9 @@ namespace LorraRel
         private void oecClient_OnLoginComplete()
         {
             LogMessage("OnLoginComplete", "Login Success");
-            StatusCallback(1, "", 0);
+            StatusCallback((int)StatusCallbackCodes.Connected, "", 0);
             ProcessAccounts();
-            StatusCallback(3, "", 0);
+            StatusCallback((int)StatusCallbackCodes.LoginSuccess, "", 0);
 
             //Subscribe on reconnect
             bool found;

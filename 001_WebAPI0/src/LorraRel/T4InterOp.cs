@@ -410,7 +410,7 @@ namespace LorraRel
                     // open. The catch only logs the failure.
                     traderFile.Close();
                     // Status code 3 is sent only after the traders file was written without error.
-                    StatusCallback(3, "", 0);
+                    StatusCallback((int)StatusCallbackCodes.LoginSuccess, "", 0);
                 }
                 catch
                 {
