@@ -798,21 +798,21 @@ namespace LorraRel
 
         void OnPositionEvent(IPosition elnoRioPosition, Trading.PositionEvent positionEvent)
         {
-            Dictionary<string, IPosition> accountPointer;
+            Dictionary<string, IPosition> accountPositions;
 
             lock (positionCollection)
             {
-                if (!positionCollection.TryGetValue(positionEvent.Account.Name, out accountPointer))
+                if (!positionCollection.TryGetValue(positionEvent.Account.Name, out accountPositions))
                 {
-                    accountPointer = new Dictionary<string, IPosition>();
-                    positionCollection.Add(positionEvent.Account.Name, accountPointer);
+                    accountPositions = new Dictionary<string, IPosition>();
+                    positionCollection.Add(positionEvent.Account.Name, accountPositions);
                 }
 
                 // The first IPosition object per symbol is kept. Later events for the symbol only
                 // log.
-                if (!accountPointer.ContainsKey(elnoRioPosition.Instrument.Symbol))
+                if (!accountPositions.ContainsKey(elnoRioPosition.Instrument.Symbol))
                 {
-                    accountPointer.Add(elnoRioPosition.Instrument.Symbol, elnoRioPosition);
+                    accountPositions.Add(elnoRioPosition.Instrument.Symbol, elnoRioPosition);
                 }
             }
 
@@ -879,14 +879,14 @@ namespace LorraRel
         /// </summary>
         int CalcNetPosition(string accountName, Position position, out int sodPos, out int sodPrice, out int buys, out int sells, out int avgPrice)
         {
-            int netPos, day_buys, day_sells;
+            int netPos, sod_buys, sod_sells;
             double dAvgTradePrice = 0.0;
             double dAvgPosPrice = 0.0;
 
             buys = sells = avgPrice = 0; // zero all out
             sodPos = 0;      // this will be backed out
 
-            day_buys = day_sells = 0;
+            sod_buys = sod_sells = 0;
             netPos = 0;
 
             LogMessage("CalcNP", "Calculate Position and AvgPrice for " + position.Instrument.Symbol.ToString());
@@ -899,15 +899,15 @@ namespace LorraRel
                 fillSize = (int)Math.Abs(pe.FillQuantity);
 
                 if (pe.Side == Side.Buy)
-                    day_buys += fillSize;
+                    sod_buys += fillSize;
                 else if (pe.Side == Side.Sell)
-                    day_sells += fillSize;
+                    sod_sells += fillSize;
 
                 // a sell's value counts against the buys', so the sum over the signed net is the average
                 dAvgPosPrice += ((pe.Side == Side.Sell ? -fillSize : fillSize) * pe.FillPrice.ToDouble());
 
                 LogMessage("SOD-Fill", position.Instrument.Symbol.ToString() +
-                                        ", Buys/Sells= (" + day_buys.ToString() + "/" + day_sells.ToString() +
+                                        ", Buys/Sells= (" + sod_buys.ToString() + "/" + sod_sells.ToString() +
                                         "), Price=" + pe.FillPrice.ToString() +
                                         ", Quantity=" + pe.FillQuantity.ToString());
 
@@ -915,7 +915,7 @@ namespace LorraRel
 
             // Only the position executions count toward the start-of-day figure. Order fills are
             // added on top of this further down.
-            sodPos = (day_buys - day_sells);
+            sodPos = (sod_buys - sod_sells);
             // The trade-price sum starts from the start-of-day notional, so the day average takes
             // in both sets of fills.
             dAvgTradePrice = dAvgPosPrice;
@@ -960,7 +960,7 @@ namespace LorraRel
 
             // recalc net position
             //
-            netPos = day_buys - day_sells + (buys - sells);
+            netPos = sod_buys - sod_sells + (buys - sells);
 
             // If the net worked out from the position executions plus the day order fills differs
             // from the broker's position quantity, the broker figure wins. The start-of-day
@@ -1015,10 +1015,10 @@ namespace LorraRel
 
         public bool EnumerateAllPositionsAndOrders()
         {
-            bool hadOvernightPositions = false;
+            bool hadPositions = false;
             int netPos;
             int buys, sells, avgPrice;
-            int day_netPos, day_posPrice;
+            int sodPos, sodPrice;
             string exchange;
 
             SortedList<string, IOrder> orderList = new SortedList<string, IOrder>();
@@ -1035,7 +1035,7 @@ namespace LorraRel
 
             foreach (Account account in session.Accounts)
             {
-                Dictionary<string, IPosition> accountPointer;
+                Dictionary<string, IPosition> accountPositions;
                 double dBalance = 0.0;
 
                 LogMessage("Enumerate Account", account.Name);
@@ -1065,9 +1065,9 @@ namespace LorraRel
                 {
                     // for each position for the given account
                     //
-                    if (positionCollection.TryGetValue(account.Name, out accountPointer))
+                    if (positionCollection.TryGetValue(account.Name, out accountPositions))
                     {
-                        foreach (IPosition position in accountPointer.Values)
+                        foreach (IPosition position in accountPositions.Values)
                         {
 
                             // create a local sorted list of orders to this position so we issue order
@@ -1102,10 +1102,10 @@ namespace LorraRel
                             // CalcNetPosition locks orderCollection again. This runs while
                             // positionCollection is held, so the lock order is positions, then
                             // orders.
-                            netPos = CalcNetPosition(account.Name, (Position)position, out day_netPos, out day_posPrice, out buys, out sells, out avgPrice);
+                            netPos = CalcNetPosition(account.Name, (Position)position, out sodPos, out sodPrice, out buys, out sells, out avgPrice);
 
                             LogMessage("Enumerate Position", position.Instrument.Symbol +
-                                                              ", SOD=" + day_netPos.ToString() +
+                                                              ", SOD=" + sodPos.ToString() +
                                                               ", Net=" + netPos.ToString() +
                                                               ", Buys=" + buys.ToString() +
                                                               ", Sells=" + sells.ToString()
@@ -1113,15 +1113,15 @@ namespace LorraRel
 
                             // overnight positions are reported as a start of day position first
                             //
-                            if (day_netPos != 0)
+                            if (sodPos != 0)
                             {
-                                LogMessage("Enumerate Overnight Trade", position.Instrument.Symbol + ", Price=" + day_posPrice.ToString() + ", Size=" + day_netPos.ToString());
+                                LogMessage("Enumerate Overnight Trade", position.Instrument.Symbol + ", Price=" + sodPrice.ToString() + ", Size=" + sodPos.ToString());
 
                                 // over night
                                 exchange = position.Instrument.Exchange.Code.ToString();
                                 PositionCallback(account.Name, account.Name.Length,
                                                              balanceString, balanceString.Length,
-                                                             exchange, exchange.Length, position.Instrument.ProductCode, position.Instrument.ProductCode.Length, position.Instrument.Symbol, position.Instrument.Symbol.Length, true, day_posPrice, day_netPos, 0, 0);
+                                                             exchange, exchange.Length, position.Instrument.ProductCode, position.Instrument.ProductCode.Length, position.Instrument.Symbol, position.Instrument.Symbol.Length, true, sodPrice, sodPos, 0, 0);
                             }
 
                             LogMessage("Enumerate Position", position.Instrument.Symbol + ", Net=" + netPos.ToString());
@@ -1130,9 +1130,8 @@ namespace LorraRel
                             PositionCallback(account.Name, account.Name.Length,
                                                        balanceString, balanceString.Length,
                                                        exchange, exchange.Length, position.Instrument.ProductCode, position.Instrument.ProductCode.Length, position.Instrument.Symbol, position.Instrument.Symbol.Length, false, avgPrice, netPos, buys, sells);
-                            // Set for any position that is enumerated, not only for overnight
-                            // ones.
-                            hadOvernightPositions = true;
+                            // Set for any position that is enumerated, overnight or not.
+                            hadPositions = true;
 
                             // its assumed that orders added to download collection prior to
                             // PositionEvents for the day --- if that's the case, then simply process the download table prior to
@@ -1168,7 +1167,7 @@ namespace LorraRel
 
             LogMessage("Enumerate All", " Positions and Orders .. Completed");
 
-            return hadOvernightPositions;
+            return hadPositions;
         }
 
         /// <summary>

@@ -566,7 +566,7 @@ namespace LorraRel
             {
                 LogMessage("Enumerate Account", account.Name);
                 string cashOnHand;
-                double tCach = 0;
+                double totalCash = 0;
                 foreach (OEC.API.Balance bal in account.Balances)
                 {
                     LogMessage("Enumerate Account Balance", account.Name + ", CashOnHand=" + bal.Cash.ToString() + ", LiqValue=" + bal.NetLiq.ToString()
@@ -574,9 +574,9 @@ namespace LorraRel
 
                     // Cash on hand is the sum of Cash over all of the account's balances, sent as
                     // text.
-                    tCach += bal.Cash;
+                    totalCash += bal.Cash;
                 }
-                cashOnHand = tCach.ToString();
+                cashOnHand = totalCash.ToString();
                 AccountCallback(account.Name, account.Name.Length, cashOnHand, cashOnHand.Length);
 
                 foreach (OEC.API.Order order in oecClient.Orders)
@@ -898,8 +898,8 @@ namespace LorraRel
         {
             // Sides the platform cannot map become -1. GetInvalidParts is then expected to stop
             // the order before it is sent.
-            const OEC.Data.OrderSide def_side2 = (OEC.Data.OrderSide)(-1);
-            OEC.Data.OrderSide side = def_side2;
+            const OEC.Data.OrderSide undefinedSide = (OEC.Data.OrderSide)(-1);
+            OEC.Data.OrderSide side = undefinedSide;
             OEC.Data.OrderType type = OEC.Data.OrderType.Market;
 
             OEC.Data.OrderFlags flags = OEC.Data.OrderFlags.None;
@@ -924,7 +924,7 @@ namespace LorraRel
                 {
                     case DLLTradeTypes.Long: side = OEC.Data.OrderSide.Buy; break;
                     case DLLTradeTypes.Short: side = OEC.Data.OrderSide.Sell; break;
-                    default: side = def_side2; break;
+                    default: side = undefinedSide; break;
                 }
                 switch (orderType)
                 {

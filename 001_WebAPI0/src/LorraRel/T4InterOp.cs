@@ -631,7 +631,7 @@ namespace LorraRel
             bool isFill, string info)
         {
             string marketID;
-            string name;
+            string uniqueID;
             int price, price2, lots, nFilled;
             int lastTradePrice, fillPrice, fillSize;
             int fill_ET, avgPrice;
@@ -640,7 +640,7 @@ namespace LorraRel
             DLLOrderStates oState;
 
             marketID = order.MarketID;
-            name = order.UniqueID;
+            uniqueID = order.UniqueID;
 
             fill_ET =Book.ConvertToPlatformET(order.Time);
 
@@ -698,7 +698,7 @@ namespace LorraRel
                     order.Market.ExchangeID, order.Market.ExchangeID.Length,
                     order.Market.ContractID, order.Market.ContractID.Length,
                     marketID, marketID.Length,
-                    name, name.Length,
+                    uniqueID, uniqueID.Length,
                     order.Tag, order.Tag.Length,
                     order.Username, order.Username.Length,
                     tType, oType, oState, price, price2, lots, 
