@@ -982,7 +982,7 @@ namespace LorraRel
                 // take the SOD price from the ZF position
                 // 
                 dAvgTradePrice -= dAvgPosPrice;
-                dAvgPosPrice = (double)position.LastEvent.AverageFillPrice.ToDouble();
+                dAvgPosPrice = position.LastEvent.AverageFillPrice.ToDouble();
                 // The signed sum over the signed net: buys 2@100 and a sell 1@99 give 101, and a
                 // short position's average is a price too. A net of zero gives an average price
                 // of 0.

@@ -660,8 +660,6 @@ namespace LorraRel
                         foreach (OEC.API.Fill fill in ob.Value.Fills)
                         {
 
-                            int fillPrice = OECInterOp.Book.ConvertToTicks(fill.Price, ob.Value.Contract.TickSize);
-                            int fillSize = fill.Quantity;
                             DoOrderCallback(ob.Value, null, fill, true, false, "EnumerateFill(" + ob.Key + ") ");
                         }
                     }

@@ -62,9 +62,8 @@ namespace LorraRel
                 sslStream.AuthenticateAsClient(server);
                 success = true;
             }
-            catch (AuthenticationException e)
+            catch (AuthenticationException)
             {
-                string err = e.Message;
             }
             // False only for a failed handshake. Other exceptions, such as a failed connection,
             // reach the caller.
@@ -129,10 +128,9 @@ namespace LorraRel
                 // once, and no further read starts.
                 if (bytesReceived > 0) stream.BeginRead(buffer, 0, buffer.Length, new AsyncCallback(ReceiveCallback), stream); // block on next read
             }
-            catch (Exception e)
+            catch (Exception)
             {
                 // error
-                string err = e.Message;
             }
         }
 
@@ -160,10 +158,9 @@ namespace LorraRel
                     }
                 }
             }
-            catch (Exception e)
+            catch (Exception)
             {
                 // error
-                string err = e.Message;
             }
         }
 
@@ -186,10 +183,9 @@ namespace LorraRel
                     }
                 }
             }
-            catch (Exception e)
+            catch (Exception)
             {
                 // error
-                string err = e.Message;
                 lock (pendingMessages) pendingMessages.Clear();
             }
         }

@@ -272,12 +272,12 @@ namespace LorraRel
                     // Ticks are divided by Numerator with integer division, so any remainder is
                     // cut off. For example, 1005 ticks with Numerator 10 gives 100.
                     bidPrice[i] = market.LastDepth.Bids[i].Ticks / market.Numerator;
-                    bidSize[i]  = (int)market.LastDepth.Bids[i].Volume;
+                    bidSize[i]  = market.LastDepth.Bids[i].Volume;
                 }
                 if (i < market.LastDepth.Offers.Count)
                 {
                     askPrice[i] = market.LastDepth.Offers[i].Ticks / market.Numerator;
-                    askSize[i]  = (int)market.LastDepth.Offers[i].Volume;
+                    askSize[i]  = market.LastDepth.Offers[i].Volume;
                 }
             }
             // A depth-only update sends a last price, time and size of 0. The native side tells it
@@ -315,12 +315,12 @@ namespace LorraRel
                     if (i < market.LastDepth.Bids.Count)
                     {
                         bidPrice[i] = market.LastDepth.Bids[i].Ticks / market.Numerator;
-                        bidSize[i]  = (int)market.LastDepth.Bids[i].Volume;
+                        bidSize[i]  = market.LastDepth.Bids[i].Volume;
                     }
                     if (i < market.LastDepth.Offers.Count)
                     {
                         askPrice[i] = market.LastDepth.Offers[i].Ticks / market.Numerator;
-                        askSize[i]  = (int)market.LastDepth.Offers[i].Volume;
+                        askSize[i]  = market.LastDepth.Offers[i].Volume;
                     }
                 }
                 PriceUpdateCallback(market.MarketID, p, et, lastTradeVolume, bidPrice, bidSize, askPrice, askSize);
@@ -570,12 +570,12 @@ namespace LorraRel
                                     size = 0;
                                     if (order.BuySell == T4.BuySell.Buy)
                                     {
-                                        size = (int)trade.Volume;
+                                        size = trade.Volume;
                                     }
                                     else if (order.BuySell == T4.BuySell.Sell)
                                     {
                                         // A BuySell that is neither Buy nor Sell leaves size at 0.
-                                        size = -1 * (int)trade.Volume;
+                                        size = -1 * trade.Volume;
                                     }
                                 
                                     PositionCallback(
@@ -656,7 +656,7 @@ namespace LorraRel
             if(trade != null)
             {
                 fillPrice = trade.Ticks / order.Market.Numerator;
-                fillSize = (int)trade.Volume;
+                fillSize = trade.Volume;
                 try
                 {
                     // The average fill is also divided by Numerator. If
@@ -778,8 +778,8 @@ namespace LorraRel
             // lots is the current volume and nFilled is the total filled. GetCompleteState
             // compares these two.
             oState = MapOrderState(order);
-            lots = (int)order.CurrentVolume;
-            nFilled = (int)order.TotalFillVolume;
+            lots = order.CurrentVolume;
+            nFilled = order.TotalFillVolume;
         }
         
         private DLLOrderStates MapOrderState(Order order)
