@@ -90,12 +90,12 @@ namespace LorraRel
 
 
         //***********************************************************************************
-        // use BeginReceive() to start asynchronous reading, and call BeginReceive() again in
-        // ReceiveCallback() to continue reading.  This way, one ReceiveCallback() call will
+        // use BeginReceive() to start asynchronous reading; ReceiveCallback() starts the next
+        // read itself to continue reading.  This way, one ReceiveCallback() call will
         // always "block" until there is received data.  Therefore, only one ReceiveCallback()
         // should be running at a time.  When it gets the data, it will send the data back
-        // to C/C++, and call succeedly call BeginReceive() to block on the read again until
-        // more data is received.
+        // to C/C++, and then start the next read to block again until more data is
+        // received.
         //***********************************************************************************
         public void BeginReceive()
         {
