@@ -17,7 +17,7 @@ namespace TMInterOp
         private double[] clientPublic = new double[4];
         private double[] clientKey = new double[4];
         private double[] XPrime = new double[4];
-        private double[] Alpha1 = new double[4];
+        private double[] Alpha = new double[4];
         private string serverPublicStr = "";
         public string clientKeyStr;
         public string clientPublicStr;
@@ -39,13 +39,13 @@ namespace TMInterOp
             int prime0, int prime1, int prime2, int prime3, int cOffset, int sOffset)
         {
             sessionID = sID;
-            Alpha1[0] = alpha0;
+            Alpha[0] = alpha0;
             XPrime[0] = prime0;
-            Alpha1[1] = alpha1;
+            Alpha[1] = alpha1;
             XPrime[1] = prime1;
-            Alpha1[2] = alpha2;
+            Alpha[2] = alpha2;
             XPrime[2] = prime2;
-            Alpha1[3] = alpha3;
+            Alpha[3] = alpha3;
             XPrime[3] = prime3;
             ServerOffset = sOffset;
             ClientOffset = cOffset;
@@ -87,7 +87,7 @@ namespace TMInterOp
             {
                 for (i = 0; i < 4; i++)
                 {
-                    Alpha1[i] = pAlpha[i];
+                    Alpha[i] = pAlpha[i];
                     XPrime[i] = pXPrime[i];
                 }
 
@@ -135,7 +135,7 @@ namespace TMInterOp
             for (i = 0; i < 4; i++)
             {
                 serverSecret[i] = RandomSecret();
-                serverPublic[i] = GetPow(Alpha1[i], serverSecret[i], XPrime[i]) + ServerOffset;
+                serverPublic[i] = GetPow(Alpha[i], serverSecret[i], XPrime[i]) + ServerOffset;
             }
 
             serverPublicStr = "";
@@ -151,7 +151,7 @@ namespace TMInterOp
             for (int i = 0; i < 4; i++)
             {
                 clientSecret[i] = RandomSecret();
-                clientPublic[i] = GetPow(Alpha1[i], ClientSecret[i], XPrime[i]) + ServerOffset;
+                clientPublic[i] = GetPow(Alpha[i], ClientSecret[i], XPrime[i]) + ServerOffset;
             }
 
             return true;
@@ -167,15 +167,15 @@ namespace TMInterOp
             return (int)(BitConverter.ToUInt32(data, 0) % 90000) + 10000;
         }
 
-        private double GetPow(double mX1, double mX2, double mX3)
+        private double GetPow(double baseValue, double exponent, double modulus)
         {
             double value;
             long a, b;
             long i = 1;
 
-            GetPowArray[i].Value = mX1;
+            GetPowArray[i].Value = baseValue;
             GetPowArray[i].b = 1;
-            value = GetMod(mX1 * mX1, mX3);
+            value = GetMod(baseValue * baseValue, modulus);
             b = 2;
             i = 2;
             GetPowArray[i].Value = value;
@@ -184,11 +184,11 @@ namespace TMInterOp
             bool done = false;
             while (!done)
             {
-                if (b * 2 >= mX2)
+                if (b * 2 >= exponent)
                     done = true;
                 else
                 {
-                    b = b * 2; value = GetMod(value * value, mX3);
+                    b = b * 2; value = GetMod(value * value, modulus);
                     i += 1;
                     GetPowArray[i].Value = value;
                     GetPowArray[i].b = b;
@@ -198,22 +198,22 @@ namespace TMInterOp
             a = i;
             while (a > 0)
             {
-                if (b == mX2)
+                if (b == exponent)
                     return value;
 
-                if ((GetPowArray[a].b + b) <= mX2)
+                if ((GetPowArray[a].b + b) <= exponent)
                 {
                     b += GetPowArray[a].b;
-                    value = GetMod(value * GetPowArray[a].Value, mX3);
+                    value = GetMod(value * GetPowArray[a].Value, modulus);
                 }
                 a = a - 1;
             }
             return value;
         }
 
-        private double GetMod(double X1, double X2)
+        private double GetMod(double dividend, double divisor)
         {
-            return (X1 - (((int)(X1 / X2)) * X2));
+            return (dividend - (((int)(dividend / divisor)) * divisor));
         }
 
         public bool RenewSessionHandShake()

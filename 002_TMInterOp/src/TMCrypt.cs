@@ -53,7 +53,7 @@ namespace TMInterOp
         public unsafe byte[] Decrypt(byte* pBuf, int nBytes, string Key)
         {
             int i = 0;
-            byte[] x = null;
+            byte[] result = null;
 
             try
             {
@@ -83,13 +83,13 @@ namespace TMInterOp
 
                 if (i > 0)
                 {
-                    x = new byte[i];
-                    System.Buffer.BlockCopy(dbuf, 0, x, 0, i);
+                    result = new byte[i];
+                    System.Buffer.BlockCopy(dbuf, 0, result, 0, i);
                 }
             }
             catch { }
 
-            return x;
+            return result;
         }
 
         public char[] SSLPost(string post, string link, string contentType, string acceptType, string soapAction)
