@@ -195,9 +195,9 @@ Public Class DateRange
         ' Both sides are normalized so the earliest start and the latest end can be taken. 10-5
         ' expanded with 12 gives 5-12, and the result is always normal.
         Dim thisRange As DateRange = Me.Normalized()
-        Dim theseRange As DateRange = poRng.Normalized()
-        Dim startRange As Date = If(theseRange.StartDate.CompareTo(thisRange.StartDate) < 0, theseRange.StartDate, thisRange.StartDate)
-        Dim endRange As Date = If(theseRange.EndDate.CompareTo(thisRange.EndDate) > 0, theseRange.EndDate, thisRange.EndDate)
+        Dim otherRange As DateRange = poRng.Normalized()
+        Dim startRange As Date = If(otherRange.StartDate.CompareTo(thisRange.StartDate) < 0, otherRange.StartDate, thisRange.StartDate)
+        Dim endRange As Date = If(otherRange.EndDate.CompareTo(thisRange.EndDate) > 0, otherRange.EndDate, thisRange.EndDate)
         Return New DateRange(startRange, endRange)
     End Function
 

@@ -77,13 +77,13 @@ Public NotInheritable Class EncodingUtil
 
     Public Shared Function Decode7BitInt(ByVal rdr As BinaryReader) As Integer
         Dim iValue As Integer = 0
-        Dim lValue As Integer = 0
+        Dim lShift As Integer = 0
         Dim lByte As Byte
         Do
             lByte = rdr.ReadByte()
             ' At shift 28 the top 4 bits land in the sign bit, which restores negative values.
-            iValue = iValue Or ((lByte And &H7F) << lValue)
-            lValue += 7
+            iValue = iValue Or ((lByte And &H7F) << lShift)
+            lShift += 7
         Loop While (lByte And &H80) > 0
         Return iValue
     End Function
@@ -142,14 +142,14 @@ Public NotInheritable Class EncodingUtil
 
     Public Shared Function Decode7BitLong(ByVal rdr As BinaryReader) As Long
         Dim lValue As Long = 0
-        Dim lTemp As Integer = 0
+        Dim lShift As Integer = 0
         Dim lByte As Byte
         Do
             lByte = rdr.ReadByte()
             ' CLng before the shift keeps shifts of 32 and more from being masked to the 32-bit
             ' range. At shift 63 the last bit becomes the sign bit.
-            lValue = lValue Or (CLng(lByte And &H7F) << lTemp)
-            lTemp += 7
+            lValue = lValue Or (CLng(lByte And &H7F) << lShift)
+            lShift += 7
         Loop While (lByte And &H80) > 0
         Return lValue
     End Function
