@@ -626,10 +626,10 @@ Namespace T4
                     ' Open, high and close are stored as distances above the bar's low, so they
                     ' are never negative when the low really is the lowest price. For example, low
                     ' 1000, open 1050 and Numerator 25 give 2.
-                    EncodingUtil.Encode7BitInt(CInt(poMktState.BarOpenTicks - poMktState.BarLowTicks) \ poMktState.Numerator, oWriter)
-                    EncodingUtil.Encode7BitInt(CInt(poMktState.BarHighTicks - poMktState.BarLowTicks) \ poMktState.Numerator, oWriter)
+                    EncodingUtil.Encode7BitInt((poMktState.BarOpenTicks - poMktState.BarLowTicks) \ poMktState.Numerator, oWriter)
+                    EncodingUtil.Encode7BitInt((poMktState.BarHighTicks - poMktState.BarLowTicks) \ poMktState.Numerator, oWriter)
                     EncodingUtil.Encode7BitInt(piTickDelta, oWriter)
-                    EncodingUtil.Encode7BitInt(CInt(poMktState.BarCloseTicks - poMktState.BarLowTicks) \ poMktState.Numerator, oWriter)
+                    EncodingUtil.Encode7BitInt((poMktState.BarCloseTicks - poMktState.BarLowTicks) \ poMktState.Numerator, oWriter)
                     EncodingUtil.Encode7BitInt(poMktState.BarVolume, oWriter)
                     EncodingUtil.Encode7BitInt(poMktState.BarBidVolume, oWriter)
                     EncodingUtil.Encode7BitInt(poMktState.BarOfferVolume, oWriter)
@@ -639,10 +639,10 @@ Namespace T4
                 Else
                     EncodingUtil.Encode7BitInt(22, oWriter) 'Bar down.
                     EncodingUtil.Encode7BitLong(poMktState.BarCloseTime - poMktState.LastBarStartTime, oWriter)
-                    EncodingUtil.Encode7BitInt(CInt(poMktState.BarOpenTicks - poMktState.BarLowTicks) \ poMktState.Numerator, oWriter)
-                    EncodingUtil.Encode7BitInt(CInt(poMktState.BarHighTicks - poMktState.BarLowTicks) \ poMktState.Numerator, oWriter)
+                    EncodingUtil.Encode7BitInt((poMktState.BarOpenTicks - poMktState.BarLowTicks) \ poMktState.Numerator, oWriter)
+                    EncodingUtil.Encode7BitInt((poMktState.BarHighTicks - poMktState.BarLowTicks) \ poMktState.Numerator, oWriter)
                     EncodingUtil.Encode7BitInt(-1 * piTickDelta, oWriter)
-                    EncodingUtil.Encode7BitInt(CInt(poMktState.BarCloseTicks - poMktState.BarLowTicks) \ poMktState.Numerator, oWriter)
+                    EncodingUtil.Encode7BitInt((poMktState.BarCloseTicks - poMktState.BarLowTicks) \ poMktState.Numerator, oWriter)
                     EncodingUtil.Encode7BitInt(poMktState.BarVolume, oWriter)
                     EncodingUtil.Encode7BitInt(poMktState.BarBidVolume, oWriter)
                     EncodingUtil.Encode7BitInt(poMktState.BarOfferVolume, oWriter)
@@ -739,11 +739,11 @@ Namespace T4
                 If poMktState.TPOBaseTicks > poMktState.LastTPOBaseTicks Then
                     EncodingUtil.Encode7BitInt(30, oWriter) 'TPO up.
                     EncodingUtil.Encode7BitLong(poMktState.TPOStartTime - poMktState.LastTPOStartTime, oWriter)
-                    EncodingUtil.Encode7BitInt(CInt(poMktState.TPOBaseTicks - poMktState.LastTPOBaseTicks) \ poMktState.Numerator, oWriter)
+                    EncodingUtil.Encode7BitInt((poMktState.TPOBaseTicks - poMktState.LastTPOBaseTicks) \ poMktState.Numerator, oWriter)
                 Else
                     EncodingUtil.Encode7BitInt(31, oWriter) 'TPO down.
                     EncodingUtil.Encode7BitLong(poMktState.TPOStartTime - poMktState.LastTPOStartTime, oWriter)
-                    EncodingUtil.Encode7BitInt(CInt(-1 * (poMktState.TPOBaseTicks - poMktState.LastTPOBaseTicks)) \ poMktState.Numerator, oWriter)
+                    EncodingUtil.Encode7BitInt((-1 * (poMktState.TPOBaseTicks - poMktState.LastTPOBaseTicks)) \ poMktState.Numerator, oWriter)
                 End If
                 EncodingUtil.Encode7BitLong(oSetData.Length, Me.moWriter)
                 Me.moWriter.Write(oSetData.ToArray)
@@ -765,7 +765,7 @@ Namespace T4
                     End If
                     ' Each level is stored as its distance from this set's base price in Numerator
                     ' steps. For example, base 1000, level 1075 and Numerator 25 give 3.
-                    EncodingUtil.Encode7BitInt(CInt(moTPO.Ticks - poMktState.TPOBaseTicks) \ poMktState.Numerator, oWriter)
+                    EncodingUtil.Encode7BitInt((moTPO.Ticks - poMktState.TPOBaseTicks) \ poMktState.Numerator, oWriter)
                     EncodingUtil.Encode7BitInt(moTPO.Volume, oWriter)
                     EncodingUtil.Encode7BitInt(moTPO.BidVolume, oWriter)
                     EncodingUtil.Encode7BitInt(moTPO.OfferVolume, oWriter)

@@ -351,8 +351,7 @@ Public Class PerformanceTimer
 
   Public ReadOnly Property [ElapsedTimeSpan]() As TimeSpan
     Get
-      Dim loTimeSpan As New TimeSpan(Me._ElapsedTicks)
-      Return loTimeSpan
+      Return New TimeSpan(Me._ElapsedTicks)
     End Get
   End Property
 

@@ -209,8 +209,7 @@ Namespace T4
           loStream.Flush()
           loStream.Position = 0
           Dim sr As StreamReader = New StreamReader(loStream)
-          Dim str As String = sr.ReadToEnd()
-          Return str
+          Return sr.ReadToEnd()
         Catch ex As Exception
           Return psXML
         Finally
