@@ -104,7 +104,7 @@ Public Class MsgCBOECSMEOP
     ''' </summary>
     Protected Overrides Function BuildMessageXML() As String
         Dim oXmlDoc As XmlDocument = New XmlDocument()
-        Dim oXmlMsg As XmlNode = oXmlDoc.CreateNode(XmlNodeType.Element, CType(Me.MessageType, MessageType).ToString(), "")
+        Dim oXmlMsg As XmlNode = oXmlDoc.CreateNode(XmlNodeType.Element, Me.MessageType.ToString(), "")
         oXmlDoc.AppendChild(oXmlMsg)
 
         XMLUtil.SaveAttribute(oXmlMsg, "ClassKey", Me.ClassKey)

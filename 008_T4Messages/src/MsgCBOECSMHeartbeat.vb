@@ -56,7 +56,7 @@ Public Class MsgCBOECSMHeartbeat
     Protected Overrides Function BuildMessageXML() As String
         Dim oXmlDoc As XmlDocument = New XmlDocument()
         ' The XML is a bare element named after the message type, with no attributes.
-        Dim oXmlMsg As XmlNode = oXmlDoc.CreateNode(XmlNodeType.Element, CType(Me.MessageType, MessageType).ToString(), "")
+        Dim oXmlMsg As XmlNode = oXmlDoc.CreateNode(XmlNodeType.Element, Me.MessageType.ToString(), "")
         oXmlDoc.AppendChild(oXmlMsg)
 
         BuildMessageXML = oXmlMsg.OuterXml

@@ -119,7 +119,7 @@ Public Class MsgCBOECSMIndexValue
     ''' </summary>
     Protected Overrides Function BuildMessageXML() As String
         Dim oXmlDoc As XmlDocument = New XmlDocument()
-        Dim oXmlMsg As XmlNode = oXmlDoc.CreateNode(XmlNodeType.Element, CType(Me.MessageType, MessageType).ToString(), "")
+        Dim oXmlMsg As XmlNode = oXmlDoc.CreateNode(XmlNodeType.Element, Me.MessageType.ToString(), "")
         oXmlDoc.AppendChild(oXmlMsg)
         XMLUtil.SaveAttribute(oXmlMsg, "Symbol", Me.Symbol)
         Dim oXmlMD As XmlNode

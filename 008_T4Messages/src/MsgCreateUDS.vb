@@ -65,7 +65,7 @@ Public Class MsgCreateUDS
         ' For example, 120 detail bytes take 128 bytes here.
         loDataWriter.Write(CShort(Details.MessageType))
         loDataWriter.Write(Details.MessageVersion)
-        loDataWriter.Write(CInt(Details.Bytes.Length))
+        loDataWriter.Write(Details.Bytes.Length)
         loDataWriter.Write(Details.Bytes)
         ' next 5 are new with version 2 
         Message.WriteShortString(loDataWriter, ExchangeLoginID)

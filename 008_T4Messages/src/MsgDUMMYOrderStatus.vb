@@ -109,7 +109,7 @@ Public Class MsgDUMMYOrderStatus
         ' bytes.
         bw.Write(moCol.Count)
         For i = 0 To moCol.Count - 1
-            With CType(Me(i), Order)
+            With Me(i)
                 bw.Write(.OrderID)
                 bw.Write(.Success)
                 bw.Write(.Volume)
@@ -174,7 +174,7 @@ Public Class MsgDUMMYOrderStatus
         XMLUtil.SaveAttribute(lxmlTop, "Count", moCol.Count.ToString)
 
         For i = 0 To moCol.Count - 1
-            With CType(Me(i), Order)
+            With Me(i)
                 lxmlSub = lxml.CreateNode(XmlNodeType.Element, "Order", "")
                 lxmlTop.AppendChild(lxmlSub)
                 XMLUtil.SaveAttribute(lxmlSub, "OrderID", .OrderID.ToString)

@@ -88,7 +88,7 @@ Public Class MsgDUMMYOrderSubmit
         ' bytes after the two strings.
         bw.Write(moCol.Count)
         For i = 0 To moCol.Count - 1
-            With CType(Me(i), Order)
+            With Me(i)
                 bw.Write(.BuySell)
                 bw.Write(.Volume)
                 bw.Write(.Ticks)
@@ -150,7 +150,7 @@ Public Class MsgDUMMYOrderSubmit
         XMLUtil.SaveAttribute(lxmlTop, "Count", moCol.Count.ToString)
 
         For i = 0 To moCol.Count - 1
-            With CType(Me(i), Order)
+            With Me(i)
                 lxmlSub = lxml.CreateNode(XmlNodeType.Element, "Order", "")
                 lxmlTop.AppendChild(lxmlSub)
                 XMLUtil.SaveAttribute(lxmlSub, "BuySell", .BuySell.ToString)

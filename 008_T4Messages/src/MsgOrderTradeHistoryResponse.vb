@@ -315,7 +315,7 @@ Public Class MsgOrderTradeHistoryResponse
             XMLUtil.SaveAttribute(mXMLTradeNode, "SubmitTime", mTrade.SubmitTime)
             ' PriceType is saved by enum name, while BuySell, ContractType and StrategyType
             ' are saved as integers, so an XML consumer must parse this attribute differently.
-            XMLUtil.SaveAttribute(mXMLTradeNode, "PriceType", CType(mTrade.PriceType, PriceType).ToString)
+            XMLUtil.SaveAttribute(mXMLTradeNode, "PriceType", mTrade.PriceType.ToString)
             XMLUtil.SaveAttribute(mXMLTradeNode, "RTS", mTrade.RTS)
         Next
 

@@ -131,7 +131,7 @@ Public Class MsgWTOrderHistoryReport
 		Dim txml As New XmlDocument
 		Dim tXmlBase As XmlNode
 
-		tXmlBase = txml.CreateNode(XmlNodeType.Element, CType(Me.MessageType, MessageType).ToString(), "")
+		tXmlBase = txml.CreateNode(XmlNodeType.Element, Me.MessageType.ToString(), "")
 		txml.AppendChild(tXmlBase)
 
 		' XML readers look fields up by attribute name, so unlike the byte layout their order

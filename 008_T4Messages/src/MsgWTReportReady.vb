@@ -37,7 +37,7 @@ Public Class MsgWTReportReady
 
 		' The element is named after the MessageType enum member, so renaming WTReportReady
 		' changes the XML. No attributes are written.
-		tXmlBase = txml.CreateNode(XmlNodeType.Element, CType(Me.MessageType, MessageType).ToString(), "")
+		tXmlBase = txml.CreateNode(XmlNodeType.Element, Me.MessageType.ToString(), "")
 		txml.AppendChild(tXmlBase)
 
 		Return tXmlBase.OuterXml

@@ -89,7 +89,7 @@ Public Class MsgWTStatementLink
 		Dim txml As New XmlDocument
 		Dim tXmlBase As XmlNode
 
-		tXmlBase = txml.CreateNode(XmlNodeType.Element, CType(Me.MessageType, MessageType).ToString(), "")
+		tXmlBase = txml.CreateNode(XmlNodeType.Element, Me.MessageType.ToString(), "")
 		txml.AppendChild(tXmlBase)
 
 		XMLUtil.SaveAttribute(tXmlBase, "StatementDate", StatementDate)

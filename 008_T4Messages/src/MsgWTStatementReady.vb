@@ -88,7 +88,7 @@ Public Class MsgWTStatementReady
 		Dim txml As New XmlDocument
 		Dim tXmlBase As XmlNode
 
-		tXmlBase = txml.CreateNode(XmlNodeType.Element, CType(Me.MessageType, MessageType).ToString(), "")
+		tXmlBase = txml.CreateNode(XmlNodeType.Element, Me.MessageType.ToString(), "")
 		txml.AppendChild(tXmlBase)
 
 		ListToXML(tXmlBase)

@@ -178,7 +178,7 @@ Public Class MessageArray
         Dim sb As New System.Text.StringBuilder()
         Dim msg As Message
         For i As Integer = 0 To moCol.Count - 1
-            msg = CType(Me.Item(i), Message)
+            msg = Me.Item(i)
             sb.Append(msg.ToXML)
         Next
         ' Setting InnerXml parses the joined child XML and replaces only child nodes, so the Count
