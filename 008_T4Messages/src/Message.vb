@@ -353,8 +353,7 @@ Public Class Message
     End Function
 
     Public Function ToXML() As String
-        Dim sXml As String = BuildMessageXML()
-        Return sXml
+        Return BuildMessageXML()
     End Function
 
     ''' <summary>

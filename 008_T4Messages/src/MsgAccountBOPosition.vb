@@ -63,9 +63,7 @@ Public Class MsgAccountBOPosition : Inherits Message
 	''' makes ArrayList throw InvalidOperationException.
 	''' </summary>
 	Public Function GetEnumerator() As System.Collections.IEnumerator
-		Dim loList As IEnumerator
-		loList = moPositions.GetEnumerator()
-		Return loList
+		Return moPositions.GetEnumerator()
 	End Function
 
 	''' <summary>

@@ -38,9 +38,7 @@ Public Class MsgAccountComplete : Inherits Message
 	End Property
 
 	Public Function GetEnumerator() As System.Collections.IEnumerator
-		Dim loList As IEnumerator
-		loList = moCol.GetEnumerator()
-		Return loList
+		Return moCol.GetEnumerator()
 	End Function
 
 	Protected Overrides Sub InitMessageData()

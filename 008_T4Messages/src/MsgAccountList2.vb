@@ -128,9 +128,7 @@ Public Class MsgAccountList2
     ''' Yields Account objects in the order they were added.
     ''' </summary>
     Public Function GetEnumerator() As System.Collections.IEnumerator
-        Dim loRet As System.Collections.IEnumerator
-        loRet = moCol.GetEnumerator
-        Return loRet
+        Return moCol.GetEnumerator
     End Function
     ''' <summary>
     ''' Plain pair of strings, stored exactly as passed to Add.

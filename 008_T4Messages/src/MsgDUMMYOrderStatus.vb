@@ -209,8 +209,6 @@ Public Class MsgDUMMYOrderStatus
     ''' Lets For Each walk the orders. Calling Add during the walk invalidates the enumerator.
     ''' </summary>
     Public Function GetEnumerator() As System.Collections.IEnumerator
-        Dim ienum As System.Collections.IEnumerator
-        ienum = moCol.GetEnumerator
-        Return ienum
+        Return moCol.GetEnumerator
     End Function
 End Class

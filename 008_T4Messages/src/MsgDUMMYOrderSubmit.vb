@@ -181,8 +181,6 @@ Public Class MsgDUMMYOrderSubmit
     End Property
 
     Public Function GetEnumerator() As System.Collections.IEnumerator
-        Dim ienum As System.Collections.IEnumerator
-        ienum = moCol.GetEnumerator
-        Return ienum
+        Return moCol.GetEnumerator
     End Function
 End Class

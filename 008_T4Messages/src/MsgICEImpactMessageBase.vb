@@ -122,8 +122,7 @@ Public MustInherit Class MsgICEImpactMessageBase
     End Function
 
     Protected Function DecodeByteValue(ByVal pbData() As Byte, ByVal piOffset As Integer) As Byte
-        Dim lbValue As Byte = pbData(piOffset)
-        Return lbValue
+        Return pbData(piOffset)
     End Function
 
     Protected Function DecodeShortValue(ByVal pbData() As Byte, ByVal piOffset As Integer) As Int16

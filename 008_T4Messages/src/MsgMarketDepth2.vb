@@ -537,10 +537,6 @@ Public Class MsgMarketDepth2
     ''' Uses the stored change level and buffer; only the line cap differs.
     ''' </summary>
     Public Function ToMessage(ByVal penDepthLevels As DepthLevels) As Message
-        Dim oDepth As DepthData
-
-        oDepth = moDepth
-
         Return New Message(MessageType, MessageCategory, MessageVersion, mciMessageVersion, BuildMessageBytesImp(penDepthLevels, Me.ChangeLevel, Me.ChangeBuffer), False, False)
     End Function
 

@@ -49,8 +49,7 @@ Public Class MsgOrderPerformance3
 	''' enumerator.
 	''' </summary>
 	Public Function GetEnumerator() As System.Collections.IEnumerator
-		Dim oEnum As IEnumerator = moCol.GetEnumerator()
-		Return oEnum
+		Return moCol.GetEnumerator()
 	End Function
 	''' <summary>
 	''' Layout is AccountID, MarketID, Historical, an Int32 count, then per order a short string

@@ -78,11 +78,7 @@ Public Class MsgRDGetFile
   ''' Lets For Each run over the message directly, yielding File objects.
   ''' </summary>
   Public Function GetEnumerator() As System.Collections.IEnumerator
-    Dim oEnum As System.Collections.IEnumerator
-
-    oEnum = moCol.GetEnumerator
-
-    Return oEnum
+    Return moCol.GetEnumerator
   End Function
 
   Protected Overrides Function BuildMessageBytes() As Byte()

@@ -347,8 +347,7 @@ Public Class MsgNewsIndicator : Inherits Message
 	''' enumerator throw.
 	''' </summary>
 	Public Function GetEnumerator() As System.Collections.IEnumerator
-		Dim loResults As System.Collections.IEnumerator = moList.GetEnumerator
-		Return loResults
+		Return moList.GetEnumerator
 	End Function
 
 	Public Sub Remove(ByVal index As Integer)

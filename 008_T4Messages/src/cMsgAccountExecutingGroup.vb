@@ -118,8 +118,7 @@ Public Class MsgAccountExecutingGroupList
     ''' throw.
     ''' </summary>
     Public Function GetEnumerator() As IEnumerator
-        Dim oEnum As IEnumerator = moCol.GetEnumerator
-        Return oEnum
+        Return moCol.GetEnumerator
     End Function
 
     Protected Overrides Sub InitMessageData()

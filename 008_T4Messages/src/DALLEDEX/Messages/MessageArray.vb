@@ -82,8 +82,7 @@ Public Class MessageArray
     End Property
 
     Public Function GetEnumerator() As System.Collections.IEnumerator
-        Dim oEnum As IEnumerator = moCol.GetEnumerator
-        Return oEnum
+        Return moCol.GetEnumerator
     End Function
 
     Public Sub Remove(ByVal index As Integer)
