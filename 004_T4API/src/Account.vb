@@ -858,10 +858,10 @@ Public Class Account
                         ByVal piVolume As Integer, _
                         ByVal pdblLimitPrice As Double, _
                         ByVal pdblStopPrice As Double) As Order
-      ' CType(-1, OpenClose) is the value passed when no open/close choice is given. Empty tag,
+      ' OpenClose.Undefined is the value passed when no open/close choice is given. Empty tag,
       ' zero trail ticks and activation type 0 fill the remaining defaults.
       Return moPositions.SubmitNewOrder(poMarket, penBuySell, penPriceType, penTimeType, piVolume, pdblLimitPrice, pdblStopPrice, _
-                                        CType(-1, OpenClose), "", 0, 0, "", Nothing, Nothing)
+                                        OpenClose.Undefined, "", 0, 0, "", Nothing, Nothing)
    End Function
    Public Function SubmitNewOrder(ByVal poMarket As Market, _
                         ByVal penBuySell As BuySell, _
@@ -870,7 +870,7 @@ Public Class Account
                         ByVal piVolume As Integer, _
                         ByVal pdblLimitPrice As Double) As Order
       Return moPositions.SubmitNewOrder(poMarket, penBuySell, penPriceType, penTimeType, piVolume, pdblLimitPrice, 0.0, _
-                                        CType(-1, OpenClose), "", 0, 0, "", Nothing, Nothing)
+                                        OpenClose.Undefined, "", 0, 0, "", Nothing, Nothing)
    End Function
 
    ''' <summary>
@@ -918,7 +918,7 @@ Public Class Account
                         ByVal piLimitTicks As Integer, _
                         ByVal piStopTicks As Integer) As Order
       Return moPositions.SubmitNewOrder(poMarket, penBuySell, penPriceType, penTimeType, piVolume, piLimitTicks, piStopTicks, _
-                                        CType(-1, OpenClose), "", 0, 0, "", Nothing, Nothing)
+                                        OpenClose.Undefined, "", 0, 0, "", Nothing, Nothing)
    End Function
    Public Function SubmitNewOrder(ByVal poMarket As Market, _
                         ByVal penBuySell As BuySell, _
@@ -927,7 +927,7 @@ Public Class Account
                         ByVal piVolume As Integer, _
                         ByVal piLimitTicks As Integer) As Order
       Return moPositions.SubmitNewOrder(poMarket, penBuySell, penPriceType, penTimeType, piVolume, piLimitTicks, 0, _
-                                        CType(-1, OpenClose), "", 0, 0, "", Nothing, Nothing)
+                                        OpenClose.Undefined, "", 0, 0, "", Nothing, Nothing)
    End Function
 
    Public Function SubmitOrders(ByVal poMarket As Market) As OrderList.Submission

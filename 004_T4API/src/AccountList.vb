@@ -771,14 +771,14 @@ Public Class AccountList
   ''' same shape below, not this price one. Pass Doubles to give prices.
   ''' </summary>
   Public Function SubmitNewOrder(ByVal poAccount As Account, ByVal poMarket As Market, ByVal penBuySell As BuySell, ByVal penPriceType As PriceType, ByVal penTimeType As TimeType, ByVal piVolume As Integer, ByVal pdblLimitPrice As Double, ByVal pdblStopPrice As Double) As Order
-    ' Defaults are OpenClose -1, an empty tag, zero trail ticks, activation type 0, an empty
+    ' Defaults are OpenClose.Undefined, an empty tag, zero trail ticks, activation type 0, an empty
     ' activation value and no routing.
-    Return SubmitNewOrder(poAccount, poMarket, penBuySell, penPriceType, penTimeType, piVolume, pdblLimitPrice, pdblStopPrice, CType(-1, OpenClose), "", 0, 0, "", Nothing, Nothing)
+    Return SubmitNewOrder(poAccount, poMarket, penBuySell, penPriceType, penTimeType, piVolume, pdblLimitPrice, pdblStopPrice, OpenClose.Undefined, "", 0, 0, "", Nothing, Nothing)
   End Function
 
   Public Function SubmitNewOrder(ByVal poAccount As Account, ByVal poMarket As Market, ByVal penBuySell As BuySell, ByVal penPriceType As PriceType, ByVal penTimeType As TimeType, ByVal piVolume As Integer, ByVal pdblLimitPrice As Double) As Order
     ' Same defaults as above, with the stop price set to 0.
-    Return SubmitNewOrder(poAccount, poMarket, penBuySell, penPriceType, penTimeType, piVolume, pdblLimitPrice, 0, CType(-1, OpenClose), "", 0, 0, "", Nothing, Nothing)
+    Return SubmitNewOrder(poAccount, poMarket, penBuySell, penPriceType, penTimeType, piVolume, pdblLimitPrice, 0, OpenClose.Undefined, "", 0, 0, "", Nothing, Nothing)
   End Function
 
   ''' <summary>
@@ -800,12 +800,12 @@ Public Class AccountList
 
   Public Function SubmitNewOrder(ByVal poAccount As Account, ByVal poMarket As Market, ByVal penBuySell As BuySell, ByVal penPriceType As PriceType, ByVal penTimeType As TimeType, ByVal piVolume As Integer, ByVal piLimitTicks As Integer, ByVal piStopTicks As Integer) As Order
     ' Same defaults as the price overloads, with tick counts in place of prices.
-    Return SubmitNewOrder(poAccount, poMarket, penBuySell, penPriceType, penTimeType, piVolume, piLimitTicks, piStopTicks, CType(-1, OpenClose), "", 0, 0, "", Nothing, Nothing)
+    Return SubmitNewOrder(poAccount, poMarket, penBuySell, penPriceType, penTimeType, piVolume, piLimitTicks, piStopTicks, OpenClose.Undefined, "", 0, 0, "", Nothing, Nothing)
   End Function
 
   Public Function SubmitNewOrder(ByVal poAccount As Account, ByVal poMarket As Market, ByVal penBuySell As BuySell, ByVal penPriceType As PriceType, ByVal penTimeType As TimeType, ByVal piVolume As Integer, ByVal piLimitTicks As Integer) As Order
     ' Same defaults, with the stop ticks set to 0.
-    Return SubmitNewOrder(poAccount, poMarket, penBuySell, penPriceType, penTimeType, piVolume, piLimitTicks, 0, CType(-1, OpenClose), "", 0, 0, "", Nothing, Nothing)
+    Return SubmitNewOrder(poAccount, poMarket, penBuySell, penPriceType, penTimeType, piVolume, piLimitTicks, 0, OpenClose.Undefined, "", 0, 0, "", Nothing, Nothing)
   End Function
 
   ''' <summary>

@@ -170,7 +170,7 @@ Public Class Contract
             ' Built on first access from the IDs current at that time, then cached. Later details
             ' updates do not rebuild it.
             If moMarkets Is Nothing Then
-                moMarkets = New MarketList(moData, moDetails.ExchangeID, moDetails.ContractID, 0, CType(-1, ContractType), CType(-1, StrategyType), False)
+                moMarkets = New MarketList(moData, moDetails.ExchangeID, moDetails.ContractID, 0, ContractType.Any, StrategyType.Any, False)
                 moMarkets.Refresh()
             End If
             Return moMarkets
@@ -180,7 +180,7 @@ Public Class Contract
         Get
             ' Differs from Markets only in the final True argument and is cached separately.
             If moExpiredMarkets Is Nothing Then
-                moExpiredMarkets = New MarketList(moData, moDetails.ExchangeID, moDetails.ContractID, 0, CType(-1, ContractType), CType(-1, StrategyType), True)
+                moExpiredMarkets = New MarketList(moData, moDetails.ExchangeID, moDetails.ContractID, 0, ContractType.Any, StrategyType.Any, True)
                 moExpiredMarkets.Refresh()
             End If
             Return moExpiredMarkets

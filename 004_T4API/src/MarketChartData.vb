@@ -142,15 +142,15 @@ Public Class MarketChartData
   End Property
 
   ''' <summary>
-  ''' The aggressor is the opposite side of AtBidOrOffer: 1 maps to -1 and -1 maps to 1. Any other
-  ''' value, or no reader, gives 0.
+  ''' The aggressor is the opposite side of AtBidOrOffer: Buy maps to Sell and Sell maps to Buy. Any
+  ''' other value, or no reader, gives 0.
   ''' </summary>
   Public ReadOnly Property Aggressor() As BuySell
     Get
       If moReader IsNot Nothing Then
         Select Case moReader.AtBidOrOffer
-          Case 1 : Return -1
-          Case -1 : Return 1
+          Case T4.BuySell.Buy : Return T4.BuySell.Sell
+          Case T4.BuySell.Sell : Return T4.BuySell.Buy
         End Select
       End If
       Return 0

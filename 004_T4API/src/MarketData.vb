@@ -269,15 +269,15 @@ Public Class MarketData
     End Function
 
     ''' <summary>
-    ''' The shorter overloads pass an expiry date of 0 and -1 for both the contract type and the
+    ''' The shorter overloads pass an expiry date of 0 and Any for both the contract type and the
     ''' strategy type.
     ''' </summary>
     Public Function CreateMarketFilter(ByVal psExchangeID As String, ByVal psContractID As String, ByVal piExpiryDate As Integer) As MarketList
-        Return CreateMarketFilter(psExchangeID, psContractID, piExpiryDate, CType(-1, ContractType), CType(-1, StrategyType))
+        Return CreateMarketFilter(psExchangeID, psContractID, piExpiryDate, ContractType.Any, StrategyType.Any)
     End Function
 
     Public Function CreateMarketFilter(ByVal psExchangeID As String, ByVal psContractID As String) As MarketList
-        Return CreateMarketFilter(psExchangeID, psContractID, 0, CType(-1, ContractType), CType(-1, StrategyType))
+        Return CreateMarketFilter(psExchangeID, psContractID, 0, ContractType.Any, StrategyType.Any)
     End Function
 
     ''' <summary>
@@ -291,11 +291,11 @@ Public Class MarketData
     End Function
 
     Public Function CreateExpiredMarketFilter(ByVal psExchangeID As String, ByVal psContractID As String, ByVal piExpiryDate As Integer) As MarketList
-        Return CreateExpiredMarketFilter(psExchangeID, psContractID, piExpiryDate, CType(-1, ContractType), CType(-1, StrategyType))
+        Return CreateExpiredMarketFilter(psExchangeID, psContractID, piExpiryDate, ContractType.Any, StrategyType.Any)
     End Function
 
     Public Function CreateExpiredMarketFilter(ByVal psExchangeID As String, ByVal psContractID As String) As MarketList
-        Return CreateExpiredMarketFilter(psExchangeID, psContractID, 0, CType(-1, ContractType), CType(-1, StrategyType))
+        Return CreateExpiredMarketFilter(psExchangeID, psContractID, 0, ContractType.Any, StrategyType.Any)
     End Function
 
     ''' <summary>

@@ -350,9 +350,9 @@ Public Class Order
             moUpdateMessage.NewMaxShow = moUpdateMessage.CurrentMaxShow
       End Select
 
-      ' A pending value of 5 leaves the stored pending state as it was. Any other value replaces
-      ' it.
-      If loUpdate.ResponsePending <> CType(5, ResponsePending) Then
+      ' A pending value of NoChange leaves the stored pending state as it was. Any other value
+      ' replaces it.
+      If loUpdate.ResponsePending <> ResponsePending.NoChange Then
          moUpdateMessage.ResponsePending = loUpdate.ResponsePending
       End If
 
@@ -1003,7 +1003,7 @@ Public Class Order
 
 #Region " Add Orders "
 
-   Friend Function AddSubmissionOrder(ByVal poMessage As MsgOrderSubmission2, Optional ByVal penActivation As ActivationType = -1) As MsgOrderSubmission2.Order
+   Friend Function AddSubmissionOrder(ByVal poMessage As MsgOrderSubmission2, Optional ByVal penActivation As ActivationType = ActivationType.Undefined) As MsgOrderSubmission2.Order
       Dim loOrder As MsgOrderSubmission2.Order = poMessage.Add
 
       loOrder.ExchangeOrderID = moUpdateMessage.ExchangeOrderID
@@ -1020,9 +1020,9 @@ Public Class Order
       loOrder.TrailRevisionInterval = moUpdateMessage.TrailRevisionInterval
       loOrder.TrailRevisionChange = moUpdateMessage.TrailRevisionChange
 
-      ' The default of -1 keeps the stored activation type. Any other value overwrites the stored
-      ' type before it is copied into the message.
-      If penActivation <> -1 Then
+      ' The default of Undefined keeps the stored activation type. Any other value overwrites the
+      ' stored type before it is copied into the message.
+      If penActivation <> ActivationType.Undefined Then
          moUpdateMessage.ActivationType = penActivation
       End If
       loOrder.ActivationType = moUpdateMessage.ActivationType

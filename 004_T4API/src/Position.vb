@@ -510,9 +510,9 @@ Public Class Position
                                    ByVal piVolume As Integer, _
                                    ByVal pdblLimitPrice As Double, _
                                    ByVal pdblStopPrice As Double) As Order
-        ' The shorter overloads pass -1 for OpenClose, an empty tag, zero trail ticks, no
+        ' The shorter overloads pass OpenClose.Undefined, an empty tag, zero trail ticks, no
         ' activation and no routing.
-        Return moOrders.SubmitNewOrder(penBuySell, penPriceType, penTimeType, piVolume, pdblLimitPrice, pdblStopPrice, CType(-1, OpenClose), "", 0, Nothing, "", Nothing, Nothing)
+        Return moOrders.SubmitNewOrder(penBuySell, penPriceType, penTimeType, piVolume, pdblLimitPrice, pdblStopPrice, OpenClose.Undefined, "", 0, Nothing, "", Nothing, Nothing)
     End Function
     Public Function SubmitNewOrder(ByVal penBuySell As BuySell, _
                                    ByVal penPriceType As PriceType, _
@@ -521,7 +521,7 @@ Public Class Position
                                    ByVal pdblLimitPrice As Double) As Order
         ' When no stop is given, the price overload passes a 0.0 stop price and the tick overload
         ' below passes 0 stop ticks.
-        Return moOrders.SubmitNewOrder(penBuySell, penPriceType, penTimeType, piVolume, pdblLimitPrice, 0.0, CType(-1, OpenClose), "", 0, Nothing, "", Nothing, Nothing)
+        Return moOrders.SubmitNewOrder(penBuySell, penPriceType, penTimeType, piVolume, pdblLimitPrice, 0.0, OpenClose.Undefined, "", 0, Nothing, "", Nothing, Nothing)
     End Function
     ''' <summary>
     ''' Integer arguments select these tick-based overloads. Double arguments select the price-based
@@ -562,14 +562,14 @@ Public Class Position
                                    ByVal piVolume As Integer, _
                                    ByVal piLimitTicks As Integer, _
                                    ByVal piStopTicks As Integer) As Order
-        Return moOrders.SubmitNewOrder(penBuySell, penPriceType, penTimeType, piVolume, piLimitTicks, piStopTicks, CType(-1, OpenClose), "", 0, Nothing, "", Nothing, Nothing)
+        Return moOrders.SubmitNewOrder(penBuySell, penPriceType, penTimeType, piVolume, piLimitTicks, piStopTicks, OpenClose.Undefined, "", 0, Nothing, "", Nothing, Nothing)
     End Function
     Public Function SubmitNewOrder(ByVal penBuySell As BuySell, _
                                    ByVal penPriceType As PriceType, _
                                    ByVal penTimeType As TimeType, _
                                    ByVal piVolume As Integer, _
                                    ByVal piLimitTicks As Integer) As Order
-        Return moOrders.SubmitNewOrder(penBuySell, penPriceType, penTimeType, piVolume, piLimitTicks, 0, CType(-1, OpenClose), "", 0, Nothing, "", Nothing, Nothing)
+        Return moOrders.SubmitNewOrder(penBuySell, penPriceType, penTimeType, piVolume, piLimitTicks, 0, OpenClose.Undefined, "", 0, Nothing, "", Nothing, Nothing)
     End Function
 
     Public Function SubmitOrders() As OrderList.Submission

@@ -53,9 +53,10 @@ Public Class User
     ''' </summary>
     Private mbFirstLogin As Boolean = True
     ''' <summary>
-    ''' -1 is held until a login response arrives. ResetLoginAttempt restores it before a retry.
+    ''' Unknown is held until a login response arrives. ResetLoginAttempt restores it before a
+    ''' retry.
     ''' </summary>
-    Private menLoginResult As LoginResult = CType(-1, LoginResult)
+    Private menLoginResult As LoginResult = LoginResult.Unknown
     Private moUserSettings As New Xml.XmlDocument
 
     Private mbMaster As Boolean = False
@@ -264,7 +265,7 @@ Public Class User
     Friend Sub ResetLoginAttempt(ByVal psPassword As String, ByVal psNewPassword As String)
         msPassword = psPassword
         msNewPassword = psNewPassword
-        menLoginResult = CType(-1, LoginResult)
+        menLoginResult = LoginResult.Unknown
     End Sub
 
     Friend Sub ProcessLoginResponse(ByVal poMessage As MsgLoginResponse2)
