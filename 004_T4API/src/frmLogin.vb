@@ -414,7 +414,7 @@ Partial Friend Class frmLogin
 
             Dim strTitle As String
             Dim strPrompt As String
-            Dim e As System.Windows.Forms.Control
+            Dim ctl As System.Windows.Forms.Control
 
             strTitle = ResourceManager.GetResourceString(Me.GetType, "Change Password")
             strPrompt = ResourceManager.GetResourceString(Me.GetType, "Your current password will expire in") & String.Format(" {0} ", intDaysExpire) & ResourceManager.GetResourceString(Me.GetType, "days") & "."
@@ -429,7 +429,7 @@ Partial Friend Class frmLogin
             Me.meLoginMode = LoginMode.ChangePassword
             ' Skipping is offered only here, because the current password still works.
             Me.cmdSkip.Visible = True
-            e = Me.txtOldPass
+            ctl = Me.txtOldPass
 
             ' The order of these calls sets the docking order. After them pnlServer is the
             ' backmost control, so it docks first at the top, then pnlChangePass, then pnlLogin.
@@ -451,8 +451,8 @@ Partial Friend Class frmLogin
                 Me.TopMost = True
             End If
 
-            If e IsNot Nothing Then
-                e.Select()
+            If ctl IsNot Nothing Then
+                ctl.Select()
             End If
 
         Else
