@@ -194,8 +194,7 @@ Public Class AccountList
     ''' <returns>An enumerator that enumerates the accounts.</returns>
     Function GetEnumerator() As IEnumerator
       ' Enumerates in Hashtable order, which is neither insertion order nor sorted order.
-      Dim oIEnum As IEnumerator = moHash.Values.GetEnumerator
-      Return oIEnum
+      Return moHash.Values.GetEnumerator
     End Function
   End Class
 
@@ -253,8 +252,7 @@ Public Class AccountList
     ''' </summary>
     ''' <returns>An enumerator that enumerates the elements of the ArrayList.</returns>
     Function GetEnumerator() As IEnumerator
-      Dim oIEnum As IEnumerator = moCol.GetEnumerator
-      Return oIEnum
+      Return moCol.GetEnumerator
     End Function
   End Class
 
@@ -603,8 +601,7 @@ Public Class AccountList
   ''' </summary>
   ''' <returns>An enumerator that enumerates the accounts.</returns>
   Function GetEnumerator() As IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-    Dim oIEnum As IEnumerator = moHA.GetEnumerator
-    Return oIEnum
+    Return moHA.GetEnumerator
   End Function
 
 #End Region

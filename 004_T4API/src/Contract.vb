@@ -458,8 +458,7 @@ Public Class ContractList
         End Get
     End Property
     Public Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-        Dim oEnumerator As IEnumerator = moHA.GetEnumerator
-        Return oEnumerator
+        Return moHA.GetEnumerator
     End Function
     Public ReadOnly Property Complete() As Boolean
         Get
@@ -843,9 +842,7 @@ Public Class ContractRelationList
         End Get
     End Property
     Public Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-        Dim oEnumerator As IEnumerator
-        oEnumerator = moHash.Values.GetEnumerator()
-        Return oEnumerator
+        Return moHash.Values.GetEnumerator()
     End Function
     Public ReadOnly Property Complete() As Boolean
         Get

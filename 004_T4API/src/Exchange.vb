@@ -109,8 +109,7 @@ Public Class ExchangeList
     ' the HashArrayList's enumerator (through method delegation).
 
     Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Dim loRV As IEnumerator = moHA.GetEnumerator
-        Return loRV
+        Return moHA.GetEnumerator
     End Function
 
     Default Public ReadOnly Property Item(ByVal index As Integer) As Exchange

@@ -224,7 +224,7 @@ Public Class Host
       Try
          Dim lyHello As Byte() = Encoding.ASCII.GetBytes("Hello World")
          ' Attempt compression of array
-         Dim lyCompressed As Byte() = ZipUtil.CompressBytes(lyHello, 1000)
+         ZipUtil.CompressBytes(lyHello, 1000)
       Catch ex As Exception
          Throw New Exception("Host::CheckInstall Error: zlib1.dll not found or working. Note: This file has different versions with the same name for x86 and x64 environments.", ex)
       End Try

@@ -498,13 +498,10 @@ Public Class Market
     End Property
 
     Public Function GetExpiryDate() As Date
-        Dim dDate As Date
-
         ' ExpiryDate is read as year times 10000 plus month times 100 plus a remainder. The
         ' remainder is dropped and the day is always 1. With ExpiryDate 0 the year is 0 and
         ' the Date constructor throws ArgumentOutOfRangeException.
-        dDate = New Date(Int(moDetails.ExpiryDate / 10000), Int((moDetails.ExpiryDate - (Int(moDetails.ExpiryDate / 10000) * 10000)) / 100), 1)
-        Return dDate
+        Return New Date(Int(moDetails.ExpiryDate / 10000), Int((moDetails.ExpiryDate - (Int(moDetails.ExpiryDate / 10000) * 10000)) / 100), 1)
     End Function
 
     Public ReadOnly Property Category() As CategoryType

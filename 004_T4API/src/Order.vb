@@ -1923,7 +1923,7 @@ Public Class Order
          Friend Sub Add(ByVal poTrade As Trade)
             ' Adds take the list's SyncRoot lock, and ToString holds the same lock while it builds
             ' its text.
-            SyncLock CType(moCol.SyncRoot, Object)
+            SyncLock moCol.SyncRoot
                moCol.Add(poTrade)
             End SyncLock
          End Sub
@@ -1948,7 +1948,7 @@ Public Class Order
             Dim loTrade As Trade
             Dim lsText As String = ""
 
-            SyncLock CType(moCol.SyncRoot, Object)
+            SyncLock moCol.SyncRoot
                For Each loTrade In moCol
                   If lsText <> "" Then
                      lsText &= ", "

@@ -450,8 +450,7 @@ Public Class OrderList
     End Property
 
     Public Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-        Dim loEnum As System.Collections.IEnumerator = moHA.GetEnumerator
-        Return loEnum
+        Return moHA.GetEnumerator
     End Function
 
     ' Returns a copy of the internal list
@@ -591,8 +590,7 @@ Public Class OrderList
         End Property
 
         Public Function GetEnumerator() As System.Collections.IEnumerator
-            Dim loEnum As System.Collections.IEnumerator = moHa.GetEnumerator
-            Return loEnum
+            Return moHa.GetEnumerator
         End Function
     End Class
 

@@ -81,8 +81,7 @@ Public Class PositionList
     End Property
 
     Public Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-        Dim itEnum As IEnumerator = moHA.GetEnumerator
-        Return itEnum
+        Return moHA.GetEnumerator
     End Function
 
     Public Function Clone() As Hashtable

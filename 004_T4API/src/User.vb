@@ -457,9 +457,7 @@ Public Class UserExchangeList
     End Property
 
     Public Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.ICollection.GetEnumerator
-        Dim loEnumerator As IEnumerator
-        loEnumerator = moHash.Values.GetEnumerator()
-        Return loEnumerator
+        Return moHash.Values.GetEnumerator()
     End Function
 
     Public ReadOnly Property IsSynchronized() As Boolean Implements System.Collections.ICollection.IsSynchronized

@@ -256,8 +256,7 @@ Public Class UserList
   End Property
 
   Public Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.ICollection.GetEnumerator
-    Dim myEnumerator As IEnumerator = moHA.GetEnumerator()
-    Return myEnumerator
+    Return moHA.GetEnumerator()
   End Function
 
   Public Function Clone() As Hashtable
@@ -277,11 +276,9 @@ Public Class UserList
   End Property
 
   Public Function GetUserByID(ByVal psUserID As String) As User
-    Dim loU As User
     ' Hashtable returns Nothing for an unknown ID, so callers must test the result. A Nothing ID
     ' throws instead.
-    loU = CType(moHashID.Item(psUserID), User)
-    Return loU
+    Return CType(moHashID.Item(psUserID), User)
   End Function
 
   ''' <summary>

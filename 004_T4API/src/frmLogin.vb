@@ -336,8 +336,6 @@ Partial Friend Class frmLogin
 
     Private Sub LoginFailure(ByVal penReason As LoginResult)
 
-        Dim lsProcessPath As String
-
         Select Case penReason
 
             Case LoginResult.IncorrectVersion
@@ -345,8 +343,6 @@ Partial Friend Class frmLogin
                 Me.tmrTimer.Stop()
 
                 Me.Cursor = System.Windows.Forms.Cursors.Default
-
-                lsProcessPath = Environment.CommandLine
 
                 MsgBox(ResourceManager.GetResourceString(Me.GetType, "Login failed due to an incorrect version of the software, please install the latest version"), _
                                 MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly + MsgBoxStyle.MsgBoxSetForeground, _
