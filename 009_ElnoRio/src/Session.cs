@@ -18,6 +18,7 @@ public sealed class Session : IDisposable
 {
 	private Connection _connection;
 	private MessageId _messageId;
+	private readonly object _messageIdLock = new object();
 	private OnConnectionStatus _onConnectionStatus;
 	private ConnectionMonitor _connectionMonitor;
 	private InstrumentCache _instrumentCache = new InstrumentCache();
@@ -234,7 +235,9 @@ public sealed class Session : IDisposable
 		{
 			var serializer  = new Serializer();
 			// Each request takes the next message id.
-			var message     = dispatcher.Serialize(serializer, ++_messageId);
+			MessageId messageId;
+			lock (_messageIdLock) messageId = ++_messageId;
+			var message     = dispatcher.Serialize(serializer, messageId);
 			_connection.Send(serializer);
 			Logger.Info(message);
 		}

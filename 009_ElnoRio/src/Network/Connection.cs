@@ -44,12 +44,12 @@ namespace ElnoRio.Network
 
       public void Close()
       {
-         lock (_impl) { _close(); }
+         lock (_implLock) { _close(); }
       }
 
       public void Open(OnConnect onConnect, object state)
       {
-         lock (_impl)
+         lock (_implLock)
          {
             _initialize();
             Logger.Info(String.Format("connecting to {0} ...", EndPoint));
@@ -61,7 +61,7 @@ namespace ElnoRio.Network
 
       public void Open()
       {
-         lock (_impl)
+         lock (_implLock)
          {
             _initialize();
             Logger.Info(String.Format("connecting to {0} ...", EndPoint));
@@ -141,7 +141,7 @@ namespace ElnoRio.Network
       public void Send(byte[] buffer, int size)
       {
          if (size == 0) size = buffer.Count();
-         lock (_impl)
+         lock (_implLock)
          {
             _stream.Write(buffer, 0, size);
          }
@@ -261,6 +261,7 @@ namespace ElnoRio.Network
 
       private bool _closing = false;
       private TcpClient _impl = new TcpClient();
+      private readonly object _implLock = new object();
       private int _headerLength;
       private byte[] _leftover;
       private Stream _stream;
