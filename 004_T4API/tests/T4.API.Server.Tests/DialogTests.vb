@@ -26,7 +26,11 @@ Public Class DialogTests
         Return DirectCast(poForm.Controls.Find(psName, True)(0), T)
     End Function
 
+    ''' <summary>
+    ''' Clicks OK; False while a message box keeps the button from taking the click.
+    ''' </summary>
     Private Shared Function Click(ByVal poForm As Form) As Boolean
+        If Not Ctl(Of Button)(poForm, "cmdOK").CanSelect Then Return False
         Ctl(Of Button)(poForm, "cmdOK").PerformClick()
         Return True
     End Function
