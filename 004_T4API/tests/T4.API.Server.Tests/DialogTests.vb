@@ -30,8 +30,9 @@ Public Class DialogTests
     ''' Clicks OK; False while a message box keeps the button from taking the click.
     ''' </summary>
     Private Shared Function Click(ByVal poForm As Form) As Boolean
-        If Not Ctl(Of Button)(poForm, "cmdOK").CanSelect Then Return False
-        Ctl(Of Button)(poForm, "cmdOK").PerformClick()
+        Dim loOK As Button = Ctl(Of Button)(poForm, "cmdOK")
+        If Not loOK.CanSelect Then Return False
+        loOK.PerformClick()
         Return True
     End Function
 
