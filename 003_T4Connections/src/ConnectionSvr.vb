@@ -81,7 +81,7 @@ Public Class WebTestConnectionSvr
                     'Can simulate a certificate failure by connecting to 
                     'another site, e.g. http://www.google.com
 
-                    Dim lsRequest As String = String.Format("GET /{0} HTTP/1.1 {1}Host: {2}{1}Connection: keep-alive{1}User-Agent: WebTestConnectionSvr{1}{1}", lsFile, vbCrLf, lsHost)
+                    Dim lsRequest As String = String.Format("GET /{0} HTTP/1.1{1}Host: {2}{1}Connection: keep-alive{1}User-Agent: WebTestConnectionSvr{1}{1}", lsFile, vbCrLf, lsHost)
                     ' Cleared before sending so a reply left over from earlier is never taken
                     ' as this request's answer.
                     Me.moResponse = Nothing
