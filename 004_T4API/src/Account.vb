@@ -210,10 +210,14 @@ Public Class Account
             CalculateUPL()
          End If
          RaiseAccountUpdate()
-         ' AccountUpdate is raised before the reset, so handlers see the new status. After the
-         ' reset, nothing is raised again until a fresh completion.
+         ' AccountUpdate is raised before the reset, so handlers see the new status. After a
+         ' NotSubscribed reset, nothing is raised again until a fresh completion. NotAccessible
+         ' keeps completion so that fresh details can resubscribe, and ProcessAccountDetails
+         ' resets it then.
          Select Case moUpdateMessage.Status
-            Case AccountStatus.NotAccessible, AccountStatus.NotSubscribed
+            Case AccountStatus.NotAccessible
+               moPositions.DeInitialiseConnectionData()
+            Case AccountStatus.NotSubscribed
                mbComplete = False
                moPositions.DeInitialiseConnectionData()
             Case Else
