@@ -224,8 +224,9 @@ Public Class ExchangeList
                 ' message was ExchangeDetails2.
                 loExchange.Message(poMessage)
                 RaiseExchangeUpdate(loExchange)
+            Else
+                loExchange.Message(poMessage)
             End If
-            loExchange.Message(poMessage)
         End If
 
     End Sub
