@@ -975,7 +975,7 @@ Public Class Host
 
       Try
          ' Find a server
-         Dim loXML As XmlDocument = GetServerFile(String.Format("GetServers.aspx?firm={0}&user={1}&app={2}&sys={3}", Left(msFirm, 30), Left(psUsername, 20), Left(msAppName, 30), CInt(menServer)))
+         Dim loXML As XmlDocument = GetServerFile(String.Format("GetServers.aspx?firm={0}&user={1}&app={2}&sys={3}", Uri.EscapeDataString(Left(msFirm, 30)), Uri.EscapeDataString(Left(psUsername, 20)), Uri.EscapeDataString(Left(msAppName, 30)), CInt(menServer)))
 
          If loXML IsNot Nothing Then
             Dim loHandler As System.Configuration.IConfigurationSectionHandler = New APIConfigurationSectionHandler
