@@ -1139,8 +1139,9 @@ Public Class Market
 
     ''' <summary>
     ''' Trade value is the last trade when its volume is positive, otherwise the settlement when
-    ''' one has a time. Returns True only when a valid value differs from the stored one. When
-    ''' neither source exists, only the flag is cleared and miTradeValue keeps its old number.
+    ''' one has a time. Returns True only when a valid value differs from the stored one or the
+    ''' stored one was not valid. When neither source exists, only the flag is cleared and
+    ''' miTradeValue keeps its old number.
     ''' </summary>
     Private Function UpdateTradeValue() As Boolean
         Dim iTicksValue As Integer = 0
@@ -1158,7 +1159,7 @@ Public Class Market
 
         ' Has it changed?
         If blnValid Then
-            If iTicksValue <> miTradeValue Then
+            If iTicksValue <> miTradeValue OrElse mbTradeValue = False Then
                 miTradeValue = iTicksValue
                 mbTradeValue = True
                 Return True
@@ -1217,7 +1218,7 @@ Public Class Market
 
         ' Has it changed?
         If blnValid Then
-            If iBidValue <> miBidValue Then
+            If iBidValue <> miBidValue OrElse mbBidValue = False Then
                 miBidValue = iBidValue
                 mbBidValue = True
                 Return True
@@ -1275,7 +1276,7 @@ Public Class Market
 
         ' Has it changed?
         If blnValid Then
-            If iOfferValue <> miOfferValue Then
+            If iOfferValue <> miOfferValue OrElse mbOfferValue = False Then
                 miOfferValue = iOfferValue
                 mbOfferValue = True
                 Return True
@@ -1833,9 +1834,9 @@ Public Class Market
         Private moMsg As New T4.Messages.MsgMarketTradeVolume
 
         Friend Sub ProcessTradeVolume(ByVal poMessage As T4.Messages.MsgMarketTradeVolume, ByVal piTTV As Integer)
-            ' Only a complete profile replaces the stored one; partial messages leave it as
-            ' is.
-            If poMessage.Complete = True Then
+            ' A complete profile replaces the stored one; a partial message is taken only by
+            ' a change object (not complete), so the stored profile is left as is.
+            If poMessage.Complete = True OrElse moMsg.Complete = False Then
                 moMsg = poMessage
             End If
         End Sub
