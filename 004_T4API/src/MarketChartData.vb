@@ -255,7 +255,11 @@ Public Class MarketChartData
 
   Public ReadOnly Property BarCloseTime() As Date
     Get
-      Return moReader.BarCloseTime
+      If moReader IsNot Nothing Then
+        Return moReader.BarCloseTime
+      Else
+        Return Nothing
+      End If
     End Get
   End Property
 
@@ -271,31 +275,51 @@ Public Class MarketChartData
 
   Public ReadOnly Property BarBidVolume() As Integer
     Get
-      Return moReader.BarBidVolume
+      If moReader IsNot Nothing Then
+        Return moReader.BarBidVolume
+      Else
+        Return Nothing
+      End If
     End Get
   End Property
 
   Public ReadOnly Property BarOfferVolume() As Integer
     Get
-      Return moReader.BarOfferVolume
+      If moReader IsNot Nothing Then
+        Return moReader.BarOfferVolume
+      Else
+        Return Nothing
+      End If
     End Get
   End Property
 
   Public ReadOnly Property BarTradeCount() As Integer
     Get
-      Return moReader.BarTradeCount
+      If moReader IsNot Nothing Then
+        Return moReader.BarTradeCount
+      Else
+        Return Nothing
+      End If
     End Get
   End Property
 
   Public ReadOnly Property BarTradesAtBid() As Integer
     Get
-      Return moReader.BarTradesAtBid
+      If moReader IsNot Nothing Then
+        Return moReader.BarTradesAtBid
+      Else
+        Return Nothing
+      End If
     End Get
   End Property
 
   Public ReadOnly Property BarTradesAtOffer() As Integer
     Get
-      Return moReader.BarTradesAtOffer
+      If moReader IsNot Nothing Then
+        Return moReader.BarTradesAtOffer
+      Else
+        Return Nothing
+      End If
     End Get
   End Property
 
