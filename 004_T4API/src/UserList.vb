@@ -146,7 +146,7 @@ Public Class UserList
       ' InitialiseConnectionData on the list.
       loUser.InitialiseConnectionData()
     ElseIf loUser.LoginResult <> LoginResult.Success Then
-      loUser.ResetLoginAttempt(lsPassword, psNewPassword)
+      loUser.ResetLoginAttempt(lsPassword, lsNewPassword)
 
       loUser.InitialiseConnectionData()
     End If
