@@ -785,6 +785,10 @@ Partial Friend Class frmLogin
             regT4Sys.SetValue("LastUser", psUsername)
 
         Catch
+        Finally
+            If regT4Sys IsNot Nothing Then
+                regT4Sys.Close()
+            End If
         End Try
 
     End Sub
@@ -1166,7 +1170,7 @@ Partial Friend Class frmLogin
 
                     If strCurrentPassword <> "" Then
 
-                        If Me.txtNewPass.Text <> Trim(Me.txtNewPass2.Text) Then
+                        If Trim(Me.txtNewPass.Text) <> Trim(Me.txtNewPass2.Text) Then
 
                             MsgBox(ResourceManager.GetResourceString(Me.GetType, "Your new passwords don't match") & ".  " & ResourceManager.GetResourceString(Me.GetType, "Try again."), _
                                                 MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, _
