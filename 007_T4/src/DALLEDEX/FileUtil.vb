@@ -96,14 +96,18 @@ Public Class FileUtil
 
       Try
          Dim lsDrive As String = UCase(Left(psDisk, 2))
-         Dim oClass As New ManagementClass("Win32_LogicalDisk")
-         Dim oDrives As ManagementObjectCollection = oClass.GetInstances()
+         Using oClass As New ManagementClass("Win32_LogicalDisk")
+            Using oDrives As ManagementObjectCollection = oClass.GetInstances()
 
-         For Each oDrive As ManagementObject In oDrives
-            If CStr(oDrive("Name")) = lsDrive Then
-               Return CDec(CULng(oDrive("FreeSpace")).ToString())
-            End If
-         Next
+               For Each oDrive As ManagementObject In oDrives
+                  Using oDrive
+                     If CStr(oDrive("Name")) = lsDrive Then
+                        Return CDec(CULng(oDrive("FreeSpace")).ToString())
+                     End If
+                  End Using
+               Next
+            End Using
+         End Using
 
       Catch ex As Exception
          Trace.WriteLine(String.Format("FileUtil::GetDiskSpace Error: {0}", ex.ToString()), "Error")
