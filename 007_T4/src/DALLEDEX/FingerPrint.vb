@@ -210,7 +210,7 @@ Public Class FingerPrint
                            "Win32_DiskDrive",
                            "Win32_CDROMDrive",
                            "Win32_BIOS",
-                           "Win32_Baseboard",
+                           "Win32_BaseBoard",
                            "Win32_NetworkAdapter",
                            "MSFT_NetAdapter",
                            "Win32_VideoController"
