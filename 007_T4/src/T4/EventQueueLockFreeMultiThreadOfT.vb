@@ -10,6 +10,7 @@ Public Class EventQueueLockFreeMultiThread(Of T As Class)
     Private moThreads As New List(Of Threading.Thread)
     Private mbQuit As Boolean = False
     Private moWaitHandle As New Threading.AutoResetEvent(False)
+    Private moSync As New Object
 
     Public Sub New(ByVal psName As String, _
                    ByVal poCallbacks As OnMessages, _
@@ -35,7 +36,9 @@ Public Class EventQueueLockFreeMultiThread(Of T As Class)
 
         ' mbQuit makes a second call do nothing.
         If (Not mbQuit) Then
-            mbQuit = True
+            SyncLock moSync
+                mbQuit = True
+            End SyncLock
 
             ' Exit loop lock
             For Each oThread In moThreads
@@ -51,6 +54,7 @@ Public Class EventQueueLockFreeMultiThread(Of T As Class)
             Next
 
             moThreads.Clear()
+            moWaitHandle.Close()
         End If
     End Sub
 
@@ -59,7 +63,9 @@ Public Class EventQueueLockFreeMultiThread(Of T As Class)
         MyBase.Dispose()
 
         If (Not mbQuit) Then
-            mbQuit = True
+            SyncLock moSync
+                mbQuit = True
+            End SyncLock
 
             ' Exit loop lock
             For Each oThread In moThreads
@@ -73,6 +79,7 @@ Public Class EventQueueLockFreeMultiThread(Of T As Class)
             Next
 
             moThreads.Clear()
+            moWaitHandle.Close()
         End If
     End Sub
 
@@ -82,21 +89,25 @@ Public Class EventQueueLockFreeMultiThread(Of T As Class)
     ''' </summary>
     Public Overrides Sub Enqueue(ByVal poMsg As T, ByVal piPriority As Integer)
         ' After shutdown, new messages are dropped silently.
-        If (mbQuit) Then Return
+        SyncLock moSync
+            If (mbQuit) Then Return
 
-        moQueue.Enqueue(poMsg)
+            moQueue.Enqueue(poMsg)
 
-        ' Signal thread
-        moWaitHandle.Set()
+            ' Signal thread
+            moWaitHandle.Set()
+        End SyncLock
     End Sub
 
     Public Overrides Sub EnqueueRange(ByVal poMsgs As System.Collections.Generic.IEnumerable(Of T), ByVal piPriority As Integer)
-        If (mbQuit) Then Return
+        SyncLock moSync
+            If (mbQuit) Then Return
 
-        moQueue.EnqueueRange(poMsgs)
+            moQueue.EnqueueRange(poMsgs)
 
-        ' Signal thread
-        moWaitHandle.Set()
+            ' Signal thread
+            moWaitHandle.Set()
+        End SyncLock
     End Sub
 
 
