@@ -77,9 +77,11 @@ Public Class EventQueueSelfThread
             moList = New ArrayList
 
             ' Every caller holds the SyncCtl lock while the callback runs.
+            mbAsyncThread = True
             moCallbacks(oNewList)
 
-            Return True
+            ' A CallbackComplete made inside the callback may already have changed the flag.
+            Return mbAsyncThread
         End If
 
         Return False
