@@ -18,7 +18,7 @@ Public Class RandomArrayList
     Private moSorted As New SortedList
 
     ''' <summary>
-    ''' Nothing is returned, so callers always get 0 rather than the item's position.
+    ''' Returns the position of the new item in key order.
     ''' </summary>
     Public Function Add(ByVal value As Object) As Integer Implements System.Collections.IList.Add
         ' Rnd gives a value in [0, 1). On a key clash the item is moved past all normal keys: for
@@ -27,8 +27,13 @@ Public Class RandomArrayList
         If Not moSorted.Contains(vnum) Then
             moSorted.Add(vnum, value)
         Else
-            moSorted.Add(vnum + moSorted.Count, value)
+            vnum = vnum + moSorted.Count
+            Do While moSorted.Contains(vnum)
+                vnum = vnum + 1
+            Loop
+            moSorted.Add(vnum, value)
         End If
+        Return moSorted.IndexOfKey(vnum)
     End Function
 
     ''' <summary>
@@ -39,10 +44,10 @@ Public Class RandomArrayList
     End Sub
 
     ''' <summary>
-    ''' SortedList.CopyTo writes DictionaryEntry key/value pairs.
+    ''' Copies the stored values in key order.
     ''' </summary>
     Public Sub CopyTo(ByVal array As System.Array, ByVal index As Integer) Implements System.Collections.ICollection.CopyTo
-        moSorted.CopyTo(array, index)
+        moSorted.Values.CopyTo(array, index)
     End Sub
 
     Public ReadOnly Property Count() As Integer Implements System.Collections.ICollection.Count
@@ -108,10 +113,11 @@ Public Class RandomArrayList
     Public Sub Remove(ByVal value As Object) Implements System.Collections.IList.Remove
         Dim piIndex As Integer
 
-        ' A value not in the list gives -1, which SortedList.RemoveAt rejects with
-        ' ArgumentOutOfRangeException.
+        ' A value not in the list gives -1, in which case nothing is removed.
         piIndex = moSorted.IndexOfValue(value)
-        RemoveAt(piIndex)
+        If piIndex >= 0 Then
+            RemoveAt(piIndex)
+        End If
     End Sub
 
     Public Sub RemoveAt(ByVal index As Integer) Implements System.Collections.IList.RemoveAt
