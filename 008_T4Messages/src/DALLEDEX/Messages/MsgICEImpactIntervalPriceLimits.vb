@@ -83,9 +83,9 @@ Imports System.Linq
             lXMLDoc.AppendChild(lXMLMsg)
 
             XMLUtil.SaveAttribute(lXMLMsg, "MarketID", Me.MarketID.ToString())
-            XMLUtil.SaveAttribute(lXMLMsg, "IPLHoldType", Me.IPLHoldType.ToString())
+            XMLUtil.SaveAttribute(lXMLMsg, "IPLHoldType", If(Me.IPLHoldType, String.Empty))
             XMLUtil.SaveAttribute(lXMLMsg, "NotificationDateTime", Me.NotificationDateTime.ToString())
-            XMLUtil.SaveAttribute(lXMLMsg, "IsUp", Me.IsUp.ToString())
+            XMLUtil.SaveAttribute(lXMLMsg, "IsUp", If(Me.IsUp, String.Empty))
             XMLUtil.SaveAttribute(lXMLMsg, "IPLHoldDuration", Me.IPLHoldDuration.ToString())
             XMLUtil.SaveAttribute(lXMLMsg, "IPLUp", Me.IPLUp.ToString())
             XMLUtil.SaveAttribute(lXMLMsg, "IPLDown", Me.IPLDown.ToString())
