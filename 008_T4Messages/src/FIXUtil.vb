@@ -786,14 +786,14 @@ Public Class FIXUtil
 
             ' For the default header 0x78, CM is 8.
             mbCM = mbCMF And &HF
-            ' The masks are not shifted down. For 0x78, CINFO reads 0x70, not 7.
-            mbCINFO = mbCMF And &HF0
+            ' The masked bits are shifted down. For 0x78, CINFO reads 7.
+            mbCINFO = CByte((mbCMF And &HF0) >> 4)
             mbCHECKBITS = mbFLG And &H1F
             ' The result is 0 or 0x20. The If below treats any nonzero byte as True.
             mbFDICT = mbFLG And &H20
-            ' FLEVEL also keeps its bit position. For 0x9C, FLEVEL reads 0x80 and CHECKBITS reads
+            ' FLEVEL is also shifted down. For 0x9C, FLEVEL reads 2 and CHECKBITS reads
             ' 0x1C.
-            mbFLEVEL = mbFLG And &HC0
+            mbFLEVEL = CByte((mbFLG And &HC0) >> 6)
             '
             If (pbaZlibFrame.Length > 2) Then
                ' x78x9c03xxxxcrc
@@ -1002,7 +1002,7 @@ Public Class FIXUtil
                         ' most 60000 and at least 8 bytes must remain for the two block lengths.
                         Throw New InvalidDataException("Invalid compressed block header")
                      End If
-                     ReDim byte_out(liUncompressedLength)
+                     ReDim byte_out(liUncompressedLength - 1)
                   End If
                   '
                   Dim liTempBlockSize As Integer = 0
@@ -1028,7 +1028,7 @@ Public Class FIXUtil
                         Dim lpbUncompress() As Byte = ZipUtil.UncompressBytes(lpbBlock, liBlockSize, False)
                         '
                         If Not bBlocking Then
-                           ReDim byte_out(lpbUncompress.Length)
+                           ReDim byte_out(lpbUncompress.Length - 1)
                         End If
 
                         ' Block i lands at i*30000, so output stays contiguous only if every block
@@ -1044,9 +1044,10 @@ Public Class FIXUtil
                End If
             End If
          Catch ex As Exception
-            ' Any failure is only traced. The caller gets whatever byte_out held at that point,
-            ' which may be empty or partly filled.
+            ' A decompression failure is traced and rethrown. For compression, the caller gets
+            ' whatever byte_out held at that point, which may be empty or partly filled.
             Trace.WriteLine("Decompression/Compression - Error: " + ex.ToString())
+            If peCompressionLevel <> CompressionMode.Compress Then Throw
             Return byte_out
          End Try
 
@@ -1176,9 +1177,10 @@ Public Class FIXUtil
                '
             End If
          Catch ex As Exception
-            ' As in CompressionZlib, errors are only traced and a partial or empty result is
-            ' returned.
+            ' As in CompressionZlib, a decompression error is traced and rethrown, while a
+            ' compression error returns a partial or empty result.
             Trace.WriteLine("Decompression/Compression - Error: " + ex.ToString())
+            If peCompressionLevel <> CompressionMode.Compress Then Throw
             Return byte_out
          End Try
          Return byte_out
@@ -1890,7 +1892,7 @@ Public Class FIXUtil
 
       ' The output is the FIX UTCTimestamp layout yyyyMMdd-HH:mm:ss.fff, with milliseconds padded
       ' to three digits.
-      Return String.Format("{0:yyyyMMdd-HH:mm:ss}.{1:000}", ldUTC, ldUTC.Millisecond)
+      Return String.Format(CultureInfo.InvariantCulture, "{0:yyyyMMdd-HH:mm:ss}.{1:000}", ldUTC, ldUTC.Millisecond)
    End Function
 
    '
