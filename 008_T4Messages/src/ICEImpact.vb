@@ -46,6 +46,7 @@ Public Class ICEImpact
             Case "Q" : Return MessageType.ICEImpactHeartbeat
             Case "S" : Return MessageType.ICEImpactErrorResponse
             Case "T" : Return MessageType.ICEImpactMessageBundleMarker
+            Case "U" : Return MessageType.ICEImpactMarketSnapshotOptionOrder
             ' This code means different messages on the TCP and multicast feeds. Every version
             ' other than TCP, including Unknown, gets the multicast meaning.
             Case "q"
@@ -112,8 +113,7 @@ Public Class ICEImpact
             Case MessageType.ICEImpactOpenInterest : Return "M"
             Case MessageType.ICEImpactOpenPrice : Return "N"
             Case MessageType.ICEImpactSettlementPrice : Return "O"
-            ' Converting "U" back does not give this type, because the other function has no
-            ' "U" case and returns Heartbeat.
+            ' Converting "U" back gives this type for every version.
             Case MessageType.ICEImpactMarketSnapshotOptionOrder : Return "U"
             Case MessageType.ICEImpactAddModifyOptionOrder : Return "V"
             Case MessageType.ICEImpactOptionTrade : Return "W"
