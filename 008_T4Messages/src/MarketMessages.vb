@@ -996,11 +996,11 @@ Public Class MsgMarketDetailsMulti
         loWriter.Write(IfNull(FilterID, ""))
 
         loMessage = Nothing
-        ' Exceptions in this block are traced and not rethrown. Whatever was written before
-        ' the failure stays in the stream, and the trailing fields below are still written.
+        ' Exceptions in this block are traced and then rethrown, so no payload with a
+        ' mismatched count is returned.
         Try
             ' CShort throws OverflowException for more than 32767 messages; the Catch below
-            ' only traces it.
+            ' traces and rethrows it.
             loWriter.Write(CShort(moCol.Count))
             For i = 0 To moCol.Count - 1
                 loMessage = DirectCast(moCol.Item(i), Message)
@@ -1011,6 +1011,7 @@ Public Class MsgMarketDetailsMulti
             Next
         Catch ex As Exception
             Trace.WriteLine(String.Format("MsgMarketDetailsMulti::BuildMessageBytes Count: {0}, i: {1}, omsg=nothing: {2}, Error: {3}", moCol.Count, i, loMessage Is Nothing, ex.ToString, "Error"))
+            Throw
         End Try
 
         WriteShortString(loWriter, ExchangeID)
