@@ -732,7 +732,7 @@ Public Class MsgEurexETISessionLogoutNotification
                 Dim varTextLen As UInt16 = 0
                 If (Not Me.VarText Is Nothing) Then
                     varTextLen = Convert.ToUInt16(Me.VarText.Length)
-                    varTextLen = varTextLen + Convert.ToUInt16(varTextLen Mod 8)
+                    varTextLen = varTextLen + Convert.ToUInt16((8 - varTextLen Mod 8) Mod 8)
                     varTextLen = Math.Min(varTextLen, Convert.ToUInt16(2000))
                 End If
                 ' The reader takes this counter as the string width, so it must equal the
@@ -748,7 +748,7 @@ Public Class MsgEurexETISessionLogoutNotification
                 Dim varTextLen As UInt16 = 0
                 If (Not Me.VarText Is Nothing) Then
                     varTextLen = Convert.ToUInt16(Me.VarText.Length)
-                    varTextLen = varTextLen + Convert.ToUInt16(varTextLen Mod 8)
+                    varTextLen = varTextLen + Convert.ToUInt16((8 - varTextLen Mod 8) Mod 8)
                     varTextLen = Math.Min(varTextLen, Convert.ToUInt16(2000))
                 End If
                 ETIWriteCounter16(oBW, varTextLen)
