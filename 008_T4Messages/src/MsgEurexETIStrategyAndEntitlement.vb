@@ -198,6 +198,7 @@ Public Class MsgEurexETICreateStrategyResponse
         XMLUtil.SaveAttribute(oRootNode, "LowLimitPrice", LowLimitPrice)
         XMLUtil.SaveAttribute(oRootNode, "HighLimitPrice", HighLimitPrice)
         XMLUtil.SaveAttribute(oRootNode, "SecurityID", SecurityID)
+        XMLUtil.SaveAttribute(oRootNode, "LastUpdateTime", LastUpdateTime)
         XMLUtil.SaveAttribute(oRootNode, "SecurityResponseID", SecurityResponseID)
         XMLUtil.SaveAttribute(oRootNode, "MarketSegmentID", MarketSegmentID)
         XMLUtil.SaveAttribute(oRootNode, "NumberOfSecurities", NumberOfSecurities)
