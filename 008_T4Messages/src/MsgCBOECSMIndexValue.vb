@@ -60,6 +60,7 @@ Public Class MsgCBOECSMIndexValue
     ''' </summary>
     Protected Overrides Sub InitMessageData()
         Me.Symbol = ""
+        Me.MDEntries = New System.Collections.Generic.List(Of MDEntry)
     End Sub
 
     ''' <summary>
