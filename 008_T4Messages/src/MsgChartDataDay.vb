@@ -93,7 +93,7 @@ Public Class MsgChartDataDay
         SaveAttribute(lnMessage, "Status", Status.ToString)
         SaveAttribute(lnMessage, "Flags", Flags.ToString)
         ' Only the length of Data is logged, never its content.
-        SaveAttribute(lnMessage, "DataLength", Data.Length.ToString)
+        SaveAttribute(lnMessage, "DataLength", If(Data Is Nothing, 0, Data.Length).ToString)
         SaveAttribute(lnMessage, "DataType", DataType.ToString)
         SaveAttribute(lnMessage, "DataFormat", DataFormat.ToString)
 
