@@ -360,7 +360,7 @@ Public Class MsgContractDetails2 : Inherits Message
     msCurrency = ""
     ' A fresh list starts with Changed = False.
     moRelations = New RelationList
-    mdDayChangeTime = CDate("1 jan 1900 18:00:00") ' default for data API
+    mdDayChangeTime = New Date(1900, 1, 1, 18, 0, 0) ' default for data API
     miYieldYears = 0
     msStrikeDetails = ""
     msContractRef = ""
