@@ -338,7 +338,7 @@ Public Class MsgEurexETINews
                     ' The counter written below and the width passed to ETIWriteString are both
                     ' this value, so the reader takes exactly as many bytes as were announced and
                     ' the two must stay the same variable.
-                    lsVarText += Convert.ToUInt16(lsVarText Mod 8)
+                    lsVarText += Convert.ToUInt16((8 - lsVarText Mod 8) Mod 8)
                     ' Caps the announced width at 2000 even when VarText is longer, so the counter
                     ' never exceeds 2000.
                     lsVarText = Math.Min(lsVarText, Convert.ToUInt16(2000))
