@@ -284,7 +284,7 @@ Public MustInherit Class MsgFIXBase : Inherits Message
                 If Not String.IsNullOrEmpty(lsTagValue) Then
                     ' The part before '=' must convert to Int32. An element with no '=' or a
                     ' non-numeric tag throws, which stops the whole parse.
-                    Dim lsTagValuePair() As String = lsTagValue.Split("="c)
+                    Dim lsTagValuePair() As String = lsTagValue.Split(New Char() {"="c}, 2)
                     ProcessTagValue(Convert.ToInt32(lsTagValuePair(0)), lsTagValuePair(1))
                 End If
             Next
