@@ -288,6 +288,8 @@ Public Class MsgFIXCancel
         RiskID = psValue
       Case 1028
         ManualOrderIndicator = psValue
+      Case 582
+        CustOrderCapacity = psValue
       Case 1300
         MarketSegmentID = psValue
       Case 30048
@@ -337,6 +339,7 @@ Public Class MsgFIXCancel
     XMLUtil.SaveAttribute(n, "StrikePrice", StrikePrice)
     XMLUtil.SaveAttribute(n, "RiskID", RiskID)
     XMLUtil.SaveAttribute(n, "ManualOrderIndicator", ManualOrderIndicator)
+    XMLUtil.SaveAttribute(n, "CustOrderCapacity", CustOrderCapacity)
     XMLUtil.SaveAttribute(n, "MarketSegmentID", MarketSegmentID)
     XMLUtil.SaveAttribute(n, "SimpleSecurityID", SimpleSecurityID)
     XMLUtil.SaveAttribute(n, "TargetPartyIDSessionID", TargetPartyIDSessionID)
