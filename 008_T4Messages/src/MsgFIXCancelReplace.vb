@@ -430,7 +430,6 @@ Public Class MsgFIXCancelReplace
                 AddTag(ls, "58", Text, True) ' 58
                 AddTag(ls, "60", TransactTime, False) ' 60
                 AddTag(ls, "77", OpenClose, True) ' 77
-                AddTag(ls, "107", SecurityDesc, True) ' 107
                 AddTag(ls, "204", CustomerOrFirm, True) '204
                 AddTag(ls, "1028", ManualOrderIndicator, True) ' 1028 // msg ver >= 1
                 AddTag(ls, "10100", TrailingDelta, True) ' 10100 
@@ -616,7 +615,7 @@ Public Class MsgFIXCancelReplace
                 MemoField = psValue ' 9121
             Case 111
                 MaxFloor = psValue ' 111 // msg ver >= 4
-            Case 341
+            Case 341, 841
                 DiscretionMoveType = psValue ' 341 // msg ver >= 4
             Case 1300
                 MarketSegmentID = psValue   ' tag 1300 // msg ver >= 3
