@@ -849,7 +849,7 @@ Public Class MsgFIXExecutionReport
                     ' LegSecurityIDSource leads each leg here because ParseTag opens a new
                     ' trade leg on 603. Keep it first so 602, 637 and 1418 attach to the right
                     ' leg on read-back.
-                    AddTag(sbMsg, "603", oTradeLeg.LegSecurityIDSource, True)  'LegSecurityIDSource
+                    AddTag(sbMsg, "603", oTradeLeg.LegSecurityIDSource, False)  'LegSecurityIDSource
                     AddTag(sbMsg, "602", oTradeLeg.LegSecurityID, True)        'LegSecurityID
                     AddTag(sbMsg, "637", oTradeLeg.LegLastPx, True)            'LegLastPx
                     AddTag(sbMsg, "1418", oTradeLeg.LegLastQty, True)          'LegLastQty
