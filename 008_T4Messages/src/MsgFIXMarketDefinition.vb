@@ -160,7 +160,7 @@ Public Class MsgFIXMarketDefinition
                         ' Parsing opens a new entry only on 647. Each quote size entry must carry
                         ' this tag on the wire, or its 648 and 28828 values land in the previous
                         ' entry.
-                        AddTag(loBuilder, "647", loQuoteSize.MinBidSize, True)
+                        AddTag(loBuilder, "647", loQuoteSize.MinBidSize, False)
                         AddTag(loBuilder, "648", loQuoteSize.MinOfferSize, True)
                         AddTag(loBuilder, "28828", loQuoteSize.FastMarketIndicator, True)
                     Next
