@@ -515,7 +515,6 @@ Public Class MsgFIXNewOrder
                 AddTag(sbMessage, "58", Text, True)         ' Text
                 AddTag(sbMessage, "60", TransactTime)       ' TransactTime
                 AddTag(sbMessage, "77", OpenClose, True)           ' OpenClose
-                AddTag(sbMessage, "107", SecurityDesc, True)        ' SecurityDesc
                 AddTag(sbMessage, "204", CustomerOrFirm, True)      ' CustomerOrFirm
                 AddTag(sbMessage, "1028", ManualOrderIndicator, True)      ' ManualOrderIndicator
                 AddTag(sbMessage, "10100", TrailingDelta, True)      ' TrailingDelta
@@ -793,6 +792,16 @@ Public Class MsgFIXNewOrder
                 OrdEntryType = psValue
             Case 21081
                 UserHandlingInstruction = psValue
+            Case 423 ' PriceType
+                PriceType = psValue
+            Case 578 ' TradeInputSource
+                TradeInputSource = psValue
+            Case 579 ' TradeInputDevice
+                TradeInputDevice = psValue
+            Case 5789 ' ClientInfo
+                ClientInfo = psValue
+            Case 7443 ' PostingAction
+                PostingAction = psValue
             ' An unrecognised tag leaves every field unchanged and reports False.
             Case Else : Return False
         End Select
