@@ -193,8 +193,8 @@ Public Class MsgFIXNewOrderList
   End Function
 
   ''' <summary>
-  ''' Renders the list fields and each order's fields as attributes of one element named after the
-  ''' message type.
+  ''' Renders the list fields as attributes of one element named after the message type, with one
+  ''' child Order element per order holding that order's fields as attributes.
   ''' </summary>
   Protected Overrides Function BuildMessageXML() As String
     Dim doc As New XmlDocument
@@ -210,6 +210,7 @@ Public Class MsgFIXNewOrderList
     XMLUtil.SaveAttribute(Node, "ManualOrderIndicator", ManualOrderIndicator, False)
     XMLUtil.SaveAttribute(Node, "Text", Text, False)
     For Each order As MsgFIXNewOrder In Orders
+      Node = doc.DocumentElement.AppendChild(doc.CreateNode(XmlNodeType.Element, "Order", ""))
       XMLUtil.SaveAttribute(Node, "ClOrdID", order.ClOrdID, False)
       XMLUtil.SaveAttribute(Node, "Account", order.Account, False)
       XMLUtil.SaveAttribute(Node, "Side", order.Side, False)
@@ -237,6 +238,6 @@ Public Class MsgFIXNewOrderList
       XMLUtil.SaveAttribute(Node, "ActivationType", order.ActivationType, False)
       XMLUtil.SaveAttribute(Node, "ActivationValue", order.ActivationValue, False)
     Next order
-    Return Node.OuterXml
+    Return doc.DocumentElement.OuterXml
   End Function
 End Class
