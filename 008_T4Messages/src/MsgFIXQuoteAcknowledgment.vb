@@ -217,11 +217,17 @@ Public Class MsgFIXQuoteAcknowledgment
           .QuoteEntries(.QuoteEntries.Count - 1).QuoteEntryRejectReasonText = psValue
         End With
       Case 28547
-        QuoteEntries(QuoteEntries.Count - 1).BidCxlSize = psValue
+        With QuoteSets(QuoteSets.Count - 1)
+          .QuoteEntries(.QuoteEntries.Count - 1).BidCxlSize = psValue
+        End With
       Case 28548
-        QuoteEntries(QuoteEntries.Count - 1).OfferCxlSize = psValue
+        With QuoteSets(QuoteSets.Count - 1)
+          .QuoteEntries(.QuoteEntries.Count - 1).OfferCxlSize = psValue
+        End With
       Case 1167
-        QuoteEntries(QuoteEntries.Count - 1).QuoteEntryStatus = psValue
+        With QuoteSets(QuoteSets.Count - 1)
+          .QuoteEntries(.QuoteEntries.Count - 1).QuoteEntryStatus = psValue
+        End With
       Case 693
         QuoteResponseID = psValue
       Case 1300
