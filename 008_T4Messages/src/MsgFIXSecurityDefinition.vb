@@ -468,7 +468,7 @@ Public Class MsgFIXSecurityDefinition : Inherits MsgFIXBase
                 If Symbol.Events.Count > 0 Then
                     AddTag(mysMessage, "864", Symbol.Events.Count(), True)
                     For Each eventNo As FIXEvent In Symbol.Events
-                        AddTag(mysMessage, "865", eventNo.EventType, True)
+                        AddTag(mysMessage, "865", eventNo.EventType, False)
                         AddTag(mysMessage, "866", eventNo.EventDate, True)
                         AddTag(mysMessage, "1145", eventNo.EventTime, True)
                     Next
@@ -477,7 +477,7 @@ Public Class MsgFIXSecurityDefinition : Inherits MsgFIXBase
                 If Symbol.Legs.Count > 0 Then
                     AddTag(mysMessage, "555", Symbol.Legs.Count(), True)
                     For Each leg As FIXLeg In Symbol.Legs
-                        AddTag(mysMessage, "600", leg.LegSymbol, True)                          'start with leg Instrument
+                        AddTag(mysMessage, "600", leg.LegSymbol, False)                          'start with leg Instrument
                         AddTag(mysMessage, "623", leg.LegRatioQty, True)
                         AddTag(mysMessage, "624", leg.LegSide, True)
                         AddTag(mysMessage, "609", leg.LegSecurityType, True)
@@ -512,7 +512,7 @@ Public Class MsgFIXSecurityDefinition : Inherits MsgFIXBase
                 If Symbol.SecurityAltIDs.Count > 0 Then
                     AddTag(mysMessage, "454", Symbol.SecurityAltIDs.Count(), False)
                     For Each securityAltID As FIXSecurityAltID In Symbol.SecurityAltIDs
-                        AddTag(mysMessage, "455", securityAltID.SecurityAltID, True)
+                        AddTag(mysMessage, "455", securityAltID.SecurityAltID, False)
                         AddTag(mysMessage, "456", securityAltID.SecurityAltIDSource, True)
                     Next
                 End If
@@ -540,7 +540,7 @@ Public Class MsgFIXSecurityDefinition : Inherits MsgFIXBase
                 If Symbol.Events.Count > 0 Then
                     AddTag(mysMessage, "864", Symbol.Events.Count(), False)
                     For Each [event] As FIXEvent In Symbol.Events
-                        AddTag(mysMessage, "865", [event].EventType, True)
+                        AddTag(mysMessage, "865", [event].EventType, False)
                         AddTag(mysMessage, "866", [event].EventDate, True)
                     Next
                 End If
