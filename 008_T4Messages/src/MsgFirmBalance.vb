@@ -83,9 +83,9 @@ Public Class MsgFirmBalance
         loXMLDoc.AppendChild(loXMLNode)
 
         XMLUtil.SaveAttribute(loXMLNode, "FirmID", Me.FirmID)
-        ' Balance.ToString uses the current culture, so the decimal separator in the text
-        ' follows the machine's settings.
-        XMLUtil.SaveAttribute(loXMLNode, "Balance", Me.Balance.ToString)
+        ' Balance.ToString uses the invariant culture, so the decimal separator in the text
+        ' does not depend on the machine's settings.
+        XMLUtil.SaveAttribute(loXMLNode, "Balance", Me.Balance.ToString(System.Globalization.CultureInfo.InvariantCulture))
 
         Return loXMLNode.OuterXml
 
