@@ -923,7 +923,7 @@ Public MustInherit Class MsgLiffeXDPRealTimeBase
             ' AddTag ends every tag with the delimiter, the last one included, so Split always
             ' yields an empty final field. Empty fields are skipped instead of parsed.
             If (sField(iField) <> "") Then '<<Trim last delim
-                sData = sField(iField).Split("="c)
+                sData = sField(iField).Split(New Char() {"="c}, 2)
                 ' Every nonempty field has the form tag=value, as written by AddTag. The tag
                 ' is read as an integer, and the value goes to ProcessTagValue, which sends
                 ' tag 0 to the base and every other tag to the subclass.
