@@ -108,6 +108,7 @@ Public Class MsgLiffeXDPHeartbeat
         Dim writer As New BinaryWriter(dataStream)
 
         ' Fields available in all versions of this message
+        dataStream.SetLength(16)
         WriteHeader(writer)
         Return dataStream.ToArray
     End Function
