@@ -258,6 +258,18 @@ Public Class MsgMarketDetails2
 		lsDayChangeTimeExceptions = Message.ReadShortString(loReader)
 		Details.VolumeIncrement = Message.ReadInt(loReader, Message.IntSize.Short)
 		Details.Disabled = Message.ReadBoolean(loReader)
+		Contract = New MsgContractDetails2()
+		Contract.Currency = lsVolumeSetting
+		Contract.DayChangeTime = ldLastTradeDate
+		Contract.YieldYears = liYears
+		Contract.YieldParValue = ldParValue
+		Contract.YieldRate = ldRate
+		Contract.YieldValueDenominator = liYieldDenom
+		Contract.YieldRedemption = ldRedemption
+		Contract.YieldPaymentsPerYear = ldPaymentsPerYear
+		Contract.YieldBasis = liBasis
+		Contract.Category = loCategory
+		Contract.DayChangeTimeExceptions = lsDayChangeTimeExceptions
            ' The leg block is read only under the same StrategyType test the writer uses.
            If Not Details.StrategyType = 0 Then
                Details.StrategyRatio = loReader.ReadDouble()
