@@ -55,9 +55,9 @@ Public Class MsgNtKNDelete : Inherits Message
     Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
         Dim lsData As String = System.Text.Encoding.UTF8.GetString(pbData)
 
-        ' Empty input leaves Data and DataType as they were; text that is not XML makes LoadXml
-        ' throw.
-        If lsData <> "" Then
+        ' Empty input or JSON array text leaves Data and DataType as they were; other text that
+        ' is not XML makes LoadXml throw.
+        If lsData <> "" AndAlso Not lsData.TrimStart().StartsWith("[") Then
             Dim loXmlDocument As XmlDocument = New XmlDocument()
             ' The root element must be the document's first child, since Data takes FirstChild.
             loXmlDocument.LoadXml(lsData)
