@@ -48,7 +48,7 @@ Public Class MsgOrderHistoryRequest
 		Dim oNode As XmlNode = oDoc.CreateNode(XmlNodeType.Element, MessageType.ToString, "")
 		oDoc.AppendChild(oNode)
 
-		XMLUtil.SaveAttribute(oNode, "UniqueUD", Me.UniqueID)
+		XMLUtil.SaveAttribute(oNode, "UniqueID", Me.UniqueID)
 		XMLUtil.SaveAttribute(oNode, "TradeDate", Me.TradeDate.ToString)
 
 		Return oNode.OuterXml
