@@ -96,9 +96,9 @@ Public Class MsgOrderSubmission2
     Me.MarketID = ""
     Me.ExchangeLoginID = ""
     Me.ExecutingLoginID = ""
-    ' ExchangeLocation starts as one double-quote character rather than "". A message built
-    ' without setting it writes that character.
-    Me.ExchangeLocation = Chr(34)
+    ' ExchangeLocation starts as "" like the other text fields. A message built
+    ' without setting it writes an empty string.
+    Me.ExchangeLocation = ""
     Me.UserID = ""
     Me.UserName = ""
     Me.UserAddress = ""
