@@ -66,6 +66,7 @@ Public Class MsgOrderUpdateMulti2
     Catch ex As Exception
       Dim smsg As String = String.Format("MsgOrderUpdateMulti2::BuildMessageBytes Count: {0}, i: {1}, omsg=nothing: {2}, Error: {3}", Me.Update.Count, i, (omsg Is Nothing), ex.ToString(), "Error")
       System.Diagnostics.Trace.WriteLine(smsg)
+      Throw
     End Try
 
     Return moMemory.ToArray
