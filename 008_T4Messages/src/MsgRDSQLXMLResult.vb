@@ -50,7 +50,7 @@ Public Class MsgRDSQLXMLResult
 		oWriter.Write(Message.IfNull(ErrorMsg, ""))
 		oWriter.Write(Complete)
 
-		abOriginal = System.Text.Encoding.ASCII.GetBytes(XML)
+		abOriginal = System.Text.Encoding.UTF8.GetBytes(XML)
 		abCompressed = T4.Utilities.ZipUtil.CompressBytes(abOriginal, abOriginal.Length)
 
 		oWriter.Write(abOriginal.Length)
@@ -79,7 +79,7 @@ Public Class MsgRDSQLXMLResult
 		liCompSize = oReader.ReadInt32()
 		abCompressed = oReader.ReadBytes(liCompSize)
 		abOriginal = T4.Utilities.ZipUtil.UncompressBytes(abCompressed, liUncompSize, False)
-		XML = System.Text.Encoding.ASCII.GetString(abOriginal, 0, abOriginal.Length)
+		XML = System.Text.Encoding.UTF8.GetString(abOriginal, 0, abOriginal.Length)
 
 	End Sub
 
