@@ -66,7 +66,7 @@ Public Class MsgWTHeartbeat
     ' available site is sent as "1".
     s.Append(CStr(IIf(IsSiteAvailable, 1, 0)))
     s.Append("©")
-    s.Append(CStr(IIf(IsDisconnected, 0, 1)))
+    s.Append(CStr(IIf(IsDisconnected, 1, 0)))
     s.Append("©")
     ' ToString gives the member name, or the number if the value is not a defined member. The XML
     ' form instead sends the numeric value.
