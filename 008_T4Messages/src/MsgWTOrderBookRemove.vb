@@ -63,6 +63,8 @@ Public Class MsgWTOrderBookRemove
 
     objMsgDoc.AppendChild(objRootNode)
 
+    XMLUtil.SaveAttribute(objRootNode, "Key", Key)
+
     Return objRootNode.OuterXml
   End Function
 
