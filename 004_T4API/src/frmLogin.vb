@@ -727,6 +727,10 @@ Partial Friend Class frmLogin
 
         Catch
             GetLastUsername = ""
+        Finally
+            If regT4Sys IsNot Nothing Then
+                regT4Sys.Close()
+            End If
         End Try
 
     End Function
@@ -824,6 +828,10 @@ Partial Friend Class frmLogin
 
         Catch
             GetLastCultureName = ""
+        Finally
+            If regT4Sys IsNot Nothing Then
+                regT4Sys.Close()
+            End If
         End Try
 
     End Function
@@ -880,6 +888,10 @@ Partial Friend Class frmLogin
             regT4Sys.SetValue("LastCultureName", psLanguage)
 
         Catch
+        Finally
+            If regT4Sys IsNot Nothing Then
+                regT4Sys.Close()
+            End If
         End Try
 
     End Sub
@@ -910,6 +922,10 @@ Partial Friend Class frmLogin
 
         Catch
             GetLastServerType = APIServerType.SERVER_TYPE_UNSET
+        Finally
+            If regT4Sys IsNot Nothing Then
+                regT4Sys.Close()
+            End If
         End Try
 
     End Function
@@ -933,6 +949,10 @@ Partial Friend Class frmLogin
             regT4Sys.SetValue("LastServerType", peServerType.ToString)
 
         Catch
+        Finally
+            If regT4Sys IsNot Nothing Then
+                regT4Sys.Close()
+            End If
         End Try
 
     End Sub
@@ -971,6 +991,10 @@ Partial Friend Class frmLogin
 
         Catch
             GetLastFirm = ""
+        Finally
+            If regT4Sys IsNot Nothing Then
+                regT4Sys.Close()
+            End If
         End Try
 
     End Function
@@ -1028,6 +1052,10 @@ Partial Friend Class frmLogin
             regT4Sys.SetValue("LastFirm", psFirm)
 
         Catch
+        Finally
+            If regT4Sys IsNot Nothing Then
+                regT4Sys.Close()
+            End If
         End Try
 
     End Sub
