@@ -316,6 +316,24 @@ Public Class ServerJobTests
     End Sub
 
     <Fact>
+    Public Sub AdditionalUserWithAnExpiredPasswordLogsInAgainWithANewOne()
+        Dim loHost As Host = Login("demo", "Demo1234")
+        Dim lenResult As LoginResult = LoginResult.Unknown
+        AddHandler loHost.Users.LoginSuccess, Sub(poUser As User) lenResult = LoginResult.Success
+        AddHandler loHost.Users.LoginFailure, Sub(poUser As User, penReason As LoginResult) lenResult = penReason
+        loHost.Users.LoginUser("expired", "Expired1")
+        WaitFor(Function() lenResult <> LoginResult.Unknown, "the refusal")
+        Assert.Equal(LoginResult.PasswordExpired, lenResult)
+
+        ' The new password is cut to 20 characters, as every login cuts the password it sends.
+        lenResult = LoginResult.Unknown
+        loHost.Users.LoginUser("expired", "Expired1", "Renewed22Renewed22Renewed")
+        WaitFor(Function() lenResult <> LoginResult.Unknown, "the renewal")
+        Assert.Equal(LoginResult.Success, lenResult)
+        Login("expired", "Renewed22Renewed22Renewed")
+    End Sub
+
+    <Fact>
     Public Sub PerformanceMonitorGetsTheServersTrace()
         Dim loHost As Host = Login("demo", "Demo1234")
         Dim loMessages As New List(Of String)
