@@ -80,9 +80,11 @@ Public Class EventQueueSelfThread(Of T)
             moList = New List(Of T)
 
             ' Every caller holds the SyncCtl lock while the callback runs.
+            mbAsyncThread = True
             moCallbacks.Invoke(oNewList)
 
-            Return True
+            ' A CallbackComplete made inside the callback may already have changed the flag.
+            Return mbAsyncThread
         End If
 
         Return False
