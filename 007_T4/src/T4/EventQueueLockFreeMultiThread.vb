@@ -10,6 +10,7 @@ Public Class EventQueueLockFreeMultiThread
     Private moThreads As New List(Of Threading.Thread)
     Private mbQuit As Boolean = False
     Private moWaitHandle As New Threading.AutoResetEvent(False)
+    Private moSync As New Object
 
     Public Sub New(ByVal psName As String, _
                    ByVal poCallbacks As OnMessages, _
@@ -35,7 +36,9 @@ Public Class EventQueueLockFreeMultiThread
 
         ' mbQuit makes a second call do nothing.
         If (Not mbQuit) Then
-            mbQuit = True
+            SyncLock moSync
+                mbQuit = True
+            End SyncLock
 
             ' Exit loop lock
             For Each oThread In moThreads
@@ -51,6 +54,7 @@ Public Class EventQueueLockFreeMultiThread
             Next
 
             moThreads.Clear()
+            moWaitHandle.Close()
         End If
     End Sub
 
@@ -59,7 +63,9 @@ Public Class EventQueueLockFreeMultiThread
         MyBase.Dispose()
 
         If (Not mbQuit) Then
-            mbQuit = True
+            SyncLock moSync
+                mbQuit = True
+            End SyncLock
 
             ' Exit loop lock
             For Each oThread In moThreads
@@ -73,26 +79,31 @@ Public Class EventQueueLockFreeMultiThread
             Next
 
             moThreads.Clear()
+            moWaitHandle.Close()
         End If
     End Sub
 
     Public Overloads Overrides Sub Enqueue(ByVal poMsg As Object)
         ' After shutdown, new messages are dropped silently.
-        If (mbQuit) Then Return
+        SyncLock moSync
+            If (mbQuit) Then Return
 
-        moQueue.Enqueue(poMsg)
+            moQueue.Enqueue(poMsg)
 
-        ' Signal thread
-        moWaitHandle.Set()
+            ' Signal thread
+            moWaitHandle.Set()
+        End SyncLock
     End Sub
 
     Public Overloads Overrides Sub EnqueueRange(ByVal poMsgs As ICollection)
-        If (mbQuit) Then Return
+        SyncLock moSync
+            If (mbQuit) Then Return
 
-        moQueue.EnqueueRange(poMsgs)
+            moQueue.EnqueueRange(poMsgs)
 
-        ' Signal thread
-        moWaitHandle.Set()
+            ' Signal thread
+            moWaitHandle.Set()
+        End SyncLock
     End Sub
 
     Public Overrides ReadOnly Property Count() As Integer
