@@ -7,7 +7,7 @@ Namespace DALLEDEX
         End Function
 
         Public Shared Function FormatSQLTime(ByVal pdDate As Date) As String
-            If pdDate.Ticks > 0 Then Return String.Format("'{0:HH:mm:ss}'", pdDate)
+            If pdDate.Ticks > 0 Then Return String.Format(System.Globalization.CultureInfo.InvariantCulture, "'{0:HH:mm:ss}'", pdDate)
             Return "NULL"
         End Function
 
