@@ -48,6 +48,26 @@ Public Class QueueTests
         Assert.Equal({1}, loBatches)
         loQueue.CallbackComplete(True)
         Assert.Equal({1, 2}, loBatches)
+
+        ' A consumer that completes inside the callback gets every later message at once.
+        Dim loGot As New List(Of Object)
+        Dim loSync As EventQueueSelfThread = Nothing
+        loSync = New EventQueueSelfThread("Sync", Sub(c)
+                                                       loGot.AddRange(c.Cast(Of Object))
+                                                       loSync.CallbackComplete(True)
+                                                   End Sub)
+        Dim loGotOfT As New List(Of Integer)
+        Dim loSyncOfT As EventQueueSelfThread(Of Integer) = Nothing
+        loSyncOfT = New EventQueueSelfThread(Of Integer)("SyncOfT", Sub(c)
+                                                                      loGotOfT.AddRange(c)
+                                                                      loSyncOfT.CallbackComplete(True)
+                                                                  End Sub)
+        For i = 1 To 3
+            loSync.Enqueue(i)
+            loSyncOfT.Enqueue(i)
+        Next
+        Assert.Equal(New Object() {1, 2, 3}, loGot)
+        Assert.Equal({1, 2, 3}, loGotOfT)
     End Sub
 
     <Fact>
