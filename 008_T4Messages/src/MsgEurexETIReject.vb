@@ -43,7 +43,7 @@ Imports System.IO
                 iVarTextLen = 0
                 If VarText IsNot Nothing Then
                     iVarTextLen = Convert.ToUInt16(VarText.Length)
-                    iVarTextLen += iVarTextLen Mod 8
+                    iVarTextLen += (8 - iVarTextLen Mod 8) Mod 8
                     iVarTextLen = Math.Min(iVarTextLen, Convert.ToUInt16(2000))
                 End If
                 ' The counter must equal the length passed to ETIWriteString below, because the
@@ -62,7 +62,7 @@ Imports System.IO
                 iVarTextLen = 0
                 If VarText IsNot Nothing Then
                     iVarTextLen = Convert.ToUInt16(VarText.Length)
-                    iVarTextLen += iVarTextLen Mod 8
+                    iVarTextLen += (8 - iVarTextLen Mod 8) Mod 8
                     iVarTextLen = Math.Min(iVarTextLen, Convert.ToUInt16(2000))
                 End If
                 ETIWriteCounter16(w, iVarTextLen)
