@@ -42,13 +42,13 @@ Public Class MsgEurexETILegalNotification
             Case 1
                 Me.WriteRBCHeader(objBW)
                 Me.ETIWriteUTCTimestamp(objBW, Me.TransactTime)
-                ' Same length rule as the gap fill: 21 characters gives 21 + 5 = 26, capped at
+                ' Same length rule as the gap fill: 21 characters gives 21 + 3 = 24, capped at
                 ' 2000. A null VarText gives 0, and more than 65535 characters throws
                 ' OverflowException.
                 Dim iLenVarText As UInt16 = 0
                 If Not Me.VarText Is Nothing Then
                     iLenVarText = Convert.ToUInt16(Me.VarText.Length)
-                    iLenVarText += Convert.ToUInt16(iLenVarText Mod 8)
+                    iLenVarText += Convert.ToUInt16((8 - iLenVarText Mod 8) Mod 8)
                     iLenVarText = Math.Min(iLenVarText, Convert.ToUInt16(2000))
                 End If
                 ' The counter precedes UserStatus and the pad, while the text it measures is
@@ -63,7 +63,7 @@ Public Class MsgEurexETILegalNotification
                 Dim iLenVarText As UInt16 = 0
                 If Not Me.VarText Is Nothing Then
                     iLenVarText = Convert.ToUInt16(Me.VarText.Length)
-                    iLenVarText += Convert.ToUInt16(iLenVarText Mod 8)
+                    iLenVarText += Convert.ToUInt16((8 - iLenVarText Mod 8) Mod 8)
                     iLenVarText = Math.Min(iLenVarText, Convert.ToUInt16(2000))
                 End If
                 Me.ETIWriteCounter16(objBW, iLenVarText)
