@@ -51,13 +51,13 @@ Public Class MsgEurexETIGapFill
                 Me.WriteNotifHeader(objBW)
                 Me.ETIWriteUInt32(objBW, Me.ApplIDStatus)
                 Me.ETIWriteUInt32(objBW, Me.RefApplSubID)
-                ' Length example: 13 characters gives 13 + (13 Mod 8) = 18, and the result is
+                ' Length example: 13 characters is padded up to 16, and the result is
                 ' capped at 2000. A null VarText gives 0. Strings longer than 65535 characters
                 ' throw OverflowException in Convert.ToUInt16.
                 Dim iLenVarText As UInt16 = 0
                 If Not Me.VarText Is Nothing Then
                     iLenVarText = Convert.ToUInt16(Me.VarText.Length)
-                    iLenVarText += Convert.ToUInt16(iLenVarText Mod 8)
+                    iLenVarText += Convert.ToUInt16((8 - iLenVarText Mod 8) Mod 8)
                     iLenVarText = Math.Min(iLenVarText, Convert.ToUInt16(2000))
                 End If
                 ' The counter sits in the fixed block ahead of RefApplID, but the text it
@@ -75,7 +75,7 @@ Public Class MsgEurexETIGapFill
                 Dim iLenVarText As UInt16 = 0
                 If Not Me.VarText Is Nothing Then
                     iLenVarText = Convert.ToUInt16(Me.VarText.Length)
-                    iLenVarText += Convert.ToUInt16(iLenVarText Mod 8)
+                    iLenVarText += Convert.ToUInt16((8 - iLenVarText Mod 8) Mod 8)
                     iLenVarText = Math.Min(iLenVarText, Convert.ToUInt16(2000))
                 End If
                 Me.ETIWriteCounter16(objBW, iLenVarText)
