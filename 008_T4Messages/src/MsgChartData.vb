@@ -282,7 +282,7 @@ End Class
         ' Seconds only here, while MsgChartDataBatch logs milliseconds.
         XMLUtil.SaveAttribute(XmlNode, "LastTradeTime", LastTradeTime.ToString("MM/dd/yyyy HH:mm:ss"))
         ' Only the length of Data is logged, not its text.
-        XMLUtil.SaveAttribute(XmlNode, "DataLength", Data.Length.ToString())
+        XMLUtil.SaveAttribute(XmlNode, "DataLength", If(Data Is Nothing, 0, Data.Length).ToString())
         XMLUtil.SaveAttribute(XmlNode, "DataType", DataType.ToString())
         XMLUtil.SaveAttribute(XmlNode, "DataFormat", DataFormat.ToString())
 
