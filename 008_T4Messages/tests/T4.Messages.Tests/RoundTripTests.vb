@@ -138,4 +138,41 @@ Public Class RoundTripTests
         Assert.Equal(loMsg.ToXML, Back(loMsg).ToXML)
     End Sub
 
+    ''' <summary>
+    ''' Eurex ETI variable text goes out padded up to the next multiple of 8 bytes.
+    ''' </summary>
+    <Fact>
+    Public Sub EurexVarTextPadsToEightBytes()
+        For Each loNew In New Func(Of String, Message)() {
+                Function(s) New MsgEurexETINews With {.VarText = s},
+                Function(s) New MsgEurexETISessionLogoutNotification With {.VarText = s},
+                Function(s) New MsgEurexETIReject With {.VarText = s},
+                Function(s) New MsgEurexETILegalNotification With {.VarText = s},
+                Function(s) New MsgEurexETIGapFill With {.VarText = s}}
+            Assert.Equal(loNew("ABCDEFGH").Bytes.Length, loNew("ABCDE").Bytes.Length)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ContractDetailsBuildInAnyCulture()
+        Dim loCulture = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("ar-SA")
+            Assert.Equal(18, New MsgContractDetails2().DayChangeTime.Hour)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = loCulture
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' New messages whose text or list fields are left unset still give their bytes and XML.
+    ''' </summary>
+    <Fact>
+    Public Sub UnsetFieldsStillBuild()
+        Assert.Contains("DataLength=""0""", New MsgChartDataDay With {.Data = Nothing}.ToXML)
+        Assert.Contains("DataLength=""0""", New MsgChartData With {.Data = Nothing}.ToXML)
+        Assert.Contains("MarketID", New MsgICEImpactIntervalPriceLimits().ToXML)
+        Assert.Equal("VIX", CType(Back(New MsgCBOECSMIndexValue With {.Symbol = "VIX"}), MsgCBOECSMIndexValue).Symbol)
+    End Sub
+
 End Class
