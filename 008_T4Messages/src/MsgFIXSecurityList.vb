@@ -50,7 +50,7 @@ Public Class MsgFIXSecurityList
                 AddTag(msBuilder, "10027", NoOfMonthlyContracts, True)
                 AddTag(msBuilder, "146", CStr(Symbols.Count))
                 For Each row In Symbols
-                    AddTag(msBuilder, "55", row.Symbol, True)
+                    AddTag(msBuilder, "55", row.Symbol)
                     AddTag(msBuilder, "15", row.Currency)
                     AddTag(msBuilder, "461", row.CFICode, True)
                     AddTag(msBuilder, "10004", row.PromptType, True)
@@ -65,7 +65,7 @@ Public Class MsgFIXSecurityList
                     If row.Strikes.Count > 0 Then
                         AddTag(msBuilder, "10007", CStr(row.Strikes.Count))
                         For Each row2 In row.Strikes
-                            AddTag(msBuilder, "10008", row2.StrikeLowLimit, True)
+                            AddTag(msBuilder, "10008", row2.StrikeLowLimit)
                             AddTag(msBuilder, "10009", row2.StrikeGradation, True)
                         Next
                     End If
