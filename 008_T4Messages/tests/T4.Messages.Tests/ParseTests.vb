@@ -239,4 +239,39 @@ Public Class ParseTests
         Assert.ThrowsAny(Of Exception)(Function() loArray.Bytes)
     End Sub
 
+    ''' <summary>
+    ''' FIX messages read back every field and group entry they write: a value holding '=', a
+    ''' group entry whose opening field is empty, and fields each layout writes under its own tag.
+    ''' </summary>
+    <Fact>
+    Public Sub FixMessagesReadBackWhatTheyWrite()
+        Dim loOrder As New MsgFIXNewOrder With {.MessageVersion = 8, .SecurityDesc = "ES Mar", .Text = "a=b"}
+        Assert.Single(Text.Encoding.ASCII.GetString(loOrder.Bytes).Split(Chr(1)), Function(s) s.StartsWith("107="))
+        Dim loTrade As New MsgFIXExecutionReport With {.MessageVersion = 7}
+        loTrade.TradeLegs.Add(New FIXTradeLeg With {.LegSecurityIDSource = "", .LegSecurityID = "L1"})
+        loTrade.TradeLegs.Add(New FIXTradeLeg With {.LegSecurityIDSource = "8", .LegSecurityID = "L2"})
+        Dim loDefinition As New MsgFIXSecurityDefinition With {.MessageVersion = 12}
+        loDefinition.Symbol.SecurityAltIDs.Add(New FIXSecurityAltID With {.SecurityAltIDSource = "4"})
+        Dim loList As New MsgFIXSecurityList With {.MessageVersion = 4}
+        loList.Symbols.Add(New FIXSymbol With {.Symbol = "", .Currency = "USD"})
+        Dim loQuoteSizes As New MsgFIXMarketDefinition With {.MessageVersion = FIXUtil.FixMessageVersion.EurexRDI}
+        loQuoteSizes.QuoteSizeRules.Add(New FIXQuoteSizeRule With {.MinOfferSize = "5"})
+        For Each loMsg As Message In {loOrder, loTrade, loDefinition, loList, loQuoteSizes,
+                New MsgFIXNewOrder With {.MessageVersion = 7, .PriceType = "2", .TradeInputSource = "TS", .TradeInputDevice = "TD", .ClientInfo = "CI", .PostingAction = "PA"},
+                New MsgFIXCancelReplace With {.MessageVersion = 4, .DiscretionMoveType = "1"}}
+            Assert.Equal(loMsg.ToXML, Back(loMsg).ToXML)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' An acknowledgment's cancel sizes and entry status land on the entry of the set they follow.
+    ''' </summary>
+    <Fact>
+    Public Sub FixQuoteAcknowledgmentReadsEntryStatus()
+        Dim lsFix = String.Join(Chr(1), "302=S1", "299=E1", "28547=5", "28548=6", "1167=0") & Chr(1)
+        Dim loAck As New MsgFIXQuoteAcknowledgment(1, Text.Encoding.ASCII.GetBytes(lsFix))
+        Dim loEntry = loAck.QuoteSets.Single.QuoteEntries.Single
+        Assert.Equal({"5", "6", "0"}, {loEntry.BidCxlSize, loEntry.OfferCxlSize, loEntry.QuoteEntryStatus})
+    End Sub
+
 End Class
