@@ -48,11 +48,11 @@ Public Class MsgNtKNStatus
     Protected Overrides Sub ParseMessageBytes(ByVal pbData() As Byte)
         Dim lsData As String
         ' Feeds is reset before parsing so entries from an earlier parse do not linger. With empty
-        ' data the list stays empty while the other fields keep their values.
+        ' or JSON array data the list stays empty while the other fields keep their values.
         Feeds = New Specialized.StringCollection
         lsData = System.Text.Encoding.UTF8.GetString(pbData)
 
-        If Not lsData = "" Then
+        If Not lsData = "" AndAlso Not lsData.TrimStart().StartsWith("[") Then
             Dim lxdDocument As XmlDocument
             Dim lxnBase As XmlNode
             Dim lxnData As XmlNode
@@ -159,7 +159,7 @@ Public Class MsgNtKNUpdate
 
         lsData = System.Text.Encoding.UTF8.GetString(pbData)
 
-        If Not lsData = "" Then
+        If Not lsData = "" AndAlso Not lsData.TrimStart().StartsWith("[") Then
             Dim lxdDocument As XmlDocument
             Dim lxnData As XmlNode
 
