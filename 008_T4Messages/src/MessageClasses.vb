@@ -691,7 +691,7 @@ Public Class MsgOrderHistory2
 		oXMLParentNode = oXMLDocument.CreateNode(XmlNodeType.Element, Me.MessageType.ToString, "")
 		oXMLDocument.AppendChild(oXMLParentNode)
 
-		XMLUtil.SaveAttribute(oXMLParentNode, "UniqueUD", Me.UniqueID)
+		XMLUtil.SaveAttribute(oXMLParentNode, "UniqueID", Me.UniqueID)
 		XMLUtil.SaveAttribute(oXMLParentNode, "MarketID", Me.MarketID)
 		XMLUtil.SaveAttribute(oXMLParentNode, "AccountID", Me.AccountID)
 
