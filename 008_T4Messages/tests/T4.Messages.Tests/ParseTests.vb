@@ -231,12 +231,38 @@ Public Class ParseTests
         Assert.Equal(New String(ChrW(&HDC), 127), CType(Back(loLogin), MsgLoginResponse2).UserName)
     End Sub
 
+    ''' <summary>
+    ''' Gateway text and header fields go out as set: a Liffe XDP heartbeat's length counts its own
+    ''' 16 header bytes, a tag value keeps an equals sign inside it, and a disconnected WebTrader
+    ''' heartbeat says so with 1.
+    ''' </summary>
+    <Fact>
+    Public Sub GatewayFieldsGoOutAsSet()
+        Dim lbHeartbeat = New MsgLiffeXDPHeartbeat().Bytes
+        Assert.Equal(16, lbHeartbeat.Length)
+        Assert.Equal(16, lbHeartbeat(0) * 256 + lbHeartbeat(1))
+        Dim loInterest As New MsgLiffeXDPOpenInterest With {.InfoBlock = "LIMIT=5;SIDE=B"}
+        Assert.Equal(loInterest.InfoBlock, CType(Back(loInterest), MsgLiffeXDPOpenInterest).InfoBlock)
+        Dim lsWT = Text.Encoding.Unicode.GetString(New MsgWTHeartbeat(True, True, LoginResult.Unknown).Bytes)
+        Assert.StartsWith("1" & WTMessage.m_sDeliminator & "1" & WTMessage.m_sDeliminator, lsWT)
+    End Sub
+
+    ''' <summary>
+    ''' An array, a market details list or an order update batch holding a message that can't be
+    ''' built fails to build instead of giving a payload short of its count.
+    ''' </summary>
     <Fact>
     Public Sub ArrayWithAnEmptyMessageFailsToBuild()
         Dim loArray As New MessageArray
         loArray.Add(New MsgHeartbeat)
         loArray.Add(New MsgContractTrade)
         Assert.ThrowsAny(Of Exception)(Function() loArray.Bytes)
+        Dim loMulti As New MsgMarketDetailsMulti
+        loMulti.Add(New MsgContractTrade)
+        Assert.ThrowsAny(Of Exception)(Function() loMulti.Bytes)
+        Dim loBatch As New MsgOrderUpdateMulti
+        loBatch.Add(New MsgContractTrade)
+        Assert.ThrowsAny(Of Exception)(Function() New MsgOrderUpdateMulti2(loBatch).Bytes)
     End Sub
 
     ''' <summary>

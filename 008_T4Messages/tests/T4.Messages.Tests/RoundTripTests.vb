@@ -91,7 +91,8 @@ Public Class RoundTripTests
     End Sub
 
     ''' <summary>
-    ''' The WinTrader text messages do not parse, and NtKN reads its JSON back whole into DataType.
+    ''' The WinTrader text messages do not parse, NtKN reads its JSON back whole into DataType, and
+    ''' the NtKN messages whose body is the text [] read it back.
     ''' </summary>
     <Fact>
     Public Sub TextFamiliesParseAsWritten()
@@ -99,6 +100,9 @@ Public Class RoundTripTests
         Assert.Equal("Not implemented", Assert.ThrowsAny(Of Exception)(Function() Back(loWT)).Message)
         Dim loKN = Filled(Of MsgNtKNLogin)()
         Assert.Contains("""login_id"":""" & loKN.LoginID & """", CType(Back(loKN), MsgNtKNLogin).DataType)
+        For Each loEmpty As Message In {New MsgNtKNDelete, New MsgNtKNStatus, New MsgNtKNUpdate}
+            Back(loEmpty)
+        Next
     End Sub
 
     <Theory>
