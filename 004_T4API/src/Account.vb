@@ -240,8 +240,7 @@ Public Class Account
       mbHasOrders = True
       ' LastUpdate keeps the largest time seen, so an older message never moves it back. It is
       ' passed in the subscribe message.
-      Dim mlTime As Long = moPositions.ProcessOrderUpdate(poMessage, mbComplete)
-      mlLastUpdate = Math.Max(mlLastUpdate, mlTime)
+      mlLastUpdate = Math.Max(mlLastUpdate, moPositions.ProcessOrderUpdate(poMessage, mbComplete))
    End Sub
 
    Friend Sub ProcessOrderPerformance(ByVal poMessage As MsgOrderPerformance3)

@@ -286,8 +286,7 @@ Public Class MarketList
     ''' Copies in sorted order, like Item(index).
     ''' </summary>
     Public Sub CopyTo(ByVal array As System.Array, ByVal index As Integer) Implements ICollection.CopyTo
-        Dim moArrayList As ArrayList = GetSortedList()
-        moArrayList.CopyTo(array, index)
+        GetSortedList().CopyTo(array, index)
     End Sub
 
     Public ReadOnly Property IsSynchronized() As Boolean Implements ICollection.IsSynchronized

@@ -408,13 +408,11 @@ Public Class Position
     End Property
 
     Private Function ToUSD(ByVal pdblValue As Double) As Double
-        Dim oCurrency As Currency = Host.CurrencyData.GetCurrency(moMarket.Currency)
-        Return oCurrency.ToUSD(pdblValue)
+        Return Host.CurrencyData.GetCurrency(moMarket.Currency).ToUSD(pdblValue)
     End Function
 
     Private Function FromUSD(ByVal pdblValue As Double) As Double
-        Dim oCurrency As Currency = Host.CurrencyData.GetCurrency(moMarket.Currency)
-        Return oCurrency.FromUSD(pdblValue)
+        Return Host.CurrencyData.GetCurrency(moMarket.Currency).FromUSD(pdblValue)
     End Function
 
     Public ReadOnly Property FeesAndCommissions() As Double
