@@ -1156,15 +1156,15 @@ Partial Friend Class frmLogin
         ' Display.
         If Me.pnlServer.Visible Then
 
-            Dim temp As String = CStr(Me.cboServer.SelectedItem)
+            Dim lsServerType As String = CStr(Me.cboServer.SelectedItem)
 
-            If temp = APIServerType.SERVER_TYPE_LIVE.ToString Then
+            If lsServerType = APIServerType.SERVER_TYPE_LIVE.ToString Then
                 Me.menServer = APIServerType.SERVER_TYPE_LIVE
-            ElseIf temp = APIServerType.SERVER_TYPE_SIMULATION.ToString Then
+            ElseIf lsServerType = APIServerType.SERVER_TYPE_SIMULATION.ToString Then
                 Me.menServer = APIServerType.SERVER_TYPE_SIMULATION
-            ElseIf temp = APIServerType.SERVER_TYPE_TEST.ToString Then
+            ElseIf lsServerType = APIServerType.SERVER_TYPE_TEST.ToString Then
                 Me.menServer = APIServerType.SERVER_TYPE_TEST
-            ElseIf temp = APIServerType.SERVER_TYPE_MIRROR.ToString Then
+            ElseIf lsServerType = APIServerType.SERVER_TYPE_MIRROR.ToString Then
                 Me.menServer = APIServerType.SERVER_TYPE_MIRROR
             End If
 
