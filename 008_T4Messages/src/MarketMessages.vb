@@ -1162,11 +1162,9 @@ Public Class MsgMarketDetailsMulti
 
     'Expose enumerator so collection can be enumrated using For Each loop.
     Public Function GetEnumerator() As System.Collections.IEnumerator
-        Dim loRetVal As System.Collections.IEnumerator
         ' Changing the list during a For Each makes this enumerator throw
         ' InvalidOperationException.
-        loRetVal = moCol.GetEnumerator()
-        Return loRetVal
+        Return moCol.GetEnumerator()
     End Function
 
 End Class

@@ -42,11 +42,9 @@ Public Class MsgAccountLoadedList
         End Get
     End Property
     Public Function GetEnumerator() As System.Collections.IEnumerator
-        Dim loRet As System.Collections.IEnumerator
         ' Hashtable order is not insertion order, so enumeration and both encodings list IDs in no
         ' fixed order.
-        loRet = moHash.Values.GetEnumerator
-        Return loRet
+        Return moHash.Values.GetEnumerator
     End Function
 
     '- message maintenance --------------------------------

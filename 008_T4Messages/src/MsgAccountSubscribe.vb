@@ -52,10 +52,7 @@ Public Class MsgAccountSubscribe
 	''' Yields Account objects rather than IDs, in Dictionary order.
 	''' </summary>
 	Public Function GetEnumerator() As IEnumerator
-		Dim oEnum As IEnumerator
-
-		oEnum = moList.Values.GetEnumerator
-		Return (oEnum)
+		Return moList.Values.GetEnumerator
 	End Function
 
 

@@ -50,8 +50,7 @@ Public Class MsgContractRelationDetails
     ''' </summary>
     Public Function GetEnumerator() As IEnumerator
         ' To support For Each
-        Dim Result As IEnumerator = moCol.GetEnumerator
-        Return Result
+        Return moCol.GetEnumerator
     End Function
 
     Public Sub Remove(ByVal index As Integer)

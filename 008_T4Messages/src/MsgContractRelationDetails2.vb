@@ -48,8 +48,7 @@ Public Class MsgContractRelationDetails2
     ''' </summary>
     Public Function GetEnumerator() As IEnumerator
         ' To support For Each
-        Dim Result As IEnumerator = moCol.GetEnumerator
-        Return Result
+        Return moCol.GetEnumerator
     End Function
 
     Public Sub Remove(ByVal index As Integer)

@@ -552,8 +552,7 @@ Public Class MsgMarketDepth : Inherits MsgMarketBase
             Else
                 moSL.Add(piSortKey, New DepthItem(piTicks, piVolume, piSortKey))
             End If
-            Dim iIndex As Integer = moSL.IndexOfKey(piSortKey)
-            Return iIndex
+            Return moSL.IndexOfKey(piSortKey)
         End Function
 
         ''' <summary>

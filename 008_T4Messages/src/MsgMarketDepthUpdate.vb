@@ -83,11 +83,7 @@ Public Class MsgMarketDepthUpdate
 
 	Public Function GetEnumerator() As IEnumerator
 
-		Dim loEnum As IEnumerator
-
-		loEnum = moList.GetEnumerator()
-
-		Return loEnum
+		Return moList.GetEnumerator()
 
 	End Function
 

@@ -105,11 +105,7 @@ Public Class MsgOrderPerformance
 
 	Public Function GetEnumerator() As IEnumerator
 
-		Dim loEnum As IEnumerator
-
-		loEnum = moCol.GetEnumerator()
-
-		Return loEnum
+		Return moCol.GetEnumerator()
 
 	End Function
 

@@ -100,12 +100,8 @@ Public Class MsgPerformanceCounter
 
     Public Function GetEnumerator() As IEnumerator
 
-        Dim loEnum As IEnumerator
-
         ' Values come in Hashtable order, not the order in which they were added.
-        loEnum = moHash.Values.GetEnumerator()
-
-        Return loEnum
+        Return moHash.Values.GetEnumerator()
 
     End Function
 

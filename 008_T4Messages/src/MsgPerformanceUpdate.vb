@@ -69,11 +69,7 @@ Public Class MsgPerformanceUpdate
 	End Property
 
 	Public Function GetEnumerator() As IEnumerator
-		Dim oEnum As IEnumerator
-
-		oEnum = moHash.Values.GetEnumerator()
-
-		Return oEnum
+		Return moHash.Values.GetEnumerator()
 	End Function
 
 	Protected Overrides Function BuildMessageBytes() As Byte()

@@ -71,9 +71,7 @@ Public Class MsgRDSQLRequest
         End Property
 
         Public Function GetEnumerator() As IEnumerator
-            Dim iter As IEnumerator
-            iter = moParams.GetEnumerator()
-            Return iter
+            Return moParams.GetEnumerator()
         End Function
 
         Friend Sub BuildMessageBytes(ByVal poWriter As System.IO.BinaryWriter)
@@ -271,9 +269,7 @@ Public Class MsgRDSQLRequest
     End Property
 
     Public Function GetEnumerator() As IEnumerator
-        Dim iter As IEnumerator
-        iter = moCol.GetEnumerator()
-        Return iter
+        Return moCol.GetEnumerator()
     End Function
 
     Protected Overrides Function BuildMessageBytes() As Byte()
