@@ -52,7 +52,6 @@ Public Class MsgMarketIdent
 
         Dim loXMLDoc As New Xml.XmlDocument
         Dim loNode As Xml.XmlNode
-        Dim lsXML As String
 
         loNode = loXMLDoc.CreateNode(Xml.XmlNodeType.Element, MessageType.ToString, "")
         loXMLDoc.AppendChild(loNode)
@@ -60,8 +59,7 @@ Public Class MsgMarketIdent
         XMLUtil.SaveAttribute(loNode, "MarketID", MarketID)
         XMLUtil.SaveAttribute(loNode, "MarketIdent", MarketIdent.ToString)
 
-        lsXML = loNode.OuterXml
-        Return lsXML
+        Return loNode.OuterXml
     End Function
 End Class
 
@@ -125,7 +123,6 @@ Public Class MsgMarketHighLow
 
         Dim loXMLDoc As New Xml.XmlDocument
         Dim loNode As Xml.XmlNode
-        Dim lsXML As String
 
         loNode = loXMLDoc.CreateNode(Xml.XmlNodeType.Element, MessageType.ToString, "")
         loXMLDoc.AppendChild(loNode)
@@ -141,8 +138,7 @@ Public Class MsgMarketHighLow
         XMLUtil.SaveAttribute(loNode, "TradeDate", TradeDate.ToString)
         XMLUtil.SaveAttribute(loNode, "Time", Time.ToString)
 
-        lsXML = loNode.OuterXml
-        Return lsXML
+        Return loNode.OuterXml
     End Function
 End Class
 
@@ -319,7 +315,6 @@ Public Class MsgMarketSettlement
 
         Dim loXMLDoc As New Xml.XmlDocument
         Dim loNode As Xml.XmlNode
-        Dim lsXML As String
 
         loNode = loXMLDoc.CreateNode(Xml.XmlNodeType.Element, MessageType.ToString, "")
         loXMLDoc.AppendChild(loNode)
@@ -338,8 +333,7 @@ Public Class MsgMarketSettlement
         XMLUtil.SaveAttribute(loNode, "VWAP", miVWAP)
         XMLUtil.SaveAttribute(loNode, "VWAPTime", mdVWAPTime)
 
-        lsXML = loNode.OuterXml
-        Return lsXML
+        Return loNode.OuterXml
     End Function
 
     ''' <summary>
@@ -650,7 +644,6 @@ Public Class MsgMarketSnapshot
 
         Dim loXMLDoc As New Xml.XmlDocument
         Dim loNode As Xml.XmlNode
-        Dim lsXML As String
 
         loNode = loXMLDoc.CreateNode(Xml.XmlNodeType.Element, MessageType.ToString, "")
         loXMLDoc.AppendChild(loNode)
@@ -661,8 +654,7 @@ Public Class MsgMarketSnapshot
 
         ListToXML(loNode)
 
-        lsXML = loNode.OuterXml
-        Return lsXML
+        Return loNode.OuterXml
     End Function
 
 End Class
@@ -729,7 +721,6 @@ Public Class MsgMarketPriceLimits
 
         Dim loXMLDoc As New Xml.XmlDocument
         Dim loNode As Xml.XmlNode
-        Dim lsXML As String
 
         loNode = loXMLDoc.CreateNode(Xml.XmlNodeType.Element, MessageType.ToString, "")
         loXMLDoc.AppendChild(loNode)
@@ -743,8 +734,7 @@ Public Class MsgMarketPriceLimits
         XMLUtil.SaveAttribute(loNode, "HasLowLimit", HasLowLimit.ToString)
         XMLUtil.SaveAttribute(loNode, "Time", Time.ToString)
 
-        lsXML = loNode.OuterXml
-        Return lsXML
+        Return loNode.OuterXml
     End Function
 
 End Class
@@ -818,7 +808,6 @@ Public Class MsgMarketRFQ
 
         Dim loXMLDoc As New Xml.XmlDocument
         Dim loNode As Xml.XmlNode
-        Dim lsXML As String
 
         loNode = loXMLDoc.CreateNode(Xml.XmlNodeType.Element, MessageType.ToString, "")
         loXMLDoc.AppendChild(loNode)
@@ -832,8 +821,7 @@ Public Class MsgMarketRFQ
         XMLUtil.SaveAttribute(loNode, "ContractID", ContractID)
         XMLUtil.SaveAttribute(loNode, "Time", Time.ToString)
 
-        lsXML = loNode.OuterXml
-        Return lsXML
+        Return loNode.OuterXml
     End Function
 End Class
 
@@ -932,7 +920,6 @@ Public Class MsgMarketFilterRequest
         ' Create XMLDocument and root node
         Dim loXMLDoc As New Xml.XmlDocument
         Dim loNode As Xml.XmlNode
-        Dim lsXML As String
 
         loNode = loXMLDoc.CreateNode(Xml.XmlNodeType.Element, MessageType.ToString, "")
         loXMLDoc.AppendChild(loNode)
@@ -947,8 +934,7 @@ Public Class MsgMarketFilterRequest
         XMLUtil.SaveAttribute(loNode, "StrategyType", StrategyType.ToString)
         XMLUtil.SaveAttribute(loNode, "IncludeExpired", IncludeExpired.ToString)
 
-        lsXML = loNode.OuterXml
-        Return lsXML
+        Return loNode.OuterXml
     End Function
 End Class
 
@@ -1073,7 +1059,6 @@ Public Class MsgMarketDetailsMulti
 
         Dim loXMLDoc As New Xml.XmlDocument
         Dim loNode As Xml.XmlNode
-        Dim lsXML As String
         Dim i As Integer
         Dim loMessage As Message
         Dim loStringBuilder As System.Text.StringBuilder = New System.Text.StringBuilder()
@@ -1095,8 +1080,7 @@ Public Class MsgMarketDetailsMulti
         ' or this assignment throws.
         loNode.InnerXml = loStringBuilder.ToString
 
-        lsXML = loNode.OuterXml
-        Return lsXML
+        Return loNode.OuterXml
     End Function
 
     'Add a message to th multi collection
