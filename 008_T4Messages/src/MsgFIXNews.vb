@@ -33,9 +33,6 @@ Public Class MsgFIXNews
   Protected Overrides Function BuildMessageBytes() As Byte()
     Dim sb As New StringBuilder
     Dim str As String
-    Dim str1 As String
-    Dim str2 As String
-    Dim str4 As String
 
     sb.Append(MyBase.BaseBuildMessage())
 
@@ -56,23 +53,23 @@ Public Class MsgFIXNews
       Case 3
         AddTag(sb, "147", Headline, False)
         AddTag(sb, "33", CStr(Text.Count), False)
-        For Each str1 In Text
-          AddTag(sb, "58", str1, False)
-        Next str1
+        For Each str In Text
+          AddTag(sb, "58", str, False)
+        Next str
       Case 4
         AddTag(sb, "148", Headline, False)
         AddTag(sb, "33", CStr(Text.Count), False)
-        For Each str2 In Text
-          AddTag(sb, "58", str2, False)
-        Next str2
+        For Each str In Text
+          AddTag(sb, "58", str, False)
+        Next str
       Case 8
         AddTag(sb, "42", OrigTime, True)
         AddTag(sb, "61", Urgency, True)
         AddTag(sb, "148", Headline, False)
         AddTag(sb, "553", Username, True)
         AddTag(sb, "33", CStr(Text.Count), False)
-        For Each str4 In Text
-          AddTag(sb, "58", str4, False)
+        For Each str In Text
+          AddTag(sb, "58", str, False)
         Next
     End Select
 
