@@ -109,7 +109,7 @@ Public Class MsgMarketDepth2
         moDepth = New DepthData
         moTrade = New TradeData
         moMode = New ModeData
-        Me.DepthLevels = CType(255, DepthLevels)
+        Me.DepthLevels = DepthLevels.All
         menChangeLevel = CType(1, DepthLevels)
         menChangeBuffer = DepthBuffer.ModeAndLevels
         Me.Time = poReject.Time
@@ -281,8 +281,8 @@ Public Class MsgMarketDepth2
             ' a FULL book
             Message.WriteInt(oBW, penChangeBuffer, Message.IntSize.Byte)
 
-            If penChangeLevel = &HFF Then
-                Message.WriteInt(oBW, 10, Message.IntSize.Byte)
+            If penChangeLevel = DepthLevels.All Then
+                Message.WriteInt(oBW, DepthLevels.Normal, Message.IntSize.Byte)
             Else
                 Message.WriteInt(oBW, penChangeLevel, Message.IntSize.Byte)
             End If
@@ -393,7 +393,7 @@ Public Class MsgMarketDepth2
         moDepth = New DepthData
         moTrade = New TradeData
         moMode = New ModeData
-        Me.DepthLevels = CType(255, DepthLevels)
+        Me.DepthLevels = DepthLevels.All
 
         Me.MarketIdent = oBR.ReadInt32
         Me.Numerator = oBR.ReadInt32
