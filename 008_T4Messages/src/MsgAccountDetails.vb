@@ -261,7 +261,7 @@ Public Class MsgAccountDetails
             Commission = oReader.ReadDouble
         Else
             ' Older messages get enum value 0 for Fees and zero commission.
-            Fees = CType(0, CommissionAndFees)
+            Fees = CommissionAndFees.None
             Commission = 0
         End If
         If MessageVersion > 13 Then

@@ -30,8 +30,8 @@ Public Class MsgContractSnapshotRequest : Inherits Message
     ContractID = ""
     ExpiryDate = 0
     ' The default strategy is -1, and Include defaults to no flags.
-    StrategyType = CType(-1, StrategyType)
-    Include = CType(0, SnapshotInclude)
+    StrategyType = StrategyType.Any
+    Include = SnapshotInclude.None
   End Sub
 
   ''' <summary>

@@ -89,7 +89,7 @@ Public Class MsgDUMMYMarketData
       Next liLeg
     Else
       ' Version 1 messages carry no strategy, so they get the zero value and an empty leg list.
-      Strategy = CType(0, StrategyType)
+      Strategy = StrategyType.None
     End If
   End Sub
 

@@ -42,7 +42,7 @@ Public MustInherit Class MsgOrderUpdateBase
   ''' </summary>
   Protected Sub BaseInitMessageData()
 
-    Me.Bandwidth = CType(0, BandwidthType)
+    Me.Bandwidth = BandwidthType.Normal
     Me.UniqueID = ""
     Me.AccountID = ""
     Me.MarketID = ""
