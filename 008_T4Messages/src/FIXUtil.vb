@@ -1522,9 +1522,8 @@ Public Class FIXUtil
          Case "N" : Return PriceType.Join
          Case "H" : Return PriceType.Hit
       End Select
-      ' An unknown code returns -1 cast to PriceType, a value with no named member, so callers
-      ' must check for it.
-      Return CType(-1, PriceType)
+      ' An unknown code returns PriceType.Undefined, so callers must check for it.
+      Return PriceType.Undefined
    End Function
    '
    Public Shared Function MsgTimeTypeToTimeInForce(ByVal peTimeType As TimeType) As String
