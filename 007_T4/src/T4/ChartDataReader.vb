@@ -816,10 +816,9 @@ Partial Public MustInherit Class ChartDataReader
         ' data.
         oWriter.Dispose()       'flush remaining data to stream
         arData = oStream.ToArray
-        Dim oResultStream As New MemoryStream(arData)
         ' The new reader reads a copy of the bytes with no time cap, in the new format and data
         ' type. A non-T4Bin result gets the text reader.
-        Return GetChartDataReader(oResultStream, TradeDate, MarketID, penNewFormatType, penNewDataType, Date.MaxValue)
+        Return GetChartDataReader(New MemoryStream(arData), TradeDate, MarketID, penNewFormatType, penNewDataType, Date.MaxValue)
     End Function
 
     ''' <summary>

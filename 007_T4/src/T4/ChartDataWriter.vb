@@ -310,14 +310,11 @@ Namespace T4
       Dim ldtCombinedTime As New Date(plTimeTicks)
       Select Case penDataType
         Case ChartDataType.Second
-          Dim dt As Date = New Date(ldtCombinedTime.Year, ldtCombinedTime.Month, ldtCombinedTime.Day, ldtCombinedTime.Hour, ldtCombinedTime.Minute, ldtCombinedTime.Second, 0)
-          Return dt.Ticks
+          Return New Date(ldtCombinedTime.Year, ldtCombinedTime.Month, ldtCombinedTime.Day, ldtCombinedTime.Hour, ldtCombinedTime.Minute, ldtCombinedTime.Second, 0).Ticks
         Case ChartDataType.Minute, ChartDataType.TPO
-          Dim dt As Date = New Date(ldtCombinedTime.Year, ldtCombinedTime.Month, ldtCombinedTime.Day, ldtCombinedTime.Hour, ldtCombinedTime.Minute, 0, 0)
-          Return dt.Ticks
+          Return New Date(ldtCombinedTime.Year, ldtCombinedTime.Month, ldtCombinedTime.Day, ldtCombinedTime.Hour, ldtCombinedTime.Minute, 0, 0).Ticks
         Case ChartDataType.Hour
-          Dim dt As Date = New Date(ldtCombinedTime.Year, ldtCombinedTime.Month, ldtCombinedTime.Day, ldtCombinedTime.Hour, 0, 0, 0)
-          Return dt.Ticks
+          Return New Date(ldtCombinedTime.Year, ldtCombinedTime.Month, ldtCombinedTime.Day, ldtCombinedTime.Hour, 0, 0, 0).Ticks
         Case ChartDataType.Day
           ' Uses the trade date, not the event time, so a session running past midnight stays in
           ' one bar.

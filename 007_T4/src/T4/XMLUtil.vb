@@ -208,8 +208,7 @@ Namespace T4
           loTW.Flush()
           loStream.Flush()
           loStream.Position = 0
-          Dim sr As StreamReader = New StreamReader(loStream)
-          Return sr.ReadToEnd()
+          Return New StreamReader(loStream).ReadToEnd()
         Catch ex As Exception
           Return psXML
         Finally
