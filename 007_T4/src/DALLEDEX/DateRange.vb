@@ -315,17 +315,17 @@ Public Class DateRange
         Dim results As New List(Of DateRange)
 
         'Get the first part, if any.
-        Dim r3 As New DateRange(r1.StartDate, r2.StartDate.AddDays(-1))
+        Dim firstPart As New DateRange(r1.StartDate, r2.StartDate.AddDays(-1))
 
-        If r3.IsNormal Then
-            results.Add(r3)
+        If firstPart.IsNormal Then
+            results.Add(firstPart)
         End If
 
         'Get the last part, if any.
-        Dim r4 As New DateRange(r2.EndDate.AddDays(1), r1.EndDate)
+        Dim lastPart As New DateRange(r2.EndDate.AddDays(1), r1.EndDate)
 
-        If r4.IsNormal Then
-            results.Add(r4)
+        If lastPart.IsNormal Then
+            results.Add(lastPart)
         End If
 
         'Return either one if only one or  two.

@@ -110,7 +110,7 @@ Namespace T4
                 CheckForDataChange(loMktState, piNumerator, piDenominator, psPriceCode, pdblTickValue)
 
                 If (DataType = ChartDataType.Tick) Then
-                    Dim lsT As String
+                    Dim lsFlags As String
                     Select Case FormatType
                         Case ChartDataFormat.CSV
                             If (Not mbHeader_t) Then
@@ -132,7 +132,7 @@ Namespace T4
                             ' result as one number. DueToSpread True becomes 1, and AtBidOrOffer 0
                             ' becomes 2, so the field is 12. Decoding depends on each shifted
                             ' value being a single digit.
-                            lsT = StrUtils.Format("{0}{1}", CType(pbDueToSpread, Integer) + 2, CType(penAtBidOrOffer, Integer) + 2)
+                            lsFlags = StrUtils.Format("{0}{1}", CType(pbDueToSpread, Integer) + 2, CType(penAtBidOrOffer, Integer) + 2)
                             ' The T4C trade row has no leading type character, unlike every other
                             ' row. Time and TotalTradedVolume are written as deltas from the
                             ' market's previous values. Price is the change from the last trade
@@ -144,7 +144,7 @@ Namespace T4
                                                              ByteUtil.ToBase224(plTimeTicks - loMktState.LastTimeTicks), ByteUtil.ToBase224(piLastTradeVolume),
                                                              ByteUtil.ToBase224(CType((piLastTradeTicks - loMktState.LastTicks) / loMktState.Numerator, Integer)),
                                                              ByteUtil.ToBase224(piTotalTradedVolume - loMktState.LastTTV),
-                                                             ByteUtil.ToBase224(CType(lsT, Integer))))
+                                                             ByteUtil.ToBase224(CType(lsFlags, Integer))))
                             ' These are updated only after the row is written, so the next row's
                             ' deltas are measured from this one.
                             loMktState.LastTimeTicks = plTimeTicks

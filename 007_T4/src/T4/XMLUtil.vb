@@ -312,14 +312,14 @@ Namespace T4
 
     Public Shared Sub CopyChildNodes(poSourceNode As XmlNode, poDestinationNode As XmlNode)
       If poSourceNode.ChildNodes IsNot Nothing Then
-        For Each n As XmlNode In poSourceNode.ChildNodes
+        For Each loChild As XmlNode In poSourceNode.ChildNodes
           ' Each child is rebuilt as a new element with the same name and no namespace, owned by
           ' the destination's document. Its attributes and descendants are copied recursively.
           ' poDestinationNode must belong to a document.
-          Dim p As XmlNode = poDestinationNode.OwnerDocument.CreateNode(XmlNodeType.Element, n.Name, "")
-          CopyAttributes(n, p)
-          CopyChildNodes(n, p)
-          poDestinationNode.AppendChild(p)
+          Dim loCopy As XmlNode = poDestinationNode.OwnerDocument.CreateNode(XmlNodeType.Element, loChild.Name, "")
+          CopyAttributes(loChild, loCopy)
+          CopyChildNodes(loChild, loCopy)
+          poDestinationNode.AppendChild(loCopy)
         Next
       End If
     End Sub
