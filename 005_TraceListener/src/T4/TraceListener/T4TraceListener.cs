@@ -237,16 +237,13 @@ namespace T4.TraceListener
             {
                 if (!mbClosed && (moTimer != null))
                 {
-                    int iThreadID;
                     MsgTraceMessage oMessage;
-
-                    iThreadID = Thread.CurrentThread.ManagedThreadId;
 
                     oMessage = new MsgTraceMessage();
 
                     oMessage.Category = category;
                     oMessage.Message = message;
-                    oMessage.Thread = iThreadID.ToString();
+                    oMessage.Thread = Thread.CurrentThread.ManagedThreadId.ToString();
                     oMessage.Time = DateTime.UtcNow;
                     moQueue.Enqueue(oMessage);
                 }
