@@ -566,7 +566,7 @@ namespace LorraRel
                                     // Each overnight trade is reported as a start-of-day position.
                                     // A buy gives a positive size and a sell a negative one. Buys
                                     // and sells are passed as 0.
-                                    price = (int)trade.Ticks/order.Market.Numerator;
+                                    price = trade.Ticks/order.Market.Numerator;
                                     size = 0;
                                     if (order.BuySell == T4.BuySell.Buy)
                                     {
