@@ -325,7 +325,7 @@ namespace LorraRel
                     book.lastPrice = 0;
                     // MaxDepth follows the ask side only, and only when it has 10 levels or fewer.
                     // Deeper books keep the earlier MaxDepth.
-                    if (contract.DOM.AskLevels.Length <= 10)
+                    if (contract.DOM.AskLevels.Length <= Book.Levels)
                     {
                         book.MaxDepth = contract.DOM.AskLevels.Length;
                     }

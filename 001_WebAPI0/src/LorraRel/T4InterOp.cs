@@ -260,12 +260,12 @@ namespace LorraRel
         {
             // The native side always gets ten levels per side. Levels past the book depth stay 0,
             // and levels beyond ten are dropped.
-            int[] bidPrice = new int[10];
-            int[] bidSize = new int[10];
-            int[] askPrice = new int[10];
-            int[] askSize = new int[10];
+            int[] bidPrice = new int[Book.Levels];
+            int[] bidSize = new int[Book.Levels];
+            int[] askPrice = new int[Book.Levels];
+            int[] askSize = new int[Book.Levels];
             
-            for(int i = 0; i < 10; ++i)
+            for(int i = 0; i < Book.Levels; ++i)
             {
                 if (i < market.LastDepth.Bids.Count)
                 {
@@ -300,17 +300,17 @@ namespace LorraRel
             // outright trades.
             if (dueToSpread == false)
             {
-                int[] bidPrice = new int[10];
-                int[] bidSize = new int[10];
-                int[] askPrice = new int[10];
-                int[] askSize = new int[10];
+                int[] bidPrice = new int[Book.Levels];
+                int[] bidSize = new int[Book.Levels];
+                int[] askPrice = new int[Book.Levels];
+                int[] askSize = new int[Book.Levels];
                                 
                 // The trade time goes through Book.ConvertToPlatformET before it is passed as an
                 // int.
                 int et  = Book.ConvertToPlatformET(lastTradeTime);
                 int p   = lastTradeTicks/market.Numerator;
                 
-                for(int i = 0; i < 10; ++i)
+                for(int i = 0; i < Book.Levels; ++i)
                 {
                     if (i < market.LastDepth.Bids.Count)
                     {
