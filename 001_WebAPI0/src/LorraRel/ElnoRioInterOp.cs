@@ -482,10 +482,9 @@ namespace LorraRel
             {
                 if (subscribedSymbols.TryGetValue(trade.Instrument.Symbol, out bookData))
                 {
-                    DateTime ts = trade.Timestamp;
                     // The trade time is converted to US Central time before it is encoded for the
                     // platform.
-                    dt = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(ts.ToLocalTime(), Book.CentralTimeZoneId);
+                    dt = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(trade.Timestamp.ToLocalTime(), Book.CentralTimeZoneId);
 
                     bookData.lastTime = Book.ConvertToPlatformET(dt);
                     bookData.lastPrice = Book.ConvertToTicks(trade.Price.ToDouble(), trade.Instrument.TickSize.ToDouble());
@@ -1190,8 +1189,7 @@ namespace LorraRel
             // If State is null, an empty string is sent.
             origOrderID = (order.State == null) ? "" : order.State.ToString();
 
-            DateTime ts = order.LastEvent.Timestamp;
-            dt = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(ts.ToLocalTime(), Book.CentralTimeZoneId);
+            dt = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(order.LastEvent.Timestamp.ToLocalTime(), Book.CentralTimeZoneId);
 
             // Book.ConvertToPlatformET encodes the Central-time value as the platform's integer
             // time.

@@ -412,9 +412,8 @@ namespace LorraRel
 
         public bool WaitForPositionsAndOrdersToLoad()
         {
-            const bool retVal = true;
             LogMessage("Wait for Positions and Orders to Load");
-            return retVal;
+            return true;
         }
 
         // Give us net SOD Pos,Price and EOD Pos,Price
@@ -699,10 +698,9 @@ namespace LorraRel
             // from the order's Comments.
             tmpOrderID = (isExternal == true ? "" : order.Comments);
 
-            DateTime orderTime = order.Timestamp;
             // The timestamp goes to local time, then to Central time, then to platform time
             // through ConvertToPlatformET.
-            dT = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(orderTime.ToLocalTime(), Book.CentralTimeZoneId);
+            dT = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(order.Timestamp.ToLocalTime(), Book.CentralTimeZoneId);
             tStamp = OECInterOp.Book.ConvertToPlatformET(dT);
 
             CreateDLLOrder(order, command, isFill, out tType, out oType, out oState, out tPrice, out tPrice2, out tLots, out tFlots);
@@ -726,8 +724,7 @@ namespace LorraRel
                     LogMessage(info + ": ID=" + order.ID + ", fill resulted in exception=" + exc.Message);
                 }
 
-                DateTime tradeExecutionTime = trade.Timestamp;
-                dT = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(tradeExecutionTime.ToLocalTime(), Book.CentralTimeZoneId);
+                dT = TimeZoneInfo.ConvertTimeBySystemTimeZoneId(trade.Timestamp.ToLocalTime(), Book.CentralTimeZoneId);
                 tStamp = OECInterOp.Book.ConvertToPlatformET(dT);
             }
 
