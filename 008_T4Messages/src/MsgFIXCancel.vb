@@ -32,7 +32,7 @@ Public Class MsgFIXCancel
   Public ManualOrderIndicator As String 'ICE classification
   Public CustOrderCapacity As String
   Public MarketSegmentID As String
-  Public SimpleSecurityID As String 'CN: TFS#30048
+  Public SimpleSecurityID As String
   Public TargetPartyIDSessionID As String
   Public Parties As List(Of FIXParty)
 
