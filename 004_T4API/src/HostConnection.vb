@@ -279,8 +279,8 @@ Friend Class HostConnection
    ''' patterns is enough.
    ''' </summary>
    Private Sub moConnection_Verify(ByVal psRemoteName As String, ByVal psDomainName As String, ByRef pbValid As Boolean) Handles moConnection.Verify
-      If psRemoteName = "CN=*.tradeauth.example" OrElse psRemoteName.StartsWith("CN=*.tradeauth.example,") Then pbValid = True
-      If psRemoteName = "CN=*.sim.tradeauth.example" OrElse psRemoteName.StartsWith("CN=*.sim.tradeauth.example,") Then pbValid = True
+      If (psRemoteName & ",").StartsWith("CN=*.tradeauth.example,") Then pbValid = True
+      If (psRemoteName & ",").StartsWith("CN=*.sim.tradeauth.example,") Then pbValid = True
       If psRemoteName Like "*.tradeauth.example" Then pbValid = True
       If psDomainName Like "*.tradeauth.example" AndAlso (psRemoteName & ",").StartsWith("CN=" & psDomainName & ",") Then pbValid = True
    End Sub
