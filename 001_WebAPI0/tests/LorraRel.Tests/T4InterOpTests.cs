@@ -109,7 +109,8 @@ namespace LorraRel.Tests
                 Assert.Equal("24000", lastTrade);    // the last trade's 600000 ticks / Numerator 25, as the other prices
                 Assert.True(t4.AmendOrder("T1", 23995, 0, 2));
                 Assert.Equal(new[] { "T1 Working 23990 1 ", "T1 Working 23995 2 demo" }, new[] { Order(), Order() });
-                Assert.True(t4.CancelOrder("T1"));
+                host.EnterLock();    // Pull, unlike Revise, sends without the lock that the answer waits for (UseReceiveQueue 0)
+                try { Assert.True(t4.CancelOrder("T1")); } finally { host.ExitLock(); }
                 Assert.Equal(new[] { "T1 Working 23995 2 ", "T1 Cancelled 23995 0 demo" }, new[] { Order(), Order() });
                 Assert.False(t4.NewOrder("NOACC", "CME_Eq", "ES", es, "T2", DLLTradeTypes.Long, DLLOrderTypes.Limit, false, 23990, 0, 1));   // nothing sent
                 Assert.True(t4.Unsubscribe("CME_Eq", "ES", es));
