@@ -141,13 +141,13 @@ Public Class Host
          menServer = penServer
          Select Case menServer
             Case APIServerType.Simulator
-               msServerURL = "http://server.sim.tradehost.example"
+               msServerURL = "https://server.sim.tradehost.example"
             Case APIServerType.Test
-               msServerURL = "http://server-test.tradehost.example"
+               msServerURL = "https://server-test.tradehost.example"
             Case APIServerType.Mirror
-               msServerURL = "http://server-mirror.tradehost.example"
+               msServerURL = "https://server-mirror.tradehost.example"
             Case Else
-               msServerURL = "http://server.tradehost.example|http://www.tradehost.example"
+               msServerURL = "https://server.tradehost.example|https://www.tradehost.example"
          End Select
          ' The appSetting "T4ServerURL" points the server list at another host, e.g. this machine.
          Dim lsServerURL As String = Configuration.ConfigurationManager.AppSettings("T4ServerURL")
