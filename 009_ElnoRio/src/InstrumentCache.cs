@@ -101,16 +101,16 @@ namespace ElnoRio {
         }
 
         public void GetInstrument(InstrumentId id, Session session, OnInstrument onInstrument) {
-			// This Find runs without the lock, unlike the symbolic overload.
-			InstrumentDispatcher dispatcher = this.Find(
-                delegate(InstrumentDispatcher atom) { return atom.Id == id; }
-			);
-            if (dispatcher == null) {
-				lock (this._this) {
-					this._getInstrument(new InstrumentDispatcher(id, session, onInstrument));
-				}
-            } else {
-                dispatcher.Add(onInstrument, null);
+            InstrumentDispatcher dispatcher;
+            lock (this._this) {
+                dispatcher = this.Find(
+                    delegate(InstrumentDispatcher atom) { return atom.Id == id; }
+                );
+                if (dispatcher == null) {
+                    this._getInstrument(new InstrumentDispatcher(id, session, onInstrument));
+                } else {
+                    dispatcher.Add(onInstrument, null);
+                }
             }
         }
 
