@@ -392,8 +392,9 @@ namespace ElnoRio
             public Impl(Log log, LogLevel logLevel, Impl impl) :
                 this(log, logLevel)
             {
-                // Takes ownership of the writer. Nulling it in the old Impl keeps that Impl's
-                // Dispose from closing it.
+                // Takes ownership of the writer and its path. Nulling the writer in the old Impl
+                // keeps that Impl's Dispose from closing it.
+                LoggerPathName = impl.LoggerPathName;
                 _textWriter = impl._textWriter;
                 impl._textWriter = null;
             }

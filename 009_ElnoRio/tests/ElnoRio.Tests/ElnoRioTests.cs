@@ -358,6 +358,19 @@ namespace ElnoRio.Tests
         }
 
         [Fact]
+        public void Configuring_the_same_log_file_again_keeps_its_path()
+        {
+            var path = Path.GetTempFileName();
+            Logger.Configure(path);
+            try
+            {
+                Logger.Configure(path);
+                Assert.Equal(path, Logger.LoggerPathName);
+            }
+            finally { Logger.Close(); File.Delete(path); }
+        }
+
+        [Fact]
         public void Hosts_given_as_localhost_or_an_address_keep_their_name()
         {
             Assert.Equal("localhost", new EndPoint("localhost:26601").Host);
