@@ -313,9 +313,14 @@ Namespace T4
     Public Shared Sub CopyChildNodes(poSourceNode As XmlNode, poDestinationNode As XmlNode)
       If poSourceNode.ChildNodes IsNot Nothing Then
         For Each loChild As XmlNode In poSourceNode.ChildNodes
-          ' Each child is rebuilt as a new element with the same name and no namespace, owned by
-          ' the destination's document. Its attributes and descendants are copied recursively.
-          ' poDestinationNode must belong to a document.
+          ' Text, CDATA, comment, whitespace and other non-element children are imported as they
+          ' are. Each element child is rebuilt as a new element with the same name and no
+          ' namespace, owned by the destination's document. Its attributes and descendants are
+          ' copied recursively. poDestinationNode must belong to a document.
+          If loChild.NodeType <> XmlNodeType.Element Then
+            poDestinationNode.AppendChild(poDestinationNode.OwnerDocument.ImportNode(loChild, True))
+            Continue For
+          End If
           Dim loCopy As XmlNode = poDestinationNode.OwnerDocument.CreateNode(XmlNodeType.Element, loChild.Name, "")
           CopyAttributes(loChild, loCopy)
           CopyChildNodes(loChild, loCopy)

@@ -42,6 +42,11 @@ Public Class UtilTests
         Assert.Equal("a" & ChrW(&HD83D) & ChrW(&HDE00) & "b", XMLUtil.StripInvalidChars("a" & ChrW(0) & ChrW(&HD83D) & ChrW(&HDE00) & ChrW(11) & "b"))
         Assert.Equal("&lt;x&gt; &amp;lt;", XMLUtil.Escape("<x> &lt;"))
         Assert.Equal("<x> &lt;", XMLUtil.Unescape(XMLUtil.Escape("<x> &lt;")))
+        loDoc.LoadXml("<s><e k=""v"">t<!--c--></e><![CDATA[x]]></s>")
+        Dim loDest As New XmlDocument
+        loDest.LoadXml("<d />")
+        XMLUtil.CopyChildNodes(loDoc.DocumentElement, loDest.DocumentElement)
+        Assert.Equal("<d><e k=""v"">t<!--c--></e><![CDATA[x]]></d>", loDest.OuterXml)
     End Sub
 
     <Fact>
