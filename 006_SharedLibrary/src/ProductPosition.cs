@@ -315,15 +315,15 @@ namespace SharedLibrary
         }
 
         /// <summary>
-        /// Replaces the open lots with the other object's lot instances, so both lists then share
-        /// the same ProductOpenFill objects. Buys and sells are then adjusted so that buys minus
-        /// sells matches the other object's position.
+        /// Replaces the open lots with copies of the other object's lots, so closing fills applied
+        /// here leave the other object's lots unchanged. Buys and sells are then adjusted so that
+        /// buys minus sells matches the other object's position.
         /// </summary>
         public void SynchronizePosition(ProductPosition externalPosition)
         {
             openFills.Clear();
             foreach (ProductOpenFill fill in externalPosition.OpenFills)
-                openFills.AddLast(fill);
+                openFills.AddLast(new ProductOpenFill { OrderID = fill.OrderID, FillTime = fill.FillTime, Price = fill.Price, Quantity = fill.Quantity });
             if (buys != externalPosition.Buys)
                 buys = externalPosition.Buys;
             if (sells != externalPosition.Sells)

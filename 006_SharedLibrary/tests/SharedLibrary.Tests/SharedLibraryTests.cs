@@ -99,6 +99,10 @@ public class SharedLibraryTests
         Assert.Equal((101, 2), (pos.OpenFills.Single().Price, pos.OpenFills.Single().Quantity));
         Assert.Equal(4, pos.CalculateInfo(99));
         Assert.Equal(0.14, pos.ConvertTicksToDecimal(pos.ClosedProfit));
+        var synced = new ProductPosition("CME/ESZ12", "CME", "ES", "Z12", "ESZ12");
+        synced.SynchronizePosition(pos);
+        synced.CalculatePosition(Fill("Long", 99, 1, t.AddMinutes(2)));
+        Assert.Equal((1, 2), (synced.OpenFills.Single().Quantity, pos.OpenFills.Single().Quantity));
     }
 
     [Fact]
