@@ -51,10 +51,12 @@ namespace SharedLibrary
 
         /// <summary>
         /// Extracts each entry into the zip file's own folder, dropping any folder path stored in
-        /// the entry name.
+        /// the entry name. Returns false if the file cannot be read as a zip or any entry is not
+        /// written.
         /// </summary>
-        public void DecompressFile(string fileName)
+        public bool DecompressFile(string fileName)
         {
+            bool succeeded = true;
             FileStream file = null;
             ZipInputStream z = null;
 
@@ -74,11 +76,11 @@ namespace SharedLibrary
                     try
                     {
                         // z.Length is the current entry's uncompressed size; an entry whose size
-                        // is not known makes this throw, and it is skipped.
+                        // is not known makes this throw, and it is skipped and counted as failed.
                         outBuffer = new byte[z.Length];
                         totalRead = z.Read(outBuffer, 0, (int)z.Length);
                         // The entry is written only if a single Read returned all of it; otherwise
-                        // nothing is written for it.
+                        // nothing is written for it and it is counted as failed.
                         if (totalRead == z.Length)
                         {
                             // A bare file name has an empty directory, so the output goes to the
@@ -96,16 +98,26 @@ namespace SharedLibrary
                             outFile.Write(outBuffer, 0, totalRead);
                             outFile.Close();
                         }
+                        else
+                            succeeded = false;
                     }
-                    catch { }
+                    catch
+                    {
+                        succeeded = false;
+                    }
                 }
             }
-            catch { }
+            catch
+            {
+                succeeded = false;
+            }
 
             if (z != null)
                 z.Close();
             if (file != null)
                 file.Close();
+
+            return succeeded;
         }
 
         /// <summary>

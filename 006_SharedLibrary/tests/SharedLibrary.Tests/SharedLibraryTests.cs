@@ -190,8 +190,9 @@ public class SharedLibraryTests
         File.WriteAllText(csv, text);
         new Zip().Compress(csv);
         File.Delete(csv);
-        new Zip().DecompressFile(Path.Combine(dir, "data.zip"));
+        Assert.True(new Zip().DecompressFile(Path.Combine(dir, "data.zip")));
         Assert.Equal(text, File.ReadAllText(csv));
+        Assert.False(new Zip().DecompressFile(Path.Combine(dir, "missing.zip")));
         Directory.Delete(dir, true);
     }
 }
