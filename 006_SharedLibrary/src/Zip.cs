@@ -122,9 +122,9 @@ namespace SharedLibrary
 
         /// <summary>
         /// Writes fileName into a zip beside it with the extension swapped, e.g. data.csv gives
-        /// data.zip.
+        /// data.zip. Returns false if the source cannot be read or the zip cannot be written.
         /// </summary>
-        public void Compress(string fileName)
+        public bool Compress(string fileName)
         {
             // A name with no dot makes LastIndexOf return -1 and Substring throw before the try.
             string zipFile = fileName.Substring(0, fileName.LastIndexOf('.')) + ".zip";
@@ -165,6 +165,7 @@ namespace SharedLibrary
                 }
                 catch
                 {
+                    savedZip = false;
                     z.CloseEntry();
                     z.Close();
                     fileStream.Close();
@@ -179,6 +180,8 @@ namespace SharedLibrary
                 z.Close();
             if (file != null)
                 file.Close();
+
+            return savedZip;
         }
 
         /// <summary>

@@ -188,10 +188,11 @@ public class SharedLibraryTests
 
         string csv = Path.Combine(dir, "data.csv");
         File.WriteAllText(csv, text);
-        new Zip().Compress(csv);
+        Assert.True(new Zip().Compress(csv));
         File.Delete(csv);
         Assert.True(new Zip().DecompressFile(Path.Combine(dir, "data.zip")));
         Assert.Equal(text, File.ReadAllText(csv));
+        Assert.False(new Zip().Compress(Path.Combine(dir, "none.csv")));
         Assert.False(new Zip().DecompressFile(Path.Combine(dir, "missing.zip")));
         Directory.Delete(dir, true);
     }
