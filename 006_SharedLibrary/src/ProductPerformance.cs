@@ -6,7 +6,8 @@ namespace SharedLibrary
 {
     /// <summary>
     /// Builds trade statistics for one product, or for the whole product when isContinuous is set,
-    /// from a stream of fills. A trade runs from a flat position back to flat. Money values are the
+    /// from a stream of fills. A trade runs from a flat position back to flat, or until a fill
+    /// reverses the position, which also opens the next trade. Money values are the
     /// tick profit converted to decimal price and multiplied by PointSize.
     /// </summary>
     public class ProductPerformance
@@ -594,17 +595,17 @@ namespace SharedLibrary
                                         productPosition.TotalSells,
                                         productPosition.Position,closedProfitLoss);
 
-                    // The position went from open to flat, so the trade closes. Its profit is
-                    // credited, and nContractsInTrade sizes the win, loss or scratch contract
-                    // counts.
-                    if (netPos != 0 && newPos == 0)
+                    // The position went from open to flat or to the other side, so the trade
+                    // closes. Its profit is credited, and nContractsInTrade sizes the win, loss or
+                    // scratch contract counts.
+                    if (netPos != 0 && Math.Sign(newPos) != Math.Sign(netPos))
                     {
                         fill.IsReducingPosition = true;
                         double fillProfit = closedProfitLoss - tradeStartProfit;
                         TimeSpan span = fill.TimeFilled - tradeStartTime;
                         if (trade != null)
                         {
-                            trade.AddFill(fill, true);
+                            trade.AddFill(fill, Math.Abs(netPos), true);
                             // Trades are keyed by the completed-trade count taken before it is
                             // increased, so keys run 0, 1, 2 and so on.
                             trades.Add(nTrades, trade);
@@ -622,7 +623,7 @@ namespace SharedLibrary
                             nShortContractsTraded += nContractsInTrade;
                             timeInShortTrade += span;
                         }
-                        nContractsTraded += lotsToProcess;
+                        nContractsTraded += Math.Abs(netPos);
                         profitLoss += fillProfit;
                         if (fillProfit == 0)
                         {
@@ -664,6 +665,18 @@ namespace SharedLibrary
                             shortestTimeInTrade = span;
                         netPos = 0;
                         nContractsInTrade = 0;
+                        // A fill that reverses the position opens the next trade with the
+                        // contracts beyond flat.
+                        if (newPos != 0)
+                        {
+                            if (newPos > 0)
+                                nLongTrades++;
+                            else
+                                nShortTrades++;
+                            trade = new ProductTrade(fill);
+                            trade.AddFill(fill, Math.Abs(newPos), false);
+                            nContractsInTrade = Math.Abs(newPos);
+                        }
                     }
                     else if (netPos <= 0 && newPos < 0)
                     {
@@ -671,7 +684,7 @@ namespace SharedLibrary
                             nShortTrades++;
                         if (trade == null)
                             trade = new ProductTrade(fill);
-                        trade.AddFill(fill,false);
+                        trade.AddFill(fill, lotsToProcess, false);
                         if (netPos <= newPos)
                         {
                             nContractsTraded += lotsToProcess;
@@ -686,7 +699,7 @@ namespace SharedLibrary
                             nLongTrades++;
                         if (trade == null)
                             trade = new ProductTrade(fill);
-                        trade.AddFill(fill,false);
+                        trade.AddFill(fill, lotsToProcess, false);
                         if (netPos >= newPos)
                         {
                             nContractsTraded += lotsToProcess;
@@ -697,14 +710,13 @@ namespace SharedLibrary
                     }
                     else
                     {
-                        // This branch is reached when the position is flat after being flat or
-                        // when it flips sign in one fill. The flip lands here because the short
-                        // and long branches need the old and new position on the same side.
+                        // This branch is reached when the position is flat after being flat; a fill
+                        // that flips the sign is handled by the closing branch above.
                         nContractsInTrade += lotsToProcess;
                         if (trade == null)
                             trade = new ProductTrade(fill);
                         else
-                            trade.AddFill(fill, false);
+                            trade.AddFill(fill, lotsToProcess, false);
                     }
                     // The baseline for profit and time is taken when a trade starts from flat,
                     // after the position has been updated for this fill.

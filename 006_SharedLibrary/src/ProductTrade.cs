@@ -4,8 +4,8 @@ namespace SharedLibrary
 {
     /// <summary>
     /// One round-trip trade built from its fills, from the opening fill until the position is flat
-    /// again. Prices and profit are in ticks; the side is the opening fill's side. Drift is filled
-    /// in from bars, and Check marks the trade valid once it is closed.
+    /// again or reversed. Prices and profit are in ticks; the side is the opening fill's side.
+    /// Drift is filled in from bars, and Check marks the trade valid once it is closed.
     /// </summary>
     public class ProductTrade
     {
@@ -54,18 +54,22 @@ namespace SharedLibrary
         public DateTime PositiveDriftTime { get { return positiveDriftTime; } set { positiveDriftTime = value; } }
         public DateTime NegativeDriftTime { get { return negativeDriftTime; } set { negativeDriftTime = value; } }
 
-        public void AddFill(SimTrade fill, bool closing)
+        /// <summary>
+        /// Adds quantity contracts of the fill at its price; a fill that reverses the position is
+        /// split between the trade it closes and the trade it opens.
+        /// </summary>
+        public void AddFill(SimTrade fill, int quantity, bool closing)
         {
-            int value = fill.FillPriceTicks * fill.LastFilledQuantity;
+            int value = fill.FillPriceTicks * quantity;
             if (fill.TradeType == tradeType)
             {
                 entryValue += value;
-                entryQuantity += fill.LastFilledQuantity;
+                entryQuantity += quantity;
             }
             else
             {
                 exitValue += value;
-                exitQuantity += fill.LastFilledQuantity;
+                exitQuantity += quantity;
                 exitTime = fill.TimeFilled;
             }
             profit += (fill.TradeType == TradeType.Short) ? value : -value;

@@ -134,6 +134,17 @@ public class SharedLibraryTests
         Assert.Equal((50.0, TimeSpan.FromMinutes(20)), (exit, exitTime));
     }
 
+    [Fact]
+    public void PerformanceReversingFillClosesTrade()
+    {
+        var t = new DateTime(2012, 12, 4, 10, 0, 0);
+        var fills = new[] { Fill("Long", 140000, 2, t), Fill("Short", 140100, 3, t.AddMinutes(5)), Fill("Long", 140150, 1, t.AddMinutes(9)) };
+        var perf = new ProductPerformance(fills[0], true, 2.0);
+        foreach (var f in fills) perf.UpdatePerformance(f);
+        Assert.Equal((2, 1, 1, 1, 1), (perf.NumberOfTrades, perf.WinningTrades, perf.LosingTrades, perf.LongTrades, perf.ShortTrades));
+        Assert.Equal((75.0, 69.0, 200, -50), (perf.ProfitLoss, perf.NetProfitLoss, perf.Trades[0].Profit, perf.Trades[1].Profit));
+    }
+
     static DataTable BarTable(params (DateTime t, int hi, int lo)[] bars)
     {
         var tb = Row("BarStartTime", DateTime.Now, "BarHigh", 0, "BarLow", 0, "BarOpen", 0, "BarClose", 0, "BarVolume", 0).Table;
