@@ -146,9 +146,6 @@ namespace LorraRel
         bool isTradeLoggedIn = false;
         bool isDownloadComplete = false;
 
-        public IInstrument newOrderInstrument;
-        public EventWaitHandle waitNewOrder = new EventWaitHandle(false, EventResetMode.AutoReset);
-
         #endregion
 
         #region class methods
@@ -1424,23 +1421,6 @@ namespace LorraRel
             return myOrder;
         }
 
-        // This is just b/c ElnoRio's API wants an Instrument on the OrderInput object -
-        // Symbol and Exchange are not enough
-        private void NewOrderCallback(ElnoRio.Session session, IInstrument instrument)
-        {
-            newOrderInstrument = instrument;
-            waitNewOrder.Set();
-        }
-
-        // well - see above method
-        //
-        private void NewOrderCallbackError(ElnoRio.Session session, InstrumentError error)
-        {
-            LogMessage("NewError: " + error.ToString());
-            newOrderInstrument = null;
-            waitNewOrder.Set();
-        }
-
         public bool NewOrder(string accountStr, string exchangeStr, string productStr, string symbolStr, string tmpOrderID, DLLTradeTypes tradeType, DLLOrderTypes orderType, bool isGTC, int price, int price2, int lots)
         {
             bool isSuccessful = true;
@@ -1452,18 +1432,17 @@ namespace LorraRel
             OrderInput orderInput;
             Order order;
 
-            // Cleared before the lookup so that a failed lookup leaves it null and the order is
-            // refused further down.
-            newOrderInstrument = null;
-            session.GetInstrument(new OnInstrument(NewOrderCallback), new OnInstrumentError(NewOrderCallbackError), symbolStr);
+            // ElnoRio's API wants an Instrument on the OrderInput object - Symbol and Exchange
+            // are not enough. The lookup's callbacks set this call's own instrument and handle,
+            // so overlapping NewOrder calls each keep their own; a failed lookup leaves it null.
+            IInstrument newOrderInstrument = null;
+            EventWaitHandle waitNewOrder = new EventWaitHandle(false, EventResetMode.AutoReset);
+            session.GetInstrument((s, instrument) => { newOrderInstrument = instrument; waitNewOrder.Set(); },
+                                  (s, error) => { LogMessage("NewError: " + error.ToString()); waitNewOrder.Set(); }, symbolStr);
 
-            // Blocks until NewOrderCallback or NewOrderCallbackError sets the auto-reset handle.
-            // If neither callback ever runs, this call never returns. The handle and
-            // newOrderInstrument are shared fields, so two overlapping NewOrder calls can take
-            // each other's instrument.
-            waitNewOrder.WaitOne();
-
-            if(newOrderInstrument != null)
+            // Waits up to 5 seconds for either callback. With no answer by then, or no
+            // instrument, the order is refused.
+            if (waitNewOrder.WaitOne(TimeSpan.FromSeconds(5)) && newOrderInstrument != null)
             {
                 switch (tradeType)
                 {

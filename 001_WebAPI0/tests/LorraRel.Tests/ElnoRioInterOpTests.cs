@@ -147,6 +147,17 @@ namespace LorraRel.Tests
             Assert.Equal(new[] { "7004 T4 Filled 0 1 1 0 0 0", "7004 T4 Filled 0 1 1 7215 1 1" }, calls.Skip(10).Select(Order));
         }
 
+        [Fact]
+        public void NewOrderIsRefusedWhenTheInstrumentLookupIsNotAnswered()
+        {
+            LogIn();
+            Calls(1);
+            server.Dispose();
+            var order = System.Threading.Tasks.Task.Run(() => elnoRio.NewOrder("DEMO-SIM", "CME", "ES", "ESZ6", "T1", DLLTradeTypes.Long, DLLOrderTypes.Market, false, 0, 0, 1));
+            Assert.True(order.Wait(15000));
+            Assert.False(order.Result);
+        }
+
         /// <summary>MapOrderState for an order whose last event has the status (the stand-in sends none of these).</summary>
         static DLLOrderStates Map(ElnoRio.OrderStatus status, int executions = 0)
         {
