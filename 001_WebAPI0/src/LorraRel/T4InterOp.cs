@@ -150,7 +150,7 @@ namespace LorraRel
             // so Initialize must have succeeded first.
             log.LogMessage("Try to Subscribe to " + exchange + "/" + symbol);
             
-            Market market = FindMarketID(exchange, product, symbol);
+            Market market = FindMarketID(exchange, product, symbol, true);
             if (market != null)
             { 
                 // Handlers are added on each successful call, so subscribing twice to the same
@@ -170,7 +170,7 @@ namespace LorraRel
         {
             log.LogMessage("Try to Unsubscribe to " + exchange + "/" + symbol);
             
-            Market market = FindMarketID(exchange, product, symbol);
+            Market market = FindMarketID(exchange, product, symbol, false);
             if (market != null)
             {
                 // Removing works because delegates built from the same instance method and target
@@ -188,12 +188,13 @@ namespace LorraRel
         string _product = "";
         string _symbol = "";
 
-        private T4.API.Market FindMarketID(string exchange, string product, string symbol)
+        private T4.API.Market FindMarketID(string exchange, string product, string symbol, bool subscribeWhenLoaded)
         {
             T4.API.Market market = null;
 
             // Returns null while the exchange list is incomplete, so callers must treat null as
-            // "not found yet" as well as "no such market".
+            // "not found yet" as well as "no such market". Only with subscribeWhenLoaded does a
+            // list still downloading run Subscribe again once it completes.
             if (t4Host.MarketData.Exchanges.Complete)
             {
                 foreach (Exchange e in t4Host.MarketData.Exchanges)
@@ -222,6 +223,7 @@ namespace LorraRel
                                     else
                                     {
                                         log.LogMessage("Wait for markets to download for '" + c.Description + "'");
+                                        if (!subscribeWhenLoaded) break;
                                         // The pending request is kept in fields, so only the last
                                         // deferred lookup is remembered. A second one overwrites
                                         // the first before its list completes.
@@ -240,6 +242,7 @@ namespace LorraRel
                         else
                         {
                             log.LogMessage("Wait for contracts download '" + e.Description + "'");
+                            if (!subscribeWhenLoaded) break;
                             _exchange = exchange;
                             _product = product;
                             _symbol = symbol;
@@ -1049,7 +1052,7 @@ namespace LorraRel
             // or stop prices (not marketID), so find market based on exchange and symbol,
             // then establish the orders that way
             //
-            market = FindMarketID(exchangeStr, productStr, symbolStr);
+            market = FindMarketID(exchangeStr, productStr, symbolStr, false);
             if (market != null)
             {
                 // Native prices are in units of Numerator ticks. For example, price 100 with

@@ -121,6 +121,34 @@ namespace LorraRel.Tests
             }
         }
 
+        [Fact]
+        public void NewOrderWhileTheMarketsDownloadIsRefusedAndSubscribesNothing()
+        {
+            var t4 = new T4InterOp();
+            Assert.False(t4.Initialize("DemoFirm", false, "demo", "Demo1234", dir));
+            try
+            {
+                var host = new T4.API.Host(APIServerType.Simulator, "LorraRelTests", "3F2A6C1E-8B4D-4E7A-9C5B-1D2E3F4A5B6C",
+                                           "DemoFirm", "demo", "Demo1234");
+                typeof(T4InterOp).GetField("t4Host", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, host);
+                host.LoginSuccess += t4.T4Host_LoginSuccess;
+                Assert.Equal("3||0", Next("StatusCallback"));
+
+                // refused while NYMEX's contracts, then CL's markets, download; placed once they are in
+                const string cl = "XNYM CL (G27)";
+                Assert.True(t4.Unsubscribe("NYMEX", "CL", cl));
+                Func<bool> order = () => t4.NewOrder("DEMO-1001", "NYMEX", "CL", cl, "T1", DLLTradeTypes.Long, DLLOrderTypes.Limit, false, 7000, 0, 1);
+                Assert.False(order());
+                for (int i = 0; i < 150 && !order(); i++) Thread.Sleep(100);
+                Assert.Equal("T1 Working 7000 1 demo", Enumerable.Range(0, 5).Select(_ => Order()).First(o => o.StartsWith("T1 ")));   // after the carried order
+                Assert.DoesNotContain(File.ReadAllLines(Path.Combine(dir, "callbacks.txt")), l => l.StartsWith("PriceUpdateCallback"));
+            }
+            finally
+            {
+                t4.Shutdown();
+            }
+        }
+
         /// <summary>MapOrderState for an order in the given state (no public path: T4InterOp gets no orders
         /// without a licensed host).</summary>
         static DLLOrderStates Map(OrderChange change, OrderStatus status = OrderStatus.Working, int filled = 0, string tag = "T1")
