@@ -1145,7 +1145,8 @@ namespace LorraRel
                 log.LogMessage("AmendOrder", "did not find orderID, ID= " + orderID); 
             }
         
-            return true;
+            // False when the order is not found, so nothing was sent.
+            return order != null;
         }
 
         public bool CancelOrder(string orderID)

@@ -113,6 +113,7 @@ namespace LorraRel.Tests
                 try { Assert.True(t4.CancelOrder("T1")); } finally { host.ExitLock(); }
                 Assert.Equal(new[] { "T1 Working 23995 2 ", "T1 Cancelled 23995 0 demo" }, new[] { Order(), Order() });
                 Assert.False(t4.NewOrder("NOACC", "CME_Eq", "ES", es, "T2", DLLTradeTypes.Long, DLLOrderTypes.Limit, false, 23990, 0, 1));   // nothing sent
+                Assert.False(t4.AmendOrder("999", 23990, 0, 1));   // no such order: nothing sent
                 Assert.True(t4.Unsubscribe("CME_Eq", "ES", es));
             }
             finally
