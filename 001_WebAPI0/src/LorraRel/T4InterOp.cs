@@ -184,10 +184,6 @@ namespace LorraRel
             return true;
         }
 
-        string _exchange = "";
-        string _product = "";
-        string _symbol = "";
-
         private T4.API.Market FindMarketID(string exchange, string product, string symbol, bool subscribeWhenLoaded)
         {
             T4.API.Market market = null;
@@ -224,16 +220,12 @@ namespace LorraRel
                                     {
                                         log.LogMessage("Wait for markets to download for '" + c.Description + "'");
                                         if (!subscribeWhenLoaded) break;
-                                        // The pending request is kept in fields, so only the last
-                                        // deferred lookup is remembered. A second one overwrites
-                                        // the first before its list completes.
-                                        _exchange = exchange;
-                                        _product = product;
-                                        _symbol = symbol;
-                                        // Every deferral adds another handler to the list. If
-                                        // Subscribe is retried several times, the completion event
-                                        // can fire Subscribe more than once.
-                                        c.Markets.MarketListComplete += new MarketList.MarketListCompleteEventHandler(Markets_MarketListComplete);
+                                        // Each deferred lookup's handler keeps its own request, so
+                                        // several deferred lookups are all run again. Every deferral
+                                        // adds another handler to the list. If Subscribe is retried
+                                        // several times, the completion event can fire Subscribe
+                                        // more than once.
+                                        c.Markets.MarketListComplete += list => Markets_MarketListComplete(list, exchange, product, symbol);
                                         break;
                                     }
                                 }
@@ -243,13 +235,10 @@ namespace LorraRel
                         {
                             log.LogMessage("Wait for contracts download '" + e.Description + "'");
                             if (!subscribeWhenLoaded) break;
-                            _exchange = exchange;
-                            _product = product;
-                            _symbol = symbol;
                             // When the contract list completes, Contracts_ContractListComplete
-                            // calls Subscribe again with the saved fields. Until then this lookup
+                            // calls Subscribe again with this request. Until then this lookup
                             // returns null.
-                            e.Contracts.ContractListComplete += new ContractList.ContractListCompleteEventHandler(Contracts_ContractListComplete);
+                            e.Contracts.ContractListComplete += list => Contracts_ContractListComplete(list, exchange, product, symbol);
                             break;
                         }
                     }
@@ -344,19 +333,19 @@ namespace LorraRel
         }
 
         // the pending subscription request is passed to these handlers
-        // through the _exchange, _product and _symbol fields
-        void Contracts_ContractListComplete(ContractList contractList)
+        // with the completed list
+        void Contracts_ContractListComplete(ContractList contractList, string exchange, string product, string symbol)
         {
             log.LogMessage("", "ContractList Complete");
             // Subscribe runs the lookup again. If the markets of the contract are still
             // downloading, it defers again through Markets_MarketListComplete.
-            Subscribe(_exchange, _product, _symbol);
+            Subscribe(exchange, product, symbol);
         }
 
-        void Markets_MarketListComplete(MarketList marketList)
+        void Markets_MarketListComplete(MarketList marketList, string exchange, string product, string symbol)
         {
             log.LogMessage("", "MarketList Complete");
-            Subscribe(_exchange, _product, _symbol);
+            Subscribe(exchange, product, symbol);
         }
 
 

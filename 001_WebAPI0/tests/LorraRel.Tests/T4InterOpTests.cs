@@ -123,7 +123,7 @@ namespace LorraRel.Tests
         }
 
         [Fact]
-        public void NewOrderWhileTheMarketsDownloadIsRefusedAndSubscribesNothing()
+        public void CallsWhileTheMarketListsDownload()
         {
             var t4 = new T4InterOp();
             Assert.False(t4.Initialize("DemoFirm", false, "demo", "Demo1234", dir));
@@ -135,14 +135,21 @@ namespace LorraRel.Tests
                 host.LoginSuccess += t4.T4Host_LoginSuccess;
                 Assert.Equal("3||0", Next("StatusCallback"));
 
-                // refused while NYMEX's contracts, then CL's markets, download; placed once they are in
+                // two subscribes while CME_Eq's contracts download are both made once the lists are in
+                const string h27 = "XCME_Eq ES (H27)", m27 = "XCME_Eq ES (M27)";
+                Assert.True(t4.Subscribe("CME_Eq", "ES", h27));
+                Assert.True(t4.Subscribe("CME_Eq", "ES", m27));
+
+                // an order is refused while NYMEX's contracts, then CL's markets, download, and placed once they are in;
+                // neither it nor an unsubscribe subscribes CL
                 const string cl = "XNYM CL (G27)";
                 Assert.True(t4.Unsubscribe("NYMEX", "CL", cl));
                 Func<bool> order = () => t4.NewOrder("DEMO-1001", "NYMEX", "CL", cl, "T1", DLLTradeTypes.Long, DLLOrderTypes.Limit, false, 7000, 0, 1);
                 Assert.False(order());
                 for (int i = 0; i < 150 && !order(); i++) Thread.Sleep(100);
                 Assert.Equal("T1 Working 7000 1 demo", Enumerable.Range(0, 5).Select(_ => Order()).First(o => o.StartsWith("T1 ")));   // after the carried order
-                Assert.DoesNotContain(File.ReadAllLines(Path.Combine(dir, "callbacks.txt")), l => l.StartsWith("PriceUpdateCallback"));
+                Assert.Equal(new[] { h27, m27 }, File.ReadAllLines(Path.Combine(dir, "callbacks.txt"))
+                    .Where(l => l.StartsWith("PriceUpdateCallback")).Select(l => l.Split('\t')[2]).Distinct().OrderBy(x => x));
             }
             finally
             {
