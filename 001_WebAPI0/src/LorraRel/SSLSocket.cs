@@ -128,9 +128,11 @@ namespace LorraRel
                 // once, and no further read starts.
                 if (bytesReceived > 0) stream.BeginRead(buffer, 0, buffer.Length, new AsyncCallback(ReceiveCallback), stream); // block on next read
             }
-            catch (Exception)
+            catch (Exception e)
             {
-                // error
+                // A failed read ends receiving. Unless Close ended it, the host hears of it through
+                // the exception callback, with this socket's ID and the message NUL-terminated.
+                if (sslStream != null) ExceptionCallback(id, (e.Message + "\0").ToCharArray());
             }
         }
 
@@ -158,9 +160,10 @@ namespace LorraRel
                     }
                 }
             }
-            catch (Exception)
+            catch (Exception e)
             {
-                // error
+                // A write that cannot start is reported as a failed read is.
+                ExceptionCallback(id, (e.Message + "\0").ToCharArray());
             }
         }
 
@@ -183,9 +186,10 @@ namespace LorraRel
                     }
                 }
             }
-            catch (Exception)
+            catch (Exception e)
             {
-                // error
+                // A failed write drops the queued messages and is reported as a failed read is.
+                if (sslStream != null) ExceptionCallback(id, (e.Message + "\0").ToCharArray());
                 lock (pendingMessages) pendingMessages.Clear();
             }
         }

@@ -38,7 +38,8 @@ namespace LorraRel.Tests
             File.Delete(callbacks);
         }
 
-        /// <summary>Each client gets "ack " and the first message it sends, then the peer closes.</summary>
+        /// <summary>Each client gets "ack " and the first message it sends, then the peer closes; after "reset" the peer
+        /// resets the connection instead.</summary>
         void Peer()
         {
             while (true)
@@ -56,6 +57,7 @@ namespace LorraRel.Tests
                             byte[] buffer = new byte[256];
                             int n = tls.Read(buffer, 0, buffer.Length);
                             received = Encoding.UTF8.GetString(buffer, 0, n);
+                            if (received == "reset") { client.LingerState = new LingerOption(true, 0); client.Client.Close(); return; }
                             byte[] reply = Encoding.UTF8.GetBytes("ack " + received);
                             tls.Write(reply, 0, reply.Length);
                         }
@@ -107,6 +109,29 @@ namespace LorraRel.Tests
                 Assert.Equal("order 42", received);
                 Assert.Matches("^SSLCallback\tutf8\t\\d+\tack order 42$", line);
                 Assert.Equal(new[] { "ack order 42", "" }, File.ReadLines(callbacks).Select(l => l.Split('\t').Last()));   // the peer's close, once
+            }
+            finally
+            {
+                File.Delete(trusted);
+            }
+        }
+
+        [Fact]
+        public unsafe void AFailedReadAndSendAreReportedThroughTheExceptionCallback()
+        {
+            string trusted = Trust();
+            try
+            {
+                var socket = new SSLSocket();
+                Assert.True(Connect(socket, "localhost"));
+                byte[] message = Encoding.UTF8.GetBytes("reset");
+                fixed (byte* p = message) socket.BeginSend(p, message.Length);
+                socket.BeginReceive();
+                for (int i = 0; i < 100 && !File.Exists(callbacks); i++) Thread.Sleep(50);
+                fixed (byte* p = message) socket.BeginSend(p, message.Length);
+                Thread.Sleep(300);
+                socket.Close();
+                Assert.Equal(2, File.ReadLines(callbacks).Count(l => l.StartsWith("ExceptionCallback\tutf8\t")));   // the read, then the send
             }
             finally
             {
