@@ -124,14 +124,15 @@ namespace LorraRel.Tests
             {
                 var socket = new SSLSocket();
                 Assert.True(Connect(socket, "localhost"));
+                Func<int> failures = () => File.Exists(callbacks) ? File.ReadLines(callbacks).Count(l => l.StartsWith("ExceptionCallback\tutf8\t")) : 0;
                 byte[] message = Encoding.UTF8.GetBytes("reset");
                 fixed (byte* p = message) socket.BeginSend(p, message.Length);
                 socket.BeginReceive();
-                for (int i = 0; i < 100 && !File.Exists(callbacks); i++) Thread.Sleep(50);
+                for (int i = 0; i < 100 && failures() < 1; i++) Thread.Sleep(50);
                 fixed (byte* p = message) socket.BeginSend(p, message.Length);
-                Thread.Sleep(300);
+                for (int i = 0; i < 100 && failures() < 2; i++) Thread.Sleep(50);
                 socket.Close();
-                Assert.Equal(2, File.ReadLines(callbacks).Count(l => l.StartsWith("ExceptionCallback\tutf8\t")));   // the read, then the send
+                Assert.Equal(2, failures());   // the read, then the send
             }
             finally
             {

@@ -75,6 +75,18 @@ namespace LorraRel.Tests
             return string.Join(" ", f[10], (DLLOrderStates)int.Parse(f[16]), f[17], f[19], f[12]);
         }
 
+        /// <summary>Gives t4 the test's own host, with its own app licence, where Initialize would have kept one, and waits
+        /// for its login.</summary>
+        T4.API.Host LogIn(T4InterOp t4)
+        {
+            var host = new T4.API.Host(APIServerType.Simulator, "LorraRelTests", "3F2A6C1E-8B4D-4E7A-9C5B-1D2E3F4A5B6C",
+                                       "DemoFirm", "demo", "Demo1234");
+            typeof(T4InterOp).GetField("t4Host", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, host);
+            host.LoginSuccess += t4.T4Host_LoginSuccess;
+            Assert.Equal("3||0", Next("StatusCallback"));
+            return host;
+        }
+
         [Fact]
         public void CallsBehindTheLicenceCheckDriveAHostTheTestLoggedIn()
         {
@@ -82,12 +94,7 @@ namespace LorraRel.Tests
             Assert.False(t4.Initialize("DemoFirm", false, "demo", "Demo1234", dir));    // exception callback 4; the log is open
             try
             {
-                // the test's own host, with its own app licence, where Initialize would have kept one
-                var host = new T4.API.Host(APIServerType.Simulator, "LorraRelTests", "3F2A6C1E-8B4D-4E7A-9C5B-1D2E3F4A5B6C",
-                                           "DemoFirm", "demo", "Demo1234");
-                typeof(T4InterOp).GetField("t4Host", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, host);
-                host.LoginSuccess += t4.T4Host_LoginSuccess;
-                Assert.Equal("3||0", Next("StatusCallback"));
+                var host = LogIn(t4);
 
                 // the market's book from T4World.xml (ticks / Numerator 25), with D1001's resting buy at 598000
                 const string es = "XCME_Eq ES (H27)";
@@ -129,11 +136,7 @@ namespace LorraRel.Tests
             Assert.False(t4.Initialize("DemoFirm", false, "demo", "Demo1234", dir));
             try
             {
-                var host = new T4.API.Host(APIServerType.Simulator, "LorraRelTests", "3F2A6C1E-8B4D-4E7A-9C5B-1D2E3F4A5B6C",
-                                           "DemoFirm", "demo", "Demo1234");
-                typeof(T4InterOp).GetField("t4Host", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, host);
-                host.LoginSuccess += t4.T4Host_LoginSuccess;
-                Assert.Equal("3||0", Next("StatusCallback"));
+                LogIn(t4);
 
                 // two subscribes while CME_Eq's contracts download are both made once the lists are in
                 const string h27 = "XCME_Eq ES (H27)", m27 = "XCME_Eq ES (M27)";
