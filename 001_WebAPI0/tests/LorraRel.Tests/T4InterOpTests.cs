@@ -136,12 +136,13 @@ namespace LorraRel.Tests
             Assert.False(t4.Initialize("DemoFirm", false, "demo", "Demo1234", dir));
             try
             {
-                LogIn(t4);
+                var host = LogIn(t4);
 
-                // two subscribes while CME_Eq's contracts download are both made once the lists are in
+                // two subscribes while CME_Eq's contracts download are both made once the lists are in; the lists complete
+                // under the host's lock (UseReceiveQueue 0), so holding it keeps them downloading over both
                 const string h27 = "XCME_Eq ES (H27)", m27 = "XCME_Eq ES (M27)";
-                Assert.True(t4.Subscribe("CME_Eq", "ES", h27));
-                Assert.True(t4.Subscribe("CME_Eq", "ES", m27));
+                host.EnterLock();
+                try { Assert.True(t4.Subscribe("CME_Eq", "ES", h27)); Assert.True(t4.Subscribe("CME_Eq", "ES", m27)); } finally { host.ExitLock(); }
 
                 // an order is refused while NYMEX's contracts, then CL's markets, download, and placed once they are in;
                 // neither it nor an unsubscribe subscribes CL
@@ -151,8 +152,10 @@ namespace LorraRel.Tests
                 Assert.False(order());
                 for (int i = 0; i < 150 && !order(); i++) Thread.Sleep(100);
                 Assert.Equal("T1 Working 7000 1 demo", Enumerable.Range(0, 5).Select(_ => Order()).First(o => o.StartsWith("T1 ")));   // after the carried order
-                Assert.Equal(new[] { h27, m27 }, File.ReadAllLines(Path.Combine(dir, "callbacks.txt"))
-                    .Where(l => l.StartsWith("PriceUpdateCallback")).Select(l => l.Split('\t')[2]).Distinct().OrderBy(x => x));
+                Func<string[]> subscribed = () => File.ReadAllLines(Path.Combine(dir, "callbacks.txt"))
+                    .Where(l => l.StartsWith("PriceUpdateCallback")).Select(l => l.Split('\t')[2]).Distinct().OrderBy(x => x).ToArray();
+                for (int i = 0; i < 150 && subscribed().Length < 2; i++) Thread.Sleep(100);
+                Assert.Equal(new[] { h27, m27 }, subscribed());
             }
             finally
             {
